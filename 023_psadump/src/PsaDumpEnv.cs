@@ -1,0 +1,20 @@
+using psadumpagent;
+using psa9dumpagent;
+
+namespace psadump
+{
+	public class PsaDumpEnv : DumpEnv
+	{
+		public PsaDumpEnv(DumpParams _params) : base(_params) {}
+
+		/// <summary>
+		/// Supplies the version 9 layout reader, initialized before being returned.
+		/// </summary>
+		protected override PsaStructure getPsaStructure() 
+		{
+			Psa9Structure ut  = new Psa9Structure(this);
+			ut.Init();
+			return (ut);
+		}
+	}
+}

@@ -1,0 +1,3 @@
+Public Class FormBasedPaymentGatewayBase
+
+End Class

@@ -1,0 +1,13 @@
+Imports Microsoft.Practices.EnterpriseLibrary
+Imports Microsoft.Practices.EnterpriseLibrary.Caching
+Imports SOLTAVIK.Base
+Imports SOLTAVIK.Helm.Response
+Imports SOLTAVIK.Helm.GatewayBase
+Imports SOLTAVIK.Helm.GatewayBase.Provider
+Imports SOLTAVIK.Helm.RegistrarBase
+Imports SOLTAVIK.Helm.Diagnostics
+Imports SOLTAVIK.Helm.Licensing
+Imports SOLTAVIK.Helm.Broker
+Imports SOLTAVIK.Helm.Security
+Imports SOLTAVIK.Helm.ReportEngine
+Imports SOLTAVIK.Helm.Core.Enumerators
