@@ -34,7 +34,7 @@ namespace psacommon
     
 		#region connections
 
-		internal struct NETRESOURCE
+		public struct NETRESOURCE
 		{
 			public uint dwScope;
 			public uint dwType;

@@ -18,7 +18,7 @@ namespace Legacy.Mpr
 		/// </summary>
 		[DllImport("Mpr", CharSet = CharSet.Ansi, SetLastError=true, ExactSpelling=true)]
 		public static extern uint WNetAddConnection2A(
-			ref NETRESOURCE lpNetResource,
+			ref psacommon.RemoteWinConnection.NETRESOURCE lpNetResource,
 			string lpPassword,
 			string lpUserName,
 			int dwFlags);
