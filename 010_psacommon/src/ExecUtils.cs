@@ -141,7 +141,7 @@ namespace psacommon
         }
         public static ExecResult execExtUtil(string utilName, string Arguments, string inputString, Hashtable envs, bool utf8Utility)
         {
-            return execExtUtil( utilName, Arguments, inputString, envs, false, null);
+            return execExtUtil( utilName, Arguments, inputString, envs, utf8Utility, null);
         }
 
 
@@ -198,6 +198,7 @@ namespace psacommon
                     UTF8Encoding encoding = new UTF8Encoding();
                     Byte[] buf = encoding.GetBytes(inputString);
                     proc.StandardInput.BaseStream.Write(buf,0,buf.Length);                   
+                    proc.StandardInput.Close();
                 }
                 else
                 {
@@ -232,6 +233,7 @@ namespace psacommon
             }
             outputString += errBuffer;
             result.OutputString = outputString;
+            proc.WaitForExit();
             result.ExitCode = proc.ExitCode;
 
 			return result;
