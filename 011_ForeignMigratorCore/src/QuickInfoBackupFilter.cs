@@ -8,5 +8,7 @@ namespace ForeignMigratorCore
         None = 0,
         OnlyMail = 1,
         OnlyHosting = 2,
+        ConfigurationDump = 3,
+        SettingsAndStructureDump = 4,
     }
 }
