@@ -4,6 +4,7 @@ using Xunit;
 
 namespace PsaFactory.Tests
 {
+    [Collection("panel registry")]
     public class PsafactoryTests
     {
         [Fact]
