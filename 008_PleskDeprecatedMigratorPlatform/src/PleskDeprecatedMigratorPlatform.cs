@@ -31,8 +31,10 @@ namespace PleskDeprecatedMigratorPlatform
                 var migrationPlatformVersions = new List<Version> { new Version(7, 5), new Version(7, 6), new Version(8, 0),
                         new Version(8, 1), new Version(8, 2), new Version(8, 3), new Version(8, 4) };
                 // Only major.minor is compared: ToString(2) drops build and revision, so 8.4.1234
-                // matches 8.4. The small-business edition counts as detected whatever its version.
-                return (migrationPlatformVersions.Contains(new Version(PsaUtils.getPSAVersion().ToString(2))) || psacommon.PSAUtils.IsSmb);
+                // matches 8.4. The small-business edition counts as detected whatever its version;
+                // no version found means no panel, as in the 8.6 platform.
+                Version version = PsaUtils.getPSAVersion();
+                return version != null && (migrationPlatformVersions.Contains(new Version(version.ToString(2))) || psacommon.PSAUtils.IsSmb);
             }
         }
 
