@@ -1,6 +1,6 @@
 using System;
-using ForeignMigratorCore.Logger;
 using ixvarel.Logger;
+using Logger = ForeignMigratorCore.Logger.Logger;
 
 namespace CyteVo
 {
@@ -26,30 +26,29 @@ namespace CyteVo
         /// <param name="details">A log details</param>
         protected override void physicalWrite(LogLevel level, DateTime date, string message, string details)
         {
-            // The levels are not mapped one to one: INFO and any level not listed go to Debug, and
-            // NORMAL is the level that goes to Info.
+            // The levels are not mapped one to one: Trace and any level not listed go to Debug.
             switch(level) {
-            case LogLevel.ERROR:
+            case LogLevel.Error:
                 Logger.Error(message, details);
                 break;
 
-            case LogLevel.DEBUG:
+            case LogLevel.Debug:
                 Logger.Debug(message, details);
                 break;
 
-            case LogLevel.INFO:
+            case LogLevel.Trace:
                 Logger.Debug(message, details);
                 break;
 
-            case LogLevel.NORMAL:
+            case LogLevel.Info:
                 Logger.Info(message, details);
                 break;
 
-            case LogLevel.WARNING:
+            case LogLevel.Warning:
                 Logger.Warning(message, details);
                 break;
 
-            case LogLevel.ADMIN:
+            case LogLevel.Admin:
                 Logger.Admin(message, details);
                 break;
 

@@ -1,6 +1,3 @@
-using ZalnotorSecurity;
-using ZalnotorCommon;
-
 namespace CyteVo
 {
 	/// <summary>
