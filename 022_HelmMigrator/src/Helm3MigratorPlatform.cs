@@ -8,7 +8,7 @@ namespace HelmMigrator
         /// <summary>
         /// Supported HELM version
         /// </summary>
-        private static readonly System.Version MinHelmVersion = new System.Version(3, 2);
+        internal static readonly System.Version MinHelmVersion = new System.Version(3, 2);
 
         /// <summary>
         /// must be public and parameterless!

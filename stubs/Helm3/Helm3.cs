@@ -9,11 +9,13 @@
 //     </server>
 //     <user id="1" login="res1" reseller="true" />
 //     <user id="2" login="cli1" parent="1" />
-//     <domain id="1" name="example.com" user="2" services="1 2">
+//     <package id="1" name="Basic" user="2" />
+//     <domain id="1" name="example.com" user="2" package="1" services="1 2">
 //       <diskspace id="1" used="12.5" />
 //     </domain>
 //   </helm3>
-// A service's type is WWW, Mail or a number; a user without parent belongs to the administrator.
+// A service's type is WWW, Mail or a number; a user without parent belongs to the administrator; a
+// domain's package belongs to the domain's user.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -184,6 +186,26 @@ namespace Helm3
         public static List<CDomain> SearchByUser(int userId)
         {
             return Helm3Data.Select($"domain[@user='{userId}']", e => new CDomain(e));
+        }
+
+        public static List<CDomain> SearchByPackage(int packageId)
+        {
+            return Helm3Data.Select($"domain[@package='{packageId}']", e => new CDomain(e));
+        }
+    }
+
+    public class CPackage
+    {
+        public int Id;
+        public string Name;
+
+        public static List<CPackage> SearchByUser(int userId)
+        {
+            return Helm3Data.Select($"package[@user='{userId}']", e => new CPackage
+            {
+                Id = Helm3Data.Int(e, "id"),
+                Name = e.GetAttribute("name")
+            });
         }
     }
 
