@@ -52,6 +52,11 @@ namespace WinAgent
 			} while (false);
 		}
 
+		public bool PlatfromDeprecated(string platformID)
+		{
+			return getPlatform(platformID) is IDeprecatedPleskMigratorPlatform;
+		}
+
 		protected IMigratorPlatform getPlatform(string platformID)
 		{
 			if (string.IsNullOrEmpty(platformID))

@@ -12,6 +12,7 @@ namespace WinAgent
 	using System.IO;
 	using ForeignMigratorCore;
 	using ForeignMigratorCore.Logger;
+	using ixvarel;
 
 	/// <summary>
 	/// Class contains methods for publishing directories via HTTPS and its cleanup

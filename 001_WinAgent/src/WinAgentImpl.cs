@@ -11,6 +11,7 @@ namespace WinAgent
 
 	using ForeignMigratorCore.Logger;
 	using ForeignMigratorCore;
+	using ixvarel;
 
 	public sealed class WinAgentImpl : BaseAgent, IAgent
 	{
@@ -498,7 +499,7 @@ namespace WinAgent
 		{
 			List<string> fileList = new List<string>();
 			foreach (string fileName in Directory.GetFiles(dumpDesc.m_RemoteNativeDumpDirectory, "*.*", SearchOption.AllDirectories))
-				fileList.Add(ForeignMigratorCore.FileUtils.ReletivePath(dumpDesc.m_RemoteNativeDumpDirectory, fileName));
+				fileList.Add(ixvarel.FileUtils.ReletivePath(dumpDesc.m_RemoteNativeDumpDirectory, fileName));
 			dumpDesc.RemoteFileList = fileList;
 		}
 	}

@@ -99,6 +99,11 @@ namespace MailMsgMigrMng
 		/// <summary>
 		/// With throwFurther true the exception propagates to the caller after logging.
 		/// </summary>
+		public static void HandleException(Exception e)
+		{
+			HandleException(e, false, true);
+		}
+
 		public static void HandleException(Exception e, bool throwFurther, bool writeLog)
 		{
 			Msc.HandleException(e, throwFurther, writeLog);

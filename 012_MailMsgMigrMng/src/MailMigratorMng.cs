@@ -17,7 +17,7 @@ namespace MailMsgMigrMng
             try
             {
                 // A named event lets another process request a stop; WantBreakProcess polls it.
-                m_event = Legacy.WinAPI.CreateManualResetEvent("mailmigrmngfinishevent", false);
+                m_event = Legacy.Kernel.WinAPI.CreateManualResetEvent("mailmigrmngfinishevent", false);
             }
             catch (Exception e)
             {
@@ -176,7 +176,7 @@ namespace MailMsgMigrMng
 					MailLogger.Debug(string.Format("Cannot process mail account {0}.", MailAccount.DisplayName));
 					return;
 				}
-				if (!NameRules.IsCorrectDomainName(MailAccount.DomainName))
+				if (!ixvarel.NameRules.IsCorrectDomainName(MailAccount.DomainName))
 				{
 					MailLogger.Warning(string.Format("Cannot backup mail account {0}. Domain name is invalid for Zalnotor.", MailAccount.DisplayName));
 					return;

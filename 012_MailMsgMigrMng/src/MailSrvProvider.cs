@@ -278,7 +278,7 @@ namespace MailMsgMigrMng
 				try {
 					MailLogger.Debug("Load assembly "+ assemblyFile);
 					// Create a new assembly from the plugin file we're adding.
-					Assembly asm = ForeignMigratorCore.AssemblyLoader.LoadAssembly(assemblyFile);
+					Assembly asm = ixvarel.AssemblyLoader.LoadAssembly(assemblyFile);
 
 					// Next, we'll loop through all the Types found
 					//  in the assembly.
@@ -1031,6 +1031,12 @@ namespace MailMsgMigrMng
 	[Flags]
 		public enum MailSrvProviderFlags
 	{
+		// The IMail provider's names (it backs up and checks accounts, it restores nothing), put
+		// first: Mono names a value after its last member.
+		ArchivedBackupStorage = BackupMessages,
+		ExportAlias = BackupMessages,
+		AliasMigration = CheckAccount,
+		PrimaryOnlyAllData = CheckAccount,
 		BackupMessages = 1,
 		RestoreMessages = 2,
 		CheckAccount = 16,
@@ -1043,6 +1049,9 @@ namespace MailMsgMigrMng
 	[Flags]
 	public enum CIMAP4MailMessageFlags
 	{
+		// IMail's message flags: read, or not yet read (which no IMAP flag marks).
+		MSG_FLAG_SEEN = Seen,
+		MSG_FLAG_UNREAD = None,
 		None = 0,
 		Seen = 1,
 		Answered = 2,

@@ -5,6 +5,7 @@ using ForeignMigratorCore;
 using MailMsgMigrMng;
 using PsaMailBackupRestoreCommon;
 using System.Diagnostics;
+using ixvarel;
 using ErrorEventArgs = ForeignMigratorCore.Logger.ErrorEventArgs;
 using ErrorEventHandler = ForeignMigratorCore.Logger.ErrorEventHandler;
 
@@ -23,7 +24,7 @@ namespace PSAMailbackup
                 // resolve paths against the executable's folder rather than the current directory.
                 MigratorConfig.WorkDirectory = AppDomain.CurrentDomain.BaseDirectory;
 
-                ForeignMigratorCore.AssemblyLoader.Init();
+                ixvarel.AssemblyLoader.Init();
 
                 CmdArgsParser cp = new CmdArgsParser(args);
 

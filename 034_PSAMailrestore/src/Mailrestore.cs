@@ -6,6 +6,7 @@ using ForeignMigratorCore;
 using ForeignMigratorCore.Logger;
 using MailMsgMigrMng;
 using PsaMailBackupRestoreCommon;
+using ixvarel;
 
 using ErrorEventArgs = ForeignMigratorCore.Logger.ErrorEventArgs;
 using ErrorEventHandler = ForeignMigratorCore.Logger.ErrorEventHandler;

@@ -1,5 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
+using System.Threading;
 
 namespace Legacy.Kernel
 {
@@ -19,6 +20,17 @@ namespace Legacy.Kernel
 			// The result is ignored, so a failed call returns 0.
 			GetDiskFreeSpaceEx(path, out freeBytesAvailable, out totalNumberOfBytes, out totalNumberOfFreeBytes);
 			return freeBytesAvailable;
+		}
+
+		/// <summary>
+		/// A manual-reset event known by its name: another holder of the name (e.g. a process that
+		/// wants a job to stop) sets it.
+		/// </summary>
+		public static ManualResetEvent CreateManualResetEvent(string name, bool initialState)
+		{
+			ManualResetEvent result = new ManualResetEvent(initialState);
+			result.SafeWaitHandle = new EventWaitHandle(initialState, EventResetMode.ManualReset, name).SafeWaitHandle;
+			return result;
 		}
 	}
 }
