@@ -25,7 +25,7 @@ namespace psa102dumpagent
               "SELECT c.id FROM DomainServices ds, IpAddressesCollections coll, IP_Addresses ip, certificates c "
             + "WHERE c.id=ip.ssl_certificate_id "
             + "AND ds.dom_id={0} "
-            + "AND ds.type='web' "
+            + "AND ds.type='website' "
             + "AND ds.ipCollectionId=coll.ipCollectionId "
             + "AND coll.ipAddressId=ip.id";
             using (PSASQLRecordSet rs = Db.query(

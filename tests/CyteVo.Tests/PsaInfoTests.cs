@@ -24,7 +24,8 @@ namespace CyteVo.Tests
         [MemberData(nameof(Versions))]
         public void TheVersionsEnvIsMadeAndOpensThePsaDatabaseLoggingIntoTheMigratorsLog(Func<PsaInfoBase> newPsaInfo)
         {
-            // Mono's registry in an empty folder of this run: the panel is not installed.
+            // Mono's registry in an empty folder of this run (or the one Mono read first, whose panel key
+            // PsaPanel.Leave takes away): the panel is not installed.
             string registry = Path.Combine(Path.GetTempPath(), "cytevo-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(registry);
             Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", registry);

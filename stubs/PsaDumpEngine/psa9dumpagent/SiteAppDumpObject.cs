@@ -99,11 +99,16 @@ namespace psa9dumpagent
             };
         }
 
+        /// <summary>
+        /// The utility's database elements only name the databases by id: dump() adds them, dumped.
+        /// </summary>
         protected virtual SappInstalled parseApplicationInstanceInfo(XPathNavigator sappInstalledNavigator)
         {
             using (System.Xml.XmlReader reader = sappInstalledNavigator.SelectSingleNode("sapp-installed").ReadSubtree())
             {
-                return (SappInstalled)new XmlSerializer(typeof(SappInstalled)).Deserialize(reader);
+                SappInstalled application = (SappInstalled)new XmlSerializer(typeof(SappInstalled)).Deserialize(reader);
+                application.databases.Clear();
+                return application;
             }
         }
 
