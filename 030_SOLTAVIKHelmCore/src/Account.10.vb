@@ -157,7 +157,7 @@ Partial Public NotInheritable Class Account
                     While (Customers.Count <> 0)
                         ' Customers receive ForceDelete unchanged. Among the children, only
                         ' Customers and Domains see the flag at all.
-                        objSubResult = Customers(0).Delete(ForceDelete)
+                        objSubResult = Customers()(0).Delete(ForceDelete)
                         ' Only Failure stops the cascade, so any other status lets the next
                         ' step run. The failing sub-result is appended to objResult so the
                         ' caller can see which child stopped the delete.
@@ -177,7 +177,7 @@ Partial Public NotInheritable Class Account
                         ' Delete. A status that is neither Success nor Failure neither removes
                         ' the item nor ends the loop.
                         While (Me.DomainRegistration.DomainRegistrations.Count <> 0)
-                            objSubResult = Me.DomainRegistration.DomainRegistrations(0).Delete()
+                            objSubResult = Me.DomainRegistration.DomainRegistrations()(0).Delete()
                             If (objSubResult.Status = SOLTAVIK.Helm.Response.ResponseStatus.Success) Then
                                 Me.DomainRegistration.DomainRegistrations.RemoveAt(0)
                             End If ' end if 

@@ -52,7 +52,7 @@ Partial Public NotInheritable Class Account
 
             ' A failed engine call is only logged. Filtering still runs over whatever the
             ' collection holds, possibly nothing.
-            engineResult = NameServerEngine.GetInstance().GetNameServers(SystemSetting.CurrentLogin.SessionId, allNameServers)
+            engineResult = NameServerEngine.GetInstance().GetNameServers(-777745684, allNameServers)
             If (engineResult.Status = ResponseStatus.Success) Then
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetNameServers", String.Format("Successfuly retrieved the Name Server(s) for Account Id: {0}", _accountId))
             Else

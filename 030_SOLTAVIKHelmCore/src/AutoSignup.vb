@@ -208,7 +208,7 @@ Public NotInheritable Class AutoSignup
       If AutoSignupResult.Status = ResponseStatus.success Then
 
          ' Mark it as an Autosignup.
-         AutoSignupResult = AutoSignupLogin.SetProperty("IsAutoSignup", Enumerators.DataTypeEnum.string, _
+         AutoSignupResult = AutoSignupLogin.SetProperty("IsAutoSignup", Base.Enumerators.DataTypeEnum.string, _
                                                         Boolean.TrueString)
 
          ' The login already exists here. If marking it fails, nothing deletes it, and
@@ -226,7 +226,7 @@ Public NotInheritable Class AutoSignup
             ' appended as a child after the top-level success was set. If Parent is Nothing,
             ' this throws after the login was created and marked, because Enable has no Try.
             res.AppendChild(Parent.SetProperty("IsAutoSignupEnabled", _
-               Enumerators.DataTypeEnum.boolean, "1"))
+               Base.Enumerators.DataTypeEnum.boolean, "1"))
 
          Else
 
@@ -273,7 +273,7 @@ Public NotInheritable Class AutoSignup
             "Disabled Auto Signup Login for Account Id {0}.", _accountId))
             res.setResponse(ResponseStatus.success, 28, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", _
                "AccountSuccess")
-            res.AppendChild(Parent.SetProperty("IsAutoSignupEnabled", Enumerators.DataTypeEnum.boolean, "0"))
+            res.AppendChild(Parent.SetProperty("IsAutoSignupEnabled", Base.Enumerators.DataTypeEnum.boolean, "0"))
 
          Else
 
@@ -368,7 +368,7 @@ Public NotInheritable Class AutoSignup
             ' r.GetInteger is used as the new account's id. If the County write fails, the
             ' account is not undone: r keeps its success status and the failure is appended as
             ' a child.
-            r2 = Signups.Entry(r.GetInteger).SetProperty("County", Enumerators.DataTypeEnum.string, CountyName)
+            r2 = Signups.Entry(r.GetInteger).SetProperty("County", Base.Enumerators.DataTypeEnum.string, CountyName)
 
             ' Only ResponseStatus.error is attached. Any other status of r2 is dropped.
             If r2.Status = ResponseStatus.error Then
@@ -452,7 +452,7 @@ Public NotInheritable Class AutoSignup
 
             ' As in the LoginName overload, a failed County write is appended to r and never
             ' rolls back the account.
-            r2 = Signups.Entry(r.GetInteger).SetProperty("County", Enumerators.DataTypeEnum.string, CountyName)
+            r2 = Signups.Entry(r.GetInteger).SetProperty("County", Base.Enumerators.DataTypeEnum.string, CountyName)
 
             If r2.Status = ResponseStatus.error Then
                r.AppendChild(r2)

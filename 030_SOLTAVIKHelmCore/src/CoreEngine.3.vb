@@ -258,7 +258,7 @@ Partial Public NotInheritable Class CoreEngine
                             'Get the Domain's Id.
                             Dim domainId As Integer = Integer.Parse(scheduledTaskEntity.Attributes("key").Value)
 
-                            Dim newOnlineService As Broker.OnlineService = Nothing
+                            Dim newOnlineService As OnlineService = Nothing
                             Dim onlineServiceResult As Result = Nothing
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteScheduledTask", String.Format("schedtask:Attempting to delete the scheduled task {0} from the Online Service.", TaskId))
                             'Get the Online Service.
@@ -304,7 +304,7 @@ Partial Public NotInheritable Class CoreEngine
                             'Get the Server's Id.
                             Dim serverId As Integer = Integer.Parse(scheduledTaskEntity.Attributes("key").Value)
 
-                            Dim newServer As Broker.Server = Nothing
+                            Dim newServer As Server = Nothing
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteScheduledTask", String.Format("schedtask:Attempting to remove the scheduled task {0} to the Server.", TaskId))
                             'Get the Server.
                             serverResult = ServerEngine.GetServer(serverId, newServer)

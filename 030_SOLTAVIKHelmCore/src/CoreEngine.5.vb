@@ -43,15 +43,15 @@ Partial Public NotInheritable Class CoreEngine
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteMethod", String.Format("schedtask:Starting execution of method {0}.", TargetMethodRef.Name))
         Try
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteMethod", String.Format("schedtask:Attempting to locate method {0}.", TargetMethodRef.Name))
-            methodInfo = TargetMethodRef.Entity.GetType().GetMethod(TargetMethodRef.Name, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.InvokeMethod)
+            methodInfo = TargetMethodRef.Entity.GetType().GetMethod(TargetMethodRef.Name, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.InvokeMethod)
         Catch ex As System.Reflection.AmbiguousMatchException
             ' GetMethod throws when the name is overloaded, so the overloads are scanned by hand.
             ' Only public methods are considered, and names match ignoring case. The first
             ' overload wins if all its parameter names are among the stored parameters and its
             ' count equals the stored count. A stored list with no parameters therefore selects a
             ' parameterless overload.
-            Dim possibleMethods As Reflection.MethodInfo() = TargetMethodRef.Entity.GetType().GetMethods()
-            For Each possibleMethod As Reflection.MethodInfo In possibleMethods
+            Dim possibleMethods As System.Reflection.MethodInfo() = TargetMethodRef.Entity.GetType().GetMethods()
+            For Each possibleMethod As System.Reflection.MethodInfo In possibleMethods
                 If (String.Compare(possibleMethod.Name, TargetMethodRef.Name, True, System.Globalization.CultureInfo.InvariantCulture) = 0) Then
                     Dim possibleParameters As ParameterInfo() = possibleMethod.GetParameters()
                     '' Now that we've matched the Method Name, we will attempt to match the parameters...
@@ -468,7 +468,7 @@ Partial Public NotInheritable Class CoreEngine
     ''' different Version stays, and the call still reports success. A Nothing document yields
     ''' CoreEngineUnregisterServerExtensionFailure.
     ''' </summary>
-    Friend Function RemoveServerExtensionFromConfigFile(ByRef ParentServerRef As SOLTAVIK.Helm.Server, ByVal ExtensionGuid As Guid, ByVal Version As String) As Result
+    Friend Function RemoveServerExtensionFromConfigFile(ByRef ParentServerRef As Server, ByVal ExtensionGuid As Guid, ByVal Version As String) As Result
         Dim actionResponse As New Result()
         Dim serverExtensionNode As XmlNode = Nothing
         Dim itemRemoved As Boolean = False

@@ -587,6 +587,7 @@ Public NotInheritable Class Constants
     ''' The file name of this assembly.
     ''' </summary>
     Friend Const AssemblyName As String = "SOLTAVIK.Helm.Core.dll"
+    Friend Const CoreDLL As String = AssemblyName
 
     ''' <summary>
     ''' These are fixed status strings.

@@ -254,7 +254,7 @@ Public NotInheritable Class CountryCollection
     ''' <summary>
     ''' Passes straight to the base lookup by key. CountryRef receives the match when one is found.
     ''' </summary>
-    Public Function Contains(ByVal CountryCode As String, ByRef CountryRef As Country) As Boolean
+    Public Overloads Function Contains(ByVal CountryCode As String, ByRef CountryRef As Country) As Boolean
         Return MyBase.Contains(CountryCode, CountryRef)
     End Function
 

@@ -112,7 +112,7 @@ Public NotInheritable Class County
 
         If CountyResult.Status = ResponseStatus.Success Then
             If PermissionEngine.GetInstance().CheckPermission( _
-                    Permission.UpdateGeographicalSettings) Then
+                    Security.Permissions.UPDATE_GEOGRAPHICAL_SETTINGS) Then
                 ' LastModifiedDateUTC is moved forward before CountyEngine.Save is called and is
                 ' not put back if that save fails or throws.
                 If IsDirty OrElse IsNew Then
@@ -195,7 +195,7 @@ Public NotInheritable Class County
 
         If CountyResult.Status = ResponseStatus.Success Then
             If PermissionEngine.GetInstance().CheckPermission( _
-                        Permission.UpdateGeographicalSettings) Then
+                        Security.Permissions.UPDATE_GEOGRAPHICAL_SETTINGS) Then
                 Try
                     'Check if the County is still assigned
                     If IsAssigned Then

@@ -14,7 +14,7 @@ Public NotInheritable Class DefaultReceiveProperty
     Private Const ClassName As String = "DefaultReceiveProperty"
     Private _pluginGuid As Guid = Nothing
     Private _accountId As Integer
-    Private _possibleValues As Enumerators.Enumerator = Nothing
+    Private _possibleValues As Base.Enumerators.Enumerator = Nothing
 #End Region
 
 #Region " Constructors "
@@ -43,7 +43,7 @@ Public NotInheritable Class DefaultReceiveProperty
         End Get
     End Property
 
-    Public ReadOnly Property Values() As Enumerators.Enumerator
+    Public ReadOnly Property Values() As Base.Enumerators.Enumerator
         Get
             ' The options are fetched on first read and then reused. If the engine leaves them
             ' Nothing, every later read asks again.

@@ -150,7 +150,7 @@ Public NotInheritable Class DomainAlias
         If DirectCast(Result, Helm.Response.Response).Status = 0 Then
             ' Result is replaced by the licence response, and later SetResponse calls write
             ' into that same object. A failed check is returned unchanged.
-            Result = Domain.CheckLicence(Licensing.LimitCheckEnum.Exceeded)
+            Result = Domain.CheckLicence(LimitCheckEnum.Exceeded)
             If DirectCast(Result, Helm.Response.Response).Status = 0 Then
                 If PermissionEngine.GetInstance().CheckPermission("UpdateDomainAlias") Then
                     ' When nothing changed, no save is issued but a success response is still
@@ -233,7 +233,7 @@ Public NotInheritable Class DomainAlias
     ''' The response may be successful, but actually return a <i>NotFound</i> response
     ''' if the item to be deleted is not currently in the persistence layer.
     ''' </remarks>
-    Friend Function Delete(ByVal PerformCheck As Boolean) As Helm.Response.Result
+    Friend Overloads Function Delete(ByVal PerformCheck As Boolean) As Helm.Response.Result
         Dim Result As Helm.Response.Result = Nothing
         Dim BrokerResult As Helm.Response.Result = Nothing
         Dim DomainService As OnlineServiceService
@@ -253,7 +253,7 @@ Public NotInheritable Class DomainAlias
             ' Only callers inside this assembly can skip the licence check. When skipped,
             ' Result remains the response from the base Delete.
             If PerformCheck Then
-                Result = Domain.CheckLicence(Licensing.LimitCheckEnum.Exceeded)
+                Result = Domain.CheckLicence(LimitCheckEnum.Exceeded)
             End If
             If DirectCast(Result, Helm.Response.Response).Status = 0 Then
                 If PermissionEngine.GetInstance().CheckPermission("UpdateDomainAlias") Then

@@ -124,7 +124,7 @@ Public NotInheritable Class DomainEngine
             If Not lopOnlineService Is Nothing Then
 
                 'Make sure we actually have an Domain.
-                If lopOnlineService.OnlineServiceType.Code = Enumerators.OnlineServiceTypeEnum.Domain Then
+                If lopOnlineService.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN Then
                     ' The Domain is built from the retrieved online service.
                     DomainRef = New Domain(lopOnlineService)
                 End If
@@ -165,7 +165,7 @@ Public NotInheritable Class DomainEngine
 
         'Prepare to retrieve OnlineServices of type Domain.
         lopResult = OnlineServiceEngine.GetOnlineServices(AccountId, _
-                                                          Enumerators.OnlineServiceTypeEnum.Domain, _
+                                                          OnlineServiceType.Types.DOMAIN, _
                                                           lobOnlineServices)
 
         'Assign retrieved information to the outbound parameters.
@@ -522,7 +522,7 @@ Public NotInheritable Class DomainEngine
         Dim lobPrimaryDnsServiceTask As Task = Nothing
         Dim lobTasks As New TaskCollection
         Dim lobPrimaryDnsServiceParameters As ParameterPropertyCollection = Nothing
-        Dim lobPrimaryDnsServiceProperties As Provider.PublicPropertiesCollection = Nothing
+        Dim lobPrimaryDnsServiceProperties As Base.Provider.PublicPropertiesCollection = Nothing
         Dim lobServices As ServiceCollection = Nothing
         Dim lsNameServerMask As String = Nothing
 
@@ -585,7 +585,7 @@ Public NotInheritable Class DomainEngine
                                                "Domain Limit check passed. Creating tasks.")
 
                 'Do we have a DNS Service?
-                lobServices = DomainServicesRef.RetrieveType(Enumerators.ServiceTypeEnum.Dns)
+                lobServices = DomainServicesRef.RetrieveType(ProviderTypeEnum.DNS)
                 ' This branch runs only when there is no package, or when CheckLimit for
                 ' MaxDomains returned False. A True result with a request of 1 means the limit
                 ' is already reached, and the method fails with DomainFailureLimitsReached.
@@ -640,7 +640,7 @@ Public NotInheritable Class DomainEngine
                                                                                            DomainServicesRef)
 
                         'Is this a Dns Service?
-                        If lopService.Type.Code = Enumerators.ServiceTypeEnum.Dns Then
+                        If lopService.Type.Code = ProviderTypeEnum.DNS Then
 
                             'Prepare the Parameters.
                             Dim lobDnsParameters As New ParameterPropertyCollection
@@ -918,7 +918,7 @@ Public NotInheritable Class DomainEngine
         'Wrap in Try/Catch.
         Try
 
-            lobDnsServices = ServicesRef.RetrieveType(Enumerators.ServiceTypeEnum.Dns)
+            lobDnsServices = ServicesRef.RetrieveType(ProviderTypeEnum.DNS)
             If lobDnsServices.Count <> 0 Then
 
                 'We have Dns !! 
@@ -984,7 +984,7 @@ Public NotInheritable Class DomainEngine
         Dim lobTaskDependency As Task = Nothing
         Dim lobTasks As New TaskCollection
         Dim lobParameters As ParameterPropertyCollection = Nothing
-        Dim lobProps As Provider.PublicPropertiesCollection = Nothing
+        Dim lobProps As Base.Provider.PublicPropertiesCollection = Nothing
         Dim lboSuccess As Boolean = False
         Dim lobServiceLimits As OnlineServiceLimitList = Nothing
 
@@ -998,7 +998,7 @@ Public NotInheritable Class DomainEngine
         'Wrap in Try/Catch.
         Try
 
-            lobDnsServices = ServicesRef.RetrieveType(Enumerators.ServiceTypeEnum.Dns)
+            lobDnsServices = ServicesRef.RetrieveType(ProviderTypeEnum.DNS)
             If lobDnsServices.Count <> 0 Then
 
                 'We have Dns !! 
@@ -1355,7 +1355,7 @@ Public NotInheritable Class DomainEngine
         Dim lopDnsService As Service = Nothing
         Dim lobDnsServices As ServiceCollection = Nothing
         Dim lsBuilder As New System.Text.StringBuilder
-        Dim lobProps As Provider.PublicPropertiesCollection = Nothing
+        Dim lobProps As Base.Provider.PublicPropertiesCollection = Nothing
         Dim lboSuccess As Boolean = False
         Dim sbMissing As New System.Text.StringBuilder
         Dim lopNode As System.Xml.XmlNode
@@ -1370,7 +1370,7 @@ Public NotInheritable Class DomainEngine
         'Wrap in Try/Catch.
         Try
 
-            lobDnsServices = ServicesRef.RetrieveType(Enumerators.ServiceTypeEnum.Dns)
+            lobDnsServices = ServicesRef.RetrieveType(ProviderTypeEnum.DNS)
             If lobDnsServices.Count <> 0 Then
 
                 'We have Dns !! 
@@ -1541,7 +1541,7 @@ Public NotInheritable Class DomainEngine
                                             ByRef PrimaryDnsServiceRef As Service, _
                                             ByRef TasksRef As TaskCollection, _
                                             ByRef Parameters As ParameterPropertyCollection, _
-                                            ByRef PublicProperties As Provider.PublicPropertiesCollection, _
+                                            ByRef PublicProperties As Base.Provider.PublicPropertiesCollection, _
                                             ByRef LimitsRef As PackageLimitCollection)
 
         'Declare variables.
@@ -1709,7 +1709,7 @@ Public NotInheritable Class DomainEngine
         Try
 
             ' Only the first DNS service of the Domain is used to run the removals.
-            lobDnsServices = DomainRef.Services.RetrieveType(Enumerators.ServiceTypeEnum.Dns)
+            lobDnsServices = DomainRef.Services.RetrieveType(ProviderTypeEnum.DNS)
             If lobDnsServices.Count <> 0 Then
 
                 'We have Dns !! 

@@ -68,7 +68,7 @@ Friend NotInheritable Class DomainServiceEngine
             For Each ServiceBackup As ServiceBackup In DomainServiceRef.Backups
                 parameters = New ParameterPropertyCollection
                 parameters.Add(New ParameterProperty("DomainName", DomainServiceRef.Name))
-                Task = New Task(Tasks.Count + 1, "Backup", ServiceBackup, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRef, DomainServiceRef.Parent.Services))
+                Task = New Task(CStr(Tasks.Count + 1), "Backup", ServiceBackup, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRef, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                 Task.SetOnlineService(DomainServiceRef.Parent)
                 '************************************************************************
                 ' Add the current task to the collection of tasks. The collection of 
@@ -172,17 +172,17 @@ Friend NotInheritable Class DomainServiceEngine
         Select Case DomainServiceRef.Based
             ' The service is already name-based: the method returns Success code 18 with no
             ' broker call and no limit change, so a repeated call changes nothing.
-            Case DomainServiceTypeEnum.Name
+            Case DomainServiceTypeEnum.NameBased
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetNameBased", _
                 String.Format("The Domain Service (Domain Id: {0}, Service Id: {1}) is already set to Name-based.", DomainServiceRef.OnlineServiceId, DomainServiceRef.ServiceId))
                 result = New Result
                 result.SetResponse(ResponseStatus.Success, 18, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", String.Format("domainservicefriendlyname={0}|domainname={1}", DomainServiceRef.FriendlyName, DomainServiceRef.Parent.Name))
-            Case DomainServiceTypeEnum.Address
+            Case DomainServiceTypeEnum.IPBased
                 Try
                     Parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                     ' Task ids come from tasks.Count + 1 before each Add, so tasks are
                     ' numbered 1, 2, 3 in the order added. This switch task is always 1.
-                    task = New Task(tasks.Count + 1, "SetNameBased", DomainServiceRef, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRef, DomainServiceRef.Parent.Services))
+                    task = New Task(CStr(tasks.Count + 1), "SetNameBased", DomainServiceRef, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRef, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                     task.SetOnlineService(DomainServiceRef.Parent)
                     ' prevTask keeps the switch task. Every RemoveARecord task lists it as a
                     ' dependency, and every CreateARecord task lists its own removal.
@@ -191,7 +191,7 @@ Friend NotInheritable Class DomainServiceEngine
                     '************************************************************************
                     ' Retrieve the DNS Service that has the DomainService as the parent.
                     '************************************************************************
-                    Services = DomainServiceRef.Parent.Services.RetrieveType(OnlineServiceServiceTypeEnum.Dns)
+                    Services = DomainServiceRef.Parent.Services.RetrieveType(ProviderTypeEnum.DNS)
                     ' When there is no DNS service, only the switch task is sent and no
                     ' records are queued.
                     If Services.Count <> 0 Then
@@ -224,7 +224,7 @@ Friend NotInheritable Class DomainServiceEngine
                                         ' .Ip throws, and the Catch below returns the generic
                                         ' failure.
                                         Parameters.Add("RecordData", DomainServiceRef.IpAddress.Ip)
-                                        task = New Task(tasks.Count + 1, "RemoveARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                        task = New Task(CStr(tasks.Count + 1), "RemoveARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                         task.SetOnlineService(DomainServiceRecord.Parent)
                                         task.Dependencies.Add(prevTask)
                                         deleteARecordTask = task
@@ -233,7 +233,7 @@ Friend NotInheritable Class DomainServiceEngine
                                         Parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                                         Parameters.Add("RecordName", DnsTemplateIterator.DnsRecordName)
                                         Parameters.Add("RecordData", DnsTemplateIterator.DnsRecordData)
-                                        task = New Task(tasks.Count + 1, "CreateARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                        task = New Task(CStr(tasks.Count + 1), "CreateARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                         task.SetOnlineService(DomainServiceRecord.Parent)
                                         task.Dependencies.Add(deleteARecordTask)
                                         tasks.Add(task)
@@ -251,7 +251,7 @@ Friend NotInheritable Class DomainServiceEngine
                                         Parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                                         Parameters.Add("RecordName", DnsTemplateIterator.DnsRecordName)
                                         Parameters.Add("RecordData", DomainServiceRef.IpAddress.Ip)
-                                        task = New Task(tasks.Count + 1, "RemoveARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                        task = New Task(CStr(tasks.Count + 1), "RemoveARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                         task.SetOnlineService(DomainServiceRecord.Parent)
                                         task.Dependencies.Add(prevTask)
                                         tasks.Add(task)
@@ -262,7 +262,7 @@ Friend NotInheritable Class DomainServiceEngine
                                         ' If GetProperty("IpAddress") returns Nothing, .Value
                                         ' throws, and the generic failure is returned.
                                         Parameters.Add("RecordData", DomainServiceRef.GetProperty("IpAddress").Value)
-                                        task = New Task(tasks.Count + 1, "CreateARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                        task = New Task(CStr(tasks.Count + 1), "CreateARecord", DomainServiceRecord, Parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                         task.SetOnlineService(DomainServiceRecord.Parent)
                                         task.Dependencies.Add(deleteARecordTask)
                                         tasks.Add(task)
@@ -328,7 +328,7 @@ Friend NotInheritable Class DomainServiceEngine
         ' has already been successfully completed.
         '************************************************************************
         Select Case DomainServiceRef.Based
-            Case DomainServiceTypeEnum.Name
+            Case DomainServiceTypeEnum.NameBased
                 Try
                     ' The limit is read before the check so that its Name can appear in the
                     ' refusal message.
@@ -346,11 +346,11 @@ Friend NotInheritable Class DomainServiceEngine
                         ' Nothing, an exception is thrown and the generic failure is returned.
                         parameters.Add("IpAddress", IpAddressRef.Ip)
                         parameters.Add("IpNatAddress", IpAddressRef.NatAddress)
-                        task = New Task(tasks.Count + 1, "SetIPBased", DomainServiceRef, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRef, DomainServiceRef.Parent.Services))
+                        task = New Task(CStr(tasks.Count + 1), "SetIPBased", DomainServiceRef, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRef, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                         task.SetOnlineService(DomainServiceRef.Parent)
                         prevTask = task
                         tasks.Add(task)
-                        services = DomainServiceRef.Parent.Services.RetrieveType(OnlineServiceServiceTypeEnum.Dns)
+                        services = DomainServiceRef.Parent.Services.RetrieveType(ProviderTypeEnum.DNS)
                         If services.Count <> 0 Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetIpBased", "Creating task to set Domain to IP-based for DNS Service.")
                             ' Only the first DNS service gets record tasks.
@@ -376,7 +376,7 @@ Friend NotInheritable Class DomainServiceEngine
                                             parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                                             parameters.Add("RecordName", DnsTemplateIterator.DnsRecordName)
                                             parameters.Add("RecordData", DnsTemplateIterator.DnsRecordData)
-                                            task = New Task(tasks.Count + 1, "RemoveARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                            task = New Task(CStr(tasks.Count + 1), "RemoveARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                             task.SetOnlineService(DomainServiceRecord.Parent)
                                             task.Dependencies.Add(prevTask)
                                             deleteARecordTask = task
@@ -385,7 +385,7 @@ Friend NotInheritable Class DomainServiceEngine
                                             parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                                             parameters.Add("RecordName", DnsTemplateIterator.DnsRecordName)
                                             parameters.Add("RecordData", IpAddressRef.Ip)
-                                            task = New Task(tasks.Count + 1, "CreateARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                            task = New Task(CStr(tasks.Count + 1), "CreateARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                             task.SetOnlineService(DomainServiceRecord.Parent)
                                             task.Dependencies.Add(deleteARecordTask)
                                             tasks.Add(task)
@@ -402,7 +402,7 @@ Friend NotInheritable Class DomainServiceEngine
                                             ' property value is removed before the one with the
                                             ' new IP is created.
                                             parameters.Add("RecordData", DomainServiceRef.GetProperty("IpAddress").Value)
-                                            task = New Task(tasks.Count + 1, "RemoveARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                            task = New Task(CStr(tasks.Count + 1), "RemoveARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                             task.SetOnlineService(DomainServiceRecord.Parent)
                                             task.Dependencies.Add(prevTask)
                                             deleteARecordTask = task
@@ -411,7 +411,7 @@ Friend NotInheritable Class DomainServiceEngine
                                             parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                                             parameters.Add("RecordName", DnsTemplateIterator.DnsRecordName)
                                             parameters.Add("RecordData", IpAddressRef.Ip)
-                                            task = New Task(tasks.Count + 1, "CreateARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DomainServiceRef.Parent.Services))
+                                            task = New Task(CStr(tasks.Count + 1), "CreateARecord", DomainServiceRecord, parameters, OnlineServiceServiceEngine.GetPublicProperties(DomainServiceRecord, DirectCast(DomainServiceRef.Parent, OnlineService).Services))
                                             task.SetOnlineService(DomainServiceRecord.Parent)
                                             task.Dependencies.Add(deleteARecordTask)
                                             tasks.Add(task)
@@ -443,7 +443,7 @@ Friend NotInheritable Class DomainServiceEngine
                 End Try
             ' The service is already IP-based: the method returns Success code 17, ignores
             ' IpAddressRef and leaves the limit unchanged.
-            Case DomainServiceTypeEnum.Address
+            Case DomainServiceTypeEnum.IPBased
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetIpBased", _
                 String.Format("The Domain Service (Domain Id: {0}, Service Id: {1}) is already set to Name-based.", DomainServiceRef.OnlineServiceId, DomainServiceRef.ServiceId))
                 result = New Result

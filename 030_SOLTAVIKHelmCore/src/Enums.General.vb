@@ -22,6 +22,7 @@ Public Enum ProviderTypeEnum As Integer
     Extension = 200
 
     Other = 255
+    Reseller = 7
 End Enum
 
 Public Enum DomainStatusEnum As Byte
@@ -77,6 +78,9 @@ Public Enum LoginModeEnum As Byte
     Standard = 0
     AccountOnly = 1
     UniqueLogin = 2 ' both administrator and designer login is the same as account login/password
+    ' Login names unique within an account, or across the system.
+    MiscOnly = Standard
+    EmailOnly = UniqueLogin
 End Enum
 
 Public Enum LoginStatusEnum As Byte
@@ -95,12 +99,22 @@ End Enum
 Public Enum BandwidthCalculationEnum As Byte
     Last30Days = 0
     LastCalendarMonth = 1
+    ' Other names the code uses for the two settings.
+    Rolling = Last30Days
+    Rolling30Days = Last30Days
+    Rolling30DayPeriod = Last30Days
+    Monthly = LastCalendarMonth
+    MonthToDate = LastCalendarMonth
+    CalendarMonth = LastCalendarMonth
 End Enum
 
 Public Enum BandwidthBytesInOutEnum As Byte
     BytesIn = 0
     BytesOut = 1
     Both = 2
+    [In] = BytesIn
+    [Out] = BytesOut
+    Total = Both
 End Enum
 
 #End Region
@@ -125,12 +139,20 @@ Public Enum MessagePropertyTypeEnum As Byte
     SendOption = 0
     ReceiveOption = 1
     DefaultReceiveOption = 2
+    ' Other names the code uses: a plugin's source parameters are its send options, its
+    ' destination parameters its receive options.
+    SendProperty = SendOption
+    SourceProperty = SendOption
+    ReceiveProperty = ReceiveOption
+    DestinationProperty = ReceiveOption
+    DefaultReceiveProperty = DefaultReceiveOption
 End Enum
 
 Public Enum MessageTypeEnum As Byte
     Information = 0
     Alert = 1
     Reminder = 2
+    Unread = Information
 End Enum
 
 #End Region

@@ -33,9 +33,7 @@ Public NotInheritable Class ProviderExtension
     ''' Stores only codes and IDs. No lookups happen until a property is read.
     ''' </summary>
     Friend Sub New(ByVal ExtensionGuid As Guid, ByVal ExtensionTypeCode As Integer, ByVal OnlineServiceTypeCode As Integer, ByVal ExtensionName As String, ByVal ExtensionFriendlyName As String, ByVal ExtensionVersion As String, ByVal ExtensionCulture As String, ByVal ExtensionPublicKeyToken As String, ByVal CreationDate As Date, ByVal LastModifiedDate As Date, ByVal ParentServerId As Integer)
-        With SOLTAVIK.Helm.Diagnostics.Log
-            .Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Constructor", "Creating a new object instance.")
-        End With
+        SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Constructor", "Creating a new object instance.")
         _extensionGuid = ExtensionGuid
         _extensionTypeCode = ExtensionTypeCode
         _onlineServiceTypeCode = OnlineServiceTypeCode
@@ -157,9 +155,7 @@ Public NotInheritable Class ProviderExtensionCollection
 #End Region
 #Region "Constructor"
     Friend Sub New()
-        With SOLTAVIK.Helm.Diagnostics.Log
-            .Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Constructor", "Creating a new object instance.")
-        End With
+        SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Constructor", "Creating a new object instance.")
     End Sub
 #End Region
 #Region "Public Properties"

@@ -15,30 +15,30 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageAdd"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        SqlComm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        SqlComm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PlanId", Data.SqlDbType.Int).Value = PlanId_param
-        SqlComm.Parameters("@PlanId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PlanId", System.Data.SqlDbType.Int).Value = PlanId_param
+        SqlComm.Parameters("@PlanId").Direction = System.Data.ParameterDirection.Input
 
         ' NVarChar keeps the package name as Unicode, unlike LimitName in the limit methods, which
         ' is sent as VarChar.
-        SqlComm.Parameters.Add("@PackageName", Data.SqlDbType.NVarChar).Value = PackageName_param
-        SqlComm.Parameters("@PackageName").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageName", System.Data.SqlDbType.NVarChar).Value = PackageName_param
+        SqlComm.Parameters("@PackageName").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Shared", Data.SqlDbType.Bit).Value = Shared_param
-        SqlComm.Parameters("@Shared").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Shared", System.Data.SqlDbType.Bit).Value = Shared_param
+        SqlComm.Parameters("@Shared").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@CreationDate", Data.SqlDbType.BigInt).Value = CreationDate_param
-        SqlComm.Parameters("@CreationDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@CreationDate", System.Data.SqlDbType.BigInt).Value = CreationDate_param
+        SqlComm.Parameters("@CreationDate").Direction = System.Data.ParameterDirection.Input
 
         ' InputOutput sends the caller's current PackageId_param in and reads the procedure's
         ' value back after execution.
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.InputOutput
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.InputOutput
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         ' ExecuteNonQuery reports rows changed by insert, update and delete statements. It gives
         ' -1 when the procedure runs with SET NOCOUNT ON.
@@ -73,17 +73,17 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageBandwidthGet"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@StartDate", Data.SqlDbType.BigInt).Value = StartDate_param
-        SqlComm.Parameters("@StartDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@StartDate", System.Data.SqlDbType.BigInt).Value = StartDate_param
+        SqlComm.Parameters("@StartDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@EndDate", Data.SqlDbType.BigInt).Value = EndDate_param
-        SqlComm.Parameters("@EndDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@EndDate", System.Data.SqlDbType.BigInt).Value = EndDate_param
+        SqlComm.Parameters("@EndDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         ' Disposing SqlComm below does not close dr. Closing it is left to the caller.
         dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
@@ -109,11 +109,11 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageDelete"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         RecordsAffected = SqlComm.ExecuteNonQuery()
 
@@ -138,17 +138,17 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageDiskspaceGet"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@StartDate", Data.SqlDbType.BigInt).Value = StartDate_param
-        SqlComm.Parameters("@StartDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@StartDate", System.Data.SqlDbType.BigInt).Value = StartDate_param
+        SqlComm.Parameters("@StartDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@EndDate", Data.SqlDbType.BigInt).Value = EndDate_param
-        SqlComm.Parameters("@EndDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@EndDate", System.Data.SqlDbType.BigInt).Value = EndDate_param
+        SqlComm.Parameters("@EndDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
 
@@ -174,25 +174,25 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageExtraFeatureAdd"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ExtraFeatureId", Data.SqlDbType.Int).Value = ExtraFeatureId_param
-        SqlComm.Parameters("@ExtraFeatureId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ExtraFeatureId", System.Data.SqlDbType.Int).Value = ExtraFeatureId_param
+        SqlComm.Parameters("@ExtraFeatureId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Quantity", Data.SqlDbType.Int).Value = Quantity_param
-        SqlComm.Parameters("@Quantity").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Quantity", System.Data.SqlDbType.Int).Value = Quantity_param
+        SqlComm.Parameters("@Quantity").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@CreationDate", Data.SqlDbType.BigInt).Value = CreationDate_param
-        SqlComm.Parameters("@CreationDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@CreationDate", System.Data.SqlDbType.BigInt).Value = CreationDate_param
+        SqlComm.Parameters("@CreationDate").Direction = System.Data.ParameterDirection.Input
 
         ' InputOutput: the value passed in is sent, and the procedure's value is read back after
         ' execution.
-        SqlComm.Parameters.Add("@PackageExtraFeatureId", Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
-        SqlComm.Parameters("@PackageExtraFeatureId").Direction = Data.ParameterDirection.InputOutput
+        SqlComm.Parameters.Add("@PackageExtraFeatureId", System.Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
+        SqlComm.Parameters("@PackageExtraFeatureId").Direction = System.Data.ParameterDirection.InputOutput
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         RecordsAffected = SqlComm.ExecuteNonQuery()
 
@@ -220,11 +220,11 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageExtraFeatureDelete"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageExtraFeatureId", Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
-        SqlComm.Parameters("@PackageExtraFeatureId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageExtraFeatureId", System.Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
+        SqlComm.Parameters("@PackageExtraFeatureId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         RecordsAffected = SqlComm.ExecuteNonQuery()
 
@@ -249,11 +249,11 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageExtraFeatureGet"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageExtraFeatureId", Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
-        SqlComm.Parameters("@PackageExtraFeatureId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageExtraFeatureId", System.Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
+        SqlComm.Parameters("@PackageExtraFeatureId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
 
@@ -278,11 +278,11 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageExtraFeaturesGet"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
 
@@ -308,17 +308,17 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageExtraFeatureUpdate"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageExtraFeatureId", Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
-        SqlComm.Parameters("@PackageExtraFeatureId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageExtraFeatureId", System.Data.SqlDbType.Int).Value = PackageExtraFeatureId_param
+        SqlComm.Parameters("@PackageExtraFeatureId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Quantity", Data.SqlDbType.Int).Value = Quantity_param
-        SqlComm.Parameters("@Quantity").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Quantity", System.Data.SqlDbType.Int).Value = Quantity_param
+        SqlComm.Parameters("@Quantity").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@LastModifiedDate", Data.SqlDbType.BigInt).Value = LastModifiedDate_param
-        SqlComm.Parameters("@LastModifiedDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LastModifiedDate", System.Data.SqlDbType.BigInt).Value = LastModifiedDate_param
+        SqlComm.Parameters("@LastModifiedDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         RecordsAffected = SqlComm.ExecuteNonQuery()
 
@@ -343,11 +343,11 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageGet"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
 
@@ -376,46 +376,46 @@ Partial Public NotInheritable Class Helm4DB
 
         ' VarChar sends the name as non-Unicode text. The size is not given, so it is taken from
         ' the value passed.
-        SqlComm.Parameters.Add("@LimitName", Data.SqlDbType.VarChar).Value = LimitName_param
-        SqlComm.Parameters("@LimitName").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LimitName", System.Data.SqlDbType.VarChar).Value = LimitName_param
+        SqlComm.Parameters("@LimitName").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderGuid", Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
-        SqlComm.Parameters("@ProviderGuid").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderGuid", System.Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
+        SqlComm.Parameters("@ProviderGuid").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderTypeCode", Data.SqlDbType.Int).Value = ProviderTypeCode_param
-        SqlComm.Parameters("@ProviderTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderTypeCode", System.Data.SqlDbType.Int).Value = ProviderTypeCode_param
+        SqlComm.Parameters("@ProviderTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@OnlineServiceTypeCode", Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
-        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@OnlineServiceTypeCode", System.Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
+        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Limit", Data.SqlDbType.BigInt).Value = Limit_param
-        SqlComm.Parameters("@Limit").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Limit", System.Data.SqlDbType.BigInt).Value = Limit_param
+        SqlComm.Parameters("@Limit").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ExtendedLimit", Data.SqlDbType.BigInt).Value = ExtendedLimit_param
-        SqlComm.Parameters("@ExtendedLimit").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ExtendedLimit", System.Data.SqlDbType.BigInt).Value = ExtendedLimit_param
+        SqlComm.Parameters("@ExtendedLimit").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Usage", Data.SqlDbType.BigInt).Value = Usage_param
-        SqlComm.Parameters("@Usage").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Usage", System.Data.SqlDbType.BigInt).Value = Usage_param
+        SqlComm.Parameters("@Usage").Direction = System.Data.ParameterDirection.Input
 
         ' Unlimited is sent as its own flag alongside Limit and ExtendedLimit, so both numbers are
         ' still passed when it is True.
-        SqlComm.Parameters.Add("@Unlimited", Data.SqlDbType.Bit).Value = Unlimited_param
-        SqlComm.Parameters("@Unlimited").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Unlimited", System.Data.SqlDbType.Bit).Value = Unlimited_param
+        SqlComm.Parameters("@Unlimited").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@LastUsageNotificationPercent", Data.SqlDbType.Int).Value = LastUsageNotificationPercent_param
-        SqlComm.Parameters("@LastUsageNotificationPercent").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LastUsageNotificationPercent", System.Data.SqlDbType.Int).Value = LastUsageNotificationPercent_param
+        SqlComm.Parameters("@LastUsageNotificationPercent").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@NextUsageNotificationDate", Data.SqlDbType.BigInt).Value = NextUsageNotificationDate_param
-        SqlComm.Parameters("@NextUsageNotificationDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@NextUsageNotificationDate", System.Data.SqlDbType.BigInt).Value = NextUsageNotificationDate_param
+        SqlComm.Parameters("@NextUsageNotificationDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@CreationDate", Data.SqlDbType.BigInt).Value = CreationDate_param
-        SqlComm.Parameters("@CreationDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@CreationDate", System.Data.SqlDbType.BigInt).Value = CreationDate_param
+        SqlComm.Parameters("@CreationDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         RecordsAffected = SqlComm.ExecuteNonQuery()
 
@@ -448,23 +448,23 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageLimitDelete"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@LimitName", Data.SqlDbType.VarChar).Value = LimitName_param
-        SqlComm.Parameters("@LimitName").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LimitName", System.Data.SqlDbType.VarChar).Value = LimitName_param
+        SqlComm.Parameters("@LimitName").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderGuid", Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
-        SqlComm.Parameters("@ProviderGuid").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderGuid", System.Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
+        SqlComm.Parameters("@ProviderGuid").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderTypeCode", Data.SqlDbType.Int).Value = ProviderTypeCode_param
-        SqlComm.Parameters("@ProviderTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderTypeCode", System.Data.SqlDbType.Int).Value = ProviderTypeCode_param
+        SqlComm.Parameters("@ProviderTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@OnlineServiceTypeCode", Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
-        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@OnlineServiceTypeCode", System.Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
+        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         RecordsAffected = SqlComm.ExecuteNonQuery()
 
@@ -496,26 +496,26 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageLimitGet"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@LimitName", Data.SqlDbType.VarChar).Value = LimitName_param
-        SqlComm.Parameters("@LimitName").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LimitName", System.Data.SqlDbType.VarChar).Value = LimitName_param
+        SqlComm.Parameters("@LimitName").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderGuid", Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
-        SqlComm.Parameters("@ProviderGuid").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderGuid", System.Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
+        SqlComm.Parameters("@ProviderGuid").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderTypeCode", Data.SqlDbType.Int).Value = ProviderTypeCode_param
-        SqlComm.Parameters("@ProviderTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderTypeCode", System.Data.SqlDbType.Int).Value = ProviderTypeCode_param
+        SqlComm.Parameters("@ProviderTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@OnlineServiceTypeCode", Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
-        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@OnlineServiceTypeCode", System.Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
+        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ParentPlanTemplateId", Data.SqlDbType.Int).Value = ParentPlanTemplateId_param
-        SqlComm.Parameters("@ParentPlanTemplateId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ParentPlanTemplateId", System.Data.SqlDbType.Int).Value = ParentPlanTemplateId_param
+        SqlComm.Parameters("@ParentPlanTemplateId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
 
@@ -568,14 +568,14 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageLimitsGet"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PlanTemplateId", Data.SqlDbType.Int).Value = PlanTemplateId_param
-        SqlComm.Parameters("@PlanTemplateId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PlanTemplateId", System.Data.SqlDbType.Int).Value = PlanTemplateId_param
+        SqlComm.Parameters("@PlanTemplateId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         Dim caching_dr As CacheDataReaderInt = Nothing
         ' c is set only when caching is enabled, so caching_dr is filled only then. The cache
@@ -628,44 +628,44 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.CommandText = "PackageLimitUpdate"
         SqlComm.CommandType = System.Data.CommandType.StoredProcedure
 
-        SqlComm.Parameters.Add("@LimitName", Data.SqlDbType.VarChar).Value = LimitName_param
-        SqlComm.Parameters("@LimitName").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LimitName", System.Data.SqlDbType.VarChar).Value = LimitName_param
+        SqlComm.Parameters("@LimitName").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@PackageId", Data.SqlDbType.Int).Value = PackageId_param
-        SqlComm.Parameters("@PackageId").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@PackageId", System.Data.SqlDbType.Int).Value = PackageId_param
+        SqlComm.Parameters("@PackageId").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderGuid", Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
-        SqlComm.Parameters("@ProviderGuid").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderGuid", System.Data.SqlDbType.UniqueIdentifier).Value = ProviderGuid_param
+        SqlComm.Parameters("@ProviderGuid").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ProviderTypeCode", Data.SqlDbType.Int).Value = ProviderTypeCode_param
-        SqlComm.Parameters("@ProviderTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ProviderTypeCode", System.Data.SqlDbType.Int).Value = ProviderTypeCode_param
+        SqlComm.Parameters("@ProviderTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@OnlineServiceTypeCode", Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
-        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@OnlineServiceTypeCode", System.Data.SqlDbType.Int).Value = OnlineServiceTypeCode_param
+        SqlComm.Parameters("@OnlineServiceTypeCode").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Limit", Data.SqlDbType.BigInt).Value = Limit_param
-        SqlComm.Parameters("@Limit").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Limit", System.Data.SqlDbType.BigInt).Value = Limit_param
+        SqlComm.Parameters("@Limit").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@ExtendedLimit", Data.SqlDbType.BigInt).Value = ExtendedLimit_param
-        SqlComm.Parameters("@ExtendedLimit").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@ExtendedLimit", System.Data.SqlDbType.BigInt).Value = ExtendedLimit_param
+        SqlComm.Parameters("@ExtendedLimit").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Usage", Data.SqlDbType.BigInt).Value = Usage_param
-        SqlComm.Parameters("@Usage").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Usage", System.Data.SqlDbType.BigInt).Value = Usage_param
+        SqlComm.Parameters("@Usage").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@Unlimited", Data.SqlDbType.Bit).Value = Unlimited_param
-        SqlComm.Parameters("@Unlimited").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@Unlimited", System.Data.SqlDbType.Bit).Value = Unlimited_param
+        SqlComm.Parameters("@Unlimited").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@LastUsageNotificationPercent", Data.SqlDbType.Int).Value = LastUsageNotificationPercent_param
-        SqlComm.Parameters("@LastUsageNotificationPercent").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LastUsageNotificationPercent", System.Data.SqlDbType.Int).Value = LastUsageNotificationPercent_param
+        SqlComm.Parameters("@LastUsageNotificationPercent").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@NextUsageNotificationDate", Data.SqlDbType.BigInt).Value = NextUsageNotificationDate_param
-        SqlComm.Parameters("@NextUsageNotificationDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@NextUsageNotificationDate", System.Data.SqlDbType.BigInt).Value = NextUsageNotificationDate_param
+        SqlComm.Parameters("@NextUsageNotificationDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@LastModifiedDate", Data.SqlDbType.BigInt).Value = LastModifiedDate_param
-        SqlComm.Parameters("@LastModifiedDate").Direction = Data.ParameterDirection.Input
+        SqlComm.Parameters.Add("@LastModifiedDate", System.Data.SqlDbType.BigInt).Value = LastModifiedDate_param
+        SqlComm.Parameters("@LastModifiedDate").Direction = System.Data.ParameterDirection.Input
 
-        SqlComm.Parameters.Add("@return", Data.SqlDbType.Int)
-        SqlComm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         RecordsAffected = SqlComm.ExecuteNonQuery()
 

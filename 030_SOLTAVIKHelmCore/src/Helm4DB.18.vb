@@ -9,12 +9,6 @@ Imports SOLTAVIK.ReportEngine
 
 Partial Public NotInheritable Class Helm4DB
 
-    ''' <summary>
-    ''' Every call in this file uses this timeout, in seconds. 300 means a procedure may run for
-    ''' up to 5 minutes before the client cancels it and throws a SqlException. Without it, the
-    ''' SqlCommand default of 30 seconds would apply.
-    ''' </summary>
-    Private Const COMMAND_TIMEOUT As Integer = 300
 
 #Region "PlanTemplateProvisionParameter"
 

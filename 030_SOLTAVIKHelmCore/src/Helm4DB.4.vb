@@ -7,11 +7,6 @@ Imports SOLTAVIK.Base
 
 Partial Public NotInheritable Class Helm4DB
 #Region "Private Constants"
-   ''' <summary>
-   ''' CommandTimeout is in seconds, so every command in this class may run up to 300 s (5 minutes)
-   ''' before SqlClient raises a timeout SqlException. The library default would be 30 s.
-   ''' </summary>
-   Private Const COMMAND_TIMEOUT As Int32 = 300
 
 #End Region
 

@@ -25,45 +25,45 @@ Partial Public NotInheritable Class Helm4DB
         ' are bound by name, so each name added below must match the procedure's parameter
         ' exactly, while the order of the Add calls does not matter.
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationExtId", Data.SqlDbType.Int).Value = DomainRegistrationExtId_param
-        comm.Parameters("@DomainRegistrationExtId").Direction = Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRegistrationExtId", System.Data.SqlDbType.Int).Value = DomainRegistrationExtId_param
+        comm.Parameters("@DomainRegistrationExtId").Direction = System.Data.ParameterDirection.Input
         ' A String parameter whose Value is Nothing is not sent at all. The procedure then
         ' fails with a missing-parameter error unless it declares a default, so every text
         ' argument must be a non-Nothing string.
-        comm.Parameters.Add("@OriginalPropertyName", Data.SqlDbType.VarChar).Value = OriginalPropertyName_param
-        comm.Parameters("@OriginalPropertyName").Direction = Data.ParameterDirection.Input
+        comm.Parameters.Add("@OriginalPropertyName", System.Data.SqlDbType.VarChar).Value = OriginalPropertyName_param
+        comm.Parameters("@OriginalPropertyName").Direction = System.Data.ParameterDirection.Input
         ' No size is set, so SqlClient takes the length from the value on each call.
-        comm.Parameters.Add("@PropertyName", Data.SqlDbType.VarChar).Value = PropertyName_param
-        comm.Parameters("@PropertyName").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@FriendlyName", Data.SqlDbType.VarChar).Value = FriendlyName_param
-        comm.Parameters("@FriendlyName").Direction = Data.ParameterDirection.Input
+        comm.Parameters.Add("@PropertyName", System.Data.SqlDbType.VarChar).Value = PropertyName_param
+        comm.Parameters("@PropertyName").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@FriendlyName", System.Data.SqlDbType.VarChar).Value = FriendlyName_param
+        comm.Parameters("@FriendlyName").Direction = System.Data.ParameterDirection.Input
         ' Short maps to SmallInt, so the range -32768 to 32767 is the same on both sides with
         ' no narrowing.
-        comm.Parameters.Add("@PropertyType", Data.SqlDbType.SmallInt).Value = PropertyType_param
-        comm.Parameters("@PropertyType").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DataType", Data.SqlDbType.VarChar).Value = DataType_param
-        comm.Parameters("@DataType").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@RegularExpression", Data.SqlDbType.VarChar).Value = RegularExpression_param
-        comm.Parameters("@RegularExpression").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@MinimumValue", Data.SqlDbType.Int).Value = MinimumValue_param
-        comm.Parameters("@MinimumValue").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@MaximumValue", Data.SqlDbType.Int).Value = MaximumValue_param
-        comm.Parameters("@MaximumValue").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DefaultValue", Data.SqlDbType.VarChar).Value = DefaultValue_param
-        comm.Parameters("@DefaultValue").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@Required", Data.SqlDbType.Bit).Value = Required_param
-        comm.Parameters("@Required").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@IsTransferProperty", Data.SqlDbType.Bit).Value = IsTransferProperty_param
-        comm.Parameters("@IsTransferProperty").Direction = Data.ParameterDirection.Input
+        comm.Parameters.Add("@PropertyType", System.Data.SqlDbType.SmallInt).Value = PropertyType_param
+        comm.Parameters("@PropertyType").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DataType", System.Data.SqlDbType.VarChar).Value = DataType_param
+        comm.Parameters("@DataType").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@RegularExpression", System.Data.SqlDbType.VarChar).Value = RegularExpression_param
+        comm.Parameters("@RegularExpression").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@MinimumValue", System.Data.SqlDbType.Int).Value = MinimumValue_param
+        comm.Parameters("@MinimumValue").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@MaximumValue", System.Data.SqlDbType.Int).Value = MaximumValue_param
+        comm.Parameters("@MaximumValue").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DefaultValue", System.Data.SqlDbType.VarChar).Value = DefaultValue_param
+        comm.Parameters("@DefaultValue").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@Required", System.Data.SqlDbType.Bit).Value = Required_param
+        comm.Parameters("@Required").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@IsTransferProperty", System.Data.SqlDbType.Bit).Value = IsTransferProperty_param
+        comm.Parameters("@IsTransferProperty").Direction = System.Data.ParameterDirection.Input
         ' The Long is passed as BigInt with no conversion, so the unit of this date is
         ' whatever the caller uses.
-        comm.Parameters.Add("@LastModifiedDate", Data.SqlDbType.BigInt).Value = LastModifiedDate_param
-        comm.Parameters("@LastModifiedDate").Direction = Data.ParameterDirection.Input
+        comm.Parameters.Add("@LastModifiedDate", System.Data.SqlDbType.BigInt).Value = LastModifiedDate_param
+        comm.Parameters("@LastModifiedDate").Direction = System.Data.ParameterDirection.Input
         ' The name "@return" is arbitrary. The ReturnValue direction is what makes SqlClient
         ' fill this parameter with the procedure's RETURN value, which SQL Server always types
         ' as int.
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         ' ExecuteNonQuery counts rows touched by the procedure's statements, including rows
         ' changed by triggers. It yields -1 when the procedure sets NOCOUNT ON, so check the
         ' returned code rather than relying on RecordsAffected.
@@ -82,20 +82,20 @@ Partial Public NotInheritable Class Helm4DB
     ''' through dr. The caller owns the reader and must close it. Because
     ''' CommandBehavior.Default is used, closing the reader leaves the connection open.
     ''' </summary>
-    Public Shared Function DomainRegistrationPropertiesGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal DomainRegistrationId_param As Integer, ByRef dr As Data.IDataReader) As Integer
+    Public Shared Function DomainRegistrationPropertiesGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal DomainRegistrationId_param As Integer, ByRef dr As System.Data.IDataReader) As Integer
         Dim comm As New System.Data.SqlClient.SqlCommand
         comm.Connection = Connection
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistrationPropertiesGet"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         ' Disposing the command below does not close this reader. It stays usable until the
         ' caller closes it, and until then the connection cannot run another command unless it
         ' allows multiple active result sets.
-        dr = comm.ExecuteReader(Data.CommandBehavior.Default)
+        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -113,18 +113,18 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistrationPropertyAdd"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationID", Data.SqlDbType.Int).Value = DomainRegistrationID_param
-        comm.Parameters("@DomainRegistrationID").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@PropertyName", Data.SqlDbType.VarChar).Value = PropertyName_param
-        comm.Parameters("@PropertyName").Direction = Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRegistrationID", System.Data.SqlDbType.Int).Value = DomainRegistrationID_param
+        comm.Parameters("@DomainRegistrationID").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@PropertyName", System.Data.SqlDbType.VarChar).Value = PropertyName_param
+        comm.Parameters("@PropertyName").Direction = System.Data.ParameterDirection.Input
         ' PropertyValue goes as NVarChar, so Unicode text is kept. PropertyName is VarChar and
         ' is converted to the database code page.
-        comm.Parameters.Add("@PropertyValue", Data.SqlDbType.NVarChar).Value = PropertyValue_param
-        comm.Parameters("@PropertyValue").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@CreationDate", Data.SqlDbType.BigInt).Value = CreationDate_param
-        comm.Parameters("@CreationDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@PropertyValue", System.Data.SqlDbType.NVarChar).Value = PropertyValue_param
+        comm.Parameters("@PropertyValue").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@CreationDate", System.Data.SqlDbType.BigInt).Value = CreationDate_param
+        comm.Parameters("@CreationDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -144,12 +144,12 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistrationPropertyDelete"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@PropertyName", Data.SqlDbType.VarChar).Value = PropertyName_param
-        comm.Parameters("@PropertyName").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@PropertyName", System.Data.SqlDbType.VarChar).Value = PropertyName_param
+        comm.Parameters("@PropertyName").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -163,21 +163,21 @@ Partial Public NotInheritable Class Helm4DB
     ''' Reads one property by registration id and name. The reader is owned by the caller, as in
     ''' DomainRegistrationPropertiesGet.
     ''' </summary>
-    Public Shared Function DomainRegistrationPropertyGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal DomainRegistrationId_param As Integer, ByVal PropertyName_param As String, ByRef dr As Data.IDataReader) As Integer
+    Public Shared Function DomainRegistrationPropertyGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal DomainRegistrationId_param As Integer, ByVal PropertyName_param As String, ByRef dr As System.Data.IDataReader) As Integer
         Dim comm As New System.Data.SqlClient.SqlCommand
         comm.Connection = Connection
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistrationPropertyGet"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@PropertyName", Data.SqlDbType.VarChar).Value = PropertyName_param
-        comm.Parameters("@PropertyName").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@PropertyName", System.Data.SqlDbType.VarChar).Value = PropertyName_param
+        comm.Parameters("@PropertyName").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         ' The returned reader stays open after the command is disposed and must be closed by
         ' the caller.
-        dr = comm.ExecuteReader(Data.CommandBehavior.Default)
+        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -196,18 +196,18 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistrationPropertyUpdate"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@OriginalPropertyName", Data.SqlDbType.VarChar).Value = OriginalPropertyName_param
-        comm.Parameters("@OriginalPropertyName").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@PropertyName", Data.SqlDbType.VarChar).Value = PropertyName_param
-        comm.Parameters("@PropertyName").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@PropertyValue", Data.SqlDbType.NVarChar).Value = PropertyValue_param
-        comm.Parameters("@PropertyValue").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@LastModifiedDate", Data.SqlDbType.BigInt).Value = LastModifiedDate_param
-        comm.Parameters("@LastModifiedDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@OriginalPropertyName", System.Data.SqlDbType.VarChar).Value = OriginalPropertyName_param
+        comm.Parameters("@OriginalPropertyName").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@PropertyName", System.Data.SqlDbType.VarChar).Value = PropertyName_param
+        comm.Parameters("@PropertyName").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@PropertyValue", System.Data.SqlDbType.NVarChar).Value = PropertyValue_param
+        comm.Parameters("@PropertyValue").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@LastModifiedDate", System.Data.SqlDbType.BigInt).Value = LastModifiedDate_param
+        comm.Parameters("@LastModifiedDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -224,17 +224,17 @@ Partial Public NotInheritable Class Helm4DB
     ''' <summary>
     ''' Returns a reader over the registrations for one account. The caller must close it.
     ''' </summary>
-    Public Shared Function DomainRegistrationsGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal AccountId_param As Integer, ByRef dr As Data.IDataReader) As Integer
+    Public Shared Function DomainRegistrationsGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal AccountId_param As Integer, ByRef dr As System.Data.IDataReader) As Integer
         Dim comm As New System.Data.SqlClient.SqlCommand
         comm.Connection = Connection
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistrationsGet"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
-        dr = comm.ExecuteReader(Data.CommandBehavior.Default)
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
+        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -253,30 +253,30 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistrationUpdate"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@Status", Data.SqlDbType.Int).Value = Status_param
-        comm.Parameters("@Status").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@IsAutoRenewed", Data.SqlDbType.Bit).Value = IsAutoRenewed_param
-        comm.Parameters("@IsAutoRenewed").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRenewalExtPeriodId", Data.SqlDbType.Int).Value = DomainRenewalExtPeriodId_param
-        comm.Parameters("@DomainRenewalExtPeriodId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainName", Data.SqlDbType.VarChar).Value = DomainName_param
-        comm.Parameters("@DomainName").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@RegistrationDate", Data.SqlDbType.BigInt).Value = RegistrationDate_param
-        comm.Parameters("@RegistrationDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@ExpiryDate", Data.SqlDbType.BigInt).Value = ExpiryDate_param
-        comm.Parameters("@ExpiryDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@IsPropertiesUpdated", Data.SqlDbType.Bit).Value = IsPropertiesUpdated_param
-        comm.Parameters("@IsPropertiesUpdated").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@ExtraInfo", Data.SqlDbType.VarChar).Value = ExtraInfo_param
-        comm.Parameters("@ExtraInfo").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@LastModifiedDate", Data.SqlDbType.BigInt).Value = LastModifiedDate_param
-        comm.Parameters("@LastModifiedDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@Status", System.Data.SqlDbType.Int).Value = Status_param
+        comm.Parameters("@Status").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@IsAutoRenewed", System.Data.SqlDbType.Bit).Value = IsAutoRenewed_param
+        comm.Parameters("@IsAutoRenewed").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRenewalExtPeriodId", System.Data.SqlDbType.Int).Value = DomainRenewalExtPeriodId_param
+        comm.Parameters("@DomainRenewalExtPeriodId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainName", System.Data.SqlDbType.VarChar).Value = DomainName_param
+        comm.Parameters("@DomainName").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@RegistrationDate", System.Data.SqlDbType.BigInt).Value = RegistrationDate_param
+        comm.Parameters("@RegistrationDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@ExpiryDate", System.Data.SqlDbType.BigInt).Value = ExpiryDate_param
+        comm.Parameters("@ExpiryDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@IsPropertiesUpdated", System.Data.SqlDbType.Bit).Value = IsPropertiesUpdated_param
+        comm.Parameters("@IsPropertiesUpdated").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@ExtraInfo", System.Data.SqlDbType.VarChar).Value = ExtraInfo_param
+        comm.Parameters("@ExtraInfo").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@LastModifiedDate", System.Data.SqlDbType.BigInt).Value = LastModifiedDate_param
+        comm.Parameters("@LastModifiedDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -296,24 +296,24 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistration_AccountAdd"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRegistrationExtId", Data.SqlDbType.Int).Value = DomainRegistrationExtId_param
-        comm.Parameters("@DomainRegistrationExtId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@Status", Data.SqlDbType.Int).Value = Status_param
-        comm.Parameters("@Status").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@IsAutoRenewed", Data.SqlDbType.Bit).Value = IsAutoRenewed_param
-        comm.Parameters("@IsAutoRenewed").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRegistrationExtPeriodId", Data.SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
-        comm.Parameters("@DomainRegistrationExtPeriodId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRenewalExtPeriodId", Data.SqlDbType.Int).Value = DomainRenewalExtPeriodId_param
-        comm.Parameters("@DomainRenewalExtPeriodId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@CreationDate", Data.SqlDbType.BigInt).Value = CreationDate_param
-        comm.Parameters("@CreationDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRegistrationExtId", System.Data.SqlDbType.Int).Value = DomainRegistrationExtId_param
+        comm.Parameters("@DomainRegistrationExtId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@Status", System.Data.SqlDbType.Int).Value = Status_param
+        comm.Parameters("@Status").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@IsAutoRenewed", System.Data.SqlDbType.Bit).Value = IsAutoRenewed_param
+        comm.Parameters("@IsAutoRenewed").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRegistrationExtPeriodId", System.Data.SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
+        comm.Parameters("@DomainRegistrationExtPeriodId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRenewalExtPeriodId", System.Data.SqlDbType.Int).Value = DomainRenewalExtPeriodId_param
+        comm.Parameters("@DomainRenewalExtPeriodId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@CreationDate", System.Data.SqlDbType.BigInt).Value = CreationDate_param
+        comm.Parameters("@CreationDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -334,14 +334,14 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistration_AccountCreateParent"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@CreationDate", Data.SqlDbType.BigInt).Value = CreationDate_param
-        comm.Parameters("@CreationDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@CreationDate", System.Data.SqlDbType.BigInt).Value = CreationDate_param
+        comm.Parameters("@CreationDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -360,12 +360,12 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistration_AccountDelete"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -378,20 +378,20 @@ Partial Public NotInheritable Class Helm4DB
     ''' <summary>
     ''' Returns a reader for one registration and account pair. The caller must close it.
     ''' </summary>
-    Public Shared Function DomainRegistration_AccountGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal DomainRegistrationId_param As Integer, ByVal AccountId_param As Integer, ByRef dr As Data.IDataReader) As Integer
+    Public Shared Function DomainRegistration_AccountGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal DomainRegistrationId_param As Integer, ByVal AccountId_param As Integer, ByRef dr As System.Data.IDataReader) As Integer
         Dim comm As New System.Data.SqlClient.SqlCommand
         comm.Connection = Connection
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistration_AccountGet"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         ' Disposing the command below leaves this reader open for the caller.
-        dr = comm.ExecuteReader(Data.CommandBehavior.Default)
+        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -404,17 +404,17 @@ Partial Public NotInheritable Class Helm4DB
     ''' Returns a reader for one account. The caller owns it and must close it before reusing
     ''' the connection.
     ''' </summary>
-    Public Shared Function DomainRegistration_AccountsGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal AccountId_param As Integer, ByRef dr As Data.IDataReader) As Integer
+    Public Shared Function DomainRegistration_AccountsGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal AccountId_param As Integer, ByRef dr As System.Data.IDataReader) As Integer
         Dim comm As New System.Data.SqlClient.SqlCommand
         comm.Connection = Connection
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistration_AccountsGet"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
-        dr = comm.ExecuteReader(Data.CommandBehavior.Default)
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
+        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -433,24 +433,24 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "DomainRegistration_AccountUpdate"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@DomainRegistrationId", Data.SqlDbType.Int).Value = DomainRegistrationId_param
-        comm.Parameters("@DomainRegistrationId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@AccountId", Data.SqlDbType.Int).Value = AccountId_param
-        comm.Parameters("@AccountId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRegistrationExtId", Data.SqlDbType.Int).Value = DomainRegistrationExtId_param
-        comm.Parameters("@DomainRegistrationExtId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@Status", Data.SqlDbType.Int).Value = Status_param
-        comm.Parameters("@Status").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@IsAutoRenewed", Data.SqlDbType.Bit).Value = IsAutoRenewed_param
-        comm.Parameters("@IsAutoRenewed").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRegistrationExtPeriodId", Data.SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
-        comm.Parameters("@DomainRegistrationExtPeriodId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@DomainRenewalExtPeriodId", Data.SqlDbType.Int).Value = DomainRenewalExtPeriodId_param
-        comm.Parameters("@DomainRenewalExtPeriodId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@LastModifiedDate", Data.SqlDbType.BigInt).Value = LastModifiedDate_param
-        comm.Parameters("@LastModifiedDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@DomainRegistrationId", System.Data.SqlDbType.Int).Value = DomainRegistrationId_param
+        comm.Parameters("@DomainRegistrationId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@AccountId", System.Data.SqlDbType.Int).Value = AccountId_param
+        comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRegistrationExtId", System.Data.SqlDbType.Int).Value = DomainRegistrationExtId_param
+        comm.Parameters("@DomainRegistrationExtId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@Status", System.Data.SqlDbType.Int).Value = Status_param
+        comm.Parameters("@Status").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@IsAutoRenewed", System.Data.SqlDbType.Bit).Value = IsAutoRenewed_param
+        comm.Parameters("@IsAutoRenewed").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRegistrationExtPeriodId", System.Data.SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
+        comm.Parameters("@DomainRegistrationExtPeriodId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@DomainRenewalExtPeriodId", System.Data.SqlDbType.Int).Value = DomainRenewalExtPeriodId_param
+        comm.Parameters("@DomainRenewalExtPeriodId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@LastModifiedDate", System.Data.SqlDbType.BigInt).Value = LastModifiedDate_param
+        comm.Parameters("@LastModifiedDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -473,14 +473,14 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "ExtraFeatureAccountRoleAdd"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@ExtraFeatureId", Data.SqlDbType.Int).Value = ExtraFeatureId_param
-        comm.Parameters("@ExtraFeatureId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@AccountRoleId", Data.SqlDbType.Int).Value = AccountRoleId_param
-        comm.Parameters("@AccountRoleId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@CreationDate", Data.SqlDbType.BigInt).Value = CreationDate_param
-        comm.Parameters("@CreationDate").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@ExtraFeatureId", System.Data.SqlDbType.Int).Value = ExtraFeatureId_param
+        comm.Parameters("@ExtraFeatureId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@AccountRoleId", System.Data.SqlDbType.Int).Value = AccountRoleId_param
+        comm.Parameters("@AccountRoleId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@CreationDate", System.Data.SqlDbType.BigInt).Value = CreationDate_param
+        comm.Parameters("@CreationDate").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
@@ -499,12 +499,12 @@ Partial Public NotInheritable Class Helm4DB
         comm.CommandTimeout = COMMAND_TIMEOUT
         comm.CommandText = "ExtraFeatureAccountRoleDelete"
         comm.CommandType = System.Data.CommandType.StoredProcedure
-        comm.Parameters.Add("@ExtraFeatureId", Data.SqlDbType.Int).Value = ExtraFeatureId_param
-        comm.Parameters("@ExtraFeatureId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@AccountRoleId", Data.SqlDbType.Int).Value = AccountRoleId_param
-        comm.Parameters("@AccountRoleId").Direction = Data.ParameterDirection.Input
-        comm.Parameters.Add("@return", Data.SqlDbType.Int)
-        comm.Parameters("@return").Direction = Data.ParameterDirection.ReturnValue
+        comm.Parameters.Add("@ExtraFeatureId", System.Data.SqlDbType.Int).Value = ExtraFeatureId_param
+        comm.Parameters("@ExtraFeatureId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@AccountRoleId", System.Data.SqlDbType.Int).Value = AccountRoleId_param
+        comm.Parameters("@AccountRoleId").Direction = System.Data.ParameterDirection.Input
+        comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
+        comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         RecordsAffected = comm.ExecuteNonQuery()
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then

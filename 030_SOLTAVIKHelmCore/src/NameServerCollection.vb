@@ -24,7 +24,7 @@ Public NotInheritable Class NameServerCollection
     '*************************************************************************
     '*  Instance Methods (Public Methods Only)
     '*************************************************************************
-    Public Shadows Function Contains(ByVal Name As String, ByVal ServiceId As Integer, ByRef NameServerRef As NameServer) As Boolean
+    Public Overloads Function Contains(ByVal Name As String, ByVal ServiceId As Integer, ByRef NameServerRef As NameServer) As Boolean
         ' The lookup key joins name and service id with a pipe; Name "ns1" with ServiceId 42
         ' gives "ns1|42".
         Return MyBase.Contains(String.Concat(Name, "|", ServiceId), NameServerRef)

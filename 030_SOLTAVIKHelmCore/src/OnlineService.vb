@@ -392,7 +392,7 @@ Public Class OnlineService
                     m_parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                     m_parameters.Add("DomainName", Name)
                 End If
-                m_task = New Task(m_taskCollection.Count + 1, "Suspend", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, Services))
+                m_task = New Task(CStr(m_taskCollection.Count + 1), "Suspend", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, Services))
                 m_task.SetOnlineService(Me)
                 If Me.PackageId <> -777745684 Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Disable", "Setting Limits for Suspend task.")
@@ -539,7 +539,7 @@ Public Class OnlineService
         For Each m_service As OnlineServiceService In Services
             If m_service.IsDiskspaceCollected = True Then
                 m_parameters = New SOLTAVIK.Base.ParameterPropertyCollection
-                m_task = New Task(m_taskCollection.Count + 1, "DiskSpaceUsage", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, m_service.Parent.Services))
+                m_task = New Task(CStr(m_taskCollection.Count + 1), "DiskSpaceUsage", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, m_service.Parent.Services))
                 m_task.SetOnlineService(Me)
                 m_taskCollection.Add(m_task)
             End If
@@ -594,7 +594,7 @@ Public Class OnlineService
                 m_result = ServiceEngine.GetLatestBandwidthRetrievalDate(OnlineServiceId, m_service.ServiceId)
                 If m_result.Status = ResponseStatus.Success Then
                     m_parameters.Add("LastBandwidthRetrievalDate", m_result.GetString)
-                    m_task = New Task(m_taskCollection.Count + 1, "BandwidthUsage", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, m_service.Parent.Services))
+                    m_task = New Task(CStr(m_taskCollection.Count + 1), "BandwidthUsage", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, m_service.Parent.Services))
                     m_task.SetOnlineService(Me)
                     m_taskCollection.Add(m_task)
                 Else
@@ -742,11 +742,11 @@ Public Class OnlineService
                     If IsRealTime = True Then
                         For Each m_service As OnlineServiceService In Services
                             If m_calculatedServers.Contains(m_service.ServerId) OrElse Server.CheckAvailability(m_service.ServerId, m_calculatedServers) = True Then
-                                m_task = New Task(m_taskCollection.Count + 1, "GetLimits", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, Services))
+                                m_task = New Task(CStr(m_taskCollection.Count + 1), "GetLimits", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, Services))
                                 m_task.SetOnlineService(Me)
                                 m_taskCollection.Add(m_task)
                                 For Each m_extension As OnlineServiceServiceExtension In m_service.Extensions
-                                    m_task = New Task(m_taskCollection.Count + 1, "GetLimits", m_extension, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_extension, Services))
+                                    m_task = New Task(CStr(m_taskCollection.Count + 1), "GetLimits", m_extension, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_extension, Services))
                                     m_task.SetOnlineService(Me)
                                     m_taskCollection.Add(m_task)
                                 Next
@@ -970,7 +970,7 @@ Public Class OnlineService
         Return Delete(Enumerators.DeleteOptionsEnum.Service)
     End Function
 
-    Public Overridable Function Delete(ByVal DeleteOptions As Enumerators.DeleteOptionsEnum) As Result
+    Public Overridable Overloads Function Delete(ByVal DeleteOptions As Enumerators.DeleteOptionsEnum) As Result
         Dim _return As Result = Nothing
         Dim m_result As Result = Nothing
         Dim m_limits As OnlineServiceLimitList = Nothing
@@ -1011,9 +1011,9 @@ Public Class OnlineService
                     ' Reset the limit usage before deleting the Online Service
                     If Properties.Count = 0 Then
                         Do While m_limits.Count <> 0
-                            m_result = m_limits(0).SetUsage(0, SOLTAVIK.Base.Enumerators.LimitActionType.SelfSet, True)
+                            m_result = m_limits.Item(0).SetUsage(0, SOLTAVIK.Base.Enumerators.LimitActionType.SelfSet, True)
                             If m_result.Status = ResponseStatus.Success Then
-                                m_limits.Remove(m_limits(0))
+                                m_limits.Remove(m_limits.Item(0))
                             Else
                                 Exit Do
                             End If

@@ -506,7 +506,7 @@ Friend NotInheritable Class OnlineServiceEngine
                 End If
                 'Get the Online Service Service Extension Properties
                 For Each ServiceExtensionRef As ServiceExtension In ServiceRef.Extensions
-                    Dim ExtensionPropertiesRef As ServicePropertyCollection = ServiceExtensionRef(False).GetPublic
+                    Dim ExtensionPropertiesRef As ServicePropertyCollection = ServiceExtensionRef.Properties(False).GetPublic
                     If ExtensionPropertiesRef.Count <> 0 Then
                         ResultsRef.Add(New PublicProperty(ServiceExtensionRef.Type.Code, "NetBiosName", ServiceExtensionRef.ParentServer.Name, SelfFlag))
                         ResultsRef.Add(New PublicProperty(ServiceExtensionRef.Type.Code, "IPAddress", ServiceExtensionRef.ParentServer.CommunicationIp, SelfFlag))
@@ -546,7 +546,7 @@ Friend NotInheritable Class OnlineServiceEngine
                 End If
                 'Get the Service Extension Properties
                 For Each ServiceExtensionRef As ServiceExtension In ServiceRef.Extensions
-                    Dim ExtensionPropertiesRef As ServicePropertyCollection = ServiceExtensionRef(False).GetPublic
+                    Dim ExtensionPropertiesRef As ServicePropertyCollection = ServiceExtensionRef.Properties(False).GetPublic
                     If ExtensionPropertiesRef.Count <> 0 Then
                         SelfFlag = (ServiceExtensionRef.ServerId = OnlineServiceServiceExtensionRef.ServerId)
                         ResultsRef.Add(New PublicProperty(ServiceExtensionRef.Type.Code, "NetBiosName", ServiceExtensionRef.ParentServer.Name, SelfFlag))

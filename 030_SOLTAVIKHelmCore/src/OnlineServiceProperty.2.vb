@@ -21,7 +21,7 @@ Friend NotInheritable Class OnlineServicePropertyEngine
 #Region "Create, Get, Save, Delete"
 
    Friend Shared Function Create(ByVal PropertyName As String, _
-                                 ByVal PropertyType As Enumerators.DataTypeEnum, _
+                                 ByVal PropertyType As Base.Enumerators.DataTypeEnum, _
                                  ByVal PropertyValue As String, _
                                  ByVal OnlineServiceId As Integer, _
                                  ByRef OnlineServicePropertyRef As OnlineServiceProperty) As Result
@@ -108,7 +108,7 @@ Friend NotInheritable Class OnlineServicePropertyEngine
                ' OverflowException. That is not a SqlException, so it leaves this method after
                ' the Finally block runs.
                OnlineServicePropertyRef = New OnlineServiceProperty(CType(DataReader.Item("PropertyName"), String), _
-                                                                    CType(CByte(DataReader.Item("PropertyType")), Enumerators.DataTypeEnum), _
+                                                                    CType(CByte(DataReader.Item("PropertyType")), Base.Enumerators.DataTypeEnum), _
                                                                     CType(DataReader.Item("PropertyValue"), String), _
                                                                     CType(DataReader.Item("OnlineServiceId"), Integer), _
                                                                     New Date(CLng(DataReader.Item("CreationDate")), DateTimeKind.Utc), _
@@ -186,7 +186,7 @@ Friend NotInheritable Class OnlineServicePropertyEngine
                ' Each row is converted the same way as in GetProperty. An out-of-range
                ' PropertyType stops the loop with rows read so far already added.
                [Property] = New OnlineServiceProperty(CType(DataReader.Item("PropertyName"), String), _
-                                                      CType(CByte(DataReader.Item("PropertyType")), Enumerators.DataTypeEnum), _
+                                                      CType(CByte(DataReader.Item("PropertyType")), Base.Enumerators.DataTypeEnum), _
                                                       CType(DataReader.Item("PropertyValue"), String), _
                                                       CType(DataReader.Item("OnlineServiceId"), Integer), _
                                                       New Date(CLng(DataReader.Item("CreationDate")), DateTimeKind.Utc), _

@@ -32,7 +32,7 @@ Public NotInheritable Class PackageLimit
     ''' <summary>
     ''' NextUsageNotificationDate is taken as UTC ticks, or the marker value when no date is set.
     ''' </summary>
-    Friend Sub New(LimitName As String, LimitFriendlyName As String, LimitDataType As Enumerators.DataTypeEnum, PackageId As Integer, ProviderGuid As Guid, ProviderTypeCode As Integer, OnlineServiceTypeCode As Integer, IsInstalled As Boolean, LimitValue As Long, LimitExtendedValue As Long, LimitUsage As Long, Unlimited As Boolean, LastUsageNotificationPercent As Integer, NextUsageNotificationDate As Long, CreationDate As DateTime, LastModifiedDate As DateTime)
+    Friend Sub New(LimitName As String, LimitFriendlyName As String, LimitDataType As Base.Enumerators.DataTypeEnum, PackageId As Integer, ProviderGuid As Guid, ProviderTypeCode As Integer, OnlineServiceTypeCode As Integer, IsInstalled As Boolean, LimitValue As Long, LimitExtendedValue As Long, LimitUsage As Long, Unlimited As Boolean, LastUsageNotificationPercent As Integer, NextUsageNotificationDate As Long, CreationDate As DateTime, LastModifiedDate As DateTime)
         MyBase.New(LimitName, LimitFriendlyName, LimitDataType, ProviderGuid, ProviderTypeCode, OnlineServiceTypeCode, CreationDate, LastModifiedDate)
 
 	    Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Constructor", "Creating a new object instance.")
@@ -69,7 +69,7 @@ Public NotInheritable Class PackageLimit
             ' the base value is skipped. Otherwise base and extension are added. For example, base
             ' 10 with extension 5 gives 15, and base 10 with no extension gives 10, because x
             ' stays 0.
-            If Type <> Enumerators.DataTypeEnum.Bool OrElse x <> 1 Then
+            If Type <> Base.Enumerators.DataTypeEnum.Bool OrElse x <> 1 Then
                 ' If the value of the extended value is default value the extended value is ignored.
                 If x <> -777745684L Then
                     ' Combine the value and extended value.
@@ -411,7 +411,7 @@ Public NotInheritable Class PackageLimit
         Return (r)
     End Function
 
-    Friend Function SetUsage(Value As Long, Operation As Enumerators.LimitActionType, UpdateHierarchy As Boolean) As Result
+    Friend Function SetUsage(Value As Long, Operation As Base.Enumerators.LimitActionType, UpdateHierarchy As Boolean) As Result
         Dim r As New Result
         Dim q As Result = Nothing
         Dim pl As PlanLimit = Nothing
@@ -424,7 +424,7 @@ Public NotInheritable Class PackageLimit
             End If
 
             Select Case Operation
-                Case Enumerators.LimitActionType.Overwrite
+                Case Base.Enumerators.LimitActionType.Overwrite
                     previousValue = _usageValue
 
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetUsage", $"Attempting to set the usage value for Package Limit {Key}.")
@@ -438,9 +438,9 @@ Public NotInheritable Class PackageLimit
                     If q.Status = ResponseStatus.Success AndAlso UpdateHierarchy Then
                         ' The parent plan's usage is shifted by the difference between the old and
                         ' new values. For example, plan usage 50, old 10 and new 25 give 65.
-                        q = pl.SetUsage(pl.Usage - previousValue + _usageValue, Enumerators.LimitActionType.Overwrite, UpdateHierarchy)
+                        q = pl.SetUsage(pl.Usage - previousValue + _usageValue, Base.Enumerators.LimitActionType.Overwrite, UpdateHierarchy)
                     End If
-                Case Enumerators.LimitActionType.Increment
+                Case Base.Enumerators.LimitActionType.Increment
                     ' Incrementing is refused once usage equals Long.MaxValue or the marker value,
                     ' and a failure is returned without saving.
                     If _usageValue = Long.MaxValue OrElse _usageValue = -777745684L Then
@@ -454,10 +454,10 @@ Public NotInheritable Class PackageLimit
                         q = Save()
 
                         If q.Status = ResponseStatus.Success AndAlso UpdateHierarchy Then
-                            q = pl.SetUsage(Value, Enumerators.LimitActionType.Increment, UpdateHierarchy)
+                            q = pl.SetUsage(Value, Base.Enumerators.LimitActionType.Increment, UpdateHierarchy)
                         End If
                     End If
-                Case Enumerators.LimitActionType.Decrement
+                Case Base.Enumerators.LimitActionType.Decrement
                     ' When usage is already 0 nothing happens, q stays Nothing, and the call still
                     ' reports success.
                     If _usageValue <> 0 Then
@@ -467,17 +467,17 @@ Public NotInheritable Class PackageLimit
                         q = Save()
 
                         If q.Status = ResponseStatus.Success AndAlso UpdateHierarchy Then
-                            q = pl.SetUsage(Value, Enumerators.LimitActionType.Decrement, UpdateHierarchy)
+                            q = pl.SetUsage(Value, Base.Enumerators.LimitActionType.Decrement, UpdateHierarchy)
                         End If
                     End If
-                Case Enumerators.LimitActionType.OverwriteEvaluate
+                Case Base.Enumerators.LimitActionType.OverwriteEvaluate
                     ' When usage holds the marker value, the operation passed to the plan stays
                     ' OverwriteEvaluate.
                     If _usageValue <> -777745684L Then
                         If Value > _usageValue Then
-                            Operation = Enumerators.LimitActionType.Decrement
+                            Operation = Base.Enumerators.LimitActionType.Decrement
                         ElseIf Value < _usageValue Then
-                            Operation = Enumerators.LimitActionType.Increment
+                            Operation = Base.Enumerators.LimitActionType.Increment
                         End If
                     End If
 
@@ -522,7 +522,7 @@ Public NotInheritable Class PackageLimit
         ' the limit carries some value. For example, a numeric limit of 0 with usage 0 is removed,
         ' while the same limit with usage 3 is saved. SetUnlimited keeps its row because
         ' IsUnlimited is true, even though the value is -1.
-        If Usage = 0 AndAlso IsUnlimited = False AndAlso IsExtended = False AndAlso ((_limitValue < 1 AndAlso Type <> Enumerators.DataTypeEnum.Bool) OrElse (_limitValue = 0 AndAlso Type = Enumerators.DataTypeEnum.Bool)) Then
+        If Usage = 0 AndAlso IsUnlimited = False AndAlso IsExtended = False AndAlso ((_limitValue < 1 AndAlso Type <> Base.Enumerators.DataTypeEnum.Bool) OrElse (_limitValue = 0 AndAlso Type = Base.Enumerators.DataTypeEnum.Bool)) Then
             r = New Result
 
             q = PackageLimitEngine.Delete(Me)

@@ -92,7 +92,7 @@ Public NotInheritable Class PermissionCollection
         ' CategoryId is compared in its string form, matching how the filter criteria take
         ' values.
         filter.Criteria.Add(New HelmCollectionFilterCriteria("CategoryId", FilterOperators.Equals, CategoryId.ToString()))
-        Filter(filter, DirectCast(recordSet, HelmObjectList(Of Permission)))
+        Me.Filter(filter, DirectCast(recordSet, HelmObjectList(Of Permission)))
         Return recordSet
     End Function
 
@@ -100,7 +100,7 @@ Public NotInheritable Class PermissionCollection
         Dim filter As New HelmCollectionFilter()
         Dim recordSet As New PermissionCollection()
         filter.Criteria.Add(New HelmCollectionFilterCriteria("Name", FilterOperators.Equals, Name))
-        Filter(filter, DirectCast(recordSet, HelmObjectList(Of Permission)))
+        Me.Filter(filter, DirectCast(recordSet, HelmObjectList(Of Permission)))
         ' Only the first matching entry is returned.
         Return recordSet(0)
     End Function

@@ -410,7 +410,7 @@ Public NotInheritable Class Plan
     ''' </summary>
     Default Public ReadOnly Property Limit(ByVal LimitName As String, ByVal ProviderGuid As Guid, ByVal ProviderTypeCode As Integer, ByVal OnlineServiceTypeCode As Integer) As PlanLimit
         Get
-            Return Me.Limits(LimitName, ProviderGuid, ProviderTypeCode, OnlineServiceTypeCode, _planId, Me.ParentTemplate.PlanTemplateId)
+            Return Me.Limits.Entry(LimitName, ProviderGuid, ProviderTypeCode, OnlineServiceTypeCode, _planId, Me.ParentTemplate.PlanTemplateId)
         End Get
     End Property
 
@@ -448,7 +448,7 @@ Public NotInheritable Class Plan
 
             If lnProviderType Is Nothing Then lnProviderType = ProviderType.None
 
-            Return Me.Limits(LimitName, ProviderGuid, lnProviderType.Code, lnProviderType.OnlineServiceTypeCode, _planId, Me.ParentTemplate.PlanTemplateId)
+            Return Me.Limits.Entry(LimitName, ProviderGuid, lnProviderType.Code, lnProviderType.OnlineServiceTypeCode, _planId, Me.ParentTemplate.PlanTemplateId)
         End Get
     End Property
 
@@ -632,7 +632,7 @@ Public NotInheritable Class Plan
     ''' Unfiltered lookup against GetLimits, so it finds limits that the Limits view hides.
     ''' </summary>
     Friend Function GetLimit(ByVal LimitName As String, ByVal ProviderGuid As Guid, ByVal ProviderTypeCode As Integer, ByVal OnlineServiceTypeCode As Integer) As PlanLimit
-        Return Me.GetLimits(LimitName, ProviderGuid, ProviderTypeCode, OnlineServiceTypeCode, _planId, Me.ParentTemplate.PlanTemplateId)
+        Return Me.GetLimits().Entry(LimitName, ProviderGuid, ProviderTypeCode, OnlineServiceTypeCode, _planId, Me.ParentTemplate.PlanTemplateId)
     End Function
 
     ''' <summary>

@@ -269,7 +269,7 @@ Public NotInheritable Class PlanTemplateLimit
 	''' <returns>
 	'''   A <see cref="Result" /> object containing the success or failure of the method wrapped in the <see cref="Response" /> object.
 	''' </returns>
-	Public Overrides Function Delete() As SOLTAVIK.Helm.Response.Result
+	Friend Overrides Function Delete() As SOLTAVIK.Helm.Response.Result
 		Dim returnResponse As SOLTAVIK.Helm.Response.Result = Nothing
 
 		Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", Me.CLASS_NAME, "Delete", String.Format("Attempting to delete the Plan Template Limit {0}.", Me.Key))

@@ -195,7 +195,7 @@ Public NotInheritable Class PlanTemplateProvisionParameter
 	'''' <summary>
 	'''' Saves the Plan Template Provision Parameter.
 	'''' </summary>
-	Public Overrides Function Save() As Result
+	Friend Overrides Function Save() As Result
 		Dim result As Result = Nothing
 
 		Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Attempting to save the Plan Template Provision Parameter {0}.", Key))
@@ -223,7 +223,7 @@ Public NotInheritable Class PlanTemplateProvisionParameter
 	'''' <summary>
 	'''' Deletes the Plan Template Provision Parameter.
 	'''' </summary>
-	Public Overrides Function Delete() As Result
+	Friend Overrides Function Delete() As Result
 		Dim result As Result = Nothing
 
 		Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Attempting to delete the Plan Template Provision Parameter {0}.", Key))

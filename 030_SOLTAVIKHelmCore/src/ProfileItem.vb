@@ -17,7 +17,7 @@ Public NotInheritable Class ProfileItem
 	Private _profileItemId As Integer
 	Private _profileItemName As String
 	Private _profileItemDescription As String
-	Private _dataType As Enumerators.DataTypeEnum
+	Private _dataType As Base.Enumerators.DataTypeEnum
 	Private _isOptional As Boolean
 	Private _accountId As Integer
 	Private _sortOrder As Integer
@@ -28,7 +28,7 @@ Public NotInheritable Class ProfileItem
 
 #Region " Constructors "
 
-	Friend Sub New(ByVal ProfileItemId As Integer, ByVal ProfileItemName As String, ByVal Description As String, ByVal ProfileItemType As Enumerators.DataTypeEnum, ByVal IsOptional As Boolean, ByVal AccountId As Integer, ByVal SortOrder As Integer, ByVal Category As String, ByVal CreationDate As DateTime, ByVal LastModifiedDate As DateTime)
+	Friend Sub New(ByVal ProfileItemId As Integer, ByVal ProfileItemName As String, ByVal Description As String, ByVal ProfileItemType As Base.Enumerators.DataTypeEnum, ByVal IsOptional As Boolean, ByVal AccountId As Integer, ByVal SortOrder As Integer, ByVal Category As String, ByVal CreationDate As DateTime, ByVal LastModifiedDate As DateTime)
 		MyBase.New(CreationDate, LastModifiedDate)
 		Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Constructor", "Creating a new object instance.")
 		_profileItemId = ProfileItemId
@@ -82,7 +82,7 @@ Public NotInheritable Class ProfileItem
 		End Set
 	End Property
 
-	Public ReadOnly Property Type As Enumerators.DataTypeEnum
+	Public ReadOnly Property Type As Base.Enumerators.DataTypeEnum
 		Get
 			Return _dataType
 		End Get

@@ -30,7 +30,7 @@ Friend NotInheritable Class ProfileItemEngine
 
     End Function
 
-    Friend Function Create(ByVal ProfileItemName As String, ByVal ProfileItemDescription As String, ByVal ProfileDataType As Enumerators.DataTypeEnum, ByVal IsOptional As Boolean, ByVal AccountId As Integer, ByVal SortOrder As Integer, ByVal Category As String, ByRef ProfileItemRef As ProfileItem) As Result
+    Friend Function Create(ByVal ProfileItemName As String, ByVal ProfileItemDescription As String, ByVal ProfileDataType As Base.Enumerators.DataTypeEnum, ByVal IsOptional As Boolean, ByVal AccountId As Integer, ByVal SortOrder As Integer, ByVal Category As String, ByRef ProfileItemRef As ProfileItem) As Result
 
         Dim Result As Result = Nothing
         ' One timestamp is taken so that the creation and last-modified dates of a new item

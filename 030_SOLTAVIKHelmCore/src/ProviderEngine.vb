@@ -647,7 +647,7 @@ Friend NotInheritable Class ProviderEngine
         ' modification time.
         Dim CreationDate As DateTime = DateTime.UtcNow()
         Dim MethodName As String
-        Dim Action As Enumerators.LimitActionType
+        Dim Action As Base.Enumerators.LimitActionType
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetLimits", _
             String.Format("Attempting to retrieve Limits for Provider (Guid: {0}, Version: {1}) installed on Server Id {2}.", _
@@ -693,9 +693,9 @@ Friend NotInheritable Class ProviderEngine
                     ' and LimitActionType.None.
                     If IsPassThrough Then
                         'Process the bypass limit
-                        ProviderLimitsRef.Add(New ProviderLimit(FriendlyName, FriendlyName, Enumerators.DataType.ConvertToDataType(DataType), _
+                        ProviderLimitsRef.Add(New ProviderLimit(FriendlyName, FriendlyName, Base.Enumerators.DataType.ConvertToDataType(DataType), _
                                                                 ProviderRef.ProviderGuid, ProviderRef.Type.Code, ProviderRef.OnlineServiceType.Code, _
-                                                                String.Empty, Enumerators.LimitActionType.None, _
+                                                                String.Empty, Base.Enumerators.LimitActionType.None, _
                                                                 CreationDate, CreationDate))
 
                     Else
@@ -707,9 +707,9 @@ Friend NotInheritable Class ProviderEngine
                             MethodName = m.Attributes("Name").Value
                             ' Enum.Parse matches member names case-sensitively and also
                             ' accepts numeric text. Any other Action value throws.
-                            Action = CType([Enum].Parse(GetType(Enumerators.LimitActionType), m.Attributes("Action").Value), Enumerators.LimitActionType)
+                            Action = CType([Enum].Parse(GetType(Base.Enumerators.LimitActionType), m.Attributes("Action").Value), Base.Enumerators.LimitActionType)
 
-                            ProviderLimitsRef.Add(New ProviderLimit(FriendlyName, FriendlyName, Enumerators.DataType.ConvertToDataType(DataType), _
+                            ProviderLimitsRef.Add(New ProviderLimit(FriendlyName, FriendlyName, Base.Enumerators.DataType.ConvertToDataType(DataType), _
                                                                     ProviderRef.ProviderGuid, ProviderRef.Type.Code, ProviderRef.OnlineServiceType.Code, _
                                                                     m.Attributes("Name").Value, Action, CreationDate, CreationDate))
 
@@ -1044,15 +1044,15 @@ Friend NotInheritable Class ProviderEngine
                         ' entry with no method. Any other limit adds one entry per child of
                         ' <methods>.
                         If IsPassThrough Then
-                            pl.Add(New ProviderLimit(FriendlyName, FriendlyName, Enumerators.DataType.ConvertToDataType(DataType), _
+                            pl.Add(New ProviderLimit(FriendlyName, FriendlyName, Base.Enumerators.DataType.ConvertToDataType(DataType), _
                                                      ProviderRef.ProviderGuid, ProviderRef.Type.Code, ProviderRef.OnlineServiceType.Code, _
-                                                     String.Empty, Enumerators.LimitActionType.None, CreationDate, CreationDate))
+                                                     String.Empty, Base.Enumerators.LimitActionType.None, CreationDate, CreationDate))
                         Else
                             pNode = node.SelectSingleNode("./methods")
                             For Each lm As XmlNode In pNode.ChildNodes
-                                pl.Add(New ProviderLimit(FriendlyName, FriendlyName, Enumerators.DataType.ConvertToDataType(DataType), _
+                                pl.Add(New ProviderLimit(FriendlyName, FriendlyName, Base.Enumerators.DataType.ConvertToDataType(DataType), _
                                                      ProviderRef.ProviderGuid, ProviderRef.Type.Code, ProviderRef.OnlineServiceType.Code, lm.Attributes("Name").Value, _
-                                                     CType([Enum].Parse(GetType(Enumerators.LimitActionType), lm.Attributes("Action").Value), Enumerators.LimitActionType), _
+                                                     CType([Enum].Parse(GetType(Base.Enumerators.LimitActionType), lm.Attributes("Action").Value), Base.Enumerators.LimitActionType), _
                                                      CreationDate, CreationDate))
                             Next
                         End If

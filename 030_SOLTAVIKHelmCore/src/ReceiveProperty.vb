@@ -22,7 +22,7 @@ Public NotInheritable Class ReceiveProperty
     ''' <summary>
     ''' Filled lazily by Values and then cached for the life of the object.
     ''' </summary>
-    Private _possibleValues As Enumerators.Enumerator = Nothing
+    Private _possibleValues As Base.Enumerators.Enumerator = Nothing
 #End Region
 #Region "Constructors"
     ''' <summary>
@@ -72,7 +72,7 @@ Public NotInheritable Class ReceiveProperty
     ''' <summary>
     ''' Gets a list of possible values for the ReceiveProperty.
     ''' </summary>
-    Public ReadOnly Property Values() As Enumerators.Enumerator
+    Public ReadOnly Property Values() As Base.Enumerators.Enumerator
         Get
             ' Options are fetched by property name and plug-in only, not by account. The
             ' returned status is ignored; if the call leaves the field Nothing, the next read
@@ -119,8 +119,7 @@ Public NotInheritable Class ReceiveProperty
 
         If res.Status = ResponseStatus.Success Then
             ' Save and Delete both require the same update-message permission.
-            If PermissionEngine.GetInstance.CheckPermission(CoreConstants.APPLICATION_CODE, _
-                                                            New String() {CoreConstants.PERMISSION_UPDATE_MESSAGE}) Then
+            If PermissionEngine.GetInstance.CheckPermission(CoreConstants.PERMISSION_UPDATE_MESSAGE) Then
 
                 ' Unchanged, already stored properties skip the database and still report
                 ' success below.
@@ -219,8 +218,7 @@ Public NotInheritable Class ReceiveProperty
         res = MyBase.Delete()
 
         If res.Status = ResponseStatus.Success Then
-            If PermissionEngine.GetInstance.CheckPermission(CoreConstants.APPLICATION_CODE, _
-                                                            New String() {CoreConstants.PERMISSION_UPDATE_MESSAGE}) Then
+            If PermissionEngine.GetInstance.CheckPermission(CoreConstants.PERMISSION_UPDATE_MESSAGE) Then
                 ' There is no dirty or new check here; every permitted delete calls the
                 ' engine.
                 Try

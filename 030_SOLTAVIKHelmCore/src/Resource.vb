@@ -417,7 +417,7 @@ Public Class Resource
     ''' 	11/08/2005	Accounted for a Resource with no associated ProviderType
     ''' 	16/01/2006  Updated to remove group record for type.
     ''' </history>
-    Friend Function Save(ByVal IsNoServicesPermitted As Boolean) As SOLTAVIK.Helm.Response.Result
+    Friend Overloads Function Save(ByVal IsNoServicesPermitted As Boolean) As SOLTAVIK.Helm.Response.Result
         Dim oRes As New SOLTAVIK.Helm.Response.Result()
         Dim oErrRes As SOLTAVIK.Helm.Response.Result = Nothing
         Dim blnSave As Boolean = True

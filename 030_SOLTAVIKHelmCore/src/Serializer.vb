@@ -100,7 +100,7 @@ Public Class HelmSerializer
     ''' </summary>
     Private Shared Sub SerializeCollection(ByVal CollectionObj As CollectionBase, ByVal xw As XmlTextWriter)
 
-        For Each currProp As Reflection.PropertyInfo In CollectionObj.GetType.GetProperties()
+        For Each currProp As System.Reflection.PropertyInfo In CollectionObj.GetType.GetProperties()
             Dim xaProp() As Object = currProp.GetCustomAttributes(GetType(XmlElementAttribute), False)
             If xaProp.Length > 0 Then
                 ' Only String properties are written here; properties of other types with
@@ -139,7 +139,7 @@ Public Class HelmSerializer
             TypeName = CType(xA(0), XmlTypeAttribute).TypeName
         End If
         xw.WriteStartElement(TypeName)
-        For Each pi As Reflection.PropertyInfo In DataObj.GetType.GetProperties
+        For Each pi As System.Reflection.PropertyInfo In DataObj.GetType.GetProperties
             If pi.PropertyType.IsSubclassOf(GetType(CollectionBase)) Then
                 Dim oColl As Object = pi.GetValue(DataObj, Nothing)
                 SerializeCollection(CType(oColl, CollectionBase), xw)

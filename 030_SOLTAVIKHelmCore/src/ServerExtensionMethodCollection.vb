@@ -28,7 +28,7 @@ Public NotInheritable Class ServerExtensionMethodCollection
    End Sub  ' New
 
 
-   Default Public ReadOnly Property Entry(ByVal Index As Integer) As ServerExtensionMethod
+   Default Public Overloads ReadOnly Property Entry(ByVal Index As Integer) As ServerExtensionMethod
       Get
          ' Positional access only. It never falls back to the database.
          Return MyBase.Item(Index)

@@ -284,7 +284,7 @@ Public Class Service
                     ' give 7|42.
                     Try
                         '--Check that the Service has not already been installed on the Domain.
-                        If OnlineServiceRef(True).Contains(OnlineServiceRef.OnlineServiceId.ToString & "|" & Me.Key) Then
+                        If OnlineServiceRef.Services(True).Contains(OnlineServiceRef.OnlineServiceId.ToString & "|" & Me.Key) Then
                             '--The Service is already installed on the Domain, return and inform the user.
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Install", String.Format("Cannot Install the Service Id {0} to Domain Id {1} as the Service has already been installed on the Domain.", Key, OnlineServiceRef.Key))
                             ReturnVal.SetResponse(ResponseStatus.Error, 68, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceError")
@@ -660,10 +660,10 @@ Public Class Service
                                         ' The same index rule applies here: Properties(x) is
                                         ' read again at the same x after a successful Delete.
                                         Do While x < Properties.Count
-                                            If ServiceProperties.Contains(Properties(x).Key) Then
+                                            If ServiceProperties.Contains(Properties()(x).Key) Then
                                                 x = x + 1
                                             Else
-                                                OperationResult = Properties(x).Delete()
+                                                OperationResult = Properties()(x).Delete()
                                                 If OperationResult.Status = ResponseStatus.Error Then
                                                     x = x + 1
                                                     ReturnVal.AppendChild(OperationResult)

@@ -613,7 +613,7 @@ Public MustInherit Class ServiceBase
 					' entry from what Properties returns. The first failure stops the loop, and
 					' entries already deleted stay deleted.
 					While Me.Properties.Count <> 0
-						subResult = Me.Properties(0).Delete
+						subResult = Me.Properties()(0).Delete
 						If subResult.Status = ResponseStatus.Failure Then
 							res.AppendChild(subResult)
 							proceed = False

@@ -201,7 +201,7 @@ Friend NotInheritable Class ServiceEngine
 
             ' Any exception thrown by the engines called above becomes an Unexpected failure.
             ' Steps already completed, such as the saved service, are not undone.
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("The exception {0} occurred while attempting to create a Service.", ex.Message))
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("The exception {0} occurred while attempting to create a Service.", ex.Message))
 
             serviceResult.SetResponse(Fail, Unexpected, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
             serviceResult.AdvancedErrors = String.Format("The following exception occurred while attempting to create a Service: {0}.", ex.StackTrace)
@@ -225,7 +225,7 @@ Friend NotInheritable Class ServiceEngine
         serviceResult = GetOnlineServices(ServiceId, IsExtension, onlineServicesRef)
         If serviceResult.Status = ResponseStatus.Success Then
             For Each onlineServiceItem As OnlineService In onlineServicesRef
-                If onlineServiceItem.OnlineServiceType.Code = OnlineServiceType.Domain Then
+                If onlineServiceItem.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN Then
 
                     DomainsRef.Add(New Domain(onlineServiceItem.OnlineServiceId, onlineServiceItem.OnlineServiceType.Code, onlineServiceItem.Name, onlineServiceItem.AccountId, onlineServiceItem.PackageId, onlineServiceItem.PlanTemplateId, _
                                               onlineServiceItem.CreationDateUTC, onlineServiceItem.LastModifiedDateUTC))
@@ -303,11 +303,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOnlineServices", "The stored procedure OnlineServicesGetByServiceId failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOnlineServices", "The stored procedure OnlineServicesGetByServiceId failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=OnlineServicesGetByServiceId")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOnlineServices", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOnlineServices", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve Online Services created with Service (Service Id: {0}): {1}", ServiceId, sqlEx.StackTrace)
 
@@ -405,11 +405,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestServiceUsingMethod", "The stored procedure LatestServiceGet failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestServiceUsingMethod", "The stored procedure LatestServiceGet failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=LatestServiceGet")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestServiceUsingMethod", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestServiceUsingMethod", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve a the latest Service using method (Name: {0}): {1}", [Name], sqlEx.StackTrace)
 
@@ -505,11 +505,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetService", "The stored procedure ServiceGet failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetService", "The stored procedure ServiceGet failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceGet")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetService", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetService", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve a Service: {0}", sqlEx.StackTrace)
 
@@ -609,11 +609,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", "The stored procedure ServicesGetByIpAddress failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", "The stored procedure ServicesGetByIpAddress failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServicesGetByIpAddress")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve Services: {0}", sqlEx.StackTrace)
 
@@ -713,11 +713,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", "The stored procedure ServicesGet failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", "The stored procedure ServicesGet failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServicesGet")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServices", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve Services: {0}", sqlEx.StackTrace)
 
@@ -837,7 +837,7 @@ Friend NotInheritable Class ServiceEngine
                     If xmlConfigurationNode.SelectSingleNode("./properties/property[@Name='OnlineServiceTypeCode']") IsNot Nothing Then
                         configOnlineServiceTypeCode = Integer.Parse(xmlConfigurationNode.SelectSingleNode("./properties/property[@Name='OnlineServiceTypeCode']").Attributes("Value").Value)
                     Else
-                        configOnlineServiceTypeCode = OnlineServiceType.Domain
+                        configOnlineServiceTypeCode = OnlineServiceType.Types.DOMAIN
                     End If
 
                     'Create a Service Extension object and set the relevant property values.
@@ -900,7 +900,7 @@ Friend NotInheritable Class ServiceEngine
 
             Catch ex As Exception
 
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetExtensions", String.Format("The exception {0} occurred while attempting to retrieve the Extensions in real-time for Service Id {1}.", ex.Message, ServiceRef.ServiceId))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetExtensions", String.Format("The exception {0} occurred while attempting to retrieve the Extensions in real-time for Service Id {1}.", ex.Message, ServiceRef.ServiceId))
 
                 serviceResult = New Result
                 serviceResult.SetResponse(Fail, Unexpected, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
@@ -1078,7 +1078,7 @@ Friend NotInheritable Class ServiceEngine
 
         Catch ex As Exception
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "UpdateServiceLimits", String.Format("The exception {0} occurred while attempting to update the Limits for Service Id {1}.", ex.Message, ServiceBaseRef.ServiceId))
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "UpdateServiceLimits", String.Format("The exception {0} occurred while attempting to update the Limits for Service Id {1}.", ex.Message, ServiceBaseRef.ServiceId))
 
             serviceResult.SetResponse(Fail, Unexpected, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
             serviceResult.AdvancedErrors = String.Format("The following exception occurred while attempting to update the Limits for Service Id {0}: {1}.", ServiceBaseRef.ServiceId, ex.StackTrace)
@@ -1165,7 +1165,7 @@ Friend NotInheritable Class ServiceEngine
 
         Catch ex As Exception
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetPublicProperties", String.Format("The exception {0} occurred while attempting to retrieve the Public Properties for a Service.", ex.Message))
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetPublicProperties", String.Format("The exception {0} occurred while attempting to retrieve the Public Properties for a Service.", ex.Message))
 
         End Try
 
@@ -1243,11 +1243,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandWidth", "The stored procedure ServiceBandwidthGet failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandWidth", "The stored procedure ServiceBandwidthGet failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceBandwidthGet")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandWidth", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandWidth", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve the Bandwidth for a Service: {0}", sqlEx.StackTrace)
 
@@ -1307,11 +1307,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestDiskspaceRetrievalDate", "The stored procedure LatestServiceDiskspaceRetrievalDateGet failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestDiskspaceRetrievalDate", "The stored procedure LatestServiceDiskspaceRetrievalDateGet failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=LatestServiceDiskspaceRetrievalDateGet")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestDiskspaceRetrievalDate", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestDiskspaceRetrievalDate", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve the latest diskspace retrieval date for Service Id: {0}): {1}", ServiceId, sqlEx.StackTrace)
 
@@ -1365,11 +1365,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestBandwidthRetrievalDate", "The stored procedure LatestBandwidthRetrievalDateGet failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestBandwidthRetrievalDate", "The stored procedure LatestBandwidthRetrievalDateGet failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=LatestBandwidthRetrievalDateGet")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestBandwidthRetrievalDate", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetLatestBandwidthRetrievalDate", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve the latest bandwidth retrieval date for Service Id: {0}): {1}", ServiceId, sqlEx.StackTrace)
 
@@ -1438,10 +1438,10 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetTemplateLimits", "The stored procedure TemplateLimitsGet failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetTemplateLimits", "The stored procedure TemplateLimitsGet failed with the following exceptions...")
 
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetTemplateLimits", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetTemplateLimits", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
 
         Finally
@@ -1523,11 +1523,11 @@ Friend NotInheritable Class ServiceEngine
 
             Catch sqlEx As SqlException
 
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure ServiceAdd failed with the following exceptions...")
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure ServiceAdd failed with the following exceptions...")
 
                 serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceAdd")
                 For Each sqlError As SqlError In sqlEx.Errors
-                    [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                    SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
                 Next sqlError
                 serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to add a Service: {0}", sqlEx.StackTrace)
 
@@ -1586,11 +1586,11 @@ Friend NotInheritable Class ServiceEngine
 
                 Catch sqlEx As SqlException
 
-                    [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure ServiceUpdate failed with the following exceptions...")
+                    SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure ServiceUpdate failed with the following exceptions...")
 
                     serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceUpdate")
                     For Each sqlError As SqlError In sqlEx.Errors
-                        [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                        SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
                     Next sqlError
                     serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to update a Service: {0}", sqlEx.StackTrace)
 
@@ -1645,11 +1645,11 @@ Friend NotInheritable Class ServiceEngine
 
         Catch sqlEx As SqlException
 
-            [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "The stored procedure ServiceDelete failed with the following exceptions...")
+            SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "The stored procedure ServiceDelete failed with the following exceptions...")
 
             serviceResult.SetResponse(Fail, ConnectionError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceDelete")
             For Each sqlError As SqlError In sqlEx.Errors
-                [Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
+                SOLTAVIK.Helm.Diagnostics.Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", sqlError.Procedure, sqlError.Number, sqlError.Message))
             Next sqlError
             serviceResult.AdvancedErrors = String.Format("An exception occurred while attempting to delete a Service: {0}", sqlEx.StackTrace)
 

@@ -38,7 +38,7 @@ Friend NotInheritable Class ServiceLimitEngine
     Friend Shared Function Create(ByRef LimitRef As Limit, _
                                   ByRef ParentRef As ServiceBase, _
                                   ByVal MethodName As String, _
-                                  ByVal LimitAction As Enumerators.LimitActionType, _
+                                  ByVal LimitAction As Base.Enumerators.LimitActionType, _
                                   ByRef ServiceLimitRef As ServiceLimit) As Result
 
         ' 1) Define the return value.

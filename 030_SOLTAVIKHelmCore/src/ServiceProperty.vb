@@ -37,7 +37,7 @@ Public NotInheritable Class ServiceProperty : Inherits PropertyBase
     Private _isPublic As Boolean = False
     Private _possibleValues As String
     Private _isRequired As Boolean = False
-    Private _values As Enumerators.Enumerator = Nothing
+    Private _values As Base.Enumerators.Enumerator = Nothing
     Private _allowTagText As Boolean = False
     Private _permittedTags As String
     Private _isValidationRequired As Boolean = False
@@ -229,7 +229,7 @@ Public NotInheritable Class ServiceProperty : Inherits PropertyBase
         End Get
     End Property
 
-    Public ReadOnly Property Values() As Enumerators.Enumerator
+    Public ReadOnly Property Values() As Base.Enumerators.Enumerator
         Get
             ' The enumerator is built lazily and only for types starting with "ENUM"
             ' (case-insensitive). The type must have at least three "|" segments, because
@@ -248,13 +248,13 @@ Public NotInheritable Class ServiceProperty : Inherits PropertyBase
                     Dim splitPossibleValues() As String = _possibleValues.Split(",=".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
                     Dim index As Integer
 
-                    _values = New Enumerators.Enumerator(splitType(1))
+                    _values = New Base.Enumerators.Enumerator(splitType(1))
 
                     ' Steps by 2: index holds a name and index + 1 holds its value.
                     For index = 0 To splitPossibleValues.Length - 1 Step 2
                         ' With type "ENUM|Color|Ns" and the pair Red=1, this adds name "Red",
                         ' key "Ns|Color|1" and value "1".
-                        _values.Values.Add(New Enumerators.EnumeratorValue(splitPossibleValues(index), String.Concat(splitType(2), "|", splitType(1), "|", splitPossibleValues(index + 1)), splitPossibleValues(index + 1)))
+                        _values.Values.Add(New Base.Enumerators.EnumeratorValue(splitPossibleValues(index), String.Concat(splitType(2), "|", splitType(1), "|", splitPossibleValues(index + 1)), splitPossibleValues(index + 1)))
                     Next
 
                     CoreEngine.GetInstance.Enumerators.Add(_values)

@@ -286,7 +286,7 @@ Friend NotInheritable Class ServicePropertyEngine
                 ' the arguments to ServicePropertyAdd, and the logged list leaves out the
                 ' property value.
                 spParams.AppendFormat("(@PropertyName: {0}, @ServiceId: {1}, ", ServicePropertyRef.Name, ServicePropertyRef.ServiceId)
-                spParams.AppendFormat("@FriendlyName: {0}, @PropertyType: {1}, ", ServicePropertyRef(False), ServicePropertyRef.Type)
+                spParams.AppendFormat("@FriendlyName: {0}, @PropertyType: {1}, ", ServicePropertyRef.FriendlyName(False), ServicePropertyRef.Type)
                 spParams.AppendFormat("@IsPublic: {0}, @RegularExpression: {1}, ", ServicePropertyRef.IsPublic, regExString)
                 spParams.AppendFormat("@MinimumValue: {0}, @MaximumValue: {1}, ", ServicePropertyRef.MinimumValue, ServicePropertyRef.MaximumValue)
                 spParams.AppendFormat("@SortOrder: {0}", ServicePropertyRef.SortOrder)
@@ -297,9 +297,9 @@ Friend NotInheritable Class ServicePropertyEngine
                 connect.Open()
 
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure ServicePropertyAdd with parameters {0}.", spParams.ToString()))
-                ' ServicePropertyRef(False) is the value sent as @FriendlyName, matching the
+                ' ServicePropertyRef.FriendlyName(False) is the value sent as @FriendlyName, matching the
                 ' log text built above.
-                spResult = Helm4DB.ServicePropertyAdd(connect, ServicePropertyRef.Name, ServicePropertyRef.ServiceId, ServicePropertyRef(False), ServicePropertyRef.Type, ServicePropertyRef.IsPublic, regExString, ServicePropertyRef.MinimumValue, ServicePropertyRef.MaximumValue, ServicePropertyRef.SortOrder, ServicePropertyRef.GetValue(), ServicePropertyRef.PossibleValues, ServicePropertyRef.IsRequired, ServicePropertyRef.AllowTagText, allowedTags, ServicePropertyRef.CreationDateUTC.Ticks, rowsAffected)
+                spResult = Helm4DB.ServicePropertyAdd(connect, ServicePropertyRef.Name, ServicePropertyRef.ServiceId, ServicePropertyRef.FriendlyName(False), ServicePropertyRef.Type, ServicePropertyRef.IsPublic, regExString, ServicePropertyRef.MinimumValue, ServicePropertyRef.MaximumValue, ServicePropertyRef.SortOrder, ServicePropertyRef.GetValue(), ServicePropertyRef.PossibleValues, ServicePropertyRef.IsRequired, ServicePropertyRef.AllowTagText, allowedTags, ServicePropertyRef.CreationDateUTC.Ticks, rowsAffected)
 
                 If spResult = 0 Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", "The stored procedure ServicePropertyAdd executed successfully.")
@@ -334,7 +334,7 @@ Friend NotInheritable Class ServicePropertyEngine
 
                 Try
                     spParams.AppendFormat("(@PropertyName: {0}, @ServiceId: {1}, ", ServicePropertyRef.Name, ServicePropertyRef.ServiceId)
-                    spParams.AppendFormat("@FriendlyName: {0}, @PropertyType: {1}, ", ServicePropertyRef(False), ServicePropertyRef.Type)
+                    spParams.AppendFormat("@FriendlyName: {0}, @PropertyType: {1}, ", ServicePropertyRef.FriendlyName(False), ServicePropertyRef.Type)
                     spParams.AppendFormat("@IsPublic: {0}, @RegularExpression: {1}, ", ServicePropertyRef.IsPublic, regExString)
                     spParams.AppendFormat("@MinimumValue: {0}, @MaximumValue: {1}, ", ServicePropertyRef.MinimumValue, ServicePropertyRef.MaximumValue)
                     spParams.AppendFormat("@SortOrder: {0}, ", ServicePropertyRef.SortOrder)
@@ -347,7 +347,7 @@ Friend NotInheritable Class ServicePropertyEngine
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure ServicePropertyUpdate with parameters {0}.", spParams.ToString()))
                     ' The stored LastModifiedDateUTC ticks are sent as they are; this method
                     ' does not refresh the timestamp before updating.
-                    spResult = Helm4DB.ServicePropertyUpdate(connect, ServicePropertyRef.Name, ServicePropertyRef.ServiceId, ServicePropertyRef(False), ServicePropertyRef.Type, ServicePropertyRef.IsPublic, regExString, ServicePropertyRef.MinimumValue, ServicePropertyRef.MaximumValue, ServicePropertyRef.SortOrder, ServicePropertyRef.GetValue(), ServicePropertyRef.PossibleValues, ServicePropertyRef.IsRequired, ServicePropertyRef.AllowTagText, allowedTags, ServicePropertyRef.LastModifiedDateUTC.Ticks, rowsAffected)
+                    spResult = Helm4DB.ServicePropertyUpdate(connect, ServicePropertyRef.Name, ServicePropertyRef.ServiceId, ServicePropertyRef.FriendlyName(False), ServicePropertyRef.Type, ServicePropertyRef.IsPublic, regExString, ServicePropertyRef.MinimumValue, ServicePropertyRef.MaximumValue, ServicePropertyRef.SortOrder, ServicePropertyRef.GetValue(), ServicePropertyRef.PossibleValues, ServicePropertyRef.IsRequired, ServicePropertyRef.AllowTagText, allowedTags, ServicePropertyRef.LastModifiedDateUTC.Ticks, rowsAffected)
 
                     If spResult = 0 Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", "The stored procedure ServicePropertyUpdate executed successfully.")

@@ -317,7 +317,7 @@ Public NotInheritable Class SystemSetting
   ''' <summary>
   ''' All the plugins available for Notification implementation
   ''' </summary>
-  Public Shared ReadOnly Property AvailablePlugins() As Notification.NotificationPluginCollection
+  Public Shared ReadOnly Property AvailablePlugins() As SOLTAVIK.Notification.NotificationPluginCollection
     Get
       Return SystemEngine.GetInstance().AvailablePlugins
     End Get

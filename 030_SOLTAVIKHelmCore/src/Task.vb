@@ -341,7 +341,7 @@ Public NotInheritable Class Task
                     ' properties. So they are only added when the extension has at least one
                     ' property of its own, and the Contains checks keep repeated passes from
                     ' adding them twice.
-                    If ObjTarget(True) Is Nothing = False Then
+                    If ObjTarget.Properties(True) Is Nothing = False Then
 
                         ' If it is a ServiceExtension then we also need to add the parent GUID
                         ' and Version
@@ -357,7 +357,7 @@ Public NotInheritable Class Task
 
                         ' Add the properties belonging to the ServiceExtension
                         ' that were supplied during the order process
-                        For Each ServiceProperty As SOLTAVIK.Helm.Core.ServiceProperty In ObjTarget(True)
+                        For Each ServiceProperty As SOLTAVIK.Helm.Core.ServiceProperty In ObjTarget.Properties(True)
                             If Not Me._taskParameters.Contains(ServiceProperty.Name) Then
                                 Me._taskParameters.Add(ServiceProperty.Name, ServiceProperty.Value.Replace(Environment.NewLine, ";"))
                             End If
@@ -385,7 +385,7 @@ Public NotInheritable Class Task
                     ' Same merge order as the ServiceExtension case: parent GUID and version
                     ' first, then extension properties with the parent's properties
                     ' interleaved.
-                    If ObjTarget(True) Is Nothing = False Then
+                    If ObjTarget.Properties(True) Is Nothing = False Then
 
                         ' If it is a ServiceExtension then we also need to add the parent GUID
                         ' and Version
@@ -399,7 +399,7 @@ Public NotInheritable Class Task
 
                         ' Add the properties belonging to the ServiceExtension
                         ' that were supplied during the order process
-                        For Each ServiceProperty As SOLTAVIK.Helm.Core.ServiceProperty In ObjTarget(True)
+                        For Each ServiceProperty As SOLTAVIK.Helm.Core.ServiceProperty In ObjTarget.Properties(True)
                             If Not Me._taskParameters.Contains(ServiceProperty.Name) Then
                                 Me._taskParameters.Add(ServiceProperty.Name, ServiceProperty.Value.Replace(Environment.NewLine, ";"))
                             End If
@@ -862,10 +862,10 @@ Public NotInheritable Class Task
 
         Select Case OnlineServiceTypeCode
 
-            Case SOLTAVIK.Helm.Core.Enumerators.OnlineServiceTypeObjectEnum.Domain
+            Case OnlineServiceType.Types.DOMAIN
                 ' Check if we have Domain information
                 If Me._onlineService Is Nothing = False _
-                        AndAlso Me._onlineService.OnlineServiceType.Code = SOLTAVIK.Helm.Core.Enumerators.OnlineServiceTypeObjectEnum.Domain Then
+                        AndAlso Me._onlineService.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN Then
 
                     ObjDomain = New Domain(Me._onlineService)
 
@@ -920,7 +920,7 @@ Public NotInheritable Class Task
                             ' account, while the Service case below uses
                             ' SystemSetting.CurrentAccount. That makes the Service result
                             ' depend on who is logged in.
-                            If (ObjDomainService.Type.Code = SOLTAVIK.Helm.Core.Enumerators.ProviderTypeEnum.Reseller) Then
+                            If (ObjDomainService.Type.Code = ProviderTypeEnum.Reseller) Then
                                 Me._taskParameters.Add("PrimaryNameServer", ObjDomainService.PrimaryNameServer(ObjDomainService.Parent.ParentAccount.GetNameServerMask).Name)
                             End If
                         End If
@@ -949,7 +949,7 @@ Public NotInheritable Class Task
 
                         ' Add the Primary Name Server information if available
                         If Not Me._taskParameters.Contains("PrimaryNameServer") Then
-                            If (ObjService.Type.Code = SOLTAVIK.Helm.Core.Enumerators.ProviderTypeEnum.Reseller) Then
+                            If (ObjService.Type.Code = ProviderTypeEnum.Reseller) Then
                                 Me._taskParameters.Add("PrimaryNameServer", ObjService.PrimaryNameServer(SystemSetting.CurrentAccount.GetNameServerMask).Name)
                             End If
                         End If

@@ -346,7 +346,7 @@ Public NotInheritable Class TranslationConstants
     Friend Shared Function GetConstant(ByVal ConstantName As String, ByVal ThisType As Type) As String
         ' GetField with only a name finds public fields only, so private or Friend constants
         ' give an empty string.
-        Dim m_pt As Reflection.FieldInfo = ThisType.GetField(ConstantName)
+        Dim m_pt As System.Reflection.FieldInfo = ThisType.GetField(ConstantName)
         Dim m_ConstValue As String = ""
         ' Any name that matches no public field gives the empty string, never Nothing.
         If Not m_pt Is Nothing Then

@@ -565,7 +565,7 @@ Namespace Billing
         ''' </summary>
         Public ReadOnly Property Voucher(ByVal VoucherCode As String) As Voucher
             Get
-                Return Vouchers(VoucherCode, _accountId)
+                Return Vouchers.Entry(VoucherCode, _accountId)
             End Get
         End Property
 
@@ -3236,7 +3236,7 @@ Namespace Billing
         ''' <summary>
         ''' The currency symbol is included by default.
         ''' </summary>
-        Public Function FormatCurrency(ByVal Value As Decimal, ByVal Settings As BillingSettingsEnum) As String
+        Public Function FormatCurrency(ByVal Value As Decimal, Optional ByVal Settings As BillingSettingsEnum = BillingSettingsEnum.My) As String
             Return Me.FormatCurrency(Value, Settings, True)
         End Function
 

@@ -71,7 +71,7 @@ Public Class AccountFormBasedPaymentGatewayEngine
         Dim dbConn As New SqlConnection()
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "Attempting to delete a AccountFormBasedPaymentGateway from the database.")
-        dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+        dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
         Try
             dbConn.Open()
@@ -119,7 +119,7 @@ Public Class AccountFormBasedPaymentGatewayEngine
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetAccountFormBasedPaymentGateway", "Attempting to retrieve Form Based Payment Gateways from the database.")
 
-        dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+        dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
         Try
             dbConn.Open()
@@ -190,7 +190,7 @@ Public Class AccountFormBasedPaymentGatewayEngine
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetAccountFormBasedPaymentGateways", "Attempting to retrieve Orders from the database.")
 
-        dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+        dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
         Dim costAccountFormBasedPaymentGatewayRef As AccountFormBasedPaymentGateway
 
         Try
@@ -278,7 +278,7 @@ Public Class AccountFormBasedPaymentGatewayEngine
             ' New records go through the Add procedure, which takes the account and gateway ids.
             ' Those two values are not sent on update.
             If AccountFormBasedPaymentGatewayRef.IsNew Then
-                dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+                dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
                 Try
                     paramStr.AppendFormat("(@AccountId: {0}, @FormBasedPaymentGatewayId: {1}, @DisplayName {2}, @Instructions {3}, @Enabled {4}, @AccountFormBasedPaymentGatewayId {5} ", AccountFormBasedPaymentGatewayRef.AccountId, AccountFormBasedPaymentGatewayRef.FormBasedPaymentGatewayId, AccountFormBasedPaymentGatewayRef.DisplayName, AccountFormBasedPaymentGatewayRef.Instructions, AccountFormBasedPaymentGatewayRef.Enabled, AccountFormBasedPaymentGatewayId_param)
@@ -325,7 +325,7 @@ Public Class AccountFormBasedPaymentGatewayEngine
                 ' An existing object that is not dirty causes no database call. The result is
                 ' returned exactly as constructed, with no response set.
                 If AccountFormBasedPaymentGatewayRef.IsDirty Then
-                    dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+                    dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
                     Try
                         paramStr.AppendFormat("(@AccountFormBasedPaymentGatewayId: {0}, @DisplayName: {1}, @Instructions {2}, @Enabled {3} ", AccountFormBasedPaymentGatewayRef.AccountFormBasedPaymentGatewayId, AccountFormBasedPaymentGatewayRef.DisplayName, AccountFormBasedPaymentGatewayRef.Instructions, AccountFormBasedPaymentGatewayRef.Enabled)

@@ -128,7 +128,7 @@ Public Class AccountFormBasedPaymentGatewayPropertyEngine
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "Attempting to delete a AccountFormBasedPaymentGatewayProperty from the database.")
 
 
-        connection.ConnectionString = Data.HelmData.GetInstance.GetConnStr
+        connection.ConnectionString = Core.Data.HelmData.GetInstance.GetConnStr
 
         ' Only SqlException is caught here. Other exceptions propagate to the caller, and the
         ' Finally block still runs first.
@@ -189,7 +189,7 @@ Public Class AccountFormBasedPaymentGatewayPropertyEngine
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetAccountFormBasedPaymentGatewayProperty", "Attempting to retrieve Form Based Payment Gateways from the database.")
 
-        connection.ConnectionString = Data.HelmData.GetInstance.GetConnStr
+        connection.ConnectionString = Core.Data.HelmData.GetInstance.GetConnStr
 
         Try
             connection.Open()
@@ -275,7 +275,7 @@ Public Class AccountFormBasedPaymentGatewayPropertyEngine
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetAccountFormBasedPaymentGatewayProperties", "Attempting to retrieve Orders from the database.")
 
-        connection.ConnectionString = Data.HelmData.GetInstance.GetConnStr
+        connection.ConnectionString = Core.Data.HelmData.GetInstance.GetConnStr
 
         Try
             ' A new collection is created only when none is supplied. A supplied collection is
@@ -368,7 +368,7 @@ Public Class AccountFormBasedPaymentGatewayPropertyEngine
 
         'Save a new AccountFormBasedPaymentGatewayProperty right away.
         If (AccountFormBasedPaymentGatewayPropertyRef.IsNew) Then
-            connection.ConnectionString = Data.HelmData.GetInstance.GetConnStr
+            connection.ConnectionString = Core.Data.HelmData.GetInstance.GetConnStr
 
             Try
                 text.AppendFormat("(@AccountFormBasedPaymentGatewayPropertyId: {0}, @PropertyName {1}, @Value {2} ", AccountFormBasedPaymentGatewayPropertyRef.AccountFormBasedPaymentGatewayPropertyId, AccountFormBasedPaymentGatewayPropertyRef.PropertyName, AccountFormBasedPaymentGatewayPropertyRef.Value)
@@ -410,7 +410,7 @@ Public Class AccountFormBasedPaymentGatewayPropertyEngine
             End Try
         ElseIf (AccountFormBasedPaymentGatewayPropertyRef.IsDirty) Then
 
-            connection.ConnectionString = Data.HelmData.GetInstance.GetConnStr()
+            connection.ConnectionString = Core.Data.HelmData.GetInstance.GetConnStr()
 
             Try
                 text.AppendFormat("(@AccountFormBasedPaymentGatewayPropertyId: {0}, @PropertyName {1}, @Value {2} ", AccountFormBasedPaymentGatewayPropertyRef.AccountFormBasedPaymentGatewayPropertyId, AccountFormBasedPaymentGatewayPropertyRef.PropertyName, AccountFormBasedPaymentGatewayPropertyRef.Value)

@@ -38,7 +38,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayAdd"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
 			cmd.Parameters("@AccountId").Direction = ParameterDirection.Input
@@ -105,7 +105,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayDelete"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -137,7 +137,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -167,7 +167,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayPropertiesGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -197,7 +197,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayPropertyAdd"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -238,7 +238,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayPropertyDelete"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -271,7 +271,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayPropertyGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -304,7 +304,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayPropertyUpdate"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -347,7 +347,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewaysGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
 			cmd.Parameters("@AccountId").Direction = ParameterDirection.Input
@@ -377,7 +377,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DirectPaymentGatewayUpdate"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DirectPaymentGatewayId", SqlDbType.Int).Value = DirectPaymentGatewayId_param
 			cmd.Parameters("@DirectPaymentGatewayId").Direction = ParameterDirection.Input
@@ -424,7 +424,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DomainRegistrationTransactionDebitAdd"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DebitId", SqlDbType.Int).Value = DebitId_param
 			cmd.Parameters("@DebitId").Direction = ParameterDirection.Input
@@ -466,7 +466,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DomainRegistrationTransactionDebitDelete"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DebitId", SqlDbType.Int).Value = DebitId_param
 			cmd.Parameters("@DebitId").Direction = ParameterDirection.Input
@@ -499,7 +499,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DomainRegistrationTransactionDebitGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DebitId", SqlDbType.Int).Value = DebitId_param
 			cmd.Parameters("@DebitId").Direction = ParameterDirection.Input
@@ -532,7 +532,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DomainRegistrationTransactionDebitsGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DomainRegistrationId", SqlDbType.Int).Value = DomainRegistrationId_param
 			cmd.Parameters("@DomainRegistrationId").Direction = ParameterDirection.Input
@@ -561,7 +561,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_DomainRegistrationTransactionDebitUpdate"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@DebitId", SqlDbType.Int).Value = DebitId_param
 			cmd.Parameters("@DebitId").Direction = ParameterDirection.Input
@@ -604,7 +604,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_ExtraFeatureCostAdd"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@ExtraFeatureId", SqlDbType.Int).Value = ExtraFeatureId_param
 			cmd.Parameters("@ExtraFeatureId").Direction = ParameterDirection.Input
@@ -672,7 +672,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_ExtraFeatureCostDelete"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@ExtraFeatureCostId", SqlDbType.Int).Value = ExtraFeatureCostId_param
 			cmd.Parameters("@ExtraFeatureCostId").Direction = ParameterDirection.Input
@@ -701,7 +701,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_ExtraFeatureCostGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@ExtraFeatureCostId", SqlDbType.Int).Value = ExtraFeatureCostId_param
 			cmd.Parameters("@ExtraFeatureCostId").Direction = ParameterDirection.Input
@@ -731,7 +731,7 @@ Namespace Billing
 			Dim cmd As New SqlCommand
 			cmd.Connection = Connection
 			cmd.CommandText = "Billing_ExtraFeatureCostsGet"
-			cmd.CommandType = Data.CommandType.StoredProcedure
+			cmd.CommandType = System.Data.CommandType.StoredProcedure
 
 			cmd.Parameters.Add("@ExtraFeatureId", SqlDbType.Int).Value = ExtraFeatureId_param
 			cmd.Parameters("@ExtraFeatureId").Direction = ParameterDirection.Input

@@ -216,10 +216,10 @@ Public NotInheritable Class BillingMakePayment
         Dim ReturnList As New List(Of String)
         ' Reflects over this class's own public properties. Only those marked HelmPublicProperty
         ' are listed, so FormBasedPaymentGatewayId and CustomTags never appear in the result.
-        Dim PropertyInfoArray() As Reflection.PropertyInfo = Reflection.MethodBase.GetCurrentMethod.DeclaringType.GetProperties
+        Dim PropertyInfoArray() As System.Reflection.PropertyInfo = System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.GetProperties
 
         Dim CustomAttribute() As Object
-        Dim PropertyInfoObj As Reflection.PropertyInfo
+        Dim PropertyInfoObj As System.Reflection.PropertyInfo
 
         For Each PropertyInfoObj In PropertyInfoArray
 
@@ -666,7 +666,7 @@ Public NotInheritable Class BillingMakePayment
 
                     ' Load dll in memory
                     ' Use LoadFrom rather than LoadFile - LoadFrom searches the .NET path for dependant dlls, i.e. SOLTAVIK.Base.dll
-                    Dim AssemblyObj As Reflection.Assembly
+                    Dim AssemblyObj As System.Reflection.Assembly
                     ' LoadFrom keeps the assembly loaded for the life of the AppDomain. A later
                     ' call with the same path reuses it, so a replaced DLL is only picked up after
                     ' the process restarts.
@@ -706,7 +706,7 @@ Public NotInheritable Class BillingMakePayment
 
                     End If
 
-                Catch ExceptionObj As Reflection.TargetInvocationException
+                Catch ExceptionObj As System.Reflection.TargetInvocationException
 
                     ' Activator.CreateInstance wraps an exception thrown by the plugin's
                     ' constructor in TargetInvocationException. The inner exception separates a
@@ -818,7 +818,7 @@ Public NotInheritable Class BillingMakePayment
                 If ReturnValue.Status = ResponseStatus.OK Then
 
                     Dim HashTableObj As New Hashtable
-                    Dim DirectPaymentPropertiesObj As New Provider.ProviderData
+                    Dim DirectPaymentPropertiesObj As New Base.Provider.ProviderData
 
                     Dim DirectPaymentAuditObj As DirectPaymentAudit = Nothing
                     ' Copy  Credit Card Gateway (Template) properties to Provider object
@@ -1255,7 +1255,7 @@ Public NotInheritable Class BillingMakePayment
                     For i As Integer = 0 To arKeys.Length - 1
                         If (i + 1) Mod 2 = 0 Then
                             'even member, attempt get property
-                            Dim Pi As Reflection.PropertyInfo = Me.GetType.GetProperty(arKeys(i))
+                            Dim Pi As System.Reflection.PropertyInfo = Me.GetType.GetProperty(arKeys(i))
                             ' A name that matches no public property of this class adds nothing to
                             ' the value, so a misspelt placeholder disappears without an error.
                             ' GetProperty here is case-sensitive and is not limited to properties
@@ -1289,7 +1289,7 @@ Public NotInheritable Class BillingMakePayment
                 If FormBasedPaymentGatewayObj.DllExists Then
 
                     ' Load dll in memory
-                    Dim AssemblyObj As Reflection.Assembly = System.Reflection.Assembly.LoadFrom(FormBasedPaymentGatewayObj.DllPath)
+                    Dim AssemblyObj As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(FormBasedPaymentGatewayObj.DllPath)
 
                     ' Loop thru assembly looking for class that implements PaymentGatewayBase
                     Dim AssemblyTypeArray() As System.Type = AssemblyObj.GetTypes
@@ -1516,7 +1516,7 @@ Public NotInheritable Class BillingMakePayment
                     For i As Integer = 0 To arKeys.Length - 1
                         If (i + 1) Mod 2 = 0 Then
                             'even member, attempt get property
-                            Dim Pi As Reflection.PropertyInfo = Me.GetType.GetProperty(arKeys(i))
+                            Dim Pi As System.Reflection.PropertyInfo = Me.GetType.GetProperty(arKeys(i))
                             If Not Pi Is Nothing Then
                                 Dim oValue As Object = Pi.GetValue(Me, Nothing)
                                 ValueAsString &= oValue.ToString
@@ -1544,7 +1544,7 @@ Public NotInheritable Class BillingMakePayment
                 If FormBasedPaymentGatewayObj.DllExists Then
 
                     ' Load dll in memory
-                    Dim AssemblyObj As Reflection.Assembly = System.Reflection.Assembly.LoadFrom(FormBasedPaymentGatewayObj.DllPath)
+                    Dim AssemblyObj As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(FormBasedPaymentGatewayObj.DllPath)
 
                     ' Loop thru assembly looking for class that implements PaymentGatewayBase
                     Dim AssemblyTypeArray() As System.Type = AssemblyObj.GetTypes

@@ -385,7 +385,7 @@ Namespace Billing
                         ReturnValue = BillingDB.Billing_CreditCardAdd(Connection, CreditCardRef.AccountId, _
                                                                       CreditCardRef.CardTypeName, _
                                                                       CreditCardRef.FriendlyName, _
-                                                                      CreditCardRef.Number(False), _
+                                                                      CreditCardRef.CardNumber(False), _
                                                                       CreditCardRef.CardPrefix, _
                                                                       CreditCardRef.CardSuffix, _
                                                                       CreditCardRef.CardHolderName, _
@@ -461,7 +461,7 @@ Namespace Billing
                             ReturnValue = BillingDB.Billing_CreditCardUpdate(Connection, CreditCardRef.CreditCardId, _
                                                                              CreditCardRef.AccountId, _
                                                                              CreditCardRef.FriendlyName, _
-                                                                             CreditCardRef.Number(False), _
+                                                                             CreditCardRef.CardNumber(False), _
                                                                              CreditCardRef.CardHolderName, _
                                                                              CreditCardRef.HolderAddressLine1, _
                                                                              CreditCardRef.HolderAddressLine2, _

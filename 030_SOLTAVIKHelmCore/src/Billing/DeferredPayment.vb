@@ -66,7 +66,7 @@ Namespace Billing
                     _orders = New OrderCollection()
                     ' Loaded from the engine on first access using the current id. Later reads
                     ' call Clean on the cached collection instead of loading again.
-                    Engine.DeferredPaymentEngine.GetInstance.GetOrders(_DeferredPaymentId, _orders)
+                    DeferredPaymentEngine.GetInstance.GetOrders(_DeferredPaymentId, _orders)
                 Else
                     _orders.Clean()
                 End If
@@ -80,7 +80,7 @@ Namespace Billing
                     _invoices = New InvoiceCollection
                     ' Loaded from the engine on first access using the current id. Later reads
                     ' call Clean on the cached collection instead of loading again.
-                    Engine.DeferredPaymentEngine.GetInstance.GetInvoices(_DeferredPaymentId, _invoices)
+                    DeferredPaymentEngine.GetInstance.GetInvoices(_DeferredPaymentId, _invoices)
                 Else
                     _invoices.Clean()
                 End If
@@ -110,7 +110,7 @@ Namespace Billing
                 Dim objAccount As Account = Nothing
                 Dim objResult As New Result
 
-                objResult = Engine.AccountEngine.GetInstance.GetAccount(AccountId, objAccount)
+                objResult = AccountEngine.GetInstance.GetAccount(AccountId, objAccount)
 
                 If (objResult.Status = ResponseStatus.Success) Then
 
@@ -176,7 +176,7 @@ Namespace Billing
                 Dim objResult As New Result
                 Dim strFormattedAmount As String = ""
 
-                objResult = Engine.AccountEngine.GetInstance.GetAccount(AccountId, objAccount)
+                objResult = AccountEngine.GetInstance.GetAccount(AccountId, objAccount)
 
                 If (objResult.Status = ResponseStatus.Success) Then
                     strFormattedAmount = objAccount.Billing.FormatCurrency(Amount, BillingSettingsEnum.CurrencySymbol)
@@ -270,7 +270,7 @@ Namespace Billing
                 ' Fetched again whenever the type id differs from the cached object's, so a
                 ' changed type id is picked up on the next read.
                 If Not (_paymentType IsNot Nothing AndAlso _paymentType.DeferredPaymentTypeId = _DeferredPaymentTypeId) Then
-                    Engine.DeferredPaymentTypeEngine.GetInstance.GetDeferredPaymentType(DeferredPaymentTypeId, _paymentType)
+                    DeferredPaymentTypeEngine.GetInstance.GetDeferredPaymentType(DeferredPaymentTypeId, _paymentType)
                 End If
                 Return _paymentType
             End Get
@@ -282,7 +282,7 @@ Namespace Billing
                 ' Fetched again whenever the status id differs from the cached object's, so Save
                 ' and SendNotification see the status set on this object.
                 If Not (_paymentStatus IsNot Nothing AndAlso _paymentStatus.DeferredPaymentStatusId = _DeferredPaymentStatusId) Then
-                    Engine.DeferredPaymentStatusEngine.GetInstance.GetDeferredPaymentStatus(DeferredPaymentStatusId, _paymentStatus)
+                    DeferredPaymentStatusEngine.GetInstance.GetDeferredPaymentStatus(DeferredPaymentStatusId, _paymentStatus)
                 End If
                 Return _paymentStatus
             End Get
@@ -293,7 +293,7 @@ Namespace Billing
             Get
                 ' Loaded once and then kept. A later change of AccountId does not reload it,
                 ' whereas PaymentType and PaymentStatus reload when their id changes.
-                If (_account Is Nothing) Then Engine.AccountEngine.GetInstance.GetAccount(AccountId, _account)
+                If (_account Is Nothing) Then AccountEngine.GetInstance.GetAccount(AccountId, _account)
                 Return _account
             End Get
         End Property
@@ -312,7 +312,7 @@ Namespace Billing
             ' nothing is written and a SecurityError result is returned.
             If PermissionEngine.GetInstance.CheckPermission("UpdateDeferredPayment") Then
                 Try
-                    objResultBuilder = Engine.DeferredPaymentEngine.GetInstance.CreateDeferredPaymentOrder(Me, OrderRef)
+                    objResultBuilder = DeferredPaymentEngine.GetInstance.CreateDeferredPaymentOrder(Me, OrderRef)
                     If (objResultBuilder.Status = ResponseStatus.Success) Then
                         objResult.SetResponse(ResponseStatus.Success, 1, _
                                   "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingDeferredPaymentSuccess")
@@ -349,7 +349,7 @@ Namespace Billing
 
             If PermissionEngine.GetInstance.CheckPermission("UpdateDeferredPayment") Then
                 Try
-                    objResultBuilder = Engine.DeferredPaymentEngine.GetInstance.CreateDeferredPaymentInvoice(Me, InvoiceRef)
+                    objResultBuilder = DeferredPaymentEngine.GetInstance.CreateDeferredPaymentInvoice(Me, InvoiceRef)
                     If (objResultBuilder.Status = ResponseStatus.Success) Then
                         objResult.SetResponse(ResponseStatus.Success, 1, _
                                   "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingDeferredPaymentSuccess")
@@ -380,7 +380,7 @@ Namespace Billing
 
             If PermissionEngine.GetInstance.CheckPermission("UpdateDeferredPayment") Then
                 Try
-                    objResultBuilder = Engine.DeferredPaymentEngine.GetInstance.DeleteDeferredPaymentOrder(Me, OrderRef)
+                    objResultBuilder = DeferredPaymentEngine.GetInstance.DeleteDeferredPaymentOrder(Me, OrderRef)
                     If (objResultBuilder.Status = ResponseStatus.Success) Then
                         objResult.SetResponse(ResponseStatus.Success, 3, _
                                   "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingDeferredPaymentSuccess")
@@ -411,7 +411,7 @@ Namespace Billing
 
             If PermissionEngine.GetInstance.CheckPermission("UpdateDeferredPayment") Then
                 Try
-                    objResultBuilder = Engine.DeferredPaymentEngine.GetInstance.DeleteDeferredPaymentInvoice(Me, InvoiceRef)
+                    objResultBuilder = DeferredPaymentEngine.GetInstance.DeleteDeferredPaymentInvoice(Me, InvoiceRef)
                     If (objResultBuilder.Status = ResponseStatus.Success) Then
                         objResult.SetResponse(ResponseStatus.Success, 3, _
                                   "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingDeferredPaymentSuccess")
@@ -453,7 +453,7 @@ Namespace Billing
                             ' Stamped before the engine save so the new time is stored with the
                             ' record.
                             LastModifiedDateUTC = DateTime.UtcNow
-                            objResultBuilder = Engine.DeferredPaymentEngine.GetInstance.Save(Me)
+                            objResultBuilder = DeferredPaymentEngine.GetInstance.Save(Me)
 
                             If (objResultBuilder.Status = ResponseStatus.Success) Then
                                 ' The engine returns the stored id, which replaces -1 for a new
@@ -478,7 +478,7 @@ Namespace Billing
                                     ' Paid is set before this second save so the paid flag is
                                     ' written with the record. The setter also marks the object
                                     ' dirty.
-                                    objResultBuilder = Engine.DeferredPaymentEngine.GetInstance.Save(Me)
+                                    objResultBuilder = DeferredPaymentEngine.GetInstance.Save(Me)
 
                                     'Now delete the invoices and orders if the save was successful
                                     For Each objInvoice As Invoice In Invoices
@@ -554,7 +554,7 @@ Namespace Billing
                 ' for saving and linking.
                 If PermissionEngine.GetInstance.CheckPermission("DeleteDeferredPayment") Then
                     Try
-                        objResultBuilder = Engine.DeferredPaymentEngine.GetInstance.Delete(Me)
+                        objResultBuilder = DeferredPaymentEngine.GetInstance.Delete(Me)
                         If (objResultBuilder.Status = ResponseStatus.Success) Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Successfully deleted Deferred Payment Id: {0}.", _DeferredPaymentId))
                             objResult.SetResponse(ResponseStatus.Success, 2, _

@@ -6,6 +6,7 @@ Namespace Billing
         AwaitingPayment = 1
         ToComplete = 2
         Invoiced = 3
+        [New] = Active
     End Enum
 
 
@@ -51,6 +52,14 @@ Namespace Billing
         ''' </summary>
         My = 0
         Parent = 1
+        ' Other names the code uses for the account's own settings and its parent's.
+        SubscriberSettings = My
+        Account = My
+        CurrencySymbol = My
+        ShowCurrencySymbol = My
+        FormattedString = My
+        DoNotInclude = My
+        ParentSettings = Parent
     End Enum
 
 

@@ -114,7 +114,7 @@ Namespace Billing
         ''' <param name="ExtraFeatureCostId">Extra Feature Cost Id</param>
         ''' <param name="ExtraFeatureCostRef">By default, is null, else it returns the extra feature cost.</param>
         ''' <returns>True or False</returns>
-        Friend Shadows Function Contains(ByVal ExtraFeatureCostId As Integer, ByRef ExtraFeatureCostRef As ExtraFeatureCost) As Boolean
+        Friend Overloads Function Contains(ByVal ExtraFeatureCostId As Integer, ByRef ExtraFeatureCostRef As ExtraFeatureCost) As Boolean
 
             ' The base list is keyed by the id's string form, so id 42 is looked up as "42".
             Return MyBase.Contains(ExtraFeatureCostId.ToString(), ExtraFeatureCostRef)

@@ -242,7 +242,7 @@ Namespace Billing
                                                                                     CStr(reader("Description")),
                                                                                     New DateTime(CLng(reader("StartDate")), DateTimeKind.Utc),
                                                                                     CInt(reader("Recurrence")),
-                                                                                    CType(CByte(reader("RecurrenceType")), Enumerators.RecurringTransactionIntervalEnum),
+                                                                                    CType(CByte(reader("RecurrenceType")), Core.Enumerators.RecurringTransactionIntervalEnum),
                                                                                     CDec(reader("RecurringFee")),
                                                                                     New DateTime(CLng(reader("NextRecurrence")), DateTimeKind.Utc),
                                                                                     CLng(reader("LastRecurrence")),
@@ -252,7 +252,7 @@ Namespace Billing
                                                                                     New DateTime(CLng(reader("LastModifiedDate")), DateTimeKind.Utc),
                                                                                     CInt(reader("PromotionDurationType")),
                                                                                     CInt(reader("PromotionDuration")),
-                                                                                    CType(CByte(reader("PromotionInterval")), Enumerators.CostIntervalTypeEnum),
+                                                                                    CType(CByte(reader("PromotionInterval")), Core.Enumerators.CostIntervalTypeEnum),
                                                                                     CDec(reader("PromotionMoneyWorth")),
                                                                                     CDec(reader("PromotionPercentageWorth")))
                         ExtraFeatureRecurringTransactionsRef.Add(recurringTransaction)

@@ -43,7 +43,7 @@ Namespace Billing
 #End Region
 
 #Region "Public Members"
-        Friend Function Create(ByVal PromotionCode As String, ByVal AccountId As Integer, ByVal ExtraFeatureId As Integer, ByVal Description As String, ByVal MoneyWorth As Decimal, ByVal PercentageWorth As Decimal, ByVal IsAvailableOnSetup As Boolean, ByVal IsAvailableOnRecurrence As Boolean, ByVal IsAvailable As Boolean, ByVal AvailableStartDate As Long, ByVal AvailableEndDate As Long, ByVal MinimumSpend As Decimal, ByVal MaximumUsagePerAccount As Integer, ByVal MaximumUsage As Integer, ByVal DurationType As Integer, ByVal Duration As Integer, ByVal Interval As Enumerators.CostIntervalTypeEnum, ByRef ExtraFeaturePromotionRef As ExtraFeaturePromotion) As Result
+        Friend Function Create(ByVal PromotionCode As String, ByVal AccountId As Integer, ByVal ExtraFeatureId As Integer, ByVal Description As String, ByVal MoneyWorth As Decimal, ByVal PercentageWorth As Decimal, ByVal IsAvailableOnSetup As Boolean, ByVal IsAvailableOnRecurrence As Boolean, ByVal IsAvailable As Boolean, ByVal AvailableStartDate As Long, ByVal AvailableEndDate As Long, ByVal MinimumSpend As Decimal, ByVal MaximumUsagePerAccount As Integer, ByVal MaximumUsage As Integer, ByVal DurationType As Integer, ByVal Duration As Integer, ByVal Interval As Core.Enumerators.CostIntervalTypeEnum, ByRef ExtraFeaturePromotionRef As ExtraFeaturePromotion) As Result
             Dim result As Result = Nothing
 
             ' Both the creation and last-modified dates start as this one UTC instant.
@@ -166,7 +166,7 @@ Namespace Billing
                          New Date(rdr("LastModifiedDate"), DateTimeKind.Utc), _
                         rdr("DurationType"), _
                         rdr("Duration"), _
-                        CType(rdr("Interval"), Enumerators.CostIntervalTypeEnum))
+                        CType(rdr("Interval"), Core.Enumerators.CostIntervalTypeEnum))
                     End If
 
                     rdr.Close()
@@ -268,7 +268,7 @@ Namespace Billing
                          New Date(rdr("LastModifiedDate"), DateTimeKind.Utc), _
                         rdr("DurationType"), _
                         rdr("Duration"), _
-                        CType(rdr("Interval"), Enumerators.CostIntervalTypeEnum))
+                        CType(rdr("Interval"), Core.Enumerators.CostIntervalTypeEnum))
 
                         ExtraFeaturePromotionsRef.Add(oExtraFeaturePromotion)
                     End While

@@ -40,7 +40,7 @@ Namespace Billing
                 ByVal Description As String, _
                 ByVal StartDate As Date, _
                 ByVal Recurrence As Integer, _
-                ByVal RecurrenceType As Enumerators.RecurringTransactionIntervalEnum, _
+                ByVal RecurrenceType As Core.Enumerators.RecurringTransactionIntervalEnum, _
                 ByVal RecurringFee As Decimal, _
                 ByVal NextRecurrence As Date, _
                 ByVal LastRecurrence As Long, _
@@ -59,7 +59,7 @@ Namespace Billing
             Dim PromotionCode As String = "!$%NULL%$!"
             Dim Duration As Int32
             Dim DurationType As Int32 = 0
-            Dim Interval As Enumerators.CostIntervalTypeEnum = Helm.Core.Enumerators.CostIntervalTypeEnum.None
+            Dim Interval As Core.Enumerators.CostIntervalTypeEnum = Helm.Core.Enumerators.CostIntervalTypeEnum.None
             Dim MoneyWorth As Decimal
             Dim PercentageWorth As Decimal
 
@@ -140,7 +140,7 @@ Namespace Billing
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetRecurringTransaction", String.Format("Executing stored procedure Billing_ExtraFeatureRecurringTransactionGet with parameters (@RecurringTransactionId: {0}).", RecurringTransactionId))
                 ' Only return code 0 is handled. Any other code leaves result as freshly
                 ' constructed, with no response set, and leaves the reference untouched.
-                Select Case Core.BillingDB.Billing_ExtraFeatureRecurringTransactionGet(cn, RecurringTransactionId, dr)
+                Select Case BillingDB.Billing_ExtraFeatureRecurringTransactionGet(cn, RecurringTransactionId, dr)
                     Case 0
                         ' When no row comes back, ExtraFeatureRecurringTransactionRef keeps
                         ' whatever the caller passed in, yet Success is still reported below.
@@ -180,7 +180,7 @@ Namespace Billing
                             ' CByte throws OverflowException for stored values outside 0 to 255,
                             ' before the enum cast is reached. The same applies to RecurrenceType
                             ' above.
-                            Dim Interval As Enumerators.CostIntervalTypeEnum = CType(CByte(dr.Item("PromotionInterval")), Enumerators.CostIntervalTypeEnum)
+                            Dim Interval As Core.Enumerators.CostIntervalTypeEnum = CType(CByte(dr.Item("PromotionInterval")), Core.Enumerators.CostIntervalTypeEnum)
                             Dim MoneyWorth As Decimal = CDec(dr.Item("PromotionMoneyWorth"))
                             Dim PercentageWorth As Decimal = CDec(dr.Item("PromotionPercentageWorth"))
 
@@ -193,7 +193,7 @@ Namespace Billing
                                 Description_Get, _
                                 StartDateLocalTime_Get, _
                                 Recurrence_Get, _
-                                CType(RecurrenceType_Get, Enumerators.RecurringTransactionIntervalEnum), _
+                                CType(RecurrenceType_Get, Core.Enumerators.RecurringTransactionIntervalEnum), _
                                 RecurringFee_Get, _
                                 NextRecurrenceLocalTime_Get, _
                                 LastRecurrence_Get, _
@@ -243,7 +243,7 @@ Namespace Billing
                 cn.Open()
 
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetRecurringTransactions", String.Format("Executing stored procedure Billing_ExtraFeatureRecurringTransactionsGet with parameters (@AccountId: {0}).", AccountId))
-                Select Case Core.BillingDB.Billing_ExtraFeatureRecurringTransactionsGet(cn, AccountId, dr)
+                Select Case BillingDB.Billing_ExtraFeatureRecurringTransactionsGet(cn, AccountId, dr)
                     Case 0
                         ' Rows are appended to the caller's collection, which must already exist.
                         ' It is never cleared here, so calling twice with the same collection
@@ -270,7 +270,7 @@ Namespace Billing
                             Dim LastModifiedDate_Get As Date = New Date(CType(dr("LastModifiedDate"), Long), DateTimeKind.Utc)
                             Dim DurationType As Int32 = CInt(dr.Item("PromotionDurationType"))
                             Dim Duration As Int32 = CInt(dr.Item("PromotionDuration"))
-                            Dim Interval As Enumerators.CostIntervalTypeEnum = CType(CByte(dr.Item("PromotionInterval")), Enumerators.CostIntervalTypeEnum)
+                            Dim Interval As Core.Enumerators.CostIntervalTypeEnum = CType(CByte(dr.Item("PromotionInterval")), Core.Enumerators.CostIntervalTypeEnum)
                             Dim MoneyWorth As Decimal = CDec(dr.Item("PromotionMoneyWorth"))
                             Dim PercentageWorth As Decimal = CDec(dr.Item("PromotionPercentageWorth"))
 
@@ -284,7 +284,7 @@ Namespace Billing
                                 Description_Get, _
                                 StartDateLocalTime_Get, _
                                 Recurrence_Get, _
-                                CType(RecurrenceType_Get, Enumerators.RecurringTransactionIntervalEnum), _
+                                CType(RecurrenceType_Get, Core.Enumerators.RecurringTransactionIntervalEnum), _
                                 RecurringFee_Get, _
                                 NextRecurrenceLocalTime_Get, _
                                 LastRecurrence_Get, _
@@ -350,7 +350,7 @@ Namespace Billing
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure Billing_ExtraFeatureRecurringTransactionAdd with parameters {0}.", sql.ToString))
                     ' If the call itself throws a SqlException, no response code is examined and
                     ' the Catch sets the Error response.
-                    Select Case Helm.Core.BillingDB.Billing_ExtraFeatureRecurringTransactionAdd(cn, _
+                    Select Case BillingDB.Billing_ExtraFeatureRecurringTransactionAdd(cn, _
                                 CType(ExtraFeatureRecurringTransactionRef.RecurringTransactionId, Int32), _
                                 CType(ExtraFeatureRecurringTransactionRef.PackageExtraFeatureId, Int32), _
                                 CType(ExtraFeatureRecurringTransactionRef.ExtraFeatureCostId, Int32), _
@@ -399,7 +399,7 @@ Namespace Billing
                 cn.Open()
 
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Executing stored procedure Billing_ExtraFeatureRecurringTransactionDelete with parameters (@RecurringTransactionId: {0}).", ExtraFeatureRecurringTransactionRef.RecurringTransactionId))
-                Select Case Core.BillingDB.Billing_ExtraFeatureRecurringTransactionDelete(cn, CType(ExtraFeatureRecurringTransactionRef.RecurringTransactionId, Int32), Nothing)
+                Select Case BillingDB.Billing_ExtraFeatureRecurringTransactionDelete(cn, CType(ExtraFeatureRecurringTransactionRef.RecurringTransactionId, Int32), Nothing)
                     Case 0
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", "The stored procedure Billing_ExtraFeatureRecurringTransactionDelete executed successfully.")
                         result.SetResponse(ResponseStatus.Success, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=Billing_ExtraFeatureRecurringTransactionDelete")

@@ -545,7 +545,7 @@ Namespace Billing
         ''' <summary>
         '''  Retrieves the Extra Feature debit identified by a given identifier.  
         ''' </summary>
-        Friend Overloads ReadOnly Property Entry(ByVal DebitId As Integer, ByVal ExtraFeatureId As Integer) As ExtraFeatureTransactionDebit
+        Default Friend Overloads ReadOnly Property Entry(ByVal DebitId As Integer, ByVal ExtraFeatureId As Integer) As ExtraFeatureTransactionDebit
 
             Get
 

@@ -352,8 +352,8 @@ Namespace Billing
 			If (CoreEngine.GetInstance.IsCurrentLoginDemo) Then
 				SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateProperty", "The current Login is for Demonstration only. A FormBasedPaymentGatewayTemplateProperty cannot be created.")
 				oReturn.SetResponse(SOLTAVIK.Helm.Response.ResponseStatus.Failed, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-			ElseIf Not SOLTAVIK.Helm.PermissionEngine.GetInstance.CheckPermission("CreatePaymentGatewayProperty") Then
-				SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateProperty", String.Format("The Account Id: {0} has insufficient permissions to create a FormBasedPaymentGatewayTemplateProperty.", CType(CType(System.Threading.Thread.CurrentPrincipal, SOLTAVIK.Helm.UserPrincipal).Identity, SOLTAVIK.Helm.UserIdentity).CurrentLogin.AccountId))
+			ElseIf Not SOLTAVIK.Helm.Core.PermissionEngine.GetInstance.CheckPermission("CreatePaymentGatewayProperty") Then
+				SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateProperty", String.Format("The Account Id: {0} has insufficient permissions to create a FormBasedPaymentGatewayTemplateProperty.", CType(CType(System.Threading.Thread.CurrentPrincipal, SOLTAVIK.Helm.Core.UserPrincipal).Identity, SOLTAVIK.Helm.Core.UserIdentity).CurrentLogin.AccountId))
 				oReturn.SetResponse(SOLTAVIK.Helm.Response.ResponseStatus.Failed, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
 			Else
 				' The engine fills FormBasedPaymentGatewayPropertyRef through ByRef; it is only
@@ -394,10 +394,10 @@ Namespace Billing
 
 			' The caller needs UpdatePaymentGateway, the gateway must not be System, and its owner
 			' must be the current login's parent account or one of that account's customers.
-			If Not SOLTAVIK.Helm.PermissionEngine.GetInstance.CheckPermission("UpdatePaymentGateway") _
+			If Not SOLTAVIK.Helm.Core.PermissionEngine.GetInstance.CheckPermission("UpdatePaymentGateway") _
 			OrElse Me.IsSystem _
-			OrElse (Me.AccountId <> SOLTAVIK.Helm.SystemSetting.CurrentLogin.ParentAccount.AccountId _
-			AndAlso Not SOLTAVIK.Helm.SystemSetting.CurrentLogin.ParentAccount.Customers(True).Contains(Me.AccountId)) Then
+			OrElse (Me.AccountId <> SOLTAVIK.Helm.Core.SystemSetting.CurrentLogin.ParentAccount.AccountId _
+			AndAlso Not SOLTAVIK.Helm.Core.SystemSetting.CurrentLogin.ParentAccount.Customers(True).Contains(Me.AccountId)) Then
 				SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("The Account Id: {0} has insufficient permissions to update a Form Based Payment Gateway.", SystemSetting.CurrentLogin.AccountId))
 				oReturn.SetResponse(SOLTAVIK.Helm.Response.ResponseStatus.Failed, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
 				Return oReturn
@@ -415,7 +415,7 @@ Namespace Billing
 				' The timestamp is set before the engine call so the stored record carries it. It
 				' stays changed even if the engine save fails.
 				Me.LastModifiedDateUTC = Date.UtcNow
-				oReturn = SOLTAVIK.Helm.FormBasedPaymentGatewayEngine.GetInstance.Save(Me)
+				oReturn = SOLTAVIK.Helm.Core.Billing.FormBasedPaymentGatewayEngine.GetInstance.Save(Me)
 				If (oReturn.Status = SOLTAVIK.Helm.Response.ResponseStatus.Success) Then
 					' The engine returns the stored id. For a new gateway this replaces -1, which
 					' also changes Key.
@@ -456,7 +456,7 @@ Namespace Billing
 			' A System gateway passes this check only when the login's parent account has no
 			' parent. Even then it is refused in the Else branch below, with a billing error
 			' instead of a SecurityError.
-			If Not SOLTAVIK.Helm.PermissionEngine.GetInstance.CheckPermission("DeletePaymentGateway") _
+			If Not SOLTAVIK.Helm.Core.PermissionEngine.GetInstance.CheckPermission("DeletePaymentGateway") _
 			OrElse Not ((Me.IsSystem AndAlso Not SystemSetting.CurrentLogin.ParentAccount.HasParent) _
 			OrElse Not Me.IsSystem) Then
 				SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("The Account Id: {0} has insufficient permissions to delete a Form Based Payment Gateway.", SystemSetting.CurrentLogin.AccountId))
@@ -502,7 +502,7 @@ Namespace Billing
 			' reuse the properties should keep the returned collection instead of calling again.
 			Dim oReturn As New FormBasedPaymentGatewayPropertyCollection(Me.FormBasedPaymentGatewayId)
 
-			SOLTAVIK.Helm.FormBasedPaymentGatewayPropertyEngine.GetInstance.GetFormBasedPaymentGatewayProperties(Me.FormBasedPaymentGatewayId, _
+			SOLTAVIK.Helm.Core.Billing.FormBasedPaymentGatewayPropertyEngine.GetInstance.GetFormBasedPaymentGatewayProperties(Me.FormBasedPaymentGatewayId, _
 			oReturn)
 
 			Return oReturn

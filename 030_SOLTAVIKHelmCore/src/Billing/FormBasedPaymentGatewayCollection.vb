@@ -48,7 +48,7 @@ Namespace Billing
 						String.Format("FormBasedPaymentGateway '{0}' is not in the collection. Attempting to retrieve the FormBasedPaymentGateway from the database.", FormBasedPaymentGatewayId))
 						' The engine sets oReturn through ByRef and leaves it Nothing when no
 						' gateway has this id.
-						SOLTAVIK.Helm.FormBasedPaymentGatewayEngine.GetInstance.GetFormBasedPaymentGateway(FormBasedPaymentGatewayId, oReturn)
+						SOLTAVIK.Helm.Core.Billing.FormBasedPaymentGatewayEngine.GetInstance.GetFormBasedPaymentGateway(FormBasedPaymentGatewayId, oReturn)
 
 						' Only gateways that were found are cached, so a missing id is queried
 						' again on every access.

@@ -89,7 +89,7 @@ Namespace Billing
 
 				' A return value of 0 is the only path that sets Success. Any other return value
 				' leaves _Result as constructed, with no SetResponse call and an unread reader.
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedGatewayTransaction_InvoicesGet(_Connection, _
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedGatewayTransaction_InvoicesGet(_Connection, _
 																													TransactionId, _
 																													_DataReader)
 
@@ -245,7 +245,7 @@ Namespace Billing
 
 				Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOrders", String.Format("Executing stored procedure {0} with parameters (@TransactionId: {1}).", "Billing_FormBasedGatewayTransaction_OrdersGet", TransactionId))
 
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedGatewayTransaction_OrdersGet(_Connection, TransactionId, _DataReader)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedGatewayTransaction_OrdersGet(_Connection, TransactionId, _DataReader)
 
 				' A return value of 0 is the only path that sets Success. Any other value leaves
 				' _Result as constructed.
@@ -376,7 +376,7 @@ Namespace Billing
 				Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteFormBasedGatewayTransactionInvoice", String.Format("Executing stored procedure {0} with parameters {1}.", "Billing_FormBasedGatewayTransaction_InvoiceDelete", _sqlStreamBuilder.ToString()))
 				' The transaction and invoice ids are taken from the objects passed in. Both
 				' references must be non-null.
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedGatewayTransaction_InvoiceDelete(_Connection, TransactionRef.TransactionId, InvoiceRef.InvoiceId, _formbasedpaymentgatewaytransaction_id)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedGatewayTransaction_InvoiceDelete(_Connection, TransactionRef.TransactionId, InvoiceRef.InvoiceId, _formbasedpaymentgatewaytransaction_id)
 
 				' Success is set only when the procedure returns 0. A non-zero return leaves
 				' _Result without a response set.
@@ -450,7 +450,7 @@ Namespace Billing
 				Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteFormBasedGatewayTransactionOrder", String.Format("Executing stored procedure {0} with parameters {1}.", "Billing_FormBasedGatewayTransaction_OrderDelete", _sqlStreamBuilder.ToString()))
 				' The transaction and order ids are taken from the objects passed in. Both
 				' references must be non-null.
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedGatewayTransaction_OrderDelete(_Connection, TransactionRef.TransactionId, OrderRef.OrderId, _formbasedpaymentgatewaytransaction_id)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedGatewayTransaction_OrderDelete(_Connection, TransactionRef.TransactionId, OrderRef.OrderId, _formbasedpaymentgatewaytransaction_id)
 
 				' Success is set only when the procedure returns 0. A non-zero return leaves
 				' _Result without a response set.
@@ -531,7 +531,7 @@ Namespace Billing
 				' DateTime.UtcNow.Ticks is read again here rather than reused from the logged
 				' parameter string. The creation date stored can therefore differ by a few ticks
 				' from the one written to the debug log.
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedGatewayTransaction_InvoiceAdd(_Connection, TransactionRef.TransactionId, InvoiceRef.InvoiceId, DateTime.UtcNow.Ticks, _formbasedpaymentgatewaytransaction_id)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedGatewayTransaction_InvoiceAdd(_Connection, TransactionRef.TransactionId, InvoiceRef.InvoiceId, DateTime.UtcNow.Ticks, _formbasedpaymentgatewaytransaction_id)
 
 				' Success is set only when the procedure returns 0. A non-zero return leaves
 				' _Result without a response set.
@@ -606,7 +606,7 @@ Namespace Billing
 				Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateFormBasedGatewayTransactionOrder", String.Format("Executing stored procedure {0} with parameters {1}.", "Billing_FormBasedGatewayTransaction_OrderAdd", _sqlStreamBuilder.ToString()))
 				' DateTime.UtcNow.Ticks is read again here, separately from the logged value. The
 				' stored creation date can differ slightly from the one in the debug log.
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedGatewayTransaction_OrderAdd(_Connection, TransactionRef.TransactionId, OrderRef.OrderId, DateTime.UtcNow.Ticks, _formbasedpaymentgatewaytransaction_id)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedGatewayTransaction_OrderAdd(_Connection, TransactionRef.TransactionId, OrderRef.OrderId, DateTime.UtcNow.Ticks, _formbasedpaymentgatewaytransaction_id)
 
 				' Success is set only when the procedure returns 0. A non-zero return leaves
 				' _Result without a response set.
@@ -733,7 +733,7 @@ Namespace Billing
 
 				Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Executing stored procedure {0} with parameters (@TransactionId: {1}).", "Billing_FormBasedPaymenGatewayDelete", FormBasedPaymentGatewayTransactionRef.TransactionId))
 				' Only TransactionId is passed, and the reference must be non-null.
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedPaymentGatewayTransactionDelete(_Connection, FormBasedPaymentGatewayTransactionRef.TransactionId, _formbasedpaymentgatewaytransaction_id)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedPaymentGatewayTransactionDelete(_Connection, FormBasedPaymentGatewayTransactionRef.TransactionId, _formbasedpaymentgatewaytransaction_id)
 
 				' Success is set only when the procedure returns 0. A non-zero return leaves
 				' _Result without a response set.
@@ -803,7 +803,7 @@ Namespace Billing
 
 				Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetFormBasedPaymentGatewayTransaction", String.Format("Executing stored procedure {0} with parameters - {1} {2}", "Billing_FormBasedPaymentGatewayTransactionGet", "FormPasedPaymentGatewayId", FormBasedPaymentGatewayTransactionId_param))
 
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedPaymentGatewayTransactionGet(_Connection, FormBasedPaymentGatewayTransactionId_param, _DataReader)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedPaymentGatewayTransactionGet(_Connection, FormBasedPaymentGatewayTransactionId_param, _DataReader)
 
 				If (_return_value = 0) Then
 					' Only the first row is read. When the procedure returns no row,
@@ -907,7 +907,7 @@ Namespace Billing
 
 				Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetFormBasedPaymentGatewayTransactions", String.Format("Executing stored procedure {0} with parameters - {1} {2}", "Billing_FormBasedPaymentGatewayTransactionsGet", "AccountId", AccountID_param))
 
-				Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedPaymentGatewayTransactionsGet(_Connection, AccountID_param, _DataReader)
+				Dim _return_value As Integer = BillingDB.Billing_FormBasedPaymentGatewayTransactionsGet(_Connection, AccountID_param, _DataReader)
 
 				If (_return_value = 0) Then
 					If (_return_value = 0) Then
@@ -1030,7 +1030,7 @@ Namespace Billing
 					_Connection.Open()
 
 					Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Executing stored procedure {0} with parameters {1}.", "Billing_FormBasedPaymentGatewayTransactionAdd", _sqlStreamBuilder.ToString()))
-					Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedPaymentGatewayTransactionAdd(_Connection, _
+					Dim _return_value As Integer = BillingDB.Billing_FormBasedPaymentGatewayTransactionAdd(_Connection, _
 																											  FormBasedPaymentGatewayTransactionRef.AccountFormBasedPaymentGatewayId, _
 																											  FormBasedPaymentGatewayTransactionRef.AccountId, _
 																											  -777745684, _
@@ -1107,7 +1107,7 @@ Namespace Billing
 					' The update sends only TransactionDescription and LastModifiedDateUTC.Ticks.
 					' Changes to Amount, AccountId, the gateway id or AutoAllocateMoney on the
 					' object are not written by this path.
-					Dim _return_value As Integer = Databases.BillingDB.Billing_FormBasedPaymentGatewayTransactionUpdate(_Connection, _
+					Dim _return_value As Integer = BillingDB.Billing_FormBasedPaymentGatewayTransactionUpdate(_Connection, _
 																												 FormBasedPaymentGatewayTransactionRef.TransactionId, _
 																												 FormBasedPaymentGatewayTransactionRef.TransactionDescription, _
 																												 FormBasedPaymentGatewayTransactionRef.LastModifiedDateUTC.Ticks, _

@@ -1088,11 +1088,11 @@ Namespace Billing
                         If Not packageObj Is Nothing Then
 
                             Dim ExtraFeatureDebit As ExtraFeatureTransactionDebit = Nothing
-                            ' These debits hang off the invoice's TransactionId and the existing
+                            ' These debits hang off the invoice's InvoiceId and the existing
                             ' PackageId rather than a plan debit. The name comes from the
                             ' package's parent plan.
                             resultObj = InvoiceObj.AddExtraFeatureDebit(ExtraFeatureCost.ExtraFeatureId, ExtraFeatureCost.PackageExtraFeatureId, _
-                                        InvoiceObj.TransactionId, ExtraFeatureCost.PackageId, _
+                                        InvoiceObj.InvoiceId, ExtraFeatureCost.PackageId, _
                                          ExtraFeatureCost.Recurrence, ExtraFeatureCost.RecurrenceType, ExtraFeatureCost.RecurringFee, -777745684, _
                                         CType(ParentAccount.Packages(ExtraFeatureCost.PackageId), Package).ParentPlan.AvailableExtraFeatures(True).Entry(ExtraFeatureCost.ExtraFeatureId).Name, _
                                         ExtraFeatureCost.GrossAmount, Me.TaxBand.Percentage, ExtraFeatureCost.Quantity, ExtraFeatureCost.ExtraFeatureCostId, _

@@ -33,6 +33,10 @@ Namespace Billing
         Private _promotionAmount As Decimal
 
         Protected p_promotion As Promotion
+        ' The markers an unset fee, promotion code or account id holds.
+        Protected Const p_NullFee As Decimal = -777745684D
+        Protected Const p_NullPromotionCode As String = "!$%NULL%$!"
+        Protected Const p_NullAccountId As Integer = -777745684
 
         Private _discountPercentage As Decimal
 
@@ -93,7 +97,7 @@ Namespace Billing
             End Get
         End Property
 
-        Public Property Promotion() As Promotions.Promotion
+        Public Property Promotion() As Billing.Promotion
             Get
                 ' The lookup runs only once per cached promotion and never while the code holds
                 ' the unset marker. Promotions are looked up under the parent of the owning
@@ -103,7 +107,7 @@ Namespace Billing
                 End If
                 Return p_promotion
             End Get
-            Set(ByVal Value As Promotions.Promotion)
+            Set(ByVal Value As Billing.Promotion)
                 p_promotion = Value
                 ' Resetting the code stops the getter from loading the old promotion again.
                 If Value Is Nothing Then

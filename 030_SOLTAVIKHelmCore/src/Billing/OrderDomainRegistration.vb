@@ -19,7 +19,7 @@ Namespace Billing
         ''' </summary>
         ''' <remarks>This constructor is not designed to be used directly.</remarks>
         Public Sub New(ByVal OrderDomainRegistrationId As Integer, ByVal OrderId As Integer, ByVal Name As String, ByVal DomainRegistrationId As Integer, _
-            ByVal DomainRegistrationExtId As Integer, ByVal DomainRegistrationExtPeriodId As Integer, ByVal RegistrationType As Enumerators.DomainRegistrationTypeEnum, _
+            ByVal DomainRegistrationExtId As Integer, ByVal DomainRegistrationExtPeriodId As Integer, ByVal RegistrationType As DomainRegistration.Enumerators.DomainRegistrationTypeEnum, _
             ByVal DomainName As String, ByVal TaxPercentage As Decimal, ByVal Cost As Decimal, ByVal PromotionCode As String, ByVal CreationDate As Date, _
             ByVal LastModifiedDate As Date)
 
@@ -100,7 +100,7 @@ Namespace Billing
         ''' <summary>
         ''' The type of domain being registered i.e. new, update, transfer.
         ''' </summary>
-        Private _registrationType As Enumerators.DomainRegistrationTypeEnum
+        Private _registrationType As DomainRegistration.Enumerators.DomainRegistrationTypeEnum
 
         ''' <summary>
         ''' The domain name.
@@ -312,11 +312,11 @@ Namespace Billing
         ''' <summary>
         ''' The type of domain being registered i.e. new, update, transfer.
         ''' </summary>
-        Public Property RegistrationType() As Enumerators.DomainRegistrationTypeEnum
+        Public Property RegistrationType() As DomainRegistration.Enumerators.DomainRegistrationTypeEnum
             Get
                 Return _registrationType
             End Get
-            Set(ByVal Value As Enumerators.DomainRegistrationTypeEnum)
+            Set(ByVal Value As DomainRegistration.Enumerators.DomainRegistrationTypeEnum)
                 If Value <> _registrationType Then
                     _registrationType = Value
                     IsDirty = True

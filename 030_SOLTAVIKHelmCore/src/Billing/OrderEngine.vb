@@ -57,7 +57,7 @@ Namespace Billing
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOrder", "Attempting to retrieve a Signup from the database.")
             ' The connection string is read on every call, not cached in this class.
-            dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+            dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
             Try
                 dbConn.Open()
@@ -194,7 +194,7 @@ Namespace Billing
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOrders", "Attempting to retrieve Orders from the database.")
 
-            dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+            dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
             Try
 
@@ -299,7 +299,7 @@ Namespace Billing
             ' neither new nor dirty makes no database call and gets back a result with no status
             ' set.
             If OrderRef.IsNew Then
-                dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+                dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
                 Try
                     ' This builds text for the debug log only; the procedure gets its arguments
@@ -341,7 +341,7 @@ Namespace Billing
                 End Try
             Else
                 If OrderRef.IsDirty Then
-                    dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+                    dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
                     Try
                         sqlParamList.AppendFormat("(@OrderId: {0}, @AccountId: {1}, ", OrderRef.OrderId, OrderRef.AccountId)
@@ -412,7 +412,7 @@ Namespace Billing
             Dim surrogateVersion As Integer
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "Attempting to delete an Order from the database.")
-            dbConn.ConnectionString = Data.HelmData.GetInstance().GetConnStr()
+            dbConn.ConnectionString = Core.Data.HelmData.GetInstance().GetConnStr()
 
             Try
                 dbConn.Open()

@@ -101,7 +101,7 @@ Namespace Billing
                 CurrentDateTime = Date.Now.Ticks()
 
                 'Grab all of the PlanItems that are marked to be available and their Available Start/End Date Time has passed.
-                filterCriteria.Criteria.Add(New HelmCollectionFilterCriteria("IsAvailable", FilterOperators.Equal, Boolean.TrueString()))
+                filterCriteria.Criteria.Add(New HelmCollectionFilterCriteria("IsAvailable", FilterOperators.Equal, Boolean.TrueString))
                 ' Both date bounds are inclusive. A cost whose start or end ticks equal the
                 ' current ticks counts as available.
                 filterCriteria.Criteria.Add(New HelmCollectionFilterCriteria("AvailableStartDateTicks", FilterOperators.LessThanEqual, CurrentDateTime.ToString))

@@ -53,7 +53,7 @@ Namespace Billing
         ''' -----------------------------------------------------------------------------
         Friend Shared Function Create(ByVal PlanId As Integer, _
                                       ByVal Recurrence As Integer, _
-                                      ByVal RecurrenceType As Enumerators.CostIntervalTypeEnum, _
+                                      ByVal RecurrenceType As Core.Enumerators.CostIntervalTypeEnum, _
                                       ByVal SetupFee As Decimal, _
                                       ByVal RecurringFee As Decimal, _
                                       ByVal AvailableStartDate As Long, _
@@ -180,7 +180,7 @@ Namespace Billing
                                         CInt(reader("PlanCostId")), _
                                         CInt(reader("PlanId")), _
                                         CInt(reader("Recurrence")), _
-                                        CType(reader("RecurrenceType"), Enumerators.CostIntervalTypeEnum), _
+                                        CType(reader("RecurrenceType"), Core.Enumerators.CostIntervalTypeEnum), _
                                         CDec(reader("SetupFee")), _
                                         CDec(reader("RecurringFee")), _
                                         CBool(reader("IsAvailable")), _
@@ -277,7 +277,7 @@ Namespace Billing
                                         CInt(reader("PlanCostId")), _
                                         CInt(reader("PlanId")), _
                                         CInt(reader("Recurrence")), _
-                                        CType(reader("RecurrenceType"), Enumerators.CostIntervalTypeEnum), _
+                                        CType(reader("RecurrenceType"), Core.Enumerators.CostIntervalTypeEnum), _
                                         CDec(reader("SetupFee")), _
                                         CDec(reader("RecurringFee")), _
                                         CBool(reader("IsAvailable")), _
@@ -384,7 +384,7 @@ Namespace Billing
                                                         CStr(reader("Description")), _
                                                         startDate, _
                                                         CInt(reader("Recurrence")), _
-                                                        CType(reader("RecurrenceType"), Enumerators.RecurringTransactionIntervalEnum), _
+                                                        CType(reader("RecurrenceType"), Core.Enumerators.RecurringTransactionIntervalEnum), _
                                                         CDec(reader("RecurringFee")), _
                                                         nextRecurrence, _
                                                         CLng(reader("LastRecurrence")), _
@@ -394,7 +394,7 @@ Namespace Billing
                                                         lastModifiedDate, _
                                                         CInt(reader("PromotionDurationType")), _
                                                         CInt(reader("PromotionDuration")), _
-                                                        CType(reader("PromotionInterval"), Enumerators.CostIntervalTypeEnum), _
+                                                        CType(reader("PromotionInterval"), Core.Enumerators.CostIntervalTypeEnum), _
                                                         CDec(reader("PromotionMoneyWorth")), _
                                                         CDec(reader("PromotionPercentageWorth")))
                         ' The caller's collection must already exist; rows are appended without

@@ -66,7 +66,7 @@ Public Class Promotion
     ''' IsDirty untouched here. Start and end dates arrive as UTC ticks, with VoidInteger64 meaning
     ''' unset.
     ''' </summary>
-    Friend Sub New(ByVal PromotionCode As String, ByVal AccountId As Integer, ByVal Description As String, ByVal MoneyWorth As Decimal, ByVal PercentageWorth As Decimal, ByVal IsEnabled As Boolean, ByVal AvailableStartDate As Long, ByVal AvailableEndDate As Long, ByVal MinimumSpend As Decimal, ByVal MaximumUsagePerAccount As Integer, ByVal MaximumUsage As Integer, ByVal CreationDate As Date, ByVal LastModifiedDate As Date, ByVal DurationType As Integer, ByVal Duration As Integer, ByVal Interval As Enumerators.CostIntervalTypeEnum)
+    Friend Sub New(ByVal PromotionCode As String, ByVal AccountId As Integer, ByVal Description As String, ByVal MoneyWorth As Decimal, ByVal PercentageWorth As Decimal, ByVal IsEnabled As Boolean, ByVal AvailableStartDate As Long, ByVal AvailableEndDate As Long, ByVal MinimumSpend As Decimal, ByVal MaximumUsagePerAccount As Integer, ByVal MaximumUsage As Integer, ByVal CreationDate As Date, ByVal LastModifiedDate As Date, ByVal DurationType As Integer, ByVal Duration As Integer, ByVal Interval As Core.Enumerators.CostIntervalTypeEnum)
         MyBase.New(CreationDate, LastModifiedDate)
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Constructor", "Creating a new object instance.")
 
@@ -148,11 +148,11 @@ Public Class Promotion
     ''' <value>The Interval of the Promotion</value>
     ''' <returns>The Interval of the Promotion</returns>
     ''' <remarks>The interval when a Promotion is valid</remarks>
-    Public Property Interval() As Enumerators.CostIntervalTypeEnum
+    Public Property Interval() As Core.Enumerators.CostIntervalTypeEnum
         Get
             Return _interval
         End Get
-        Set(ByVal Value As Enumerators.CostIntervalTypeEnum)
+        Set(ByVal Value As Core.Enumerators.CostIntervalTypeEnum)
             If Value <> _interval AndAlso PermissionEngine.GetInstance.CheckPermission("UpdatePromotion") Then
                 _interval = Value
                 Me.IsDirty = True

@@ -41,7 +41,7 @@ Namespace Billing
         ''' </summary>
         ''' <param name="PromotionCode">THe Code of the Promotion</param>
         ''' <param name="AccountId">The account Id of the Promotion</param>
-        Friend Overloads ReadOnly Property Entry(ByVal PromotionCode As String, ByVal AccountId As Integer) As Promotion
+        Default Friend Overloads ReadOnly Property Entry(ByVal PromotionCode As String, ByVal AccountId As Integer) As Promotion
             Get
                 ' The collection is searched first, then PromotionEngine, and a promotion found
                 ' there is added so later lookups hit the collection. Returns Nothing when none is

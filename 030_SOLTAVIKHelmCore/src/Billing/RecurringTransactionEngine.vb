@@ -67,7 +67,7 @@ Namespace Billing
         ''' <param name="RecurringTransactionRef">The Recurring Transaction object that will be updated upon call completion.</param>
         ''' <returns>A Result object.</returns>
         Friend Function Create(AccountId As Integer, Description As String, StartDate As Date, Recurrence As Integer, _
-                                    RecurrenceType As Enumerators.RecurringTransactionIntervalEnum, RecurringFee As Decimal, NextRecurrence As Date, ByRef PromotionRef As Promotion, _
+                                    RecurrenceType As Core.Enumerators.RecurringTransactionIntervalEnum, RecurringFee As Decimal, NextRecurrence As Date, ByRef PromotionRef As Promotion, _
                                     ByVal Quantity As Integer, ByRef RecurringTransactionRef As RecurringTransaction) As Response.Result
 
             Dim result As Response.Result = Nothing
@@ -75,7 +75,7 @@ Namespace Billing
             Dim PromotionCode As String
             Dim PromotionDurationType As Integer = 0
             Dim PromotionDuration As Integer = 0
-            Dim PromotionInterval As Enumerators.CostIntervalTypeEnum = Enumerators.CostIntervalTypeEnum.None
+            Dim PromotionInterval As Core.Enumerators.CostIntervalTypeEnum = Core.Enumerators.CostIntervalTypeEnum.None
             Dim PromotionMoneyWorth As Decimal = 0D
             Dim PromotionPercentageWorth As Decimal = 0D
 
@@ -233,7 +233,7 @@ Namespace Billing
                             CStr(drResult("Description")),
                             New Date(CLng(drResult("StartDate")), DateTimeKind.Utc),
                             CInt(drResult("Recurrence")),
-                            CType(CByte(drResult("RecurrenceType")), Enumerators.RecurringTransactionIntervalEnum),
+                            CType(CByte(drResult("RecurrenceType")), Core.Enumerators.RecurringTransactionIntervalEnum),
                             CDec(drResult("RecurringFee")),
                             New Date(CLng(drResult("NextRecurrence")), DateTimeKind.Utc),
                             CLng(drResult("LastRecurrence")),
@@ -243,7 +243,7 @@ Namespace Billing
                             New Date(CLng(drResult("LastModifiedDate")), DateTimeKind.Utc),
                             CInt(drResult("PromotionDurationType")),
                             CInt(drResult("PromotionDuration")),
-                            CType(CByte(drResult("PromotionInterval")), Enumerators.CostIntervalTypeEnum),
+                            CType(CByte(drResult("PromotionInterval")), Core.Enumerators.CostIntervalTypeEnum),
                             CDec(drResult("PromotionMoneyWorth")),
                             CDec(drResult("PromotionPercentageWorth")))
                     End If
@@ -317,7 +317,7 @@ Namespace Billing
                             CStr(drResult("Description")),
                             New Date(CLng(drResult("StartDate")), DateTimeKind.Utc),
                             CInt(drResult("Recurrence")),
-                            CType(CByte(drResult("RecurrenceType")), Enumerators.RecurringTransactionIntervalEnum),
+                            CType(CByte(drResult("RecurrenceType")), Core.Enumerators.RecurringTransactionIntervalEnum),
                             CDec(drResult("RecurringFee")),
                             New Date(CLng(drResult("NextRecurrence")), DateTimeKind.Utc),
                             CLng(drResult("LastRecurrence")),
@@ -327,7 +327,7 @@ Namespace Billing
                             New Date(CLng(drResult("LastModifiedDate")), DateTimeKind.Utc),
                             CInt(drResult("PromotionDurationType")),
                             CInt(drResult("PromotionDuration")),
-                            CType(CByte(drResult("PromotionInterval")), Enumerators.CostIntervalTypeEnum),
+                            CType(CByte(drResult("PromotionInterval")), Core.Enumerators.CostIntervalTypeEnum),
                             CDec(drResult("PromotionMoneyWorth")),
                             CDec(drResult("PromotionPercentageWorth")))
 

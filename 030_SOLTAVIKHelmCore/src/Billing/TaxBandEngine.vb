@@ -332,7 +332,7 @@ Namespace Billing
                         account = New Account(CType(dataReader("ParentAccountId"), Int32), _
                                               CType(dataReader("AccountId"), Int32), _
                                               CType(dataReader("AccountName"), String), _
-                                              CType(CType(dataReader("AccountStatus"), Byte), Enumerators.AccountStatusEnum), _
+                                              CType(CType(dataReader("AccountStatus"), Byte), Core.Enumerators.AccountStatusEnum), _
                                               CType(dataReader("AccountRoleId"), Int32), _
                                               CType(dataReader("EmailAddress"), String), _
                                               CType(dataReader("CompanyName"), String), _

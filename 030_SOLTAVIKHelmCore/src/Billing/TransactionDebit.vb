@@ -33,7 +33,7 @@ Namespace Billing
         Private _promotionPercentage As Decimal
         Private _promotionCode As String
         Private _accountId As Integer
-        Private _promotion As Core.Promotion = Nothing
+        Private _promotion As Core.Billing.Promotion = Nothing
         Private _quantity As Integer
         Private _invoice As Core.Billing.Invoice = Nothing
         Private _costId As Integer

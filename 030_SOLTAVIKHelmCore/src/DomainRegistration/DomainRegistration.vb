@@ -368,8 +368,11 @@ Namespace DomainRegistration
 
         End Property
 
-        Public WriteOnly Property DomainRenewalExtPeriodId() As Integer
+        Public Property DomainRenewalExtPeriodId() As Integer
 
+            Get
+                Return _DomainRenewalExtPeriodId
+            End Get
             Set(ByVal value As Integer)
 
                 If _DomainRenewalExtPeriodId <> value Then

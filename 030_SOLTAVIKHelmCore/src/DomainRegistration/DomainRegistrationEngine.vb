@@ -735,7 +735,7 @@ Namespace DomainRegistration
                                             objRegistrarProperties = objRegistrar.RegistrarProperties
 
                                             Dim prms As New Hashtable()
-                                            Dim objTemplateProp As SOLTAVIK.Helm.Core.RegistrarTemplateProperty
+                                            Dim objTemplateProp As RegistrarTemplateProperty
                                             ' SYSTEM properties always take the template default.
                                             ' Other properties take the value stored on the
                                             ' registrar and fall back to the template default when

@@ -3,12 +3,16 @@ Namespace Enumerators
         Active = 0
         Suspended = 1
         Cancelled = 2
+        Disabled = Suspended
+        Deleted = Cancelled
     End Enum
 
     Public Enum DistributionTypeEnum As Byte
         Random = 0
         Count = 1
         ProviderLoadIndex = 2
+        LowestOnlineServiceCount = Count
+        LoadIndex = ProviderLoadIndex
     End Enum
 
     Public Enum AuthorisationSettingEnum As Byte
@@ -16,6 +20,11 @@ Namespace Enumerators
         First = 1
         All = 2
         AllAboveMaximumAuthorisedAmount = 3
+        ' Other names the code uses: until the first authorised credit, always, above the
+        ' maximum authorised amount.
+        NotRequiredAtSignup = First
+        Required = All
+        NotRequiredForFirstMonthlyCharges = AllAboveMaximumAuthorisedAmount
     End Enum
 
     ''' <summary>

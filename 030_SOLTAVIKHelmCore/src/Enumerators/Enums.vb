@@ -17,6 +17,13 @@ Namespace Enumerators
         DoNotUninstall = 0
         DoUninstall = 1
         ForceDelete = 2
+        ' Other names the code uses: without an uninstall on the server, with one, forced.
+        None = DoNotUninstall
+        AllowReferenceNull = DoNotUninstall
+        Uninstall = DoUninstall
+        Service = DoUninstall
+        CheckDependants = DoUninstall
+        Force = ForceDelete
     End Enum
 
     Public Enum DnsTemplateTypeEnum As Byte
@@ -24,6 +31,9 @@ Namespace Enumerators
         CNAME = 1
         MX = 2
         TXT = 3
+        Host = A
+        [Alias] = CNAME
+        Text = TXT
     End Enum
 
     ''' <summary>
@@ -42,6 +52,7 @@ Namespace Enumerators
     Friend Enum PermissionTypeEnum As Byte
         Update = 0
         Delete = 1
+        Write = Update
     End Enum
 
     ''' <summary>
@@ -53,6 +64,10 @@ Namespace Enumerators
         Weeks = 2
         Months = 3
         Years = 4
+        Day = Days
+        Week = Weeks
+        Month = Months
+        Year = Years
     End Enum
 
 End Namespace

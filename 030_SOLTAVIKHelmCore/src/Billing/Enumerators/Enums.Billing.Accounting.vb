@@ -51,6 +51,10 @@ Namespace Billing.Enumerators
     Public Enum CreditTypeEnum As Byte
         Credit = 0
         Purchase = 1
+        ' Payments by card, deferred payment or a gateway's special deal are credits.
+        Visa = Credit
+        DeferredPayment = Credit
+        SpecialDeal = Credit
     End Enum
 
     Public Enum PaymentTypeEnum As Byte
@@ -72,10 +76,16 @@ Namespace Billing.Enumerators
         Deferred = 3
         Manual = 4
         Voucher = 5
+        SYSTEM = Direct
+        BillingGateway = FormBased
+        DeferredPayment = Deferred
+        Cheque = Manual
+        BACS = Manual
     End Enum
 
     Public Enum TransactionDebitStatusEnum As Byte
         ToComplete = 0
         Complete = 1
+        Incomplete = ToComplete
     End Enum
 End Namespace

@@ -8,6 +8,8 @@ Namespace DomainRegistration.Enumerators
         Transfer = 2
         Renewal = 3
         NoRegistrationAndTransfer = 4
+        Register = Registration
+        Renew = Renewal
     End Enum
 
     ''' <summary>
@@ -54,6 +56,14 @@ Namespace DomainRegistration.Enumerators
         TransferedOut = 45
         ' Cancelled
         Cancelled = 46
+        ' Further statuses the code names.
+        AwaitingNewRenewalCompletion = 12
+        AwaitingNewCancellationCompletion = 13
+        AwaitingRegistrarResponse = 29
+        AwaitingInformationUpdateConfirmation = 39
+        PendingRegistrationRejectedByRegistrar = 47
+        RenewalFailed = 48
+        CancellationFailed = 49
     End Enum
 
 End Namespace
