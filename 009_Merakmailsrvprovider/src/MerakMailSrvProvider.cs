@@ -520,6 +520,13 @@ namespace Merakmailsrvprovider
 		{
 			path = Path.Combine(path, "imapindex.dat");
 
+			// The index names a message by its file name up to the first '-', as the backup
+			// reads it; the restored flags are keyed by the whole name.
+			StringDictionary indexFlags = new StringDictionary();
+			foreach (string key in flags.Keys)
+				indexFlags[key.IndexOf('-') > 0 ? key.Substring(0, key.IndexOf('-')) : key] = flags[key];
+			flags = indexFlags;
+
 			try
 			{
 				// Opening the reader throws when the index does not exist. The exception is
@@ -867,7 +874,7 @@ namespace Merakmailsrvprovider
 			try
 			{
 				// remove all index file to allow automatic message indexing upon next connect from client
-				FileUtils.DeleteAllFileEntiresFromTree(mailboxFolder, "imapindex.dat");
+				ixvarel.FileUtils.DeleteAllFileEntiresFromTree(mailboxFolder, "imapindex.dat");
 			}
 			catch (Exception ex)
 			{

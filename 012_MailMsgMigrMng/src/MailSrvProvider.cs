@@ -1037,6 +1037,22 @@ namespace MailMsgMigrMng
 		ExportAlias = BackupMessages,
 		AliasMigration = CheckAccount,
 		PrimaryOnlyAllData = CheckAccount,
+		// The other providers' names. hMail3, hMail4, Merak and MDaemon back up and check
+		// accounts; each is named for restore too (the panel's provider must be able to restore,
+		// smart restore then puts the messages in over IMAP). hMail deletes nothing.
+		RedirectingSMTPMailAndFtpAccounts = BackupMessages,
+		RedirectingSMTPForwardersMailAndFtpAccounts = RestoreMessages,
+		SqlServerDatabase = CheckAccount,
+		ReadOnlyMigrate = BackupMessages,
+		WriteMigrate = RestoreMessages,
+		RemotingObj = CheckAccount,
+		DeleteMigrate = 0,
+		Backup = BackupMessages,
+		Restore = RestoreMessages,
+		DLL = CheckAccount,
+		AllowBackup = BackupMessages,
+		AllowRestore = RestoreMessages,
+		DisableCheckAccount = CheckAccount,
 		BackupMessages = 1,
 		RestoreMessages = 2,
 		CheckAccount = 16,
@@ -1052,6 +1068,12 @@ namespace MailMsgMigrMng
 		// IMail's message flags: read, or not yet read (which no IMAP flag marks).
 		MSG_FLAG_SEEN = Seen,
 		MSG_FLAG_UNREAD = None,
+		// MDaemon's names of the IMAP flags.
+		MessageNone = None,
+		MessageSeen = Seen,
+		MessageAnswered = Answered,
+		MessagePflagged = Flagged,
+		MessageDraft = Draft,
 		None = 0,
 		Seen = 1,
 		Answered = 2,
@@ -1059,7 +1081,9 @@ namespace MailMsgMigrMng
 		Draft = 8,
 		Deleted = 16,
 		Forwarded = 32,
-		MDNSent = 64
+		MDNSent = 64,
+		// Merak's own mark beside MDNSent (its bit 128); no IMAP flag names it.
+		MDNSentManually = 128
 	}
 
 	public delegate void OnBackupMailAccountContentEnd(MailMigratorMng Sender, CMailAccount account);

@@ -542,7 +542,7 @@ namespace MailEnablemailsrvprovider
             try
             {
                 // A failure here is only logged, and flag registration still goes ahead.
-                FileUtils.DeleteAllFileEntiresFromTree(getMailAccountFolder(mailAccount), "_index.xml");
+                ixvarel.FileUtils.DeleteAllFileEntiresFromTree(getMailAccountFolder(mailAccount), "_index.xml");
             }
             catch (Exception e)
             {

@@ -1052,6 +1052,19 @@ namespace ixvarel
                     Marshal.FreeHGlobal(buf);
             }
 		}
+
+        /// <summary>
+        /// Deletes every file of the given name in the folder and all its subfolders, e.g. the
+        /// index files a mail server builds again when a folder is opened.
+        /// </summary>
+        /// <param name="path">The folder to search.</param>
+        /// <param name="fileName">The name of the files to delete.</param>
+        /// <exception cref="DirectoryNotFoundException">Path is not exists.</exception>
+        public static void DeleteAllFileEntiresFromTree(string path, string fileName)
+        {
+            foreach (string file in Directory.GetFiles(path, fileName, SearchOption.AllDirectories))
+                File.Delete(file);
+        }
         #endregion 
 
         #region Private methods
