@@ -1,0 +1,47 @@
+Imports System.Reflection
+Imports SOLTAVIK.Helm.Core
+
+''' <summary>
+''' Reaches the core's Friend members (its constructors, the database settings, the key pair) the way the
+''' core itself calls them, for tests that can't go through Helm's database.
+''' </summary>
+Friend Module Core
+
+    Friend Const Iis7Guid As String = "EF9200DF-2A17-4956-94D5-3B9911E19217"
+    Friend Const MsFtpGuid As String = "26C5ADFD-EB95-4F35-AC21-1F880E2618B1"
+    Friend Const SmarterMailGuid As String = "E2EA7F3E-C089-4E81-9097-55F13621DE4D"
+
+    Private Const Members As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
+
+    Private ReadOnly Assembly As Assembly = GetType(Domain).Assembly
+
+    Friend Function Create(ByVal TypeName As String, ParamArray Args() As Object) As Object
+        Return Activator.CreateInstance(Assembly.GetType("SOLTAVIK.Helm.Core." & TypeName, True), Members, Nothing, Args, Nothing)
+    End Function
+
+    ''' <summary>Calls a method; ByRef arguments come back in Args.</summary>
+    Friend Function [Call](ByVal Target As Object, ByVal TypeName As String, ByVal Name As String, ParamArray Args() As Object) As Object
+        Return Assembly.GetType("SOLTAVIK.Helm.Core." & TypeName, True).GetMethod(Name, Members).Invoke(Target, Args)
+    End Function
+
+    Friend Function Field(ByVal TypeName As String, ByVal Name As String) As FieldInfo
+        Return Assembly.GetType("SOLTAVIK.Helm.Core." & TypeName, True).GetField(Name, Members)
+    End Function
+
+    ''' <summary>Data encrypted with the public key as Helm keeps it in the registry (RSA).</summary>
+    Friend Function Encrypt(ByVal Data As String, ByVal PublicKey As String) As String
+        Dim rsa As Object = [Enum].ToObject(Assembly.GetType("SOLTAVIK.Helm.Core.AsymmetricEncryption+AsymmetricAlgorithmOption", True), 0)
+        Return CStr([Call](Create("AsymmetricEncryption"), "AsymmetricEncryption", "Encrypt", Data, PublicKey, rsa))
+    End Function
+
+    ''' <summary>A Domain as the engine builds it from a stored online service.</summary>
+    Friend Function NewDomain(ByVal DomainId As Integer, ByVal Name As String) As Domain
+        Return DirectCast(Create("Domain", DomainId, CInt(OnlineServiceType.Types.DOMAIN), Name, 2, 3, 4, Date.UtcNow, Date.UtcNow), Domain)
+    End Function
+
+    ''' <summary>An online service service of a Domain, as the engine reads it.</summary>
+    Friend Function NewService(ByVal DomainId As Integer, ByVal ServiceId As Integer, ByVal ProviderGuid As String) As OnlineServiceService
+        Return DirectCast(Create("OnlineServiceService", DomainId, ServiceId, "!$%NULL%$!", 1, "svc" & ServiceId, "Service " & ServiceId, New Guid(ProviderGuid), 1, CInt(OnlineServiceType.Types.DOMAIN), "1.0", True, "Provider", False, Date.UtcNow, Date.UtcNow), OnlineServiceService)
+    End Function
+
+End Module
