@@ -9,6 +9,7 @@ using System.Text;
 using System.Xml;
 using ICSharpCode.SharpZipLib.Zip;
 using MailMsgMigrMng;
+using ProviderTests;
 using Xunit;
 
 namespace MDaemonmailsrvprovider.Tests
@@ -53,40 +54,22 @@ namespace MDaemonmailsrvprovider.Tests
 		{
 			MDaemonsrvprovider p = (MDaemonsrvprovider)FormatterServices.GetUninitializedObject(typeof(MDaemonsrvprovider));
 			string zip = Path.Combine(Root, "dump.zip");
-			MailBackupWriter writer = new MailBackupWriter(new MailBackupFileContentWriter(zip));
-			writer.BeginDump();
-			writer.BeginDumpAccount(Alice);
-			object[] args = { Alice, null, writer, Root, 0, 0 };
-			try
+			object[] args = { Alice, null, null, Root, 0, 0 };
+			ProviderDumps.Backup(zip, Alice, writer =>
 			{
-				typeof(MDaemonsrvprovider).GetMethod("loadMessages", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(p, args);
-			}
-			catch (TargetInvocationException e)
-			{
-				ExceptionDispatchInfo.Capture(e.InnerException).Throw();
-			}
-			finally
-			{
-				writer.EndDumpAccount();
-				writer.EndDump();
-			}
+				args[2] = writer;
+				try
+				{
+					typeof(MDaemonsrvprovider).GetMethod("loadMessages", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(p, args);
+				}
+				catch (TargetInvocationException e)
+				{
+					ExceptionDispatchInfo.Capture(e.InnerException).Throw();
+				}
+			});
 			msgCount = (int)args[4];
 			errCount = (int)args[5];
-
-			List<string> result = new List<string>();
-			using (ZipFile archive = new ZipFile(zip))
-			{
-				XmlDocument description = new XmlDocument();
-				description.Load(archive.GetInputStream(archive.GetEntry("MailMigrator.xml")));
-				foreach (XmlElement stored in description.SelectNodes("/Accounts/Account/MessageFile"))
-				{
-					string text = new StreamReader(archive.GetInputStream(archive.GetEntry(stored.GetAttribute("Body")))).ReadToEnd();
-					string subject = text.Split(new[] { "\r\n" }, StringSplitOptions.None)[1].Substring("Subject: ".Length);
-					result.Add(string.Format("{0}|{1}|{2}", MailMessage.MakeFolderName(stored.GetAttribute("Folder"), "/"), stored.GetAttribute("Flags"), subject));
-				}
-			}
-			result.Sort(StringComparer.Ordinal);
-			return result;
+			return ProviderDumps.Dumped(zip);
 		}
 
 		[Fact]

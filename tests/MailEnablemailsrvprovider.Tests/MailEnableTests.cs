@@ -10,6 +10,7 @@ using System.Xml;
 using ICSharpCode.SharpZipLib.Zip;
 using MailMsgMigrMng;
 using Microsoft.Win32;
+using ProviderTests;
 using Xunit;
 
 namespace MailEnablemailsrvprovider.Tests
@@ -90,61 +91,18 @@ namespace MailEnablemailsrvprovider.Tests
 		static string backup(MailEnableSrvProvider p, CMailAccount account)
 		{
 			string zip = Path.Combine(Root, Guid.NewGuid().ToString("N") + ".zip");
-			MailBackupWriter writer = new MailBackupWriter(new MailBackupFileContentWriter(zip));
-			writer.BeginDump();
-			writer.BeginDumpAccount(account);
-			try
-			{
-				call(p, "DoBackupMessages", account, writer);
-			}
-			finally
-			{
-				writer.EndDumpAccount();
-				writer.EndDump();
-			}
+			ProviderDumps.Backup(zip, account, writer => call(p, "DoBackupMessages", account, writer));
 			return zip;
 		}
 
-		/// <summary>The dump's messages as "folder|flags|subject", sorted.</summary>
 		static List<string> dumped(string zip)
 		{
-			List<string> result = new List<string>();
-			using (ZipFile archive = new ZipFile(zip))
-			{
-				XmlDocument description = new XmlDocument();
-				description.Load(archive.GetInputStream(archive.GetEntry("MailMigrator.xml")));
-				foreach (XmlElement stored in description.SelectNodes("/Accounts/Account/MessageFile"))
-				{
-					string text = new StreamReader(archive.GetInputStream(archive.GetEntry(stored.GetAttribute("Body")))).ReadToEnd();
-					string subject = text.Split(new[] { "\r\n" }, StringSplitOptions.None)[1].Substring("Subject: ".Length);
-					result.Add(string.Format("{0}|{1}|{2}", MailMessage.MakeFolderName(stored.GetAttribute("Folder"), "/"), stored.GetAttribute("Flags"), subject));
-				}
-			}
-			result.Sort(StringComparer.Ordinal);
-			return result;
+			return ProviderDumps.Dumped(zip);
 		}
 
-		/// <summary>Restores the dump's messages into the account as 012 does; gives the restored flags by UID.</summary>
 		static StringDictionary restore(MailEnableSrvProvider p, string zip, CMailAccount target)
 		{
-			StringDictionary restored = new StringDictionary();
-			MailBackupReader reader = new MailBackupReader(zip);
-			reader.BeginRestore();
-			try
-			{
-				reader.NextAccount();
-				MailMessage message;
-				while ((message = reader.NextMessage()) != null)
-				{
-					call(p, "DoRestoreMessage", target, message, reader);
-					restored[message.UID.ToLowerInvariant()] = message.MailMessageFlagsToString();
-				}
-			}
-			finally
-			{
-				reader.EndRestore();
-			}
-			return restored;
+			return ProviderDumps.Restore(zip, (message, reader) => call(p, "DoRestoreMessage", target, message, reader));
 		}
 
 		static void alicesMailbox()
