@@ -43,7 +43,7 @@ namespace psacommon
 		/// </summary>
 		protected void Dispose(bool disposing)
 		{
-			if(m_mutex!=null) {
+			if(disposing && m_mutex!=null) {
 				m_mutex.ReleaseMutex();
 				m_mutex.Close();
 				m_mutex = null;
