@@ -513,12 +513,14 @@ namespace MailMsgMigrMng
 				MailLogger.HandleException(e, false, true);
 				MailLogger.Info(string.Format("Cannot restore messages (from {0}) for account {1}", messagesCount, MailAccount.DisplayName));
 				errorsCount++;
+				if (e is MailSrvProviderUserBreakException)
+					throw;
 			}
 			finally
 			{
 				// Restored messages are registered, and the provider marked for closing, only when
-				// smart restore is off.
-				if (!MailMigratorConfig.SmartRestore)
+				// smart restore is off or has fallen back to the provider.
+				if (!MailMigratorConfig.SmartRestore || useImap)
 				{
                     if (defProvider != null)
                     {

@@ -175,6 +175,34 @@ namespace MailMsgMigrMng.Tests
 				Assert.Equal("MailMigrator.xml", Assert.Single(archive.Cast<ZipEntry>()).Name);
 		}
 
+		// A stop during an account's messages ends the restore there: the next account is not begun.
+		[Fact]
+		public void TheStopEventBreaksTheRestore()
+		{
+			Dovecot.Clear("t1@test.example.com", "t2@test.example.com");
+			Dovecot.Append("t1@test.example.com", "INBOX", "one", MessageFlags.None);
+			Dovecot.Append("t2@test.example.com", "INBOX", "two", MessageFlags.None);
+			UseConfig(Dovecot.MailConfig("IMAP4"));
+			string zip = backupForRestore("t1", "t2");
+			Admin.ExtractAll();
+			using (EventWaitHandle stop = new EventWaitHandle(false, EventResetMode.ManualReset, "mailmigrmngfinishevent"))
+			{
+				stop.Set();
+				try
+				{
+					manager().RestoreMessages(zip, "IMAP4");
+				}
+				finally
+				{
+					stop.Reset();
+				}
+			}
+
+			string[] logged = adminMessages();
+			Assert.Contains(Translator.ERR_CANNOT_CONTINUE_RESTORE, logged);
+			Assert.Single(logged, m => m == Translator.RESTORE_ACCOUNT_STARTED);
+		}
+
 		[Fact]
 		public void ProvidersComeFromTheFolderWithMailConfigsSettings()
 		{
