@@ -580,7 +580,7 @@ namespace MailMsgMigrMng
 		/// <returns>true - continue with another accounts, false - stop emails restore now</returns>
 		public virtual bool CanCotinueWork(Exception e)
 		{
-			return ! ((e is MailSrvProviderConnectException) || (e is MailSrvProviderTimeOutException));
+			return ! ((e is MailSrvProviderConnectException) || (e is MailSrvProviderTimeOutException) || (e is MailSrvProviderUserBreakException));
 		}
 
 		/// <summary>
