@@ -944,7 +944,7 @@ namespace MailMsgMigrMng
         }
 
         public String SaveMailMessageBodyFromStream(CMailAccount mailAccount, System.IO.MemoryStream stream) {
-            return SaveMailMessageBodyFromString(mailAccount, Encoding.ASCII.GetString(stream.ToArray()));
+            return SaveMailMessageBodyFromString(mailAccount, Encoding.GetEncoding(28591).GetString(stream.ToArray()));
         }
         
         public String SaveMailMessageBodyFromString(CMailAccount mailAccount, string content) 
@@ -1019,7 +1019,7 @@ namespace MailMsgMigrMng
         }
 
         public void AddMailMessageString(String pathInDump, String messageFileContent) {
-            System.IO.File.WriteAllText(System.IO.Path.Combine(m_dumpFolder, pathInDump), messageFileContent);
+            System.IO.File.WriteAllText(System.IO.Path.Combine(m_dumpFolder, pathInDump), messageFileContent, Encoding.GetEncoding(28591));
         }
 
         public void Save() { }

@@ -43,7 +43,7 @@ namespace psacontentfile
 
 		public void addStringToZip(string entryName, string text)
 		{
-			using (MemoryStream content = new MemoryStream(new UTF8Encoding(false).GetBytes(text)))
+			using (MemoryStream content = new MemoryStream(Encoding.GetEncoding(28591).GetBytes(text)))
 			{
 				addEntry(entryName, content);
 			}

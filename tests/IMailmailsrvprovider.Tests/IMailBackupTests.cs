@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Text;
 using System.Xml;
 using ForeignMigratorCore.Logger;
 using ICSharpCode.SharpZipLib.Zip;
@@ -19,6 +20,7 @@ namespace IMailmailsrvprovider.Tests
 	public class IMailBackupTests
 	{
 		const string Domain = "imail.example.com";
+		static readonly Encoding Latin1 = Encoding.GetEncoding(28591);
 		static readonly string Root = Path.Combine(Path.GetTempPath(), "imail-" + Guid.NewGuid().ToString("N"));
 		static readonly AdminMemoryLogWriter Admin = (AdminMemoryLogWriter)MigratorLogger.AddLogWriter(new AdminMemoryLogWriter("imail-admin"));
 
@@ -73,7 +75,7 @@ namespace IMailmailsrvprovider.Tests
 				description.Load(archive.GetInputStream(archive.GetEntry("MailMigrator.xml")));
 				foreach (XmlElement stored in description.SelectNodes("/Accounts/Account/MessageFile"))
 				{
-					string body = new StreamReader(archive.GetInputStream(archive.GetEntry(stored.GetAttribute("Body")))).ReadToEnd();
+					string body = new StreamReader(archive.GetInputStream(archive.GetEntry(stored.GetAttribute("Body"))), Latin1).ReadToEnd();
 					string subject = body.Split(new[] { "\r\n" }, StringSplitOptions.None)[1].Substring("Subject: ".Length);
 					result.Add(string.Format("{0}: {1}|{2}|{3}", ((XmlElement)stored.ParentNode).GetAttribute("Name"), stored.GetAttribute("Folder"), stored.GetAttribute("Flags"), subject));
 				}
@@ -93,16 +95,17 @@ namespace IMailmailsrvprovider.Tests
 		{
 			user("alice");
 			user("bob");
-			IMailMailbox.Mailbox(userFolder("alice"), Tuple.Create(101u, 1, "read"), Tuple.Create(102u, 2, "unread"));
+			// An 8-bit byte of a message is kept as it is.
+			IMailMailbox.Mailbox(userFolder("alice"), Tuple.Create(101u, 1, "r\u00e9ad"), Tuple.Create(102u, 2, "unread"));
 			IMailMailbox.Mailbox(Path.Combine(userFolder("alice"), "Work"), Tuple.Create(201u, 1, "plan"));
 			IMailMailbox.Mailbox(userFolder("bob"), Tuple.Create(301u, 0, "for bob"));
 			string zip = zipPath();
 
 			manager("alice", "bob").BackupMessages(zip, "IMail");
 
-			Assert.Equal(new[] { "alice: |\\Seen|read", "alice: ||unread", "alice: Work|\\Seen|plan", "bob: ||for bob" }, dumped(zip));
+			Assert.Equal(new[] { "alice: |\\Seen|r\u00e9ad", "alice: ||unread", "alice: Work|\\Seen|plan", "bob: ||for bob" }, dumped(zip));
 			using (ZipFile archive = new ZipFile(zip))
-				Assert.Equal(IMailMailbox.Message("read"), new StreamReader(archive.GetInputStream(archive.GetEntry("alice@imail.example.com/Msg1.msg"))).ReadToEnd());
+				Assert.Equal(IMailMailbox.Message("r\u00e9ad"), new StreamReader(archive.GetInputStream(archive.GetEntry("alice@imail.example.com/Msg1.msg")), Latin1).ReadToEnd());
 		}
 
 		// With no provider named, the one that knows the account backs it up; an account no

@@ -30,7 +30,7 @@ namespace IMailmailsrvprovider.Tests
 					BitConverter.GetBytes(messages[i].Item1).CopyTo(record, 8);
 					BitConverter.GetBytes(messages[i].Item2).CopyTo(record, 20);
 					index.Write(record);
-					byte[] body = Encoding.ASCII.GetBytes(Message(messages[i].Item3));
+					byte[] body = Encoding.GetEncoding(28591).GetBytes(Message(messages[i].Item3));
 					mbx.Write(body, 0, body.Length);
 				}
 			}
