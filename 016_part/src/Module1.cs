@@ -2246,7 +2246,7 @@ internal partial class Module1
                             // Fallback after an out-of-memory on the large growth: tries again
                             // with room for only a few more entries. The end pointer is rebased
                             // from the old begin/end distance because the block may have moved.
-                            IntPtr grown = Marshal.ReAllocHGlobal(new IntPtr(begin), new IntPtr((int)(*__pexit_list_size * 4U + 8U)));
+                            IntPtr grown = Marshal.ReAllocHGlobal(new IntPtr(begin), new IntPtr((int)(*__pexit_list_size * 4U + 16U)));
                             end = (delegate*<void>*)((nint)grown.ToPointer() + ((nint)end - (nint)begin));
                             begin = (delegate*<void>*)grown.ToPointer();
                             *__pexit_list_size = *__pexit_list_size + 4;
