@@ -76,15 +76,20 @@ namespace hMail4mailsrvprovider
                 if (String.IsNullOrEmpty(LoginName)) LoginName = STD_LOGIN;
                 MailLogger.Debug(String.Format("Authenticate settings {0}", LoginName));
                 object result = this.mailApp.GetType().InvokeMember("Authenticate", BindingFlags.InvokeMethod, null, this.mailApp, new object[] { LoginName, LoginPassword });				
-				// A null result from Authenticate counts as a failed login, but the catch below
-				// logs it and does not rethrow it.
+				// A null result from Authenticate counts as a failed login and is passed on to
+				// the caller.
 				if (result == null)
 					throw new MailSrvProviderConnectException("Authentication failed!");
 			}
 			catch(Exception e)
 			{
+				if (e is MailSrvProviderConnectException)
+					throw;
 				if (e is System.Runtime.InteropServices.COMException)
+				{
 					MailLogger.Debug("hMail4srvprovider::authenticate", e.Message);
+					throw new MailSrvProviderConnectException("Authentication failed!");
+				}
 				else
 					MailLogger.IgnoreError(e);
 			}
