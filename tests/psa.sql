@@ -361,7 +361,7 @@ CREATE TABLE data_bases (
     db_server_id INT NOT NULL,
     dom_id INT NOT NULL
 );
-INSERT INTO data_bases (id, name, type, db_server_id, dom_id) VALUES (1, 'wordpress_1', 'mysql', 1, 1), (2, 'netdb', 'mysql', 1, 3);
+INSERT INTO data_bases (id, name, type, db_server_id, dom_id) VALUES (1, 'wordpress_1', 'mysql', 1, 1), (2, 'netdb', 'mysql', 1, 3), (3, 'wordpress_2', 'mysql', 1, 1);
 
 CREATE TABLE db_users (
     id INT NOT NULL PRIMARY KEY,

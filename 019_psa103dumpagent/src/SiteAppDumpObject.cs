@@ -29,7 +29,7 @@ namespace psa103dumpagent
         protected Dictionary<String, String> m_aplicationApscDumps = new Dictionary<string, string>();
 
         /// <summary>
-        /// Keyed by application registry id, so it keeps one database entry per application.
+        /// Keyed by database id, so it keeps one entry per database.
         /// </summary>
         private Dictionary<String, SiteApplicationDatabaseInfo> m_databasesInfo = new Dictionary<string, SiteApplicationDatabaseInfo>();
 
@@ -123,8 +123,7 @@ namespace psa103dumpagent
                 sappInstalledNavigator.SelectSingleNode("sapp-installed/sapp-installdir/aps-registry-id").ToString());
             
             string ns = sappInstalledNavigator.GetNamespace(String.Empty);
-            // Entries are keyed by the application, not the database; a second database element
-            // for the same application makes Add throw.
+            // Entries are keyed by the database id; a repeated database id makes Add throw.
             foreach (XPathNavigator dbNavigator in sappInstalledNavigator.Select("sapp-installed/database"))
             {
                     String id = dbNavigator.GetAttribute("id", ns);
@@ -137,7 +136,7 @@ namespace psa103dumpagent
                         dbUserExistent = dbNavigator.GetAttribute("db-user-existent", ns),
                         prefix = dbNavigator.GetAttribute("prefix", ns)
                     };
-                m_databasesInfo.Add(application.apsRegistryId.Value, info);
+                m_databasesInfo.Add(id, info);
             }
 
             addApplicationContext(sappInstalledNavigator, application);
@@ -164,14 +163,14 @@ namespace psa103dumpagent
 
         /// <summary>
         /// Overlays registry ids and existence flags parsed earlier; throws KeyNotFoundException if
-        /// that application's info was never parsed.
+        /// that database's info was never parsed.
         /// </summary>
         protected override Database dumpApplicationDatabase(object owner, string ownerGuid, string dbId, SappInstalled siteApp)
         {
             DumpEnv.addDebug("Fill db " + dbId); 
             Database db = base.dumpApplicationDatabase(owner, ownerGuid, dbId, siteApp);
 
-            SiteApplicationDatabaseInfo info = m_databasesInfo[siteApp.apsRegistryId.Value];
+            SiteApplicationDatabaseInfo info = m_databasesInfo[dbId];
 
             db.apsRegistryId = new ApsRegistryId(info.apsRegistryId);
             // Empty flags keep the values the base dump set.

@@ -169,7 +169,9 @@ namespace CyteVo.Tests
             // 10.4 keeps the DNS records of installed applications.
             Assert.Contains("wp.example.com.", values(domain, "dns-zone/dnsrec/@host"));
             Assert.Equal(new[] { "wordpress-1" }, values(domain, "sapp-installed/aps-registry-id"));
-            Assert.Equal(new[] { "wordpress_1" }, domain.SelectNodes("sapp-installed/database").Cast<XmlElement>().Select(e => e.GetAttribute("name")));
+            // An application with two databases: each keeps its own info.
+            Assert.Equal(new[] { "wordpress_1", "wordpress_2" }, domain.SelectNodes("sapp-installed/database").Cast<XmlElement>().Select(e => e.GetAttribute("name")));
+            Assert.Equal(new[] { "wordpress-1-db", "wordpress-1-db2" }, values(domain, "sapp-installed/database/aps-registry-id"));
             Assert.Equal(new[] { "sales@example.com", "john" }, values(dump, "//client[@name='alice']/users/user/@name"));
             // The domain's content beside the dump, in its folder.
             Assert.Equal(new[] { "res1/alice/example.com/httpdocs.zip" }, values(domain, "phosting/content[@type='DOCROOT']/@path"));
