@@ -25,10 +25,21 @@ namespace Legacy.Advapi32
 
 		/// <summary>
 		/// The out IntPtr receives the process information block, so its process and thread handles
-		/// are the caller's to close.
+		/// are the caller's to close; the block itself is freed with Marshal.FreeHGlobal.
 		/// </summary>
+		public static bool CreateProcessWithLogon(string username, string domain, string password, int dwLogonFlags, string lpApplicationName, string lpCommandLine, int dwCreationFlags, IntPtr lpEnvironment, string lpCurrentDirectory, IntPtr lpStartupInfo, out IntPtr lpProcessInfo)
+		{
+			IntPtr[] info = new IntPtr[4];
+			lpProcessInfo = IntPtr.Zero;
+			if (!CreateProcessWithLogonNative(username, domain, password, dwLogonFlags, lpApplicationName, lpCommandLine, dwCreationFlags, lpEnvironment, lpCurrentDirectory, lpStartupInfo, info))
+				return false;
+			lpProcessInfo = Marshal.AllocHGlobal(info.Length * IntPtr.Size);
+			Marshal.Copy(info, 0, lpProcessInfo, info.Length);
+			return true;
+		}
+
 		[DllImport("advapi32.dll", EntryPoint = "CreateProcessWithLogonW", SetLastError = true, CharSet=CharSet.Unicode)]
-		public static extern bool CreateProcessWithLogon(string username, string domain, string password, int dwLogonFlags, string lpApplicationName, string lpCommandLine, int dwCreationFlags, IntPtr lpEnvironment, string lpCurrentDirectory, IntPtr lpStartupInfo, out IntPtr lpProcessInfo);
+		private static extern bool CreateProcessWithLogonNative(string username, string domain, string password, int dwLogonFlags, string lpApplicationName, string lpCommandLine, int dwCreationFlags, IntPtr lpEnvironment, string lpCurrentDirectory, IntPtr lpStartupInfo, [Out] IntPtr[] lpProcessInfo);
 
 		/// <summary>
 		/// Returns a Win32 error code directly rather than setting last error; zero means success.
