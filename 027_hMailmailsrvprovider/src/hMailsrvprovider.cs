@@ -465,6 +465,7 @@ namespace hMailmailsrvprovider
           {
             cmd.CommandText = "select * from hm_imapfolders where folderaccountid="+accountId.ToString();
             Hashtable hashParentFolder = new Hashtable();
+            Hashtable hashFolderName = new Hashtable();
             using(IDataReader reader = cmd.ExecuteReader())
             {
               int idxFolderId = reader.GetOrdinal("folderid");
@@ -480,6 +481,7 @@ namespace hMailmailsrvprovider
                 // the remaining folders are not loaded.
                 imapFolders.Add(idFolder,name);
                 hashParentFolder.Add(idFolder,reader.GetInt32(idxFolderParentId));
+                hashFolderName.Add(idFolder,name);
               }
               foreach(int imapFolderId in hashParentFolder.Keys)
               {
@@ -494,10 +496,10 @@ namespace hMailmailsrvprovider
                   // backslash appears.
                   if(imapFolders[imapFolderId].ToString()==string.Empty)
                   {
-                    imapFolders[imapFolderId] = imapFolders[imapParentFolderId].ToString();
+                    imapFolders[imapFolderId] = hashFolderName[imapParentFolderId].ToString();
                   }else
                   {
-                    imapFolders[imapFolderId] = imapFolders[imapParentFolderId].ToString()+'\\'+imapFolders[imapFolderId].ToString();
+                    imapFolders[imapFolderId] = hashFolderName[imapParentFolderId].ToString()+'\\'+imapFolders[imapFolderId].ToString();
                   }
                   // Guards the lookup below when the parent is known as a name but has no parent
                   // entry.

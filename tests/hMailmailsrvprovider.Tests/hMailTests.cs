@@ -102,12 +102,14 @@ namespace hMailmailsrvprovider.Tests
 				"CREATE TABLE hm_imapfolders (folderid INT, folderaccountid INT, folderparentid INT, foldername VARCHAR(255))",
 				"CREATE TABLE hm_messages (messageid INT, messageaccountid INT, messagefolderid INT, messagefilename VARCHAR(255), " +
 					"messageflagseen TINYINT, messageflagdeleted TINYINT, messageflaganswered TINYINT, messageflagflagged TINYINT, messageflagdraft TINYINT)",
-				"INSERT INTO hm_imapfolders VALUES (1, 7, -1, 'INBOX'), (2, 7, 1, 'Work'), (3, 7, 2, 'Projects'), (4, 7, -1, 'Sent'), (5, 8, -1, 'INBOX')",
+				"INSERT INTO hm_imapfolders VALUES (1, 7, -1, 'INBOX'), (6, 7, 1, 'Work'), (3, 7, 6, 'Projects'), (4, 7, -1, 'Sent'), (5, 8, -1, 'INBOX')",
 				"INSERT INTO hm_messages VALUES (10, 7, 1, 'a.eml', 1, 0, 0, 0, 0), (11, 7, 3, 'b.eml', 0, 1, 1, 1, 0), (12, 7, 4, 'c.eml', 1, 0, 0, 0, 1), (13, 8, 5, 'd.eml', 1, 1, 1, 1, 1)");
 
 			List<string> folders;
 			Assert.Equal(new[] { "10:1:\\Seen", "11:3:\\Answered \\Flagged", "12:4:\\Seen \\Draft" }, flags(db, 7, out folders));
-			Assert.Equal(new[] { "1:INBOX", "2:INBOX\\Work", "3:INBOX\\Work\\Projects", "4:Sent" }, folders);
+			// Work (6) may get its path before its child Projects (3) does; Projects still names each
+			// ancestor once.
+			Assert.Equal(new[] { "1:INBOX", "3:INBOX\\Work\\Projects", "4:Sent", "6:INBOX\\Work" }, folders);
 		}
 
 		// An older database without the folder table and with fewer flag columns: the flags it has
