@@ -206,9 +206,9 @@ namespace IMailmailsrvprovider
                         if (odbr.Read())
                         {
                             UserInfo ui = new UserInfo();
-                            ui.UserName = odbr.GetString(0);
-                            ui.Password = odbr.GetString(1);
-                            ui.DomainDir = odbr.GetString(3);
+                            ui.UserName = odbr.IsDBNull(0) ? null : odbr.GetString(0);
+                            ui.Password = odbr.IsDBNull(1) ? null : odbr.GetString(1);
+                            ui.DomainDir = odbr.IsDBNull(3) ? null : odbr.GetString(3);
                             if (ui.DomainDir == null || ui.DomainDir == string.Empty) ui.DomainDir = getDefaultUserDir(MailAccount);
                             return ui;
                         }
@@ -227,9 +227,8 @@ namespace IMailmailsrvprovider
             object oValue = IMail.GetValue("Flags");
             int value =  0;
             if (oValue != null) value= (int) oValue;
-            // Only the low 12 bits hold the domain flags listed above; the checks below compare
-            // the whole masked value, so a domain with more than one flag set matches neither
-            // branch.
+            // Only the low 12 bits hold the domain flags listed above; the checks below test
+            // single bits, so other flags set alongside do not change the branch taken.
             return value & 0xFFF; //select size of flag 12 bit
         }
 
@@ -243,7 +242,7 @@ namespace IMailmailsrvprovider
                     // Local domains check the Windows account: 2221 is the NetUserGetInfo result
                     // treated as "user not found", so any other result, even another error, counts
                     // as an existing account.
-                    if (auth == 0x10)// DOMAIN_LOCAL
+                    if ((auth & 0x10) != 0)// DOMAIN_LOCAL
                     {
                         IntPtr buff = IntPtr.Zero;
                         int result = IMailSrvProvider.NetUserGetInfo(MailAccount.DomainName, MailAccount.UserNameWithoutDomain, 0, ref buff);
@@ -252,7 +251,7 @@ namespace IMailmailsrvprovider
                         if (buff != IntPtr.Zero) NetApiBufferFree(buff);
                         return (result != 2221);
                     }
-                    if (auth == 0x20) // DOMAIN_PREAUTH
+                    if ((auth & 0x20) != 0) // DOMAIN_PREAUTH
                     {
                         return (readUserFromOdbc(MailAccount) != null);
                     }
@@ -281,7 +280,7 @@ namespace IMailmailsrvprovider
                     // Only preauthenticated domains take the user directory from the database;
                     // every other domain uses the TopDir default, which is null when TopDir is not
                     // set.
-                    if (auth == 0x20)// DOMAIN_PREAUTH
+                    if ((auth & 0x20) != 0)// DOMAIN_PREAUTH
                     {
                         UserInfo ui = this.readUserFromOdbc(MailAccount);
                         if (ui != null) { userdir = ui.DomainDir; }
