@@ -129,6 +129,7 @@ namespace MDaemonmailsrvprovider
                 catch (Exception ex)
                 {
                     MailLogger.HandleException(ex, false, true);
+                    errCount++;
                 }
                 LogMessageCount(msgCount, MailAccount);
                 // Individual message failures are raised as an account error only after the count
@@ -234,14 +235,14 @@ namespace MDaemonmailsrvprovider
             Hashtable imapFlags = loadImapFlags(path);
             string[] files = Directory.GetFiles(path, "*.msg");
             foreach (string filename in files) {
+                msgCount++;
+                // `msgCount` is raised before the break check, so the failure log reports the
+                // position of the message that failed.
+                CheckBreak();
                 // A failure on one message is counted and logged, and the loop moves on, so one
                 // bad file does not stop the folder.
                 try
                 {
-                    msgCount++;
-                    // `msgCount` is raised before the break check, so the failure log reports the
-                    // position of the message that failed.
-                    CheckBreak();
                     MailMessage msg = new MailMessage(Path.GetFileNameWithoutExtension(filename));
                     if (imapPath == null)
                     {
