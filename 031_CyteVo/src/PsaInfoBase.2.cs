@@ -656,8 +656,8 @@ namespace CyteVo
         }
 
         /// <summary>
-        /// Counts from the LEFT JOINs are multiplied across tables: a domain with 2 mailboxes and 3
-        /// aliases reports 6 for each, because every mail row pairs with every alias row.
+        /// Each child count comes from its own subquery, so a domain with 2 mailboxes and 3
+        /// aliases reports 2 and 3 respectively.
         /// </summary>
         private void getUsedDomainsChildrenCount(Dictionary<string, CapabilityInfo> domainsResourceUsage)
         {
@@ -681,14 +681,13 @@ namespace CyteVo
         {
             return
                     "SELECT " +
-                        "domains.name, COUNT(mail.dom_id), COUNT(domain_aliases.dom_id), COUNT(web_users.dom_id), COUNT(maillists.dom_id) " +
+                        "domains.name, " +
+                        "(SELECT COUNT(*) FROM mail WHERE mail.dom_id = domains.id), " +
+                        "(SELECT COUNT(*) FROM domain_aliases WHERE domain_aliases.dom_id = domains.id), " +
+                        "(SELECT COUNT(*) FROM web_users WHERE web_users.dom_id = domains.id), " +
+                        "(SELECT COUNT(*) FROM maillists WHERE maillists.dom_id = domains.id) " +
                     "FROM " +
-                        "((((domains " +
-                        "LEFT JOIN mail ON domains.id = mail.dom_id) " +
-                        "LEFT JOIN domain_aliases ON domains.id = domain_aliases.dom_id) " +
-                        "LEFT JOIN web_users ON domains.id = web_users.dom_id) " +
-                        "LEFT JOIN maillists ON domains.id = maillists.dom_id) " +
-                    "GROUP BY domains.name";
+                        "domains";
         }
 
         /// <summary>

@@ -111,8 +111,8 @@ namespace CyteVo.Tests
                 // The site shop.example.com in its webspace, counted as an add-on (10.4's query).
                 "component asp=true add-on",
                 "component spamfilter=true", "component antivirus=true", "component webmail=horde", "component mail=true", "component dns=true",
-                // Each count of the joined rows: 2 mailboxes x 1 alias x 1 web user x 1 mailing list.
-                "resource resource.mailaccounts=2", "resource resource.aliases=2", "resource resource.webusers=2", "resource resource.maillists=2",
+                // Each count on its own: 2 mailboxes, 1 alias, 1 web user, 1 mailing list.
+                "resource resource.mailaccounts=2", "resource resource.aliases=1", "resource resource.webusers=1", "resource resource.maillists=1",
                 "resource diskusage.db=500", "resource diskusage.vhost=1200", "resource diskusage.mail=3000",
                 "misc sysuser=alice_com", "misc webuser=webuser1", "misc AXFR=true", "misc stat_ttl=3",
             }, describe(probe.Domains["example.com"]));
