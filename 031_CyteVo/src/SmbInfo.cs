@@ -26,9 +26,8 @@ namespace CyteVo
         /// </remarks>
         protected override string getUsedDomainChildrenCountSqlQuery() {
             // The mail lists are matched by the "@domain" suffix of their name rather than by an
-            // ID. Because four LEFT JOINs multiply rows, each COUNT is a product of the other
-            // joins and not a separate total.
-            return ("SELECT domains.name, COUNT(mail.dom_id), COUNT(domain_aliases.dom_id), COUNT(web_users.dom_id), COUNT(smb_mailLists.name) " + "FROM ((((domains " + "LEFT JOIN mail ON domains.id = mail.dom_id) " + "LEFT JOIN domain_aliases ON domains.id = domain_aliases.dom_id) " + "LEFT JOIN web_users ON domains.id = web_users.dom_id) " + "LEFT JOIN smb_mailLists ON smb_mailLists.name LIKE CONCAT('%@', domains.name)) " + "GROUP BY domains.name");
+            // ID. Each COUNT is taken in its own subquery, so it is a separate total.
+            return ("SELECT domains.name, " + "(SELECT COUNT(*) FROM mail WHERE mail.dom_id = domains.id), " + "(SELECT COUNT(*) FROM domain_aliases WHERE domain_aliases.dom_id = domains.id), " + "(SELECT COUNT(*) FROM web_users WHERE web_users.dom_id = domains.id), " + "(SELECT COUNT(smb_mailLists.name) FROM smb_mailLists WHERE smb_mailLists.name LIKE CONCAT('%@', domains.name)) " + "FROM domains");
         }
     }
 }
