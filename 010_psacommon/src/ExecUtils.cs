@@ -3,6 +3,7 @@ using System.Collections;
 using System.Diagnostics;
 using System.IO;
 using System.Text;
+using System.Threading;
 
 namespace psacommon
 {	
@@ -211,16 +212,21 @@ namespace psacommon
 				errBuffer = string.Empty;
 
             // In UTF-8 mode both streams are decoded as UTF-8 bytes rather than with the reader's
-            // default encoding.
+            // default encoding. Stderr is read on a separate thread while stdout is read, so neither
+            // pipe can fill up and block the child.
             if (utf8Utility)
             {
+                Thread errReader = new Thread(delegate() { errBuffer = GetReaderString(proc.StandardError); });
+                errReader.Start();
                 buffer = GetReaderString(proc.StandardOutput);
-                errBuffer = GetReaderString(proc.StandardError);
+                errReader.Join();
             }
             else
             {
+                Thread errReader = new Thread(delegate() { errBuffer = proc.StandardError.ReadToEnd(); });
+                errReader.Start();
                 buffer = proc.StandardOutput.ReadToEnd();
-                errBuffer = proc.StandardError.ReadToEnd();
+                errReader.Join();
             }
 
             string outputString = buffer;

@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Collections;
 using System.Text;
+using System.Threading;
 
 namespace ixvarel
 {
@@ -161,7 +162,7 @@ namespace ixvarel
             }
 
             string args;
-            if (utilName.Length == 0)
+            if (string.IsNullOrEmpty(utilName))
             {
                 // The outer quotes wrap the whole command; cmd /c removes the first and last
                 // quote.
@@ -169,7 +170,7 @@ namespace ixvarel
             }
             else
             {
-                // utilName must not be null, because Length is read here before anything else.
+                // utilName is neither null nor empty here.
                 args = "/c \"\"" + utilName + "\" " + escapeCmdLine(Arguments) + "\"";
             }
 
@@ -229,15 +230,19 @@ namespace ixvarel
             string resStdErr = string.Empty;
             if (utf8Utility)
             {
-                // Stdout is read to the end before stderr. A child that fills the stderr pipe
-                // first will block and this call will hang.
+                // Stderr is read on a separate thread while stdout is read, so neither pipe
+                // can fill up and block the child.
+                Thread errReader = new Thread(delegate() { resStdErr = GetReaderString(myProcess.StandardError); });
+                errReader.Start();
                 resStdOut = GetReaderString(myProcess.StandardOutput);
-                resStdErr = GetReaderString(myProcess.StandardError);
+                errReader.Join();
             }
             else
             {
+                Thread errReader = new Thread(delegate() { resStdErr = myProcess.StandardError.ReadToEnd(); });
+                errReader.Start();
                 resStdOut = myProcess.StandardOutput.ReadToEnd();
-                resStdErr = myProcess.StandardError.ReadToEnd();
+                errReader.Join();
             }
 
             // The two streams are joined with a "-----" line only when both hold text that is not

@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Diagnostics;
 using System.IO;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace ixvarel.Tests
@@ -36,6 +37,15 @@ namespace ixvarel.Tests
 			Assert.Equal(3, res.ExitCode);
 			string nl = Environment.NewLine;
 			Assert.Equal("out\n" + nl + "-----" + nl + "err\n", res.OutputString);
+		}
+
+		// A child that fills the stderr pipe before it ends its stdout still runs to its end.
+		[Fact]
+		public void ALongStderrDoesNotBlockTheChild()
+		{
+			Task<ExecUtils.ExecResult> run = Task.Run(() => ExecUtils.execExtUtil("", "printf '%0200000d' 0 >&2; printf ok"));
+			Assert.True(run.Wait(60000));
+			Assert.StartsWith("ok" + Environment.NewLine + "-----" + Environment.NewLine + "000", run.Result.OutputString);
 		}
 
 		[Fact]

@@ -43,6 +43,15 @@ namespace psacommon.Tests
 			Assert.Equal("hello\n", r.OutputString);
 		}
 
+		// A child that fills the stderr pipe before it ends its stdout still runs to its end.
+		[Fact]
+		public void ALongStderrDoesNotBlockTheChild()
+		{
+			Task<ExecUtils.ExecResult> run = Task.Run(() => ExecUtils.execExtUtil("", "printf '%0200000d' 0 >&2; printf ok"));
+			Assert.True(run.Wait(60000));
+			Assert.StartsWith("ok" + Environment.NewLine + "-----" + Environment.NewLine + "000", run.Result.OutputString);
+		}
+
 		[Fact]
 		public void InputEnvironmentAndWorkingDirectoryReachTheChild()
 		{
