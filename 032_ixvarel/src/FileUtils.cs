@@ -408,9 +408,13 @@ namespace ixvarel
 										destinationFile, 
 										overwrite ? MOVEFILE.REPLACE_EXISTING : MOVEFILE.NONE);
 			// A failed move, for example across volumes, falls back to a copy with the same
-			// overwrite rule. The original arguments are passed on, and CopyFile normalizes and
-			// prefixes them again.
-			if (!result) CopyFile(source, destination, overwrite);
+			// overwrite rule, after which the source is deleted. The original arguments are passed
+			// on, and CopyFile normalizes and prefixes them again.
+			if (!result)
+			{
+				CopyFile(source, destination, overwrite);
+				DeleteFile(sourceFile);
+			}
         }
 
         /// <summary>
@@ -602,7 +606,7 @@ namespace ixvarel
 										destinationDir,
 		                                overwrite ? MOVEFILE.REPLACE_EXISTING : MOVEFILE.NONE);
             // Fallback: the tree is rebuilt at the destination, with each file moved and each
-            // subfolder handled recursively. The emptied source folders are not removed here.
+            // subfolder handled recursively. The emptied source folder is removed afterwards.
             if (!result)
             {
                 // The destination already has the long-path prefix. IsDirectoryExists and
@@ -617,6 +621,8 @@ namespace ixvarel
                 string[] dirs = GetDirectories(sourceDir);
                 foreach (string dir in dirs)
                     MoveDirectory(dir, Path.Combine(destinationDir, Path.GetFileName(dir)));
+
+                RemoveDirectory(sourceDir);
             }
 		}
 
@@ -746,7 +752,7 @@ namespace ixvarel
 											        (FileAttributes)(dwAttributes & ~((int)FileAttributes.ReadOnly)));
                     if (!ret) checkWin32Error();
 
-                    ret = deleteFile(directoryName);
+                    ret = removeDirectory(directoryName);
                     if (!ret) checkWin32Error();
                 }
                 else
@@ -1132,7 +1138,15 @@ namespace ixvarel
             // Rebuilding starts from the first segment, such as "C:", with \\?\ and a trailing
             // backslash added. Example: \\?\C:\a\b gives \\?\C:\ then \\?\C:\a then \\?\C:\a\b.
             string curDir = String.Concat(m_extendLimitPrefix + dirs[0], Path.DirectorySeparatorChar);
-			for(int i = 1; i < dirs.Length; i++)
+            int first = 1;
+            // A network path starts from \\?\UNC\server\share, which must already exist.
+            if (path.IndexOf(m_extendUNCLimitPrefix) == 0 && dirs.Length > 2)
+            {
+                curDir = String.Concat(m_extendUNCLimitPrefix + dirs[1] + Path.DirectorySeparatorChar + dirs[2],
+                                        Path.DirectorySeparatorChar);
+                first = 3;
+            }
+			for(int i = first; i < dirs.Length; i++)
 			{
 				// Empty segments from doubled or trailing separators are skipped.
 				if (dirs[i] != String.Empty)
