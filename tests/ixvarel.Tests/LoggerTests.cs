@@ -38,6 +38,11 @@ namespace ixvarel.Tests
 				Assert.Equal("more", traced[2].DetailMessage);
 				Assert.Contains("InvalidOperationException: boom", traced[4].DetailMessage);
 				Assert.Empty(trace.ExtractAll());
+				// An entry with details but no message is kept.
+				IxLogger.Info(null, "details only");
+				LogData detailsOnly = Assert.Single(trace.ExtractAll());
+				Assert.Null(detailsOnly.Message);
+				Assert.Equal("details only", detailsOnly.DetailMessage);
 
 				LogData adminEntry = Assert.Single(admin.ExtractAll());
 				Assert.Equal(LogLevel.Admin, adminEntry.Level);

@@ -91,9 +91,7 @@ namespace ixvarel.Logger
 
 		protected override void physicalWrite(LogLevel level, DateTime date, string message, string details)
 		{
-			if (message == null && details == null)
-				return;
-			if (message.Length == 0 && details.Length == 0)
+			if (string.IsNullOrEmpty(message) && string.IsNullOrEmpty(details))
 				return;
 
 			DataRow row = m_storage.Rows.Add(
@@ -167,14 +165,13 @@ namespace ixvarel.Logger
 		}
 
 		/// <summary>
-		/// A null message stored in the row would fail this string cast; only details is
-		/// null-checked.
+		/// A null message or details stored in the row is read back as null.
 		/// </summary>
 		static LogData dataRowTologData(DataRow dataRow)
 		{
 			return new LogData(
 							(LogLevel)(dataRow["level"]),
-							(string)dataRow["message"],
+							(dataRow.IsNull("message")) ? null : (string)dataRow["message"],
 							(dataRow.IsNull("details")) ? null : (string)dataRow["details"],
 							(DateTime)dataRow["timestamp"]);
 		}
