@@ -9,7 +9,7 @@ namespace ixvarel {
        /// Returns null if the key or value is missing or cannot be read.
        /// </summary>
        public static string GetHKLMRegistryValue64(string keyName, string valueName) {
-        uint hkey = 0;
+        UIntPtr hkey = UIntPtr.Zero;
         try {
             int result = RegOpenKeyEx(HKEY_LOCAL_MACHINE, keyName, 0, (int)(RegSAM.QueryValue | RegSAM.WOW64_64Key), out hkey);
             if (result != 0)
@@ -28,7 +28,7 @@ namespace ixvarel {
 
         } finally {
             // The key is closed only if it was opened; hkey stays 0 when the open fails.
-            if (hkey != 0)
+            if (hkey != UIntPtr.Zero)
                 RegCloseKey(hkey);
         }
        }
@@ -47,15 +47,15 @@ namespace ixvarel {
            string subKey,
            uint ulOptions,
            int samDesired,
-           out uint phkResult);
+           out UIntPtr phkResult);
 
         [DllImport("Advapi32.dll")]
-        static extern int RegCloseKey(uint hKey);
+        static extern int RegCloseKey(UIntPtr hKey);
 
 
         [DllImport("advapi32.dll")]
         static extern int RegQueryValueEx(
-            uint hKey, 
+            UIntPtr hKey, 
             string valueName,
             int reserved,
             ref uint lpType,
