@@ -416,7 +416,7 @@ namespace MailMsgMigrMng
 			int messagesCount = 0;
 			int errorsCount = 0;
 			// Smart restore is skipped when the chosen provider is already IMAP4.
-			bool useImap = defProvider != null && defProvider.IdString == "IMAP4";
+			bool skipSmartRestore = defProvider != null && defProvider.IdString == "IMAP4";
 
 			try
 			{
@@ -427,7 +427,7 @@ namespace MailMsgMigrMng
                     // Smart restore tries IMAP first for each message. If IMAP is not installed,
                     // or it fails with a connect or account error, the remaining messages fall
                     // back to the provider; other errors retry IMAP on the next message.
-                    if (MailMigratorConfig.SmartRestore && !useImap)
+                    if (MailMigratorConfig.SmartRestore && !skipSmartRestore)
                     {
                         try
                         {
@@ -435,14 +435,14 @@ namespace MailMsgMigrMng
                             // restoredMessages.
                             if (restoreUsingImap(MailAccount, curMessage, mailBackupReader))
                                 continue;
-                            useImap = true;
+                            skipSmartRestore = true;
                         }
                         catch (Exception e)
                         {
                             MailLogger.IgnoreError(e);
                             if (e is MailSrvProviderConnectException || e is MailSrvProviderAccounException)
                             {
-                                useImap = true;
+                                skipSmartRestore = true;
                             }
                         }
                     }
@@ -520,7 +520,7 @@ namespace MailMsgMigrMng
 			{
 				// Restored messages are registered, and the provider marked for closing, only when
 				// smart restore is off or has fallen back to the provider.
-				if (!MailMigratorConfig.SmartRestore || useImap)
+				if (!MailMigratorConfig.SmartRestore || skipSmartRestore)
 				{
                     if (defProvider != null)
                     {
