@@ -114,7 +114,8 @@ Namespace API
 
         ''' <summary>
         ''' Adds one item element with one attribute per requested property the object has.
-        ''' Properties the object lacks are left out. The requested text becomes the attribute name,
+        ''' A property the object lacks is taken from the nearest object above it on the walked
+        ''' path, and left out when none has it. The requested text becomes the attribute name,
         ''' so it must be a valid XML name or CreateAttribute throws.
         ''' </summary>
         Private Sub GenerateObjectOutput(ByVal CurrObject As APIDataObject, ByVal SelectProperties As ArrayList, ByVal XmlDoc As XmlDocument, ByVal ParentEl As XmlElement)
@@ -123,6 +124,7 @@ Namespace API
             Dim CurrProperty As String
             Dim CurrValue As String
             Dim pathSplit() As String
+            Dim lookupObject As APIDataObject
 
             'Loop through the requested properties
             el = XmlDoc.CreateElement("item")
@@ -136,16 +138,19 @@ Namespace API
                     'Current Object Property Level
                 End If
                 'Loop up through the objects, in case the property in requested in a parent object.
+                lookupObject = CurrObject
                 Do
                     ' Nothing means the object has no member of that name.
-                    CurrValue = CurrObject.GetValue(CurrProperty)
+                    CurrValue = lookupObject.GetValue(CurrProperty)
                     If Not CurrValue Is Nothing Then
                         att = XmlDoc.CreateAttribute(CurrProperty)
                         att.Value = CurrValue
                         el.Attributes.Append(att)
+                        Exit Do
                     End If
                     'Coninue if no object found containing the requested property
-                Loop While Not CurrObject.ParentObject Is Nothing
+                    lookupObject = lookupObject.ParentObject
+                Loop While Not lookupObject Is Nothing
             Next
 
         End Sub
@@ -203,7 +208,8 @@ Namespace API
                 If Not currMember Is Nothing Then
                     If currMember.MemberType = System.Reflection.MemberTypes.Property Then
                         currField = Me._thisObject.GetType().GetProperty(PropertyName)
-                        retVal = currField.GetValue(Me._thisObject, Nothing).ToString()
+                        Dim propValue As Object = currField.GetValue(Me._thisObject, Nothing)
+                        If Not propValue Is Nothing Then retVal = propValue.ToString()
                     ElseIf currMember.MemberType = System.Reflection.MemberTypes.Field Then
 
                     End If
@@ -249,7 +255,7 @@ Namespace API
 
         Public ReadOnly Property ParentObject() As APIDataObject
             Get
-                Return _parentDataObject
+                Return _parentObject
             End Get
         End Property
         ''' <summary>
@@ -315,7 +321,7 @@ Namespace API
                             'loop recurring on each list item.
                             For Each currChildObject In DirectCast(CurrObject, HelmObjectList(Of IHelmObject))
                                 'Create Object and add as child
-                                newChildDataObject = New APIDataObject(currChildObject)
+                                newChildDataObject = New APIDataObject(Me, currChildObject)
                                 newChildDataObject.AddChildren(RemainingPath, arrReportObjects)
                                 Me.ChildDataObjects.Add(newChildDataObject)
 
@@ -323,7 +329,7 @@ Namespace API
                         ElseIf CurrObject.GetType().IsSubclassOf(GetType(HelmDataObject)) Then
                             'CurrObject is a single object
                             'Create Object and add as child
-                            newParentDataObject = New APIDataObject(DirectCast(CurrObject, HelmDataObject))
+                            newParentDataObject = New APIDataObject(Me, DirectCast(CurrObject, HelmDataObject))
                             newParentDataObject.AddChildren(RemainingPath, arrReportObjects)
                             Me.ChildDataObjects.Add(newParentDataObject)
                         Else
