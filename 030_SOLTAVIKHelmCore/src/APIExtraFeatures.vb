@@ -209,7 +209,7 @@ Public Class APIExtraFeatures
                     End If
 
                     ' The date is the plan's last-modified date, not the feature's, and the
-                    ' last argument is the login account's name.
+                    ' last argument is the parent reseller's name, empty when there is none.
                     newAPIExtraFeature = New APIExtraFeature(feature.ExtraFeatureId.ToString, _
                                                             currentPlan.PlanId.ToString, _
                                                             "", _
@@ -223,7 +223,7 @@ Public Class APIExtraFeatures
                                                             feature.Availability, _
                                                             currentPlan.LastModifiedDateLocal.ToShortDateString, _
                                                             "", _
-                                                            customerAccount.Name)
+                                                            resellerName)
 
                     List.Add(newAPIExtraFeature)
                 Next
