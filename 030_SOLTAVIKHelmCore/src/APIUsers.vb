@@ -69,8 +69,10 @@ Public Class APIUsers
                     ' An account with no parent is Admin. One with customers of its own is
                     ' Reseller. Anything else is Customer.
                     If (_User.Parent Is Nothing) Then
+                        _ParentName = ""
                         _eAccountType = APIUser.EnumAccountType.Admin
                     ElseIf _User.Customers.Count > 0 Then
+                        _ParentName = _User.Parent.Name
                         _eAccountType = APIUser.EnumAccountType.Reseller
                     Else
                         _ParentName = _User.Parent.Name
@@ -222,7 +224,7 @@ Public Class APIUsers
                                                _NewAccount.AccountNumber, _
                                                _NewAccount.AccountPassword, _
                                                "!$%NULL%$!", "!$%NULL%$!", "", _
-                                               _NewAccount.DefaultCulture, _NewAccount.AccountNumber, _NewAccount.SecondaryEmail, _NewAccount.CompanyName, _
+                                               _NewAccount.DefaultCulture, _NewAccount.AccountNumber, _NewAccount.PrimaryEmail, _NewAccount.CompanyName, _
                                                _NewAccount.Address1, _NewAccount.Address2, _NewAccount.Address3, _NewAccount.Town, _NewAccount.County, _NewAccount.Postcode, _myCountry, NewAccountObj)
                 Else
                     _result.SetResponse(ResponseStatus.Error, ErrorCodes.InvalidRole)
