@@ -397,7 +397,7 @@ Partial Public NotInheritable Class Account
                             ' Replace tags if required.
                             If objContainsTags Then objResponseResult = MessageEngine.GetInstance.Create(_accountId, TagTextEngine.GetInstance.ReplaceTags(Me, Me, objAccountRef, Me, Subject), NotificationType, Priority, TagTextEngine.GetInstance.ReplaceTags(Me, Me, objAccountRef, Me, MessageBody), ExpiryDate, objMessageRef)
                             ' Check if message has been created
-                            If Not objResponseResult Is Nothing AndAlso (CType(objResponseResult, Response.Response).Status = ResponseStatus.Success AndAlso Not objMessageRef Is Nothing) Then
+                            If Not objMessageRef Is Nothing AndAlso (Not objContainsTags OrElse (Not objResponseResult Is Nothing AndAlso CType(objResponseResult, Response.Response).Status = ResponseStatus.Success)) Then
 
                                 ' Create the Account Message for the individual Account
                                 objResponseResult = AccountMessageEngine.GetInstance.Create(objMessageRef, objAccountRef.AccountId)
@@ -412,6 +412,14 @@ Partial Public NotInheritable Class Account
                                     objResult.AppendChild(objResponseResult)
 
                                 End If
+
+                            Else
+
+                                Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", String.Format("Failed to create internal message for Account Id {0}.", objAccountRef.AccountId))
+                                ' There was no created Message.
+                                objSuccess = False
+                                CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
+                                If Not objResponseResult Is Nothing Then objResult.AppendChild(objResponseResult)
 
                             End If
 
