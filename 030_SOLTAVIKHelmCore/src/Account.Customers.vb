@@ -324,7 +324,7 @@ Partial Public NotInheritable Class Account
                         If _accountProperties IsNot Nothing Then _accountProperties.Add(_accountProperty)
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetProperty", String.Format("Failed to create Account Property {0}.", PropertyName))
-                        Result.SetResponse(ResponseStatus.Error, 10, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError", String.Format("propertyname={0}", _accountProperty.Name))
+                        Result.SetResponse(ResponseStatus.Error, 10, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError", String.Format("propertyname={0}", PropertyName))
                         Result.AppendChild(AccountResult)
                     End If
 
