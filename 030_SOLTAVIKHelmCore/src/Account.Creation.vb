@@ -576,6 +576,7 @@ Partial Public NotInheritable Class Account
             Try
                 Dim objectProperty As AccountProperty
                 Dim propertyValue As Boolean
+                Dim fileAsSignUp As Boolean = IsSignUp
 
                 'Preparing to create the Customer Account.
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateAccount", "Preparing to create Customer Account.")
@@ -683,15 +684,15 @@ Partial Public NotInheritable Class Account
                                         retVal.AppendChild(objResult)
                                     End If
 
-                                    ' This clears the flag on this parent account, not the
+                                    ' This clears a local copy of the flag, not the
                                     ' IsSignUp parameter. With vetting off, the new customer is
                                     ' filed under child accounts rather than sign-ups. The
                                     ' parameter still decides which notification template is
                                     ' queued at the end.
-                                    Me.IsSignUp = False
+                                    fileAsSignUp = False
                                 End If
 
-                                If CBool(Not Me.IsSignUp) Then
+                                If CBool(Not fileAsSignUp) Then
                                     ' Only an in-memory child collection that already exists is
                                     ' kept in step; a Nothing collection is not created here.
                                     If CBool(Me._childAccounts IsNot Nothing) Then
@@ -783,7 +784,7 @@ Partial Public NotInheritable Class Account
                                                    )
                                                 )
                                                 retVal.AppendChild(objResult)
-                                                retVal.AppendChild(objectPlugin.Delete())
+                                                retVal.AppendChild(customerAccount.MessagePlugin(objectPlugin.PluginGuid).Delete())
                                                 ' Exit For here leaves only the receive-property
                                                 ' loop, so the remaining plugins are still selected
                                                 ' and configured.
@@ -811,6 +812,8 @@ Partial Public NotInheritable Class Account
                             Next
                         End If
 
+                    Else
+                        retVal.AppendChild(objResult)
                     End If
 
                     ' AllStatus takes in every appended child, so a failed approval or plugin step
@@ -862,7 +865,7 @@ Partial Public NotInheritable Class Account
                         String.Format(
                             "Unable to create customer Account with Name {0} as Account Id {1} has already been assigned this name.",
                             AccountName,
-                            customerAccount.AccountId
+                            If(customerAccount Is Nothing, String.Empty, customerAccount.AccountId.ToString())
                         )
                     )
 
@@ -925,8 +928,8 @@ Partial Public NotInheritable Class Account
         End If
 
         If CBool(retVal.Status = ResponseStatus.Success) Then
-            ' The IsSignUp parameter chooses the template here, so the flag changed on this
-            ' account earlier has no effect on this choice.
+            ' The IsSignUp parameter chooses the template here, so the local copy cleared
+            ' earlier has no effect on this choice.
             If CBool(IsSignUp) Then
                 objResult = ActionNotificationTemplate.QueueNotifications("CustomerSignup", customerAccount, Me, Me, alerts, messages)
             Else
