@@ -479,7 +479,13 @@ Partial Public NotInheritable Class Account
 
         ' Only an account in this account's pending sign-up list can be approved. Anything else
         ' fails here without calling Approve.
-        If Me.AccountSignup.Signups.Contains(AccountRef) Then
+        If CoreEngine.GetInstance.IsCurrentLoginDemo Then 'Prevent demo logins from performing an action.
+            objResult.SetResponse(ResponseStatus.Fail, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+            blnResult = False
+        ElseIf PermissionEngine.GetInstance.CheckPermission("UpdateAccount") = False Then
+            objResult.SetResponse(ResponseStatus.Fail, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
+            blnResult = False
+        ElseIf Me.AccountSignup.Signups.Contains(AccountRef) Then
             objPartialResult = AccountRef.Approve()
             If objPartialResult.Status = ResponseStatus.Fail Then
                 objResult.SetResponse(ResponseStatus.Fail, 56, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
