@@ -268,7 +268,10 @@ Partial Public NotInheritable Class Account
                     value = p.Value
                 End If
             Else
-                value = Me.County.Name
+                Dim c As County = Me.County
+                If Not c Is Nothing Then
+                    value = c.Name
+                End If
             End If
 
             Return value
@@ -336,6 +339,9 @@ Partial Public NotInheritable Class Account
             ' Shares the _country cache with Country, so only the first read does a lookup.
             If (_country Is Nothing) Then
                 CountryEngine.GetInstance.GetCountry(_countryCode, _country)
+            End If
+            If (_country Is Nothing) Then
+                Return String.Empty
             End If
             Return _country.Name
         End Get
