@@ -832,9 +832,9 @@ Public NotInheritable Class AccountEngine
         ' of DateTime.MinValue and 0 is sent as the start tick. The default passed to the
         ' setting lookup is CStr of an enum member, which gives the member's number as text.
         Dim StartDate As DateTime
-        ' After a SqlException this stays 0 and is returned as it is, which is the same value
-        ' as for an account with no traffic in the period. Unlike the other methods, this one
-        ' has no Result to carry the error.
+        ' After a SqlException the errors are logged and the exception is thrown again, since
+        ' 0 is the value for an account with no traffic in the period. Unlike the other
+        ' methods, this one has no Result to carry the error.
         Dim TotalBandwidth As Long
 
         'Database connectivity objects
@@ -927,6 +927,8 @@ Public NotInheritable Class AccountEngine
                     String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", SQLEx.Procedure, SQLEx.Number, SQLEx.Message))
 
             Next
+
+            Throw
 
         Finally
 
