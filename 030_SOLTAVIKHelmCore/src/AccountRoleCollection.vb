@@ -87,6 +87,9 @@ Public NotInheritable Class AccountRoleCollection
         Me.Filter(nameFilter, resultCollection)
 
         'If the account role exists then there should only be a single entry in the resultCollection.
+        If resultCollection.Count = 0 Then
+            Return Nothing
+        End If
         Return resultCollection(0)
 
     End Function
@@ -118,9 +121,9 @@ Public NotInheritable Class AccountRoleCollection
         If xmlFile.Exists Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetPredefinedRoles", String.Format("Attempting open file {0}.", xmlFile.FullName))
             'Read and load the predefined account roles from the templates file.
-            fs = xmlFile.Open(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
-            ' The file was opened with FileShare.None, so nothing else can open templates.xml
-            ' until the Finally block closes it.
+            fs = xmlFile.Open(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            ' The file was opened with FileShare.Read, so other readers can open templates.xml
+            ' but nothing can write it until the Finally block closes it.
             Try
 
                 xmlSettings = New Xml.XmlReaderSettings
