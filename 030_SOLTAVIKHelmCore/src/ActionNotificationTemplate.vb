@@ -723,9 +723,9 @@ Public NotInheritable Class ActionNotificationTemplate
         If FI.Exists = True Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetActions", String.Format("Attempting open file {0}.", FI.FullName))
 
-            ' FileShare.None keeps other readers out while the file is open. Open sits outside
+            ' FileShare.Read lets other readers open the file at the same time. Open sits outside
             ' the Try, so a failure to open is thrown to the caller instead of being logged.
-            FS = FI.Open(System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.None)
+            FS = FI.Open(System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
 
             Try
                 XRS = New System.Xml.XmlReaderSettings
@@ -874,7 +874,7 @@ Public NotInheritable Class ActionNotificationTemplate
                     ' counts as a duplicate. In that case the result is code 7 and
                     ' ActionNotificationTemplateEngine.Save is not called.
                     If Me.Parent.ActionNotifications.Contains(Description, Action, MyTemplate) = True AndAlso _
-                        MyTemplate.TemplateId <> _actionNotificationTemplateId Then
+                        MyTemplate.ActionNotificationTemplateId <> _actionNotificationTemplateId Then
                         'The new Action Notification Template represents a potential duplicate Action. 
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Unable to create Action Notification Template for Account Id {0} as an Action Notification of this description already exists.", _accountId))
                         NotificationRet.SetResponse(Response.ResponseStatus.Failed, 7, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ActionNotificationTemplateError")
