@@ -104,10 +104,10 @@ Public NotInheritable Class ActionNotificationTemplateCollection
         Dim bResult As Boolean = False
 
         For Each oActionNotificationTemplate As ActionNotificationTemplate In Me
-            ' The argument is matched against each template's Action property, ignoring case under
+            ' The argument is matched against each template's Description property, ignoring case under
             ' the invariant culture. The first match ends the loop, and an empty collection gives
             ' False.
-            If (String.Compare(oActionNotificationTemplate.Action, _
+            If (String.Compare(oActionNotificationTemplate.Description, _
             Description, True, Globalization.CultureInfo.InvariantCulture) = 0) Then
                 bResult = True
                 Exit For
