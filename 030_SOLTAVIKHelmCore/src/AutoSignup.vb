@@ -203,8 +203,7 @@ Public NotInheritable Class AutoSignup
        _accountId, AutoSignupLoginName, "!$%NULL%$!", "!$%NULL%$!", "!$%NULL%$!", _
        "!$%NULL%$!", -777745684, False, False, AutoSignupLogin)
 
-      ' If create fails, res is returned as constructed. No status is set on it and the create
-      ' result is not attached.
+      ' If create fails, res is returned with error 47 and the create result attached.
       If AutoSignupResult.Status = ResponseStatus.success Then
 
          ' Mark it as an Autosignup.
@@ -237,6 +236,14 @@ Public NotInheritable Class AutoSignup
             res.AppendChild(AutoSignupResult)
 
          End If
+
+      Else
+
+         Log.Debug("SOLTAVIK.Helm.Core.dll", classname, "Enable", String.Format( _
+         "Failed to enable Auto Sigup Login for Account Id {0}.", _accountId))
+         res.setResponse(ResponseStatus.error, 47, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", _
+            "AccountError")
+         res.AppendChild(AutoSignupResult)
 
       End If
 
