@@ -163,7 +163,7 @@ Namespace Billing
                         Else
                             ' Bad entries are joined with ", " so all of them are reported in one
                             ' message.
-                            If (ErrorMessage.Length = 0) Then
+                            If String.IsNullOrEmpty(ErrorMessage) Then
                                 ErrorMessage = sAddrStr + " Invalid Format"
                             Else
                                 ErrorMessage = ErrorMessage + ", " + sAddrStr + " Invalid Format"
@@ -173,7 +173,7 @@ Namespace Billing
                     End If
                 Next
             Catch ex As Exception
-                ' A Nothing AuthorisedCallbackIP or ErrorMessage ends up here, and ex.Message
+                ' A Nothing AuthorisedCallbackIP ends up here, and ex.Message
                 ' replaces any message built so far.
                 ErrorMessage = ex.Message
                 bResult = False
