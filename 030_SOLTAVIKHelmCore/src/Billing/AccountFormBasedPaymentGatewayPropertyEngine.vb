@@ -363,7 +363,6 @@ Public Class AccountFormBasedPaymentGatewayPropertyEngine
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "Attempting to save AccountFormBasedPaymentGatewayProperty data to the database.")
         Dim retval As Integer
-        Dim accountFormBasedPaymentGatewayPropertyId As Integer
         Dim accountFormBasedPaymentGatewayId As Integer
 
         'Save a new AccountFormBasedPaymentGatewayProperty right away.
@@ -385,7 +384,7 @@ Public Class AccountFormBasedPaymentGatewayPropertyEngine
                 If (retval = 0) Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure Billing_AccountFormBasedPaymentGatewayPropertyAdd executed successfully.")
                     actionResult.SetResponse(ResponseStatus.Success, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=Billing_AccountFormBasedPaymentGatewayPropertyAdd")
-                    actionResult.SetInteger(accountFormBasedPaymentGatewayPropertyId)
+                    actionResult.SetInteger(AccountFormBasedPaymentGatewayPropertyRef.AccountFormBasedPaymentGatewayPropertyId)
                     ' Clearing IsNew after a successful add means the next Save on this object
                     ' takes the update path.
                     AccountFormBasedPaymentGatewayPropertyRef.IsNew = False
