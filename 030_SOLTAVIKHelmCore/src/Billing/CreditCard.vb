@@ -253,7 +253,10 @@ Namespace Billing
                 Return _accountId
             End Get
             Set(ByVal value As Integer)
-                _accountId = value
+                If (_accountId <> value) Then
+                    _accountId = value
+                    IsDirty = True
+                End If
             End Set
         End Property
         ''' <summary>
@@ -411,10 +414,8 @@ Namespace Billing
                         If (Not mCounty Is Nothing) Then
                             mSelectedCounty = mCounty.Name
                         Else
-                            ' This reads the HolderCountyCode property, not the field. Its getter
-                            ' may replace an unknown code with the marker, so the marker text can
-                            ' be returned here as the county name.
-                            mSelectedCounty = Me.HolderCountyCode
+                            ' An unknown code falls back to the free-text county.
+                            mSelectedCounty = _holderCounty
                         End If
                     End If
                 End If
@@ -692,7 +693,7 @@ Namespace Billing
         ''' <param name="AccountId">The explicit Account Id that the Credit Card belongs to</param>
         ''' <param name="CardTypeName">The Credit Card type name</param>
         ''' <param name="FriendlyName">The Credit Card's friendly name</param>
-        ''' <param name="CardNumber">The Credit Card's encrypted number</param>
+        ''' <param name="CardNumber">The card number as printed on the credit card; it is encrypted here</param>
         ''' <param name="CardHolderName">The Name of the Credit Card holder</param>
         ''' <param name="HolderAddressLine1">The 1st line of the Credit Card address</param>
         ''' <param name="HolderAddressLine2">The 2nd line of the Credit Card address</param>
@@ -725,9 +726,9 @@ Namespace Billing
                 ' Argument evaluation takes the first and last four characters of CardNumber
                 ' before any object exists. So a number shorter than four characters, or Nothing,
                 ' throws here and falls into the Catch. CreditCardRef then keeps whatever the
-                ' caller passed in. The number is stored exactly as given, because the constructor
-                ' does not encrypt it. The prefix and suffix come from that same text.
-                CreditCardRef = New CreditCard(-1, AccountId, CardTypeName, FriendlyName, CardNumber, CardNumber.Substring(0, 4), CardNumber.Substring(CardNumber.Length - 4, 4), CardHolderName, _
+                ' caller passed in. The number is encrypted here, because the constructor
+                ' does not encrypt it. The prefix and suffix come from the plain text.
+                CreditCardRef = New CreditCard(-1, AccountId, CardTypeName, FriendlyName, CardEncryption.Encrypt(CardNumber), CardNumber.Substring(0, 4), CardNumber.Substring(CardNumber.Length - 4, 4), CardHolderName, _
                        HolderAddressLine1, HolderAddressLine2, HolderAddressLine3, HolderTown, HolderCounty, HolderCountyCode, HolderCountryCode, _
                        HolderPostcode, StartMonth, StartYear, ExpiryMonth, ExpiryYear, IssueNumber, IsDefault, 0, mNow, mNow)
                 ' The card is created even when the compulsory field check fails. CreditCardRef is
@@ -798,7 +799,7 @@ Namespace Billing
                 ' unchanged card reports success without it.
                 mResult = MyBase.Save()
                 If (mResult.Status = ResponseStatus.Success) Then
-                    If (IsDirty OrElse IsNew) Then
+                    If (mDirty OrElse IsNew) Then
                         If (PermissionEngine.GetInstance().CheckPermission("UpdateCreditCard")) Then
                             Try
                                 ' The modified time is set before the engine save so that the
