@@ -99,9 +99,10 @@ Namespace Billing
                 Return _AccountId
             End Get
             Set(ByVal value As Integer)
-                ' This setter does not set IsDirty, so changing AccountId alone does not make Save
-                ' write anything.
-                _AccountId = value
+                If (_AccountId <> value) Then
+                    _AccountId = value
+                    IsDirty = True
+                End If
             End Set
         End Property
 
@@ -481,14 +482,16 @@ Namespace Billing
                                     objResultBuilder = DeferredPaymentEngine.GetInstance.Save(Me)
 
                                     'Now delete the invoices and orders if the save was successful
-                                    For Each objInvoice As Invoice In Invoices
-                                        ' RemoveInvoice checks the same UpdateDeferredPayment
-                                        ' permission that was already passed above.
-                                        objResultBuilder = Me.RemoveInvoice(objInvoice)
-                                        If (objResultBuilder.Status = ResponseStatus.Failure) Then
-                                            Exit For
-                                        End If
-                                    Next
+                                    If (objResultBuilder.Status = ResponseStatus.Success) Then
+                                        For Each objInvoice As Invoice In Invoices
+                                            ' RemoveInvoice checks the same UpdateDeferredPayment
+                                            ' permission that was already passed above.
+                                            objResultBuilder = Me.RemoveInvoice(objInvoice)
+                                            If (objResultBuilder.Status = ResponseStatus.Failure) Then
+                                                Exit For
+                                            End If
+                                        Next
+                                    End If
 
                                     ' If there were no invoices, objResultBuilder still holds the
                                     ' result of the second save, so orders are unlinked only when
