@@ -84,7 +84,10 @@ Namespace Billing
                 Return _DeferredPaymentTypeId
             End Get
             Set(ByVal Value As Integer)
-                _DeferredPaymentTypeId = Value
+                If Value <> _DeferredPaymentTypeId Then
+                    _DeferredPaymentTypeId = Value
+                    Me.IsDirty = True
+                End If
             End Set
         End Property
 
@@ -195,7 +198,7 @@ Namespace Billing
             If ResultRef.Status = ResponseStatus.Success Then
                 ' An unchanged record that is not new skips the database and the permission check.
                 ' It still reports Success.
-                If Me.IsDirty OrElse Me.IsNew Then
+                If IsDirtyTemp OrElse Me.IsNew Then
                     ' Permission is checked at save time, not when properties are set. A user
                     ' without it can edit the object in memory, but the save fails.
                     If PermissionEngine.GetInstance.CheckPermission("UpdateDeferredPayment") Then
