@@ -263,7 +263,7 @@ Public NotInheritable Class DirectPaymentAudit
         End If
 
         ' Is the object dirty?
-        If IsDirty OrElse IsNew Then
+        If mIsDirty OrElse IsNew Then
             ' Yes, submit it to the broker
             Try
                 ' Set the last modified date
