@@ -362,7 +362,6 @@ Namespace Billing
         Public Function Save(ByRef FormBasedPaymentGatewayPropertyRef As FormBasedPaymentGatewayProperty) As Result
 
             Dim result As New Result
-            Dim ResultValue As Integer
             Dim ReturnCode As Integer
             Dim ExecCode As Integer
             Dim dbConnection As New SqlConnection
@@ -424,7 +423,7 @@ Namespace Billing
                         ' again.
                         SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure Billing_FormBasedPaymentGatewayPropertyAdd executed successfully.")
                         result.SetResponse(ResponseStatus.Success, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=Billing_FormBasedPaymentGatewayPropertyAdd")
-                        result.SetInteger(ResultValue)
+                        result.SetInteger(ReturnCode)
 
                         'SET NOT NEW
                         FormBasedPaymentGatewayPropertyRef.IsNew = False
