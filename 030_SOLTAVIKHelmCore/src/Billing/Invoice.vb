@@ -702,7 +702,7 @@ Namespace Billing
                 Else
                     ' Without FundsRequired, debits are completed but the invoice is neither
                     ' marked paid nor saved here.
-                    If Not FundsRequired Then
+                    If mSuccess AndAlso Not FundsRequired Then
                         ' Log result.
                         Log.Debug(MODULE_NAME, ClassName, "Pay", String.Format("Successfully manually completed Invoice Id {0}.", _invoiceId))
 
@@ -794,7 +794,7 @@ Namespace Billing
 
             End If
 
-            If updateSuccess Then
+            If mSuccess AndAlso updateSuccess Then
                 ' Log result.
                 Log.Debug(MODULE_NAME, ClassName, "SetComplete", String.Format("All Transaction Debit Actions are complete for Invoice Id {0}.", _invoiceId))
 
@@ -998,7 +998,7 @@ Namespace Billing
                             _promotionAccountId = myPromotion.AccountId
 
                             ' Set the Promotion data.
-                            Me.Promotion = Me.Promotion
+                            Me.Promotion = myPromotion
 
                             ' Set the Dirty flag.
                             IsDirty = True
@@ -1537,7 +1537,7 @@ Namespace Billing
                         End If
 
                         ' Check that the Reminder is due today and has not yet been sent today.
-                        If DueDateUTC.AddDays(daysBeforeDue).Date.CompareTo(rightNow.Date) = 0 AndAlso LastPaymentReminderDate.Date.CompareTo(rightNow.Date) <> 0 Then
+                        If rightNow.Date.Subtract(DueDateUTC.Date).Days = daysBeforeDue AndAlso LastPaymentReminderDate.Date.CompareTo(rightNow.Date) <> 0 Then
 
                             alerts = New AlertCollection
                             AccountMessages = New AccountMessageCollection
