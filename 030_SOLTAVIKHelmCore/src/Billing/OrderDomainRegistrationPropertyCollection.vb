@@ -66,6 +66,7 @@ Namespace Billing
                     End If
                 Catch ex As Exception
                     SOLTAVIK.Helm.Diagnostics.Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Entry", String.Format("The exception '{0}' occurred while attempting to retrieve the OrderDomainRegistrationProperty '{1}' from the collection.", ex.Message, PropertyName))
+                    Throw
                 End Try
 
                 Return loOrderDomainRegistrationProperty
