@@ -269,8 +269,7 @@ Namespace Billing
             If Not parentAccount Is Nothing Then
 
                 ' Only this exact value takes the provisioning path. For any other value the base
-                ' completion runs, and its result is not returned. The result stays at its initial
-                ' state.
+                ' completion runs, and its result is returned.
                 If Me.RecurringTransactionId = -777745684 Then
 
                     ' The plan has to be one of the account's available plans. A plan that exists
@@ -298,7 +297,7 @@ Namespace Billing
                             [set] = MyBase.Complete()
 
                             ' An empty name or this exact literal skips domain creation.
-                            If Me.DomainName.Length > 0 AndAlso Me.DomainName <> "!$%NULL%$!" Then
+                            If Not String.IsNullOrEmpty(Me.DomainName) AndAlso Me.DomainName <> "!$%NULL%$!" Then
 
                                 Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Complete", String.Format("Create Domain {0}.", Me.DomainName))
 
@@ -336,7 +335,7 @@ Namespace Billing
                         [set].SetResponse(Response.ResponseStatus.Failure, 2, "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingInvoiceError")
                     End If
                 Else
-                    MyBase.Complete()
+                    [set] = MyBase.Complete()
                 End If
             Else
                 Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Complete", String.Format("Failed Locating Invoice Parent Account For Debit {0} To Complete.", Me.DebitId))
