@@ -247,10 +247,8 @@ Public Class Promotion
     End Property
     Public Property AvailableStartDateUTC() As Date?
         Get
-            ' Value is a non-nullable Date, so an unset start (VoidInteger64) returns the default
-            ' Date of zero ticks wrapped in a Date? that has a value. This getter never returns
-            ' Nothing.
-            Dim Value As Date = Nothing
+            ' Value is a nullable Date, so an unset start (VoidInteger64) returns Nothing.
+            Dim Value As Date? = Nothing
             If _availableStartDate <> Structures.VoidValue.VoidInteger64 Then Value = New Date(_availableStartDate, DateTimeKind.Utc)
             Return Value
         End Get
@@ -272,7 +270,7 @@ Public Class Promotion
     End Property
     Public ReadOnly Property AvailableStartDateLocal() As Date?
         Get
-            Dim Value As Date = Nothing
+            Dim Value As Date? = Nothing
             ' The stored ticks are treated as UTC and converted to the machine's local zone.
             If _availableStartDate <> Structures.VoidValue.VoidInteger64 Then Value = New Date(_availableStartDate, DateTimeKind.Utc).ToLocalTime
             Return Value
@@ -285,8 +283,8 @@ Public Class Promotion
     End Property
     Public Property AvailableEndDateUTC() As Date?
         Get
-            Dim Value As Date = Nothing
-            ' As with the start date, an unset end yields the default Date rather than Nothing.
+            Dim Value As Date? = Nothing
+            ' As with the start date, an unset end yields Nothing.
             If _availableEndDate <> Structures.VoidValue.VoidInteger64 Then Value = New Date(_availableEndDate, DateTimeKind.Utc)
             Return Value
         End Get
@@ -308,7 +306,7 @@ Public Class Promotion
     End Property
     Public ReadOnly Property AvailableEndDateLocal() As Date?
         Get
-            Dim Value As Date = Nothing
+            Dim Value As Date? = Nothing
             If _availableEndDate <> Structures.VoidValue.VoidInteger64 Then Value = New Date(_availableEndDate, DateTimeKind.Utc).ToLocalTime
             Return Value
         End Get
@@ -387,7 +385,7 @@ Public Class Promotion
             ' With CheckAvailableDates False the window is ignored. The tick comparison below can
             ' only turn AvailableDate on, never off, and both bounds are inclusive.
             If Not CheckAvailableDates Then AvailableDate = True
-            If Date.UtcNow.Ticks >= _availableStartDate AndAlso Date.UtcNow.Ticks <= _availableEndDate Then
+            If Date.UtcNow.Ticks >= _availableStartDate AndAlso (_availableEndDate = Structures.VoidValue.VoidInteger64 OrElse Date.UtcNow.Ticks <= _availableEndDate) Then
                 AvailableDate = True
             End If
             ' The checks run in a fixed order, and the first one that fails picks the message:
