@@ -532,7 +532,7 @@ Namespace Billing
 
                     If _isEnabled = True _
                     AndAlso DateTime.UtcNow.Ticks >= _availableStartDate _
-                    AndAlso DateTime.UtcNow.Ticks <= _availableEndDate _
+                    AndAlso (_availableEndDate = -777745684L OrElse DateTime.UtcNow.Ticks <= _availableEndDate) _
                     AndAlso VoucherUsedTransactionCreditId = 0 Then
                         returnValue = True
                     End If
@@ -594,6 +594,7 @@ Namespace Billing
                     'Associate the new value.
 
                     _invoiceId = InvoiceId
+                    _invoice = Nothing
 
                     'Mark this instance as "dirty" so it is saved properly.
 
@@ -618,6 +619,10 @@ Namespace Billing
                 End If
             Catch ex As Exception
                 Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "SetInvoice", String.Format("An Exception occurred while assigned the Invoice Id {0} to Voucher Code {1}: {2}.", _invoiceId, _voucherCode, ex.Message))
+
+                If returnValue Is Nothing Then
+                    returnValue = New Result
+                End If
 
                 returnValue.SetResponse(ResponseStatus.Failure, 1, "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "Generic")
                 returnValue.AdvancedErrors = String.Format("An Exception occurred while assigning the Invoice for Voucher Code {0}: {1}.", _voucherCode, ex.StackTrace)
@@ -758,6 +763,8 @@ Namespace Billing
                         baseResult.SetResponse(ResponseStatus.Failure, 1, "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "Generic")
                         baseResult.AdvancedErrors = String.Format("The following exception occurred while attempting to delete the Voucher: {0}.", ex.StackTrace)
                     End Try
+                Else
+                    baseResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
                 End If
             End If
 
@@ -866,8 +873,11 @@ Namespace Billing
                 filter.Criteria.Add(New HelmCollectionFilterCriteria("IsEnabled", FilterOperators.EqualTo, Boolean.TrueString))
                 ' Properties are named as strings. Renaming IsEnabled, AvailableStartDateTicks or
                 ' AvailableEndDateTicks in Voucher must be matched here.
-                filter.Criteria.Add(New HelmCollectionFilterCriteria("AvailableStartDateTicks", FilterOperators.GreaterThanOrEqualTo, currentTicks.ToString))
-                filter.Criteria.Add(New HelmCollectionFilterCriteria("AvailableEndDateTicks", FilterOperators.LessThanOrEqualTo, currentTicks.ToString))
+                filter.Criteria.Add(New HelmCollectionFilterCriteria("AvailableStartDateTicks", FilterOperators.LessThanOrEqualTo, currentTicks.ToString))
+                Dim endCriteria As New HelmCollectionFilterCriteria("AvailableEndDateTicks", FilterOperators.GreaterThanOrEqualTo, currentTicks.ToString)
+                ' A voucher without an end date (-777745684) stays available.
+                endCriteria.AddCriteria(New HelmCollectionFilterCriteria("AvailableEndDateTicks", FilterOperators.EqualTo, "-777745684"), FilterAssociationEnum.Or)
+                filter.Criteria.Add(endCriteria)
 
                 Me.Filter(filter, returnValue)
 
