@@ -41,6 +41,7 @@ Public Class CacheDataReaderInt
             ' Freezes the row count at this consumer's cursor. For example, five rows leave field
             ' at 5 after the failing Read, so others may then step through rows 0 to 4 from the
             ' cache.
+            If Me._columnCount = -1 Then Me._columnCount = Me._dataReader.FieldCount
             Dim ret As Integer = CompareExchange(Me._fieldCount, field, -1)
             System.Threading.Thread.MemoryBarrier()
             ' Resetting the cursor makes a repeated Close from the same consumer do nothing.
@@ -95,7 +96,7 @@ Public Class CacheDataReaderInt
     Public ReadOnly Property FieldCount() As Integer
         Get
             If Me._fieldCount <> -1 Then
-                Return Me._fieldCount
+                Return Me._columnCount
             End If
             Return Me._dataReader.FieldCount
         End Get
@@ -146,6 +147,7 @@ Public Class CacheDataReaderInt
 
     Private _dataReader As IDataReader
     Private _fieldCount As Integer = -1
+    Private _columnCount As Integer = -1
     Private _recordsAffected As Integer = -1
     Private _syncObj As New Object
     Private cache As New List(Of CacheEntry)
