@@ -69,11 +69,17 @@ Partial Public NotInheritable Class CoreEngine
                     Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Abort", String.Format("schedtask:The exception {0} occurred while attempting to abort a scheduled task.", ex.Message))
 
                 Finally
-                    xDoc.Flush()
-                    xDoc.Close()
-                    docStream.Flush()
-                    docStream.Close()
-                    docStream.Dispose()
+                    If xDoc IsNot Nothing Then
+                        xDoc.Flush()
+                        xDoc.Close()
+                        xDoc = Nothing
+                    End If
+                    If docStream IsNot Nothing Then
+                        docStream.Flush()
+                        docStream.Close()
+                        docStream.Dispose()
+                        docStream = Nothing
+                    End If
                 End Try
             Next
         End If
@@ -118,7 +124,7 @@ Partial Public NotInheritable Class CoreEngine
 
             'Check whether a scheduled task already exists with that name.
             Dim tasks As XmlNodeList = ScheduledTasks.SelectNodes(String.Format("scheduled_tasks/scheduled_task[@name='{0}']", Name.Replace("'"c, """"c)))
-            If tasks.Count <> 1 Then
+            If tasks.Count = 0 Then
 
                 If EndDate < StartDate + TimedMethodCall.GetNextInterval(StartDate, 0, Interval, IntervalType) Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateScheduledTask", "Start & End Dates are invalid.")
@@ -274,6 +280,7 @@ Partial Public NotInheritable Class CoreEngine
                     If result.Status = ResponseStatus.Success Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetScheduledTaskOwner", String.Format("Successfully set the Scheduled Tasks for Server Id {0} to {1}.", ownerServer.ServerId, TaskId))
                     End If
+                    If result.Status = ResponseStatus.Failure Then overallResult.AppendChild(result)
                 Else
                     If Array.IndexOf(serverTaskProp.Value.Split("¬".ToCharArray(), StringSplitOptions.RemoveEmptyEntries), TaskId.ToString) = -1 Then
                         serverTaskProp.Value &= String.Format("¬{0}", TaskId)
@@ -296,6 +303,7 @@ Partial Public NotInheritable Class CoreEngine
         loginTaskProp = SystemSetting.CurrentLogin.GetProperty("scheduledtasks")
         If loginTaskProp Is Nothing Then
             result = SystemSetting.CurrentLogin.SetProperty("scheduledtasks", DataTypeEnum.String, TaskId.ToString)
+            If result.Status = ResponseStatus.Failure Then overallResult.AppendChild(result)
         ElseIf Array.IndexOf(loginTaskProp.Value.Split("¬".ToCharArray(), StringSplitOptions.RemoveEmptyEntries), TaskId.ToString) = -1 Then
             loginTaskProp.Value &= String.Format("¬{0}", TaskId)
             result = loginTaskProp.Save()
