@@ -65,6 +65,9 @@ Partial Public NotInheritable Class CoreEngine
                                 If Byte.Parse(scheduledTaskEntity.Attributes("success").Value) = ScheduledTaskStatusEnum.Executing Then
                                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "UpdateScheduledTask", String.Format("schedtask:Unable to update the scheduled task document {0} as the scheduled task is currently running.", scheduledTaskFile.FullName))
                                     newResult.SetResponse(ResponseStatus.Error, 48, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", String.Format("scheduledtask={0}", scheduledTaskDoc.DocumentElement.Attributes("name").Value))
+                                ElseIf ScheduledTasks.SelectNodes(String.Format("scheduled_tasks/scheduled_task[@name='{0}']", Name.Replace("'"c, """"c))).Count = 1 AndAlso scheduledTaskEntity.Attributes("name").Value <> Name.Replace("'"c, """"c) Then
+                                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "UpdateScheduledTask", String.Format("schedtask:A Scheduled Task of name {0} already exists.", Name))
+                                    newResult.SetResponse(Response.ResponseStatus.Error, 44, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", String.Format("scheduledtask={0}", Name))
                                 Else
                                     'Set the new attribute values.
                                     scheduledTaskEntity.Attributes("name").Value = Name.Replace("'"c, """"c)
@@ -125,7 +128,11 @@ Partial Public NotInheritable Class CoreEngine
 
                                             'Remove unused parameters.
                                             'There are existing parameters then find unused parameters and remove them.
-                                            For Each scheduledTaskElemParam In scheduledTaskParams.SelectNodes("parameter")
+                                            Dim existingParams As New System.Collections.Generic.List(Of XmlElement)
+                                            For Each existingParam As XmlElement In scheduledTaskParams.SelectNodes("parameter")
+                                                existingParams.Add(existingParam)
+                                            Next existingParam
+                                            For Each scheduledTaskElemParam In existingParams
                                                 scheduledTaskElemParamName.Append(scheduledTaskElemParam.GetAttribute("name"))
                                                 scheduledTaskParam = Parameters.Entry(scheduledTaskElemParamName.ToString)
 
@@ -322,12 +329,15 @@ Partial Public NotInheritable Class CoreEngine
                                     Else
                                         serverResult = scheduledTaskList.Save
                                     End If
+                                End If
 
-                                    If serverResult.Status = Response.ResponseStatus.Success Then
-                                        'Delete the File.
-                                        Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteScheduledTask", String.Format("schedtask:Successfully removed the Scheduled Task Id {0} from Server Id {1}.", TaskId, newServer.ServerId))
-                                        scheduledTaskFile.Delete()
-                                    End If
+                                If serverResult.Status = Response.ResponseStatus.Success Then
+                                    'Delete the File.
+                                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteScheduledTask", String.Format("schedtask:Successfully removed the Scheduled Task Id {0} from Server Id {1}.", TaskId, newServer.ServerId))
+                                    scheduledTaskFile.Delete()
+                                Else
+                                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteScheduledTask", String.Format("schedtask:Failed to remove the Scheduled Task Id {0} from Server Id {1}.", TaskId, newServer.ServerId))
+                                    newResult.AppendChild(serverResult)
                                 End If
                             Else
                                 'An error has occurred update the response to notify the user thant the scheduled task has not been successfully updated.
@@ -482,9 +492,10 @@ Partial Public NotInheritable Class CoreEngine
                         scheduledTaskAttrib.Value = TimedMethodCallRef.Iterations.ToString
                         scheduledTaskDoc.DocumentElement.Attributes.Append(scheduledTaskAttrib)
                     End If
-                    ' The first recorded run writes "1" without touching IterationCount. Later
+                    ' The first recorded run sets IterationCount and the stored value to 1. Later
                     ' runs increment IterationCount and store it.
                     If scheduledTaskDoc.DocumentElement.Attributes("no_of_iterations") Is Nothing Then
+                        TimedMethodCallRef.IterationCount = 1
                         scheduledTaskAttrib = scheduledTaskDoc.CreateAttribute("no_of_iterations")
                         scheduledTaskAttrib.Value = "1"
                         scheduledTaskDoc.DocumentElement.Attributes.Append(scheduledTaskAttrib)
