@@ -399,10 +399,11 @@ Partial Public NotInheritable Class CoreEngine
                         'Check if the there are tasks which did not executed.
                         If Not larlTasksExecuted.Contains(loSchedTaskExecuted.Id) Then
 
-                            ' An aborted task is logged but not marked as executed, so it is
-                            ' revisited on every pass.
+                            ' An aborted task is logged and marked as handled without being
+                            ' started.
                             If loSchedTaskExecuted.IsAborted Then
                                 Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RunScheduler", String.Format("The Scheduled Task Id {0} has been aborted.", loSchedTaskExecuted.Id))
+                                larlTasksExecuted.Add(loSchedTaskExecuted.Id) 'Add the task as executed tasks.
                             ElseIf loSchedTaskExecuted.IsExecuting Then
                                 ' A task already running elsewhere counts as handled, so this
                                 ' run neither starts it again nor waits for it.
@@ -426,8 +427,8 @@ Partial Public NotInheritable Class CoreEngine
 
                                     If loSchedTaskExecuted.IsEnabled AndAlso (loSchedTaskExecuted.Iterations = 0 OrElse loSchedTaskExecuted.IterationCount < loSchedTaskExecuted.Iterations) Then
 
-                                        ' A task whose end date has passed is neither started
-                                        ' nor marked, so it is also revisited on every pass.
+                                        ' A task whose end date has passed is not started, but
+                                        ' it is marked as handled.
                                         If loSchedTaskExecuted.EndDate.Ticks >= ldatExecutionDate.Ticks Then
 
                                             If loSchedTaskExecuted.IsExecuteNow OrElse (RoundDate(ldatExecutionDate).Ticks >= RoundDate(loSchedTaskExecuted.NextRunDate).Ticks) Then
@@ -454,6 +455,8 @@ Partial Public NotInheritable Class CoreEngine
                                                 ' due make one pass take at least 30 seconds.
                                                 System.Threading.Thread.Sleep(10000)
                                             End If
+                                        Else
+                                            larlTasksExecuted.Add(loSchedTaskExecuted.Id) 'Add the task as executed tasks.
                                         End If
                                     Else
                                         Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RunScheduler", String.Format("[schedtask:{0}]  cannot execute [Enabled: {1}, Iterations: {2}, Iteration Count: {3}].", lfilinfLogFile.FullName, loSchedTaskExecuted.IsEnabled, loSchedTaskExecuted.Iterations, loSchedTaskExecuted.IterationCount))
