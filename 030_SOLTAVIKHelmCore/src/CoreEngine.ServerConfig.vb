@@ -204,6 +204,12 @@ Partial Public NotInheritable Class CoreEngine
             actionResponse.SetResponse(ResponseStatus.Success, ResponseIndex.SystemSuccess, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SystemSuccess")
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CommitConfigFileChanges", "Successfully updated Control Server configuration document.")
         Catch ex As Exception
+            If (Not fileStream Is Nothing) Then
+                Try
+                    fileStream.Close()
+                Catch
+                End Try
+            End If
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CommitConfigFileChanges", String.Format("The exception {0} occurred while attempting to commit the changes to the Control Server configuration document.", ex.Message))
             Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CommitConfigFileChanges", String.Format("The exception {0} occurred while attempting to commit the changes to the Control Server configuration document.", ex.Message))
             actionResponse.SetResponse(ResponseStatus.Failure, ResponseIndex.GenericError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
@@ -253,7 +259,7 @@ Partial Public NotInheritable Class CoreEngine
                 '' Check to see if this is a new server...
                 If (serverNode Is Nothing) Then
                     '' It is...
-                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServerToConfigFile", String.Format("Adding Server (Ip Address: {0}, NetBios Name: {1}, Last Synchronised Date: {2}) to Control Server configuration document.", IpAddress, NetBiosName, LastSynchronisedDateUTC.ToString("yyyy-MM-dd HH:mm:ss.ff")))
+                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServerToConfigFile", String.Format("Adding Server (Ip Address: {0}, NetBios Name: {1}, Last Synchronised Date: {2}) to Control Server configuration document.", IpAddress, NetBiosName, LastSynchronisedDateUTC.ToString()))
                     ' The servers element must already exist. If it does not, AppendChild below
                     ' throws and a generic failure is returned.
                     serversNode = ControlServerConfigDocument.SelectSingleNode("//control_panel_configuration/servers")
@@ -296,7 +302,7 @@ Partial Public NotInheritable Class CoreEngine
                     ' In the update branch IsSynchronising is always reset to False, whatever was
                     ' passed. The existing attributes must be present, since a missing one is
                     ' Nothing and assigning to it throws.
-                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServerToConfigFile", String.Format("Updating Server (Ip Address: {0}, NetBios Name: {1}, Last Synchronised Date: {2}) on Control Server configuration document.", IpAddress, NetBiosName, LastSynchronisedDateUTC.ToString("yyyy-MM-dd HH:mm:ss.ff")))
+                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServerToConfigFile", String.Format("Updating Server (Ip Address: {0}, NetBios Name: {1}, Last Synchronised Date: {2}) on Control Server configuration document.", IpAddress, NetBiosName, LastSynchronisedDateUTC.ToString()))
 
                     '' NetBiosName
                     serverNode.Attributes("NetBiosName").Value = NetBiosName
@@ -377,7 +383,7 @@ Partial Public NotInheritable Class CoreEngine
         Dim serverExtensionAttribute As XmlAttribute = Nothing
 
         Try
-            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServerExtensionToConfigFile", String.Format("Attempting to add Server Extension with parameters (Guid: {0}, Version: {1}, Refresh Required: {2}, Forced Refresh: {3}, Last Synchronised Date: {4}).", ExtensionGuid.ToString().ToUpper(), Version, IsRefreshRequired, IsForcedRefresh, LastSynchronisedDateUTC.ToString("yyyy-MM-dd HH:mm:ss.ff")))
+            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServerExtensionToConfigFile", String.Format("Attempting to add Server Extension with parameters (Guid: {0}, Version: {1}, Refresh Required: {2}, Forced Refresh: {3}, Last Synchronised Date: {4}).", ExtensionGuid.ToString().ToUpper(), Version, IsRefreshRequired, IsForcedRefresh, LastSynchronisedDateUTC.ToString()))
             If (Not ControlServerConfigDocument Is Nothing) Then
                 serverNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']", ParentServerRef.CommunicationIp))
                 ' The server element must already exist. If it does not, serverNode is Nothing,
@@ -493,9 +499,9 @@ Partial Public NotInheritable Class CoreEngine
                 actionResponse.SetResponse(ResponseStatus.Failure, ResponseIndex.CoreEngineUnregisterServerExtensionFailure, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
             End If
         Catch ex As Exception
-            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServerExtensionFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Server Extension (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.Message))
+            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServerExtensionFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Server Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}.", ex.Message, ExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
             actionResponse.SetResponse(ResponseStatus.Failure, ResponseIndex.GenericError, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-            actionResponse.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Server Extension (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
+            actionResponse.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Server Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}: {4}", ex.Message, ExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
         End Try
 
         Return actionResponse
