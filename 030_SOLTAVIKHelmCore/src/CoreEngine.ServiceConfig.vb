@@ -48,7 +48,7 @@ Partial Public NotInheritable Class CoreEngine
                                                                                            Version, _
                                                                                            IsRefreshRequired, _
                                                                                            IsForcedRefresh, _
-                                                                                           LastSynchronisedDateUTC.ToString("yyyy-MM-dd HH:mm:ss.ff")))
+                                                                                           LastSynchronisedDateUTC.ToString()))
 
       ' This checks only that a document is loaded in memory. The Get methods below check that
       ' the file exists on disk instead.
@@ -157,7 +157,7 @@ Partial Public NotInheritable Class CoreEngine
       End If
 
     Catch ex As Exception
-      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceToConfigFile", String.Format("The exception {0} occurred while attempting to add the Service (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.Message))
+      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceToConfigFile", String.Format("The exception {0} occurred while attempting to add the Service (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}", ex.Message, ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
       ' Code 1 is the shared exception code across these methods. AdvancedErrors carries the
       ' stack trace, while the log entry carries the message.
       utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
@@ -209,9 +209,9 @@ Partial Public NotInheritable Class CoreEngine
       End If
 
     Catch ex As Exception
-      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Service (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.Message))
+      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Service (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}.", ex.Message, ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
       utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-      utcResult.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
+      utcResult.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}: {4}", ex.Message, ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
     End Try
 
     Return utcResult
@@ -249,7 +249,7 @@ Partial Public NotInheritable Class CoreEngine
                                                                                            Version, _
                                                                                            IsRefreshRequired, _
                                                                                            IsForcedRefresh, _
-                                                                                           LastSynchronisedDateUTC.ToString("yyyy-MM-dd HH:mm:ss.ff")))
+                                                                                           LastSynchronisedDateUTC.ToString()))
 
       If Not ControlServerConfigDocument Is Nothing Then
 
@@ -345,7 +345,7 @@ Partial Public NotInheritable Class CoreEngine
       End If
 
     Catch ex As Exception
-      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceExtensionToConfigFile", String.Format("The exception {0} occurred while attempting add the Service Extension (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.Message))
+      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceExtensionToConfigFile", String.Format("The exception {0} occurred while attempting add the Service Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}.", ex.Message, ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
       utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
       utcResult.AdvancedErrors = String.Format("An exception occurred while attempting add the Service Extension (Guid: {0}, Version: {1}) to the Control Server Configuation document at {2}: {3}", ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
     End Try
@@ -397,9 +397,9 @@ Partial Public NotInheritable Class CoreEngine
       End If
 
     Catch ex As Exception
-      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceExtensionFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Service Extension (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.Message))
+      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceExtensionFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Service Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}.", ex.Message, ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
       utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-      utcResult.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service Extension (Guid: {0}, Version: {1}) from the Control Server Configuation document at {2}: {3}", ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
+      utcResult.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}: {4}", ex.Message, ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
     End Try
 
     Return utcResult
@@ -485,7 +485,7 @@ Partial Public NotInheritable Class CoreEngine
       End If
 
     Catch ex As Exception
-      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerExtensionFromConfigFile", "The exception {0} occurred while attempting to retrieve a Server Extension from the Control Server Configuration document.")
+      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerExtensionFromConfigFile", String.Format("The exception {0} occurred while attempting to retrieve a Server Extension from the Control Server Configuration document.", ex.Message))
     End Try
 
     Return utcExtensionNode
@@ -524,7 +524,7 @@ Partial Public NotInheritable Class CoreEngine
       End If
 
     Catch ex As Exception
-      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServiceFromConfigFile", "The exception {0} occurred while attempting to retrieve a Service from the Control Server Configuration document.")
+      Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServiceFromConfigFile", String.Format("The exception {0} occurred while attempting to retrieve a Service from the Control Server Configuration document.", ex.Message))
     End Try
 
     Return utcServiceNode
