@@ -291,11 +291,13 @@ Partial Public NotInheritable Class CoreEngine
                     ' its LastModifiedDate.
                     For Each oService In oServer.Services
 
+                        Dim bServiceReady As Boolean = True
                         nNode = nCache.SelectSingleNode(String.Format("./providers/provider[@Guid='{0}']", oService.ProviderGuid.ToString.ToUpper))
 
                         If oServer.LastSynchronisedDateUTC.Ticks < Long.Parse(nNode.Attributes("LastModifiedDate").Value) Then
 
                             oTempResult = AddServiceToConfigFile(oServer, oService.ProviderGuid, oService.Version, True, False, -1)
+                            bServiceReady = (oTempResult.Status = ResponseStatus.Success)
 
                             If oTempResult.Status = ResponseStatus.Success Then
                                 iServiceCount += 1
@@ -305,9 +307,9 @@ Partial Public NotInheritable Class CoreEngine
                             End If
                         End If
 
-                        ' The status tested here is the one left by the most recent call,
-                        ' which is the service re-add when one ran just above.
-                        If oTempResult.Status = ResponseStatus.Success Then
+                        ' The flag tested here reflects only this service's re-add, when
+                        ' one ran just above.
+                        If bServiceReady Then
 
                             ' This selects each provider_extension whose supported_providers
                             ' list names this service's provider. An XPath node-set holds no
