@@ -621,7 +621,11 @@ Partial Public NotInheritable Class CoreEngine
             Dim XML As New Xml.XmlDocument
 
             ' Without the file, an empty document with no root element is returned.
-            If XmlFile.Exists Then XML.Load(XmlFile.Open(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read))
+            If XmlFile.Exists Then
+                Using XmlFileStream As IO.FileStream = XmlFile.Open(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                    XML.Load(XmlFileStream)
+                End Using
+            End If
 
             Return XML
 
@@ -694,9 +698,12 @@ Partial Public NotInheritable Class CoreEngine
 
             XML = New Xml.XmlDocument
             ServerConfigFile = FileObj.Open(IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-            XML.Load(ServerConfigFile)
-            ServerConfigFile.Close()
-            ServerConfigFile.Dispose()
+            Try
+                XML.Load(ServerConfigFile)
+            Finally
+                ServerConfigFile.Close()
+                ServerConfigFile.Dispose()
+            End Try
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "OpenDocument", String.Format("Successfully loaded the Xml document {0}.", FileObj.FullName))
 
