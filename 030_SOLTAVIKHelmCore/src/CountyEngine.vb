@@ -237,8 +237,8 @@ Friend NotInheritable Class CountyEngine
 
     ''' <summary>
     ''' Returns True only when CheckCountyIsAssigned returns 0 and sets bIsAssigned. A
-    ''' SqlException is logged and not rethrown, so a failed check also returns False, the same
-    ''' as an unassigned county.
+    ''' SqlException is logged and rethrown, so a failed check never reads as an unassigned
+    ''' county.
     ''' </summary>
     Friend Shared Function IsAssigned(ByRef CountyRef As County) As Boolean
 
@@ -271,6 +271,7 @@ Friend NotInheritable Class CountyEngine
             For Each oSqlError In ex.Errors
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "IsAssigned", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", oSqlError.Procedure, oSqlError.Number, oSqlError.Message))
             Next
+            Throw
 
         Finally
 
