@@ -143,7 +143,12 @@ public NotInheritable Class DnsTemplate
                 'First check that the Parent Plan Template contains this Resource
                 If Me.ParentPlanTemplate.Resources.Contains(ResourceRef.Key) Then
                     'Now make the assignment and save this template
+                    Dim OldResourceId As Integer = _resourceId
+                    Dim OldRecordData As String = MyBase.DnsRecordData
+                    Dim OldResource As PlanTemplateResource = _resource
+                    Dim OldIsDirty As Boolean = IsDirty
                     _resourceId = ResourceRef.ResourceId
+                    _resource = Nothing
                     ' This mirrors the setter. Once linked to a resource, the stored data is
                     ' replaced by the marker string, the same string the getter returns for
                     ' any linked template.
@@ -162,6 +167,10 @@ public NotInheritable Class DnsTemplate
                         ' The engine's own result is attached as a child so the caller can see
                         ' why the save behind the assignment failed.
                         RtnResult.AppendChild(LtnResult)
+                        MyBase.DnsRecordData = OldRecordData
+                        _resourceId = OldResourceId
+                        _resource = OldResource
+                        IsDirty = OldIsDirty
                     End If
                 Else
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AssignResource", String.Format("Unable to assign a Resource to Dns Template Id {0} as the specified Resource was invalid.", DnsTemplateId))
