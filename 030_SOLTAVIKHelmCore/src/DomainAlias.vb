@@ -327,8 +327,6 @@ Public NotInheritable Class DomainAlias
                             If Not ProviderLimit Is Nothing Then
                                 BrokerResult = ProviderLimit.SetUsage(1, LimitActionType.Decrement, True)
                             End If
-                        Else
-                            Result.AppendChild(BrokerResult)
                         End If
                         ' The persisted alias record is removed only when both the broker
                         ' tasks and the usage update succeeded; otherwise the record stays and
