@@ -95,10 +95,12 @@ Public Class DomainDeleteHandler
 
     Public Shared ReadOnly Property Instance() As DomainDeleteHandler
         Get
-            If _instance Is Nothing Then
-                _instance = New DomainDeleteHandler
-            End If
-            Return _instance
+            SyncLock GetType(DomainDeleteHandler)
+                If _instance Is Nothing Then
+                    _instance = New DomainDeleteHandler
+                End If
+                Return _instance
+            End SyncLock
         End Get
     End Property
 
