@@ -1046,7 +1046,6 @@ Public NotInheritable Class DomainEngine
 
                         ' The NS record tasks depend on the Install task built above.
                         lobTaskDependency.Dependencies.Add(lobTask)
-                        lobTasks.Add(lobTaskDependency)
 
                     Next
 
@@ -1388,7 +1387,7 @@ Public NotInheritable Class DomainEngine
                         ' The record name is inserted into the XPath as it stands, inside
                         ' single quotes.
                         lopNode = Zone.SelectSingleNode(String.Format("Zone/{0}Records/{0}Record[@name='{1}']", ugoTemplate.TemplateType.ToString(), ugoTemplate.DnsRecordName))
-                        If Not lopNode Is Nothing Then
+                        If lopNode Is Nothing Then
                             sbMissing.Append(ugoTemplate.DnsRecordName).Append("\n")
                         End If
 
@@ -1458,7 +1457,7 @@ Public NotInheritable Class DomainEngine
                         ' The node is looked up only for templates that resolved to a service
                         ' or to literal data.
                         lopNode = Zone.SelectSingleNode(String.Format("Zone/{0}Records/{0}Record[@name='{1}']", lopDnsTemplate.TemplateType.ToString(), lopDnsTemplate.DnsRecordName))
-                        If Not lopNode Is Nothing Then
+                        If lopNode Is Nothing Then
                             sbMissing.Append(lopDnsTemplate.DnsRecordName).Append(",")
                         End If
 
