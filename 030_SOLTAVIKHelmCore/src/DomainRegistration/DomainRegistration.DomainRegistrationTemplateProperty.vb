@@ -314,7 +314,7 @@ Namespace DomainRegistration
             ' Only the first character of a BOOLEAN default counts. "Y" or "T" in either case
             ' gives "true" and anything else gives "false", so "Yes" and "true" become "true"
             ' while "No", "0" and "X" become "false". An empty default is returned as it is.
-            If DataType = "BOOLEAN" And _defaultValue.Length > 0 Then
+            If DataType = "BOOLEAN" AndAlso Not String.IsNullOrEmpty(_defaultValue) Then
                Dim _val As String = _defaultValue.Substring(0, 1).ToUpper
                If _val = "Y" OrElse _val = "T" Then
                   'Yes or true
