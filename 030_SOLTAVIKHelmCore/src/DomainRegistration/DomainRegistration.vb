@@ -235,7 +235,7 @@ Namespace DomainRegistration
 
                         DomainRegistrationExtPeriodEngine.GetInstance().GetDomainRegistrationExtPeriod(_DomainRenewalExtPeriodId, _DomainRegistrationExtRenewalPeriod)
 
-                        If _DomainRegistrationExtRenewalPeriod.IsRenewable = False Then
+                        If _DomainRegistrationExtRenewalPeriod IsNot Nothing AndAlso _DomainRegistrationExtRenewalPeriod.IsRenewable = False Then
                             _DomainRegistrationExtRenewalPeriod = Nothing
                         End If
 
