@@ -551,7 +551,9 @@ Namespace DomainRegistration
                     objSubResult = ProcessRenewalCheck(objAccount)
                     If objSubResult.Status = ResponseStatus.Success Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ProcessRenewalCheck", String.Format("Successfully Processed Domain Registration Renewals '{0}'. Success Count {1}", objAccount.AccountId, intAccountCount))
-                        objResult.SetResponse(ResponseStatus.Success, ResponseError.Success, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationSuccess", "AccountId=" & objAccount.AccountId.ToString)
+                        If objResult.Status <> ResponseStatus.Error Then
+                            objResult.SetResponse(ResponseStatus.Success, ResponseError.Success, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationSuccess", "AccountId=" & objAccount.AccountId.ToString)
+                        End If
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ProcessRenewalCheck", String.Format("Failed to Process Domain Registration Renewals '{0}'.", objAccount.AccountId))
                         objResult.SetResponse(ResponseStatus.Error, ResponseError.DomainRegistrationError, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationError", "AccountId=" & objAccount.AccountId.ToString)
@@ -635,6 +637,10 @@ Namespace DomainRegistration
                 For Each objAccount As Account In ParentAccountObj.Customers(True)
                     intProcessed = intProcessed + 1
                     objResult = ProcessDomainRegistrations(objAccount)
+                    If objResult.Status = ResponseStatus.Error Then
+                        objFinalResult.SetResponse(ResponseStatus.Error, ResponseError.DomainRegistrationError, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationError", "AccountId=" & objAccount.AccountId.ToString)
+                        objFinalResult.AppendChild(objResult)
+                    End If
                 Next
 
                 If objFinalResult.Status = ResponseStatus.Success Then
@@ -912,19 +918,31 @@ Namespace DomainRegistration
                                                                 If blnIsRegistration Then
                                                                     DomainRegistrationObj.RegistrationDate = objRegRequestResult.RegistrationDate
                                                                 End If
-                                                                DomainRegistrationObj.Save()
+                                                                objSubResult = DomainRegistrationObj.Save()
+                                                                If objSubResult.Status = ResponseStatus.Error Then
+                                                                    objResult.SetResponse(ResponseStatus.Error, ResponseError.DomainRegistrationError, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationError", "DomainRegistrationId=" & DomainRegistrationObj.DomainRegistrationId.ToString)
+                                                                    objResult.AppendChild(objSubResult)
+                                                                End If
                                                             End If
                                                         Case RegistrarBase.RegistrarRequestResult.RequestResult.Failure
                                                             If objNewDomainRegStatus_Rejected <> DomainRegistrationStatusEnum.DoNotModify Then
                                                                 DomainRegistrationObj.IsDirty = True
                                                                 DomainRegistrationObj.ChangeStatus(objNewDomainRegStatus_Rejected, True, True, objRegRequestResult)
-                                                                DomainRegistrationObj.Save()
+                                                                objSubResult = DomainRegistrationObj.Save()
+                                                                If objSubResult.Status = ResponseStatus.Error Then
+                                                                    objResult.SetResponse(ResponseStatus.Error, ResponseError.DomainRegistrationError, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationError", "DomainRegistrationId=" & DomainRegistrationObj.DomainRegistrationId.ToString)
+                                                                    objResult.AppendChild(objSubResult)
+                                                                End If
                                                             End If
                                                         Case RegistrarBase.RegistrarRequestResult.RequestResult.Processing
                                                             If objNewDomainRegStatus_Processing <> DomainRegistrationStatusEnum.DoNotModify Then
                                                                 DomainRegistrationObj.IsDirty = True
                                                                 DomainRegistrationObj.ChangeStatus(objNewDomainRegStatus_Processing, True, True, objRegRequestResult)
-                                                                DomainRegistrationObj.Save()
+                                                                objSubResult = DomainRegistrationObj.Save()
+                                                                If objSubResult.Status = ResponseStatus.Error Then
+                                                                    objResult.SetResponse(ResponseStatus.Error, ResponseError.DomainRegistrationError, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationError", "DomainRegistrationId=" & DomainRegistrationObj.DomainRegistrationId.ToString)
+                                                                    objResult.AppendChild(objSubResult)
+                                                                End If
                                                             End If
                                                     End Select
                                                 End If
@@ -998,14 +1016,14 @@ Namespace DomainRegistration
                 If Not DomainRegistrationObj Is Nothing Then
                     ' BindingFlags.Static is included, so static public properties also match. Two
                     ' properties whose names differ only in case make GetProperty throw
-                    ' AmbiguousMatchException. A property that returns Nothing makes ToString
-                    ' throw. Both propagate to the caller's Catch.
+                    ' AmbiguousMatchException, which propagates to the caller's Catch. A property
+                    ' that returns Nothing gives an empty string.
                     objProperty = DomainRegistrationObj.GetType().GetProperty(ParameterName, BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
                     If Not objProperty Is Nothing Then
                         ' Calling ToString on the returned value gives culture-dependent text for
                         ' dates and numbers, and that text is what the registrar module receives.
                         Dim objReturnValue = objProperty.GetValue(DomainRegistrationObj, Nothing)
-                        strValue = objReturnValue.ToString()
+                        strValue = Convert.ToString(objReturnValue)
                     Else
                         strValue = ParameterName
                     End If
@@ -1018,7 +1036,7 @@ Namespace DomainRegistration
                     objProperty = RegistrarObj.GetType().GetProperty(ParameterName, BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
                     If Not objProperty Is Nothing Then
                         Dim objReturnValue = objProperty.GetValue(RegistrarObj, Nothing)
-                        strValue = objReturnValue.ToString()
+                        strValue = Convert.ToString(objReturnValue)
                     Else
                         strValue = ParameterName
                     End If
@@ -1034,7 +1052,7 @@ Namespace DomainRegistration
                     objProperty = DomainRegistrationExtPeriodObj.GetType().GetProperty(ParameterName, BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
                     If Not objProperty Is Nothing Then
                         Dim objReturnValue = objProperty.GetValue(DomainRegistrationExtPeriodObj, Nothing)
-                        strValue = objReturnValue.ToString()
+                        strValue = Convert.ToString(objReturnValue)
                     Else
                         strValue = ParameterName
                     End If
