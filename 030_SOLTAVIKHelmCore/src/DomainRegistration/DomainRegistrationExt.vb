@@ -107,7 +107,10 @@ Namespace DomainRegistration
                 Return _parentDomainRegistrationExtId
             End Get
             Set(ByVal value As Integer)
-                _parentDomainRegistrationExtId = value
+                If _parentDomainRegistrationExtId <> value Then
+                    _parentDomainRegistrationExtId = value
+                    IsDirty = True
+                End If
             End Set
         End Property
 
@@ -377,14 +380,15 @@ Namespace DomainRegistration
                     ' success.
                     If localResult.Status = ResponseStatus.Success Then
 
-                        ' Reading Periods below loads the stored periods first if they were not
-                        ' loaded yet. The new period is then appended, so callers see it without
-                        ' reloading.
+                        ' If the periods were already loaded, the new period is appended so callers
+                        ' see it without reloading. Otherwise the first read of Periods loads it.
                         Log.Debug(CoreAssemblyName, CLASS_NAME, "CreateDomainRegistrationExtensionPeriod", String.Format("Successfully created DomainRegistrationExtPeriod (Extension Id: {0}, Period Id {1}.", DomainRegistrationExtId, DomainRegistrationExtPeriodRef.DomainRegistrationExtPeriodId))
                         result.SetResponse(ResponseStatus.Success, 1, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationExtPeriodSuccess")
 
-                        ' Add DomainRegistrationExtPeriodRef to the Periods collection before returning.
-                        Periods.Add(DomainRegistrationExtPeriodRef)
+                        ' Add DomainRegistrationExtPeriodRef to the loaded Periods collection before returning.
+                        If _periods IsNot Nothing Then
+                            _periods.Add(DomainRegistrationExtPeriodRef)
+                        End If
                     Else
                         Log.Debug(CoreAssemblyName, CLASS_NAME, "CreateDomainRegistrationExtensionPeriod", String.Format("Failed to create a Domain Registration Ext Period for Extension Id {0}.", _domainRegistrationExtId))
                         result.SetResponse(ResponseStatus.Failure, 1, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationExtPeriodError")
