@@ -66,9 +66,8 @@ Namespace DomainRegistration
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "New", "Creating a new object instance.")
             _DomainRegistrationId = DomainRegistrationId
             _PropertyName = PropertyName
-            ' The constructor name is kept separately so that a later rename through PropertyName
-            ' does not lose the name this object was created with. Nothing in this class ever
-            ' changes it after construction.
+            ' The stored name is kept separately so that a later rename through PropertyName
+            ' does not lose the name the row is stored under. Only a successful Save changes it.
             _originalPropertyName = PropertyName
             _PropertyValue = PropertyValue
         End Sub
@@ -155,6 +154,10 @@ Namespace DomainRegistration
                     If objDependencyResponse.Status = ResponseStatus.Success Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Successfully saved DomainRegistrationProperty '{0}'.", _PropertyName))
 
+                        ' The engine clears IsNew and IsDirty once the row is written. The row then
+                        ' carries the current name, which later updates and deletes look it up by.
+                        If Not IsNew AndAlso Not IsDirty Then _originalPropertyName = _PropertyName
+
                         'If the DomainRegistrationProperty information was successfully saved, report the success.
                         objResult.SetResponse(ResponseStatus.Success, 1, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationPropertySuccess", String.Format("PropertyName={0}", _PropertyName))
                     Else
@@ -222,8 +225,9 @@ Namespace DomainRegistration
                 Return _PropertyName
             End Get
             Set(ByVal Value As String)
-                ' Only the current name changes here. OriginalPropertyName keeps the value given
-                ' to the constructor.
+                ' Only the current name changes here. OriginalPropertyName keeps the stored name
+                ' until the next successful Save.
+                If _PropertyName <> Value Then IsDirty = True
                 _PropertyName = Value
             End Set
         End Property
@@ -251,6 +255,7 @@ Namespace DomainRegistration
                 Return _PropertyValue
             End Get
             Set(ByVal Value As String)
+                If _PropertyValue <> Value Then IsDirty = True
                 _PropertyValue = Value
             End Set
         End Property
