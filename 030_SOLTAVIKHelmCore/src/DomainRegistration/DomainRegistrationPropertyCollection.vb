@@ -89,6 +89,7 @@ Namespace DomainRegistration
                 Catch objEx As Exception
                     'Log the exception.
                     Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Entry", String.Format("The exception '{0}' occurred while attempting to retrieve the DomainRegistrationProperty '{1}' from the collection.", objEx.Message, PropertyName))
+                    Throw
                 End Try
 
                 'Return the DomainRegistrationProperty.
