@@ -236,11 +236,11 @@ Public Class DomainRegistrationPropertyEngine
 
             cn.Open()
 
-            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Executing stored procedure DomainRegistrationPropertyDelete with parameters (@PropertyName: {0} @DomainRegistrationId: {1}).", DomainRegistrationPropertyRef.PropertyName, DomainRegistrationPropertyRef.DomainRegistrationId))
+            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Executing stored procedure DomainRegistrationPropertyDelete with parameters (@PropertyName: {0} @DomainRegistrationId: {1}).", DomainRegistrationPropertyRef.OriginalPropertyName, DomainRegistrationPropertyRef.DomainRegistrationId))
 
-            ' The delete is keyed on the current PropertyName, not OriginalPropertyName. Deleting
-            ' a renamed but unsaved object targets the new name.
-            ReturnCode = Helm4DB.DomainRegistrationPropertyDelete(cn, DomainRegistrationPropertyRef.DomainRegistrationId, DomainRegistrationPropertyRef.PropertyName, ResponseCode)
+            ' The delete is keyed on OriginalPropertyName, not the current PropertyName. Deleting
+            ' a renamed but unsaved object targets the stored name.
+            ReturnCode = Helm4DB.DomainRegistrationPropertyDelete(cn, DomainRegistrationPropertyRef.DomainRegistrationId, DomainRegistrationPropertyRef.OriginalPropertyName, ResponseCode)
 
             If ReturnCode = 0 Then
 
