@@ -464,7 +464,9 @@ Namespace DomainRegistration
 
                             Next
                             'Get Property Settings
-                            PopulatePropertiesFromXml(xmlPropertiesNode, DomainRegistrationTemplatePropertyCollectionRef)
+                            If Not xmlPropertiesNode Is Nothing Then
+                                PopulatePropertiesFromXml(xmlPropertiesNode, DomainRegistrationTemplatePropertyCollectionRef)
+                            End If
 
                             If Not xmlGroupNames Is Nothing Then
                                 PopulatePropertiesFromXml(xmlGroupNames, DomainRegistrationTemplatePropertyCollectionRef)
@@ -738,6 +740,10 @@ Namespace DomainRegistration
                 defaultValue = ""
                 required = False
                 regularExpression = ""
+                propertyType = ""
+                propertyValues = ""
+                checkboxGroup = ""
+                isTransferProperty = False
 
                 For Each xmlAttribute In extensionPropertyNode.Attributes
 
