@@ -31,8 +31,8 @@ Public Class Registrar
     Private _AutoProcess As Boolean
     ''' <summary>
     ''' Tri-state cache for IsManual: 0 means not yet worked out, 1 means manual and 2 means not
-    ''' manual. Once set, it stays for the life of the object, and setting RegistrarGUID later does
-    ''' not reset it.
+    ''' manual. Once set, it stays until RegistrarGUID is changed to a different value, which
+    ''' resets it.
     ''' </summary>
     Private _IsManual As Byte = 0
     Private _RegistrarTemplate As RegistrarTemplate
@@ -106,7 +106,7 @@ Public Class Registrar
         Get
             If _IsManual = 0 Then
                 ' Only a registrar whose GUID equals this fixed GUID counts as manual. The
-                ' comparison runs once, on the first read.
+                ' comparison runs on the first read after the GUID is set.
                 If _RegistrarGUID.CompareTo(New Guid("C0454C8F-B3FF-4773-8BD3-3E236963E0AE")) = 0 Then
                     _IsManual = 1
                 Else
@@ -129,6 +129,7 @@ Public Class Registrar
             ' nothing to write. Enabled, AutoPay and AutoProcess follow the same rule.
             If Not Value.CompareTo(_RegistrarGUID) = 0 Then
                 _RegistrarGUID = Value
+                _IsManual = 0
                 IsDirty = True
             End If
         End Set
@@ -179,9 +180,11 @@ Public Class Registrar
             Return _AccountId
         End Get
         Set(ByVal ID As Integer)
-            ' Unlike the other setters, this one never sets IsDirty. Changing only AccountId on a
-            ' stored registrar does not make Save write anything.
-            _AccountId = ID
+            ' Like the other setters, this one sets IsDirty only on a real change.
+            If Not ID = _AccountId Then
+                _AccountId = ID
+                IsDirty = True
+            End If
         End Set
     End Property
 
@@ -314,9 +317,11 @@ Public Class Registrar
                 If objDbResult.Status = ResponseStatus.Success Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateDomainRegistrationExtension", String.Format("Successfully created DomainRegistrationExt (Extension Id: {0}, Registrar Id {1}.", DomainRegistrationExtRef.DomainRegistrationExtId, RegistrarId))
                     objResult.SetResponse(ResponseStatus.Success, 2, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationExtSuccess")
-                    ' DomainRegistrationExts is used rather than the field, so the list is loaded
-                    ' before the new extension is appended.
-                    Me.DomainRegistrationExts.Add(DomainRegistrationExtRef)
+                    ' The new extension is appended only to a loaded list. Otherwise the first call
+                    ' of DomainRegistrationExts loads it with the stored extensions.
+                    If _extensions IsNot Nothing Then
+                        _extensions.Add(DomainRegistrationExtRef)
+                    End If
                 Else
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateDomainRegistrationExtension", String.Format("Failed to create a Registrar for Account Id {0}.", _AccountId))
                     objResult.SetResponse(ResponseStatus.Error, 3, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationExtError")
