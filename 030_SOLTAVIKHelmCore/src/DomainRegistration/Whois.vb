@@ -95,10 +95,11 @@ Namespace DomainRegistration
             Dim eol As String = Convert.ToChar(13) & Convert.ToChar(10)
             Dim seperator As String = Convert.ToString(Convert.ToChar(10))
             Dim _Results As Result = New Result
+            Dim client As TcpClient = Nothing
 
             Try
                 'Open the TCP Connection and read the bytes from the specified server.
-                Dim client As TcpClient = New TcpClient(_WhoisServer, _WhoisPort)
+                client = New TcpClient(_WhoisServer, _WhoisPort)
                 ' The query is the domain name followed by CR LF. Encoding.ASCII turns any
                 ' non-ASCII character into '?', so names must already be in ASCII form.
                 Dim eventMsg As Byte() = System.Text.Encoding.ASCII.GetBytes(_DomainName & eol)
@@ -125,6 +126,8 @@ Namespace DomainRegistration
                 Log.[Error](CoreAssemblyName, CLASS_NAME, "Query", [String].Format("The exception {0} occurred while attempting to Query a whois server.", e.Message))
                 _Results.SetResponse(ResponseStatus.Failure, 3, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "Generic", [String].Format("message={0}", e.Message))
                 _Results.AdvancedErrors = [String].Format("The following exception occurred while attempting to  Query a whois server: {0}.", e.StackTrace)
+            Finally
+                If client IsNot Nothing Then client.Close()
             End Try
 
             Return _Results
