@@ -36,8 +36,8 @@ Friend NotInheritable Class DomainServiceEngine
 
     ''' <summary>
     ''' Runs each backup of the domain service as its own broker task and saves the returned XML
-    ''' to disk. The return value is the broker result of the last backup only; failures of
-    ''' earlier backups are only logged. With no backups it returns a new Success result.
+    ''' to disk. The return value is the result of the first failed backup, or of the last
+    ''' backup when none failed. With no backups it returns a new Success result.
     ''' TimeStamp becomes a folder name, so it must be a valid path segment.
     ''' </summary>
     Friend Shared Function ExecuteDomainServiceBackups(ByRef DomainServiceRef As DomainService, _
@@ -112,22 +112,25 @@ Friend NotInheritable Class DomainServiceEngine
                     path.AppendFormat("\{0}\data.xml", TimeStamp)
                     ' Only the save is guarded, and only against IOException. An exception
                     ' from the registry read or from creating folders leaves the method and
-                    ' skips the remaining backups. A failed save is only logged, and the
-                    ' result still carries the broker's status.
+                    ' skips the remaining backups. A failed save is logged as an error and
+                    ' marks the result as failed.
                     Try
                         XmlDoc.Save(path.ToString)
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteDomainServiceBackups", String.Format("Successfully backed up data for Domain Service {0} on Service Backup {1}.", DomainServiceRef.Key, ServiceBackup.Key))
                     Catch ex As IOException
-                        Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteDomainServiceBackups", String.Format("Failed to back up data for Domain Service {0} on Service Backup {1}.", DomainServiceRef.Key, ServiceBackup.Key))
+                        Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteDomainServiceBackups", String.Format("Failed to back up data for Domain Service {0} on Service Backup {1}.", DomainServiceRef.Key, ServiceBackup.Key))
+                        RunTaskResult.Status = ResponseStatus.Failure
                     End Try
                 Else
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteDomainServiceBackups", String.Format("Failed to back up data for for Domain Service {0} on Service Backup {1} due to an error in the Broker.", DomainServiceRef.Key, ServiceBackup.Key))
                 End If
                 ' Removing the task keeps the collection at a single task for the next pass.
                 Tasks.RemoveAt(0)
-                ' This is overwritten on every pass, so only the last backup decides the
+                ' The first failed backup is kept; otherwise the last backup decides the
                 ' returned status.
-                result = RunTaskResult
+                If result Is Nothing OrElse result.Status = ResponseStatus.Success Then
+                    result = RunTaskResult
+                End If
             Next
         Else
             ' Having no backups counts as success.
