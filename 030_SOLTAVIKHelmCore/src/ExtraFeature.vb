@@ -230,7 +230,7 @@ Public Class ExtraFeature
                 End If
             End If
 
-            If DateTime.UtcNow.Ticks > Me._endDateUTC Then
+            If Me._endDateUTC <> -777745684 AndAlso DateTime.UtcNow.Ticks > Me._endDateUTC Then
                 If sb.Length = 0 Then
                     sb.Append(TranslationEngine.GetInstance.Translation.Translate("7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", 40, String.Format("expirydate={0}", Me.EndDateLocal)))
                 Else
@@ -771,7 +771,7 @@ Public Class ExtraFeature
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddLimit", _
                                       String.Format("Failed to add Limit {0} to Extra Feature Id {1}.", LimitRef.Name, Me._extraFeatureId))
                             r.SetResponse(ResponseStatus.Failure, 3, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError", _
-                                          String.Format("limitname={0}|extrrafeaturename={1}", LimitRef.Name, Me.Name))
+                                          String.Format("limitname={0}|extrafeaturename={1}", LimitRef.Name, Me.Name))
                             r.AppendChild(InnerResult)
                         End If
                     End If
@@ -864,7 +864,7 @@ Public Class ExtraFeature
                                     ' properties already added.
                                     Good = False
                                     Exit For
-                                Else
+                                ElseIf Parameter IsNot Nothing Then
                                     InnerResult = MessagePropertyEngine.GetInstance.Create(Parameter.Name, PluginGuid, Template.TemplateId, Parameter.Value, Property_)
 
                                     If InnerResult.Status = ResponseStatus.Success Then
@@ -1060,9 +1060,9 @@ Public Class ExtraFeature
                 If Me.IsDirty OrElse Me.IsNew Then
 
                     Try
-                        ' Start must be strictly earlier than the stored end ticks, so equal
-                        ' values are rejected as well. Raw tick counts are compared.
-                        If Me._startDateUTC >= Me._endDateUTC Then
+                        ' When an end date is set, start must be strictly earlier than the stored
+                        ' end ticks, so equal values are rejected as well. Raw tick counts are compared.
+                        If Me._endDateUTC <> -777745684 AndAlso Me._startDateUTC >= Me._endDateUTC Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", _
                                       String.Format("Unable to save the Extra Feature Id {0} as the Start and End Dates are invalid.", Me._extraFeatureId))
                             r.SetResponse(ResponseStatus.Failure, 16, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError")
@@ -1213,14 +1213,14 @@ Public Class ExtraFeature
                 Else
                     If Not Me.ParentPlan Is Nothing Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
-                                  String.Format("Unable to delete Extra Feature Id {0} as it is assigned to {1} Packages.", Me._extraFeatureId, Me.ParentPlan.Packages.ExtraFeatures.Count))
+                                  String.Format("Unable to delete Extra Feature Id {0} as it is assigned to {1} Packages.", Me._extraFeatureId, efc.Count))
                         r.SetResponse(ResponseStatus.Failure, 15, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError", _
-                                      String.Format("extrafeaturename={0}|packagecount={1}", Me._name, Me.ParentPlan.Packages.ExtraFeatures.Count))
+                                      String.Format("extrafeaturename={0}|packagecount={1}", Me._name, efc.Count))
                     ElseIf Not Me.ParentPlanTemplate Is Nothing Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
-                                  String.Format("Unable to delete Extra Feature Id {0} as it is assigned to {1} Packages.", Me._extraFeatureId, Me.ParentPlanTemplate.Packages.ExtraFeatures.Count))
+                                  String.Format("Unable to delete Extra Feature Id {0} as it is assigned to {1} Packages.", Me._extraFeatureId, efc.Count))
                         r.SetResponse(ResponseStatus.Failure, 15, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError", _
-                                      String.Format("extrafeaturename={0}|packagecount={1}", Me._name, Me.ParentPlanTemplate.Packages.ExtraFeatures.Count))
+                                      String.Format("extrafeaturename={0}|packagecount={1}", Me._name, efc.Count))
                     End If
                 End If
             Else
