@@ -24,7 +24,10 @@ Namespace GeoRecords
                     While line IsNot Nothing
                         Dim items As String() = line.Split(New Char() {ControlChars.Quote, ","c}, StringSplitOptions.RemoveEmptyEntries)
 
-                        If items.Length < 3 Then
+                        Dim rangeStart As UInteger
+                        Dim rangeEnd As UInteger
+
+                        If items.Length < 3 OrElse Not UInteger.TryParse(items(0), rangeStart) OrElse Not UInteger.TryParse(items(1), rangeEnd) Then
                             m_parseErrorLines += 1UI
                         Else
                             Dim countryShort As String
@@ -51,7 +54,7 @@ Namespace GeoRecords
                                 comment = Nothing
                             End If
 
-                            Dim rec As New GeoRecord(UInteger.Parse(items(0)), UInteger.Parse(items(1)), items(2), countryShort, countryFull, comment)
+                            Dim rec As New GeoRecord(rangeStart, rangeEnd, items(2), countryShort, countryFull, comment)
 
                             m_records.Add(rec)
                         End If
