@@ -135,11 +135,10 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The reader goes back to the caller open, and the caller must close it.
+            ' The rows are copied into memory and the server reader is closed first, since
+            ' SqlClient fills in the RETURN code only then. The caller should still close dr.
             ' CommandBehavior.Default leaves the connection open after the reader closes.
-            ' Unless multiple active result sets are enabled, no other command can run on this
-            ' connection while the reader is open.
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             MessagePluginGet = .Parameters("@return").Value
 
         End With
@@ -174,7 +173,7 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             MessagePluginsGet = .Parameters("@return").Value
 
         End With
@@ -261,7 +260,7 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             MessagePropertiesGet = .Parameters("@return").Value
 
         End With
@@ -396,7 +395,7 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             MessagePropertyGet = .Parameters("@return").Value
 
         End With
@@ -478,7 +477,7 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             MessagesGet = .Parameters("@return").Value
 
         End With
@@ -636,8 +635,8 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Reads one name server by name and service id. dr must be closed before this connection
-    ''' runs another command.
+    ''' Reads one name server by name and service id. dr holds its rows in memory, so this
+    ''' connection is free for another command once the method returns.
     ''' </summary>
     Public Shared Function NameServerGet( _
         ByRef Connection As SqlConnection, _
@@ -662,7 +661,7 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             NameServerGet = .Parameters("@return").Value
 
         End With
@@ -697,7 +696,7 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             NameServersGet = .Parameters("@return").Value
 
         End With
@@ -781,7 +780,7 @@ Partial Public NotInheritable Class Helm4DB
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(.ExecuteReader(CommandBehavior.Default))
             NewPasswordDataGet = .Parameters("@return").Value
 
         End With
