@@ -6,9 +6,9 @@ Imports System.Data.Odbc
 Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
-    ''' Reads one registrar property by name. The reader in dr is left open and belongs to the
-    ''' caller, who must close it. Until then the connection cannot run another command unless
-    ''' MARS is enabled.
+    ''' Reads one registrar property by name. The rows are buffered, and the reader in dr belongs
+    ''' to the caller, who must close it. The connection is free for other commands once this
+    ''' returns.
     ''' </summary>
     Public Shared Function RegistrarPropertyGet(ByRef Connection As SqlClient.SqlConnection, ByVal PropertyName_param As String, ByVal RegistrarId_param As Integer, ByRef dr As IDataReader) As Integer
         Dim cmd As System.Data.SqlClient.SqlCommand
@@ -40,7 +40,7 @@ Partial Public NotInheritable Class Helm4DB
         ' value.
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         RegistrarPropertyGet = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             ' Clearing detaches the parameter objects from this command. A SqlParameter can
@@ -109,7 +109,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         RegistrarsGet = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -250,7 +250,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         ReportGet = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -274,7 +274,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         ReportsGet = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -344,7 +344,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         Report_CustomerBandwidthUsageReport = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -374,7 +374,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         Report_CustomerDiskspaceUsageReport = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -404,7 +404,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         Report_CustomerInvoiceReport = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -434,7 +434,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         Report_DomainBandwidthUsageReport = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -464,7 +464,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         Report_DomainDiskspaceUsageReport = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -490,7 +490,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         ResetPasswordDataGet = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -583,7 +583,7 @@ Partial Public NotInheritable Class Helm4DB
         prm.Direction = System.Data.ParameterDirection.Input
         prm = cmd.Parameters.Add("@return", System.Data.SqlDbType.Int)
         prm.Direction = System.Data.ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader
+        dr = BufferReader(cmd.ExecuteReader)
         ResourceGet = CType(cmd.Parameters("@return").Value, Int32)
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
