@@ -116,11 +116,10 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The reader is handed back still open, and the caller owns it. CommandBehavior.Default
-        ' means closing the reader leaves the connection open. Without MARS, SqlClient allows only
-        ' one open reader per connection, so the caller must close this reader before running any
-        ' other command on the same connection.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' The rows are read in full and handed back through an in-memory reader, so the return
+        ' code is available and the connection is free for other commands. CommandBehavior.Default
+        ' means closing the SqlClient reader leaves the connection open.
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -320,9 +319,9 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' As in ServersGet, dr is left open and the caller must close it before reusing the
-        ' connection.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' As in ServersGet, dr is an in-memory copy of the rows, so the connection can be reused
+        ' at once.
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -498,7 +497,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -532,7 +531,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -717,7 +716,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -750,7 +749,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -789,7 +788,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -899,6 +898,25 @@ Partial Public NotInheritable Class Helm4DB
         End If
 
         Return returnValue
+
+    End Function
+
+    '*****************************************************************************
+    Friend Shared Function BufferReader(ByVal reader As IDataReader) As IDataReader
+
+        ' Copies every result set into memory and closes the reader, so that output and return
+        ' parameters are populated. The reader is closed here even when reading fails, since the
+        ' caller never gets it to close.
+        Dim ds As New DataSet
+        ds.EnforceConstraints = False
+        Using reader
+            Do While Not reader.IsClosed
+                Dim dt As New DataTable
+                ds.Tables.Add(dt)
+                dt.Load(reader)
+            Loop
+        End Using
+        Return ds.CreateDataReader()
 
     End Function
 
