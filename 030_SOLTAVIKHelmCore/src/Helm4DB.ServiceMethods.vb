@@ -62,10 +62,9 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		' Default behavior means closing the reader leaves the connection open. The caller
-		' owns dr and must close it. Until then, unless MARS is enabled, the connection cannot
-		' run another command, including the other helpers here.
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		' The rows are read into memory first, so the RETURN code is set when the call ends and
+		' the connection is free again. The caller owns dr and should still close it.
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
@@ -102,7 +101,7 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
@@ -282,7 +281,7 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
@@ -322,7 +321,7 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
@@ -450,7 +449,7 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
@@ -489,7 +488,7 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
@@ -570,7 +569,7 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
@@ -690,7 +689,7 @@ Partial Public NotInheritable Class Helm4DB
 		dbCmd.Parameters.Add("@return", SqlDbType.Int)
 		dbCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-		dr = dbCmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(dbCmd.ExecuteReader(CommandBehavior.Default))
 
 		' Get the Return Value to function 
 		Dim returnValue As Integer = CInt(dbCmd.Parameters("@return").Value)
