@@ -73,9 +73,9 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Hands back an open reader in dr, and the caller owns it and must close it. Until then the
-    ''' connection cannot run another command unless MARS is on. CommandBehavior.Default leaves the
-    ''' connection open when the reader closes.
+    ''' Hands back a reader in dr over rows already read in full, and the caller owns it and must
+    ''' close it. The connection is free for other commands once this returns. CommandBehavior.Default
+    ''' leaves the connection open when the reader closes.
     ''' </summary>
     Public Shared Function ServicePropertyGet( _
             ByRef Connection As SqlConnection, _
@@ -98,7 +98,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         ServicePropertyGet = cmd.Parameters("@return").Value
 
 
@@ -306,7 +306,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         ServiceSetGet = cmd.Parameters("@return").Value
 
 
@@ -407,7 +407,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         ServiceSetsGet = cmd.Parameters("@return").Value
 
 
@@ -484,7 +484,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         ServicesGet = cmd.Parameters("@return").Value
 
 
@@ -516,7 +516,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         ServicesGetByIpAddress = cmd.Parameters("@return").Value
 
 
@@ -704,7 +704,7 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Reads one subdomain through dr, which the caller must close before reusing the connection.
+    ''' Reads one subdomain through dr, which the caller must close.
     ''' </summary>
     Public Shared Function SubDomainGet( _
             ByRef Connection As SqlConnection, _
@@ -723,7 +723,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         SubDomainGet = cmd.Parameters("@return").Value
 
 
@@ -756,7 +756,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         SubDomainsGet = cmd.Parameters("@return").Value
 
 
@@ -833,7 +833,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         TemplateLimitsGet = cmd.Parameters("@return").Value
 
 
