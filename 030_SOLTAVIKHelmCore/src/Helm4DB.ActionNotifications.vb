@@ -63,8 +63,8 @@ Partial Public NotInheritable Class Helm4DB
     ''' Returns the sub-accounts of ParentAccountId, filtered by IsSignUp, through dr, along
     ''' with the procedure's return value. When CacheConfig.IsCacheEnabled is set, results are
     ''' shared per parameter pair. On a hit no command runs and Connection is never touched. The
-    ''' caller must close dr in every case. On the uncached path an open dr keeps Connection
-    ''' busy until it is closed.
+    ''' caller must close dr in every case. The rows are read in full before the return value
+    ''' is taken, so Connection is free once this returns.
     ''' </summary>
     Public Shared Function AccountsGet(ByRef [Connection] As SqlClient.SqlConnection, ByVal ParentAccountId_param As Int32, ByVal IsSignUp_param As Boolean, ByRef dr As System.Data.IDataReader) As Int32
         Dim cacheAccounts As AccsCache = Nothing
@@ -112,14 +112,13 @@ Partial Public NotInheritable Class Helm4DB
         ' handed to the caller, wrapped once more, and stored in the cache below. Anything
         ' that changes how it is built affects cache hits as well.
         If cacheAccounts IsNot Nothing Then
-            accountsCache = New CacheDataReaderInt(cmdToExecute.ExecuteReader(CommandBehavior.Default))
+            accountsCache = New CacheDataReaderInt(BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default)))
             dr = New CacheDataReader(accountsCache)
         Else
-            dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
         End If
-        ' ADO.NET fills return and output values only once the reader is closed. On the
-        ' uncached path this read happens while dr is still open, so the value goes through
-        ' ConvertDBNullToNull. The value taken here is the one that gets cached.
+        ' ADO.NET fills return and output values only once the reader is closed, which
+        ' BufferReader has done on both paths. The value taken here is the one that gets cached.
         Dim retVal As Int32 = Common.ConvertDBNullToNull(cmdToExecute.Parameters("@return").Value)
 
         ' Disposing the command does not close dr. The reader stays usable, and the caller
@@ -351,9 +350,8 @@ Partial Public NotInheritable Class Helm4DB
 
 #Region " ActionNotificationTemplateGet "
     ''' <summary>
-    ''' Returns one template through dr. The command is disposed, but the reader stays open.
-    ''' With CommandBehavior.Default, closing dr leaves Connection open, and the caller must
-    ''' close dr before running another command on the same connection.
+    ''' Returns one template through dr. The rows are buffered before the return value is read,
+    ''' so Connection is free once this returns. The caller must still close dr.
     ''' </summary>
     Public Shared Function ActionNotificationTemplateGet(ByRef [Connection] As SqlClient.SqlConnection, ByVal ActionNotificationTemplateId_param As Int32, ByRef dr As System.Data.IDataReader) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
@@ -370,7 +368,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters.Add("@return", SqlDbType.Int)
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
         'Execute the command and return a reader over the results
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
         Dim retVal As Int32 = CInt(cmdToExecute.Parameters("@return").Value)
 
         If Not cmdToExecute Is Nothing Then
@@ -401,7 +399,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters.Add("@return", SqlDbType.Int)
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
         'Execute the command and return a reader over the results
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
         Dim retVal As Int32 = CInt(cmdToExecute.Parameters("@return").Value)
 
         If Not cmdToExecute Is Nothing Then
