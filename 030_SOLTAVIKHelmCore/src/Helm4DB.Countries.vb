@@ -405,10 +405,10 @@ Partial Public NotInheritable Class Helm4DB
       cmd.Parameters.Add("@return", SqlDbType.Int)
       cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-      ' The reader comes back open, and the caller owns it and must close it. Until it is closed,
-      ' this connection cannot run another command unless multiple active result sets are enabled.
+      ' The rows are loaded into memory and the database reader is closed here, so the return code
+      ' is available. The caller owns the reader returned in dr and should close it.
       ' CommandBehavior.Default means closing the reader leaves the connection open.
-      dr = cmd.ExecuteReader(CommandBehavior.Default)
+      dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
       Dim theReturnValue As Int32 = cmd.Parameters("@return").Value
 
       If Not cmd Is Nothing Then
@@ -503,9 +503,8 @@ Partial Public NotInheritable Class Helm4DB
       cmd.Parameters.Add("@return", SqlDbType.Int)
       cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-      ' The caller owns this reader and must close it before issuing another command on this
-      ' connection.
-      dr = cmd.ExecuteReader(CommandBehavior.Default)
+      ' The caller owns the in-memory reader returned in dr and should close it.
+      dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
       Dim theReturnValue As Int32 = cmd.Parameters("@return").Value
 
       If Not cmd Is Nothing Then
@@ -542,8 +541,8 @@ Partial Public NotInheritable Class Helm4DB
       cmd.Parameters.Add("@return", SqlDbType.Int)
       cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-      ' The caller owns this reader and must close it before reusing the connection.
-      dr = cmd.ExecuteReader(CommandBehavior.Default)
+      ' The caller owns the in-memory reader returned in dr and should close it.
+      dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
       Dim theReturnValue As Int32 = cmd.Parameters("@return").Value
 
       If Not cmd Is Nothing Then
@@ -585,8 +584,8 @@ Partial Public NotInheritable Class Helm4DB
       cmd.Parameters.Add("@return", SqlDbType.Int)
       cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-      ' The caller must close this reader before issuing another command on the connection.
-      dr = cmd.ExecuteReader(CommandBehavior.Default)
+      ' The caller owns the in-memory reader returned in dr and should close it.
+      dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
       Dim theReturnValue As Int32 = cmd.Parameters("@return").Value
 
       If Not cmd Is Nothing Then
@@ -736,7 +735,7 @@ Partial Public NotInheritable Class Helm4DB
       cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
       ' The caller owns this reader and must close it.
-      dr = cmd.ExecuteReader(CommandBehavior.Default)
+      dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
       Dim theReturnValue As Int32 = cmd.Parameters("@return").Value
 
       If Not cmd Is Nothing Then
@@ -885,8 +884,8 @@ Partial Public NotInheritable Class Helm4DB
       cmd.Parameters.Add("@return", SqlDbType.Int)
       cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-      ' The caller owns this reader and must close it before reusing the connection.
-      dr = cmd.ExecuteReader(CommandBehavior.Default)
+      ' The caller owns the in-memory reader returned in dr and should close it.
+      dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
       Dim theReturnValue As Int32 = cmd.Parameters("@return").Value
 
       If Not cmd Is Nothing Then
@@ -1048,7 +1047,7 @@ Partial Public NotInheritable Class Helm4DB
       cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
       ' The caller owns this reader and must close it.
-      dr = cmd.ExecuteReader(CommandBehavior.Default)
+      dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
       Dim theReturnValue As Int32 = cmd.Parameters("@return").Value
 
       If Not cmd Is Nothing Then
