@@ -231,7 +231,8 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Returns one template through dr. The reader is left open for the caller, who must close it.
-    ''' Until it is closed, the connection can run no other command unless MARS is enabled.
+    ''' The rows are read in full before the method returns, so the connection is free for other
+    ''' commands at once.
     ''' CommandBehavior.Default means closing the reader leaves the connection open, so the caller
     ''' still owns the connection.
     ''' </summary>
@@ -251,7 +252,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'is the operation successful ?
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ' Return the error code (Returned integer value)
         Dim ReturnValue As Integer = cmd.Parameters("@return").Value
@@ -267,8 +268,8 @@ Partial Public NotInheritable Class Helm4DB
 
 
     ''' <summary>
-    ''' Same reader contract as DnsTemplateGet: the caller closes dr, and the connection stays busy
-    ''' until then.
+    ''' Same reader contract as DnsTemplateGet: the caller closes dr, and the connection is free
+    ''' once the method returns.
     ''' </summary>
     Public Shared Function DnsTemplatesGet(ByRef Connection As SqlConnection, _
                                                  ByVal PlanTemplateId_param As Integer, _
@@ -286,7 +287,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'is the operation successful ?
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ' Return the error code (Returned integer value)
         Dim ReturnValue As Integer = cmd.Parameters("@return").Value
@@ -477,8 +478,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
     ''' <summary>
-    ''' Reader contract as in DnsTemplateGet. The caller must close dr before running another
-    ''' command on this connection.
+    ''' Reader contract as in DnsTemplateGet. The caller must close dr when done with it.
     ''' </summary>
     Public Shared Function DomainAliasesGet(ByRef Connection As SqlConnection, _
                                               ByVal DomainId_param As Integer, _
@@ -496,7 +496,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'is the operation successful ?
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ' Return the error code (Returned integer value)
         Dim ReturnValue As Integer = cmd.Parameters("@return").Value
@@ -530,7 +530,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'is the operation successful ?
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ' Return the error code (Returned integer value)
         Dim ReturnValue As Integer = cmd.Parameters("@return").Value
