@@ -52,9 +52,9 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         ' CommandBehavior.Default means closing the reader does not close the connection. The
-        ' caller owns the returned reader and must close it. While it is open, the connection
-        ' cannot run another command unless it allows multiple active result sets.
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        ' caller owns the returned reader and must close it. The rows are copied into memory, so
+        ' the connection is free for other commands once this returns.
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationChildStatus As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -127,8 +127,7 @@ Partial Public NotInheritable Class Helm4DB
     ''' -----------------------------------------------------------------------------
     Public Shared Function DomainRegistrationExtGet(ByRef Connection As SqlConnection, ByVal DomainRegistrationExtId_param As Integer, ByRef dr As IDataReader) As Integer
 
-        ' Fetches one extension by id into an open reader that the caller must close before
-        ' reusing the connection.
+        ' Fetches one extension by id into an open reader that the caller must close.
         Dim command As SqlClient.SqlCommand = New SqlClient.SqlCommand
         command.Connection = Connection
         command.CommandTimeout = COMMAND_TIMEOUT
@@ -141,7 +140,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationExtGet As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -265,7 +264,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationExtPeriodChildStatus As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -339,7 +338,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationExtPeriodGet As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -378,7 +377,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationExtPeriodsGet As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -477,7 +476,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationExtsGet As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -577,7 +576,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationGet As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -611,7 +610,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationManualPropertiesGet As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -717,7 +716,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Looks up one manual property by extension id and property name. The reader is returned open,
-    ''' and the caller must close it before running another command on this connection.
+    ''' and the caller must close it.
     ''' </summary>
     Public Shared Function DomainRegistrationManualPropertyGet(ByRef Connection As SqlConnection, ByVal DomainRegistrationExtId_param As Integer, ByVal PropertyName_param As String, ByRef dr As IDataReader) As Integer
 
@@ -735,7 +734,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim intDomainRegistrationManualPropertyGet As Integer = CType(command.Parameters("@return").Value, Integer)
 
