@@ -132,10 +132,10 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' On return, dr is an open reader over the procedure's result set, and the caller owns it. It
-    ''' must be read and closed before this connection runs another command, unless Multiple Active
-    ''' Result Sets is enabled. Because CommandBehavior.Default is used, closing dr leaves the
-    ''' connection open.
+    ''' On return, dr is an open reader over an in-memory copy of the procedure's result sets, and
+    ''' the caller owns it. The server's reader is already closed, so this connection can run
+    ''' another command at once. Because CommandBehavior.Default is used, closing that reader
+    ''' leaves the connection open.
     ''' </summary>
     Public Shared Function AccountBandwidthGet(ByRef Connection As System.Data.SqlClient.SqlConnection, _
                                         ByVal StartDate_param As Long, _
@@ -170,7 +170,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -239,8 +239,8 @@ Partial Public NotInheritable Class Helm4DB
                                                ByVal ProviderType_param As Integer, _
                                                ByRef dr As IDataReader) As Integer
 
-        ' Follows the same reader ownership rule as AccountBandwidthGet. dr must be closed by the
-        ' caller before this connection runs another command.
+        ' Follows the same reader ownership rule as AccountBandwidthGet. dr is a copy in memory, so
+        ' this connection can run another command before the caller closes it.
         Dim cmdToExecute As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand()
 
         'Initialise the command object for stored proc execution
@@ -266,7 +266,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -305,7 +305,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -343,7 +343,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -381,7 +381,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -420,7 +420,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -436,8 +436,8 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Returns an open reader over the logins of one account. The caller must close it before
-    ''' reusing the connection.
+    ''' Returns an open reader over the logins of one account. The connection can be reused before
+    ''' the caller closes it.
     ''' </summary>
     Public Shared Function AccountLoginsGet(ByRef Connection As System.Data.SqlClient.SqlConnection, _
                                         ByVal AccountId_param As Integer, _
@@ -458,7 +458,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -586,7 +586,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -602,8 +602,8 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' SentMessages_param is sent as a Bit in the same way as in AccountMessageGet. The caller must
-    ''' close dr before reusing the connection.
+    ''' SentMessages_param is sent as a Bit in the same way as in AccountMessageGet. The connection can
+    ''' be reused before the caller closes dr.
     ''' </summary>
     Public Shared Function AccountMessagesGet(ByRef Connection As System.Data.SqlClient.SqlConnection, _
                                             ByVal AccountId_param As Integer, _
@@ -627,7 +627,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -809,7 +809,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
@@ -826,7 +826,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Returns an open reader over the notes of one account filtered by PageId_param. The caller
-    ''' must close dr before this connection runs another command.
+    ''' owns dr, and this connection can run another command before dr is closed.
     ''' </summary>
     Public Shared Function AccountNotesGet(ByRef Connection As System.Data.SqlClient.SqlConnection, _
                                         ByVal AccountId_param As Integer, _
@@ -852,7 +852,7 @@ Partial Public NotInheritable Class Helm4DB
         cmdToExecute.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         'Execute the command
-        dr = cmdToExecute.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmdToExecute.ExecuteReader(CommandBehavior.Default))
 
         'Get the output vars (if any) and return value from the stored proc
         'Populate the return value to the calling function
