@@ -149,10 +149,10 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The caller owns dr and must close it. With CommandBehavior.Default, closing the reader
-        ' leaves Connection open. Until dr is closed, the connection cannot run another command
-        ' unless MARS is enabled, and this includes every other method in this class.
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        ' The caller owns dr and must close it. The rows are copied into memory and the server
+        ' reader is closed here, with CommandBehavior.Default leaving Connection open, so the
+        ' connection can run another command while dr is still in use.
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim ReturnValue As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -325,8 +325,8 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Reads one role by id into dr. The caller must close dr before Connection can run another
-    ''' command, unless MARS is enabled.
+    ''' Reads one role by id into dr. The rows are buffered, so Connection can run another
+    ''' command before the caller closes dr.
     ''' </summary>
     Public Shared Function LoginRoleGet(ByRef Connection As SqlConnection, _
                                                 ByVal LoginRoleId_param As Integer, _
@@ -347,7 +347,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim ReturnValue As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -510,7 +510,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim ReturnValue As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -526,8 +526,8 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Reads the roles of AccountId_param into dr. The caller must close dr before reusing
-    ''' Connection unless MARS is enabled.
+    ''' Reads the roles of AccountId_param into dr. The rows are buffered, so Connection can be
+    ''' reused before the caller closes dr.
     ''' </summary>
     Public Shared Function LoginRolesGet(ByRef Connection As SqlConnection, _
                                                  ByVal AccountId_param As Integer, _
@@ -548,7 +548,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim ReturnValue As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -640,7 +640,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim ReturnValue As Integer = CType(command.Parameters("@return").Value, Integer)
 
@@ -865,8 +865,8 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Reads one message into dr. The caller must close dr, and until then Connection cannot run
-    ''' another command unless MARS is enabled.
+    ''' Reads one message into dr. The caller must close dr; the rows are buffered, so Connection
+    ''' can run another command before then.
     ''' </summary>
     Public Shared Function MessageGet(ByRef Connection As SqlConnection, _
                                               ByVal MessageId_param As Integer, _
@@ -887,7 +887,7 @@ Partial Public NotInheritable Class Helm4DB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
         Dim ReturnValue As Integer = CType(command.Parameters("@return").Value, Integer)
 
