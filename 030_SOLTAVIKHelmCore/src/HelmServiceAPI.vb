@@ -86,7 +86,7 @@ Public Class HelmServiceAPI : Inherits HelmDataObject
         End If
         objResult.ResultData = rst.StatusDescription
 
-        rst = HelmSerializer.Serialize(objResult, XML)
+        rtn = HelmSerializer.Serialize(objResult, XML)
 
         Return rtn
 
@@ -106,7 +106,7 @@ Public Class HelmServiceAPI : Inherits HelmDataObject
         objResult.ResultDescription = rst.StatusDescription
         objResult.ResultData = ""
 
-        rst = HelmSerializer.Serialize(objResult, XML)
+        rtn = HelmSerializer.Serialize(objResult, XML)
 
         Return rtn
 
@@ -120,8 +120,8 @@ Public Class HelmServiceAPI : Inherits HelmDataObject
 
         Dim lgn As Login = Nothing
         ' All three credentials must be non-empty before Login.Connect is tried. Or does not
-        ' short-circuit, so every value is read and none may be Nothing.
-        If _UserName.Length = 0 Or _Password.Length = 0 Or _AccountName.Length = 0 Then
+        ' short-circuit, so every value is read; Nothing counts as empty.
+        If String.IsNullOrEmpty(_UserName) Or String.IsNullOrEmpty(_Password) Or String.IsNullOrEmpty(_AccountName) Then
             blnValidUser = False
         Else
             rtn = Login.Connect(_UserName, _AccountName, _Password, lgn)
@@ -333,21 +333,21 @@ Public Class HelmServiceAPI : Inherits HelmDataObject
                 ' nothing here undoes the steps already done. rst holds the first failure or
                 ' the final success.
                 rst = userApi.AddNew(LoginRef, Params, objAcc)
-                ' Hashtable.Add throws if the caller already supplied USERACCOUNTNUMBER. The
+                ' A caller-supplied USERACCOUNTNUMBER is replaced. The
                 ' caller's Params table is changed in place.
                 If rst.Status = ResponseStatus.Success Then
                     ' add a pkg if succesful
-                    Params.Add("USERACCOUNTNUMBER", objAcc.Name)
+                    Params("USERACCOUNTNUMBER") = objAcc.Name
 
                     Dim packageApi As New APIPackages
                     Dim objPackage As Package = Nothing
 
                     rst = packageApi.AddNew(LoginRef, Params, objPackage)
-                    ' PACKAGEID is added the same way, so a caller-supplied PACKAGEID makes
-                    ' this branch throw.
+                    ' PACKAGEID is set the same way, so a caller-supplied PACKAGEID is
+                    ' replaced.
                     If rst.Status = ResponseStatus.Success Then
                         ' add the domain with the packageID
-                        Params.Add("PACKAGEID", objPackage.PackageId.ToString())
+                        Params("PACKAGEID") = objPackage.PackageId.ToString()
 
                         Dim domainApi As New APIDomains
                         Dim objDom As Domain = Nothing
