@@ -459,7 +459,7 @@ Public NotInheritable Class InternetProtocolAddressCollection
 							' The mask's last octet must stay within 255 for the whole range.
 							' A mask start of 250 with a span of 10 fails this, and nothing is
 							' added.
-							If NewValue + (ToIpValue - CurrentValue) <= 255 Then
+							If CInt(NewValue) + (CInt(ToIpValue) - CInt(CurrentValue)) <= 255 Then
 
 								For CurrentIteration = CurrentValue To ToIpValue
 
@@ -492,12 +492,20 @@ Public NotInheritable Class InternetProtocolAddressCollection
 
 											While Not AddResponse Is Nothing
 
-												ResultCollection.Add( _
-														Me.Entry(AddResponse.GetString()).Delete())
+												' A failed add stored nothing, so there is nothing to delete. Its
+												' result stays in the response to tell why the range failed.
+												If AddResponse.Status = ResponseStatus.Failure Then
+													AddResponse = Response.NextChild
+													Continue While
+												End If
+
+												Dim DeleteResponse As Result = _
+														Me.Entry(AddResponse.GetString()).Delete()
+												ResultCollection.Add(DeleteResponse)
 												' remove the local copy of our result.
 												Response.RemoveChild(AddResponse)
 
-												If AddResponse.Status = ResponseStatus.Success Then
+												If DeleteResponse.Status = ResponseStatus.Success Then
 
 													Log.Debug( _
 															AssemblyName, _
