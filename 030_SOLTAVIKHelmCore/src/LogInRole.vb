@@ -400,6 +400,10 @@ Public NotInheritable Class LoginRole
                                 ActionResult.SetResponse(ResponseStatus.Failure, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "LoginRoleError", String.Format("loginrolename={0}", _roleName))
                                 ActionResult.AppendChild(sr)
                             End If
+                        Else
+                            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Failed to delete the permissions assigned to the Login Role Id: {0}.", _roleId))
+                            ActionResult.SetResponse(ResponseStatus.Failure, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "LoginRoleError", String.Format("loginrolename={0}", _roleName))
+                            ActionResult.AppendChild(sr)
                         End If
                     End If
                 Catch ex As Exception
