@@ -187,7 +187,7 @@ Friend NotInheritable Class LogInRoleEngine
                     ' LoginStatus is read as a byte before conversion to LoginStatusEnum.
                     ' LastLoginDate is passed to the constructor as a raw tick count rather
                     ' than a DateTime.
-                    oLogin = New Login(CInt(reader("LoginId")), CStr(reader("LoginName")), CInt(reader("AccountId")), CStr(reader("LoginPassword")), CStr(reader("FirstName")), CStr(reader("LastName")), CStr(reader("EmailAddress")), CType(CByte(reader("LoginStatus")), LoginStatusEnum), CStr(reader("LoginCulture")), CInt(reader("LoginRoleId")), CBool(reader("IsAdministrator")), CBool(reader("IsDemo")), New DateTime(CLng(reader("CreationDate")), DateTimeKind.Utc), New DateTime(CLng(reader("LastModifiedDate"))), CLng(reader("LastLoginDate")))
+                    oLogin = New Login(CInt(reader("LoginId")), CStr(reader("LoginName")), CInt(reader("AccountId")), CStr(reader("LoginPassword")), CStr(reader("FirstName")), CStr(reader("LastName")), CStr(reader("EmailAddress")), CType(CByte(reader("LoginStatus")), LoginStatusEnum), CStr(reader("LoginCulture")), CInt(reader("LoginRoleId")), CBool(reader("IsAdministrator")), CBool(reader("IsDemo")), New DateTime(CLng(reader("CreationDate")), DateTimeKind.Utc), New DateTime(CLng(reader("LastModifiedDate")), DateTimeKind.Utc), CLng(reader("LastLoginDate")))
                     LoginsRef.Add(oLogin)
                 End While
                 reader.Close()
