@@ -329,6 +329,7 @@ Public NotInheritable Class Login
         If _result.Status = ResponseStatus.Success Then
           CoreEngine.GetInstance().OverridePermissionChecks = True
           _result = _login.SetProperty("PasswordResetToken", DataTypeEnum.stringType, _unencryptedToken)
+          CoreEngine.GetInstance().OverridePermissionChecks = False
           If _result.Status = ResponseStatus.Failure Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetResetPasswordData", String.Format("Failed to set the Password Reset Token for Login Id {0}.", _login.LoginId))
             Exit For
@@ -343,6 +344,8 @@ Public NotInheritable Class Login
       Next
     Catch ex As Exception
       Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "GetResetPasswordData", String.Format("The exception {0} occurred while attempting to reset password data.", ex.Message))
+      CoreEngine.GetInstance().OverridePermissionChecks = False
+      _all = Nothing
     End Try
 
     Return _all
@@ -442,6 +445,8 @@ Public NotInheritable Class Login
         End If
       End If
 
+      CoreEngine.GetInstance().OverridePermissionChecks = False
+
       If _isReset = True Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "ResetPassword", String.Format("Successfully reset the password for Login Id {0}.", _login.LoginId))
         _result.SetResponse(ResponseStatus.Success, 9, SystemDomainAccountCultureId, "LoginSuccess")
@@ -453,6 +458,7 @@ Public NotInheritable Class Login
 
     Catch ex As Exception
       Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "ResetPassword", String.Format("The exception {0} occurred while attempting to reset a password.", ex.Message))
+      CoreEngine.GetInstance().OverridePermissionChecks = False
       _result.SetResponse(ResponseStatus.Failure, 1, SystemDomainAccountCultureId, "Generic")
       _result.AdvancedErrors = String.Format("The following exception occurred while attempting to reset a password: {0}.", ex.StackTrace)
     End Try
@@ -761,6 +767,10 @@ Public NotInheritable Class Login
               Me.Properties.Add(_property)
             End If
 
+          ElseIf _property Is Nothing Then
+            _response = New Result
+            _response.SetResponse(ResponseStatus.Success, 6, SystemDomainAccountCultureId, "LoginSuccess", String.Format("loginpropertyname={0}", PropertyName))
+
           Else
             _response = _property.Delete()
 
@@ -959,12 +969,13 @@ Public NotInheritable Class Login
 
       ' Delete any messages associated with the login
       If _allDeleted = True And Me.Messages.Count <> 0 Then
-        While Me.Messages.Count = 0
+        While Me.Messages.Count <> 0
           _response = Me.Messages.Item(0).Delete()
-          If _response.Status = ResponseStatus.Failure Then
+          If _response.Status <> ResponseStatus.Success Then
             _allDeleted = False
             Exit While
           End If
+          Me.Messages.RemoveAt(0)
         End While
       End If
 
