@@ -291,8 +291,11 @@ Friend NotInheritable Class LoginEngine
                                         ' is neither set nor reset here, so its current value
                                         ' is kept.
                                         If Not CoreEngine.GetInstance().IsControlServerSynchronising Then CoreEngine.GetInstance().OverridePermissionChecks = True
-                                        parentResult = LoginRef.Save()
-                                        If Not CoreEngine.GetInstance().IsControlServerSynchronising Then CoreEngine.GetInstance().OverridePermissionChecks = False
+                                        Try
+                                            parentResult = LoginRef.Save()
+                                        Finally
+                                            If Not CoreEngine.GetInstance().IsControlServerSynchronising Then CoreEngine.GetInstance().OverridePermissionChecks = False
+                                        End Try
 
                                         If parentResult.Status = ResponseStatus.Success Then
                                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Login", String.Format("Successfully logged in with Login Id {0} to Account Id {1}.", LoginRef.LoginId, LoginRef.AccountId))
