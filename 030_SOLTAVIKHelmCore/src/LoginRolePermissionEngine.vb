@@ -104,6 +104,12 @@ Friend NotInheritable Class LoginRolePermissionEngine
                                    "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                    "storedprocedurename=LoginRolePermissionAdd")
 
+            Else
+
+                Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("The stored procedure LoginRolePermissionAdd returned {0}.", retVal))
+
+                actionResult.SetResponse(ResponseStatus.Error, 3, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=LoginRolePermissionAdd")
+
             End If
 
         Catch sqlParent As SqlException
@@ -182,6 +188,12 @@ Friend NotInheritable Class LoginRolePermissionEngine
                            "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                            "storedprocedurename=LoginRolePermissionDelete")
 
+            Else
+
+                Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("The stored procedure LoginRolePermissionDelete returned {0}.", retVal))
+
+                actionResult.SetResponse(ResponseStatus.Error, 3, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=LoginRolePermissionDelete")
+
             End If
 
         Catch sqlParent As SqlException
@@ -251,6 +263,12 @@ Friend NotInheritable Class LoginRolePermissionEngine
                            2, _
                            "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                            "storedprocedurename=LoginRolePermissionsDelete")
+
+            Else
+
+                Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "DeleteAll", String.Format("The stored procedure LoginRolePermissionsDelete returned {0}.", retVal))
+
+                actionResult.SetResponse(ResponseStatus.Error, 3, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=LoginRolePermissionsDelete")
 
             End If
 
