@@ -137,7 +137,7 @@ Friend NotInheritable Class MessagePropertyEngine
                     CreationDate = New Date(CLng(DataReader("CreationDate")), DateTimeKind.Utc)
                     LastModifiedDate = New Date(CLng(DataReader("LastModifiedDate")), DateTimeKind.Utc)
                     MessagePropertyItem = New MessageProperty(CStr(DataReader("PropertyName")), _
-                                                     If(DataReader("PluginGuid") Is Nothing, PluginGuid, DirectCast(DataReader("PluginGuid"), Guid)), _
+                                                     If(DataReader("PluginGuid") Is DBNull.Value, PluginGuid, DirectCast(DataReader("PluginGuid"), Guid)), _
                                                      CInt(DataReader("TemplateId")), _
                                                      CStr(DataReader("PropertyValue")), _
                                                      CreationDate, _
@@ -232,7 +232,7 @@ Friend NotInheritable Class MessagePropertyEngine
                     CreationDate = New Date(CLng(Reader("CreationDate")), DateTimeKind.Utc)
                     LastModifiedDate = New Date(CLng(Reader("LastModifiedDate")), DateTimeKind.Utc)
                     MessagePropertyRef = New MessageProperty(CStr(Reader("PropertyName")), _
-                                                             If(Reader("PluginGuid") Is Nothing, DefaultGuid, DirectCast(Reader("PluginGuid"), Guid)), _
+                                                             If(Reader("PluginGuid") Is DBNull.Value, DefaultGuid, DirectCast(Reader("PluginGuid"), Guid)), _
                                                              CInt(Reader("TemplateId")), _
                                                              CStr(Reader("PropertyValue")), _
                                                              CreationDate, _
@@ -364,7 +364,7 @@ Friend NotInheritable Class MessagePropertyEngine
 
                 'Execute the stored procedure.
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure MessagePropertyUpdate with parameters {0}.", Parameters.ToString()))
-                ' The update path does not reset IsDirty or IsNew.
+                ' The update path clears IsDirty on success but does not reset IsNew.
                 Status = Helm4DB.MessagePropertyUpdate(Connection, MessagePropertyRef.Name, MessagePropertyRef.PluginGuid, MessagePropertyRef.TemplateId, MessagePropertyRef.Value, MessagePropertyRef.LastModifiedDateUTC.Ticks, Id)
                 If Status = 0 Then
                     'set the response.
@@ -373,6 +373,9 @@ Friend NotInheritable Class MessagePropertyEngine
 
                     'Set the object's key for the response.
                     ResultRef.SetString(MessagePropertyRef.Key)
+
+                    'Set the object's state to clean.
+                    MessagePropertyRef.IsDirty = False
 
                 End If
 
