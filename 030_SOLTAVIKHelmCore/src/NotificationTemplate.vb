@@ -256,9 +256,9 @@ Public Class NotificationTemplate
                     End If
 
                 Else
-                    ' String.Compare, unlike the = test above, ranks Nothing below an empty
-                    ' string. Only "" takes this branch; Nothing goes on to Create.
-                    If String.Compare(PropertyValue, String.Empty) = 0 Then
+                    ' As with the = test above, both Nothing and "" take this branch and
+                    ' create no entry.
+                    If String.IsNullOrEmpty(PropertyValue) Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetProperty", String.Format("A Null value for the Send Property {0} was passed. No database entry will be created.", PropertyName))
                         ReturnStatus = True
                     Else
@@ -284,7 +284,6 @@ Public Class NotificationTemplate
                     ReturnResult.SetResponse(ResponseStatus.Success, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", ClassName & "Success", String.Format("propertyname={0}", PropertyName))
                 Else
                     ReturnResult.SetResponse(ResponseStatus.Error, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", ClassName & "Error", String.Format("propertyname={0}", PropertyName))
-                    ReturnResult.AppendChild(ReturnResponse)
                 End If
 
             Catch ex As Exception
@@ -444,6 +443,8 @@ Public Class NotificationTemplate
                         End If
                     End If
 
+                Else
+                    ReturnResponse = SubResponse
                 End If
 
             Catch ex As Exception
