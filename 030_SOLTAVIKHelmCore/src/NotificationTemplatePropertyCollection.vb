@@ -123,9 +123,12 @@ Public Class NotificationTemplatePropertyCollection
         ' Only properties already loaded into the collection can be deleted. A name that
         ' exists only in the database returns FAILURE without any database call.
         If Contains(PropertyName, pNotificationTemplateProperty) Then
-            ' This deletes through the property itself. The entry is not removed from the
-            ' collection here.
+            ' This deletes through the property itself. The entry is removed from the
+            ' collection only on SUCCESS.
             pResult = pNotificationTemplateProperty.Delete()
+            If CType(pResult, Response.Response).Status = ResponseStatus.SUCCESS Then
+                Remove(pNotificationTemplateProperty)
+            End If
         Else
             pResult = New Result()
             ' This failure result carries only a status, with no message code or detail.
