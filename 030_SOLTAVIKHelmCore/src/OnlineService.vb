@@ -497,7 +497,7 @@ Public Class OnlineService
                         ElseIf ResultRef.Key.StartsWith("s-ext:") = True Then
                             Dim m_onlineServiceServiceExtension As OnlineServiceServiceExtension = Nothing
                             m_subParts = ResultRef.Key.Substring(6).Split(CChar("|"))
-                            If Extensions.Contains(Me.OnlineServiceId, Integer.Parse(m_subParts(0)), Integer.Parse(m_subParts(0)), m_onlineServiceServiceExtension) = True Then
+                            If Extensions.Contains(Me.OnlineServiceId, Integer.Parse(m_subParts(0)), Integer.Parse(m_subParts(1)), m_onlineServiceServiceExtension) = True Then
                                 If m_onlineServiceServiceExtension.Settings.Contains(m_onlineServiceServiceExtension.OnlineServiceId, m_onlineServiceServiceExtension.Parent.ServiceId, m_onlineServiceServiceExtension.ServiceId, m_resultSetting.Name, m_onlineServiceServiceSetting) Then
                                     m_onlineServiceServiceSetting.SettingValue = m_resultSetting.Value
                                     m_result = m_onlineServiceServiceSetting.Save
@@ -519,7 +519,7 @@ Public Class OnlineService
             Do
                 m_subResult = ResultRef.NextChild
                 If m_subResult IsNot Nothing Then
-                    m_return = SetServiceSettings(m_subResult)
+                    m_return = SetServiceSettings(m_subResult) AndAlso m_return
                 End If
             Loop Until m_subResult Is Nothing
         Catch _exception As Exception
