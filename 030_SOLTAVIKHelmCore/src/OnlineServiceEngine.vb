@@ -36,6 +36,7 @@ Friend NotInheritable Class OnlineServiceEngine
         Dim InnerResultRef As Result = Nothing
         Dim OnlineServiceServiceRef As OnlineServiceService = Nothing
         Dim OnlineServiceServiceBackupRef As OnlineServiceServiceBackup = Nothing
+        Dim DeletedFlag As Boolean = False
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("Attempting to add the Online Service {0}.", OnlineServiceRef.Key))
         Try
             'STEP 1: ADD Online Service CLASS to DB
@@ -62,12 +63,13 @@ Friend NotInheritable Class OnlineServiceEngine
                             'STEP 1.CRITICAL: DELETE Online Service
                             InnerResultRef = OnlineServiceRef.Delete
                             ResultRef.AppendChild(InnerResultRef)
+                            DeletedFlag = True
                             Exit For
                         End If
                     Next
                 End If
                 'STEP 3 Update the LimitCollection
-                If InnerResultRef.Status = ResponseStatus.Success Then
+                If Not DeletedFlag AndAlso InnerResultRef.Status = ResponseStatus.Success Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", "Preparing to create the Online Service Limits on the database.")
                     ' Each limit in use is looked up again on the online service by name,
                     ' provider guid and provider type, and its current Usage is applied with
@@ -95,7 +97,9 @@ Friend NotInheritable Class OnlineServiceEngine
                     ResultRef.SetResponse(ResponseStatus.Fail, 47, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("Preparing to delete Online Service Id {0} from the database.", OnlineServiceRef.OnlineServiceId))
                     'STEP 1.CRITICAL: DELETE Online Service
-                    ResultRef.AppendChild(OnlineServiceRef.Delete)
+                    If Not DeletedFlag Then
+                        ResultRef.AppendChild(OnlineServiceRef.Delete)
+                    End If
                 End If
             Else
                 ResultRef.SetResponse(ResponseStatus.Fail, 47, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
@@ -198,9 +202,9 @@ Friend NotInheritable Class OnlineServiceEngine
                     ElseIf ResultRef.Key.StartsWith("s-ext:") Then
                         'STEP 1D: Parse value and check if it's a Service Extension Limit
                         For Each ServiceRef As Service In Services
-                            ' "s-ext:" keys carry an integer extension id. The first service
-                            ' whose Extensions holds that id is used.
-                            LimitedObjectRef = ServiceRef.Extensions.Entry(Int32.Parse(ResultRef.Key.Substring(6)))
+                            ' "s-ext:" keys carry the extension id and its service id. The
+                            ' first service whose Extensions holds that extension id is used.
+                            LimitedObjectRef = ServiceRef.Extensions.Entry(Int32.Parse(ResultRef.Key.Substring(6).Split(New Char() {"|"c})(0)))
                             If Not LimitedObjectRef Is Nothing Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetLimits", String.Format("Located the Service Extension by Key {0} for Online Service Id {1}.", LimitedObjectRef.Key, OnlineServiceRef.OnlineServiceId))
                                 Exit For
@@ -920,7 +924,7 @@ Friend NotInheritable Class OnlineServiceEngine
                                 End If
                             Loop Until PreferredServiceFound
                             If PreferredServiceFound Then
-                                Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SelectService", String.Format("Selected Service (Service Id: {0}, Name: {1}) using Random Bias", ServicesRef.Item(ServiceIndex).ServiceId, ServicesRef.Item(ServiceIndex).FriendlyName))
+                                Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SelectService", String.Format("Selected Service (Service Id: {0}, Name: {1}) using Random Bias", AllocatedService.ServiceId, AllocatedService.FriendlyName))
                             Else
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SelectService", String.Format("Failed to select a Service using Random Bias from Resource Id {0}.", ResourceId))
                             End If
@@ -1404,6 +1408,7 @@ Friend NotInheritable Class OnlineServiceEngine
                                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to update the Bandwidth for Service Id {0}.", CType(InnerResultRef.Key, String)))
                                             FinalResultRef.AppendChild(LimitResultRef)
                                             RollBackFailedFlag = True
+                                            BandwidthHasError = True
                                             ' A failed write stops this result's nodes. The
                                             ' remaining dates are not written, and the final
                                             ' write below is skipped.
@@ -1429,6 +1434,7 @@ Friend NotInheritable Class OnlineServiceEngine
                                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to update the Bandwidth for Service Id {0}.", CType(InnerResultRef.Key, String)))
                                         FinalResultRef.AppendChild(LimitResultRef)
                                         RollBackFailedFlag = True
+                                        BandwidthHasError = True
                                     End If
                                 End If
                             End If
@@ -1469,7 +1475,7 @@ Friend NotInheritable Class OnlineServiceEngine
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to retrieve the Bandwidth data for Online Service Id {0}.", OnlineServiceRef.OnlineServiceId))
                 FinalResultRef.SetResponse(ResponseStatus.Fail, 56, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
             End If
-            ' A failed broker result overrides a success response, so the call reports failure
+            ' A failed broker result or daily write overrides a success response, so the call reports failure
             ' even when the usage update succeeded.
             If BandwidthHasError Then
                 'Desired bandwidth cannot be retrieved since some servers where unavailable
