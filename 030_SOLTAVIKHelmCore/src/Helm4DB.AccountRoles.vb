@@ -196,9 +196,7 @@ ByVal AccountId_param As Integer, _
 
     ''' <summary>
     ''' The reader is handed to the caller still open, and the caller owns it and must close it.
-    ''' CommandBehavior.Default means closing the reader leaves the connection open. Until the
-    ''' reader is closed, a connection without MARS can run no other command, including any other
-    ''' method in this class.
+    ''' CommandBehavior.Default means closing the reader leaves the connection open.
     ''' </summary>
     Public Shared Function AccountProfileGet(ByRef Connection As SqlConnection, _
     ByVal AccountId_param As Integer, _
@@ -218,7 +216,7 @@ ByVal AccountId_param As Integer, _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -259,7 +257,7 @@ ByVal AccountId_param As Integer, _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -378,7 +376,7 @@ ByVal LastModifiedDate_param As Long, _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -507,7 +505,7 @@ ByVal AccountId_param As Integer, _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -697,7 +695,7 @@ ByVal CreationDate_param As Long, _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -847,7 +845,7 @@ ByVal AccountRoleId_param As Integer, _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -881,7 +879,7 @@ ByVal AccountRoleId_param As Integer, _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim returnValue As Integer = CInt(cmd.Parameters("@return").Value)
 

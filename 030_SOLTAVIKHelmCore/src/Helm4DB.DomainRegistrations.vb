@@ -93,9 +93,8 @@ Partial Public NotInheritable Class Helm4DB
         comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         ' Disposing the command below does not close this reader. It stays usable until the
-        ' caller closes it, and until then the connection cannot run another command unless it
-        ' allows multiple active result sets.
-        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
+        ' caller closes it.
+        dr = BufferReader(comm.ExecuteReader(System.Data.CommandBehavior.Default))
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -177,7 +176,7 @@ Partial Public NotInheritable Class Helm4DB
         comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         ' The returned reader stays open after the command is disposed and must be closed by
         ' the caller.
-        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(comm.ExecuteReader(System.Data.CommandBehavior.Default))
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -234,7 +233,7 @@ Partial Public NotInheritable Class Helm4DB
         comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
         comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
-        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(comm.ExecuteReader(System.Data.CommandBehavior.Default))
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -391,7 +390,7 @@ Partial Public NotInheritable Class Helm4DB
         comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
         ' Disposing the command below leaves this reader open for the caller.
-        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(comm.ExecuteReader(System.Data.CommandBehavior.Default))
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()
@@ -401,8 +400,7 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Returns a reader for one account. The caller owns it and must close it before reusing
-    ''' the connection.
+    ''' Returns a reader for one account. The caller owns it and must close it.
     ''' </summary>
     Public Shared Function DomainRegistration_AccountsGet(ByRef Connection As System.Data.SqlClient.SqlConnection, ByVal AccountId_param As Integer, ByRef dr As System.Data.IDataReader) As Integer
         Dim comm As New System.Data.SqlClient.SqlCommand
@@ -414,7 +412,7 @@ Partial Public NotInheritable Class Helm4DB
         comm.Parameters("@AccountId").Direction = System.Data.ParameterDirection.Input
         comm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         comm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
-        dr = comm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(comm.ExecuteReader(System.Data.CommandBehavior.Default))
         Dim output As Integer = CType(comm.Parameters("@return").Value, Integer)
         If comm IsNot Nothing Then
             comm.Parameters.Clear()

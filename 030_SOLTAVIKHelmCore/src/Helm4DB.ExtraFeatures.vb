@@ -8,9 +8,8 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Runs ExtraFeatureAccountRolesGet for one extra feature and passes the open reader back
-    ''' through dr. The caller owns dr and must close it. Until then the connection is busy with it,
-    ''' and without MARS no other command can run on that connection. Connection must already be
-    ''' open, or ExecuteReader throws.
+    ''' through dr. The caller owns dr and must close it. Connection must already be open, or
+    ''' ExecuteReader throws.
     ''' </summary>
     Public Shared Function ExtraFeatureAccountRolesGet(ByRef Connection As SqlConnection, _
                                 ByVal ExtraFeatureId_param As Integer, _
@@ -42,7 +41,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Execute the command
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 
         ' Return the Output Parameters
@@ -207,7 +206,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Execute the command
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 
         ' Return the Output Parameters
@@ -382,7 +381,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Execute the command
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 
         ' Return the Output Parameters
@@ -426,7 +425,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Execute the command
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 
         ' Return the Output Parameters
@@ -532,7 +531,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Execute the command
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 
         ' Return the Output Parameters
@@ -573,7 +572,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Execute the command
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 
         ' Return the Output Parameters

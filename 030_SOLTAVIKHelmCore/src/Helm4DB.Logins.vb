@@ -7,9 +7,8 @@ Partial Public NotInheritable Class Helm4DB
     ''' <summary>
     ''' Runs IpAddressesGet and hands its open result set back in dr. The connection must
     ''' already be open, and this method never opens or closes it. The caller owns dr and must
-    ''' close it. Until then no other command can run on the same connection unless multiple
-    ''' active result sets are enabled. Because CommandBehavior.Default is used, closing dr
-    ''' leaves the connection open.
+    ''' close it. Because CommandBehavior.Default is used, closing dr leaves the connection
+    ''' open.
     ''' </summary>
     Public Shared Function IpAddressesGet(ByRef Connection As SqlConnection, ByRef dr as IDataReader) As Integer
         Dim cmd As SqlCommand
@@ -22,7 +21,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
         ' If the connection is closed or the procedure raises an error, ExecuteReader throws.
         ' The exception reaches the caller and dr keeps whatever it held before.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -51,7 +50,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@IpAddress").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -154,7 +153,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
         ' This method follows the same reader contract as IpAddressesGet: the caller closes
         ' dr, and the connection stays open afterwards.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -276,9 +275,8 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@MethodName").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        ' This method follows the same reader contract as IpAddressesGet, and dr must be
-        ' closed before the connection is reused.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' This method follows the same reader contract as IpAddressesGet, and dr must be closed.
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -305,7 +303,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@MethodName").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -339,7 +337,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
         ' This method follows the same reader contract as IpAddressesGet.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -584,7 +582,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@LoginId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -612,7 +610,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@AccountId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()
@@ -668,7 +666,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@LoginId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim results As Integer = cmd.Parameters("@return").Value
         If Not cmd Is Nothing Then
             cmd.Parameters.Clear()

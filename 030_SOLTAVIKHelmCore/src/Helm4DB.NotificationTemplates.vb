@@ -80,9 +80,8 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         ' CommandBehavior.Default leaves Connection open when dr is closed, so the caller manages
-        ' the connection separately. While dr is open, the same connection cannot run another
-        ' command unless the connection string enables MARS.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' the connection separately.
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         NotificationTemplateGet = cmd.Parameters("@return").Value
 
@@ -116,7 +115,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         'Return value
         NotificationTemplatePropertiesGet = cmd.Parameters("@return").Value
@@ -251,7 +250,7 @@ ByRef RecordsAffected As Integer _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         NotificationTemplatePropertyGet = cmd.Parameters("@return").Value
 
@@ -497,7 +496,7 @@ ByRef RecordsAffected As Integer _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         OnlineServiceBandwidthGet = cmd.Parameters("@return").Value
 
@@ -592,7 +591,7 @@ ByRef RecordsAffected As Integer _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         OnlineServiceDiskspaceGet = cmd.Parameters("@return").Value
 
@@ -627,7 +626,7 @@ ByRef RecordsAffected As Integer _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         OnlineServiceGet = cmd.Parameters("@return").Value
 
@@ -807,7 +806,7 @@ ByRef RecordsAffected As Integer _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         OnlineServiceLimitGet = cmd.Parameters("@return").Value
 
@@ -847,7 +846,7 @@ ByRef RecordsAffected As Integer _
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         OnlineServiceLimitsGet = cmd.Parameters("@return").Value
 

@@ -36,9 +36,8 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         ' The reader is handed to the caller still open, and disposing the command below does not
-        ' close it. The caller owns dr and must close it. Until then the connection cannot run
-        ' another command unless multiple active result sets are enabled on it.
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        ' close it. The caller owns dr and must close it.
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -74,7 +73,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -209,7 +208,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -248,7 +247,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -333,7 +332,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -441,10 +440,10 @@ Partial Public NotInheritable Class Helm4DB
         ' miss the caller gets a CacheDataReader over crdr rather than the raw reader, and crdr is
         ' the object stored in the cache below.
         If sc IsNot Nothing Then
-            crdr = New CacheDataReaderInt(Command.ExecuteReader(CommandBehavior.Default))
+            crdr = New CacheDataReaderInt(BufferReader(Command.ExecuteReader(CommandBehavior.Default)))
             dr = New CacheDataReader(crdr)
         Else
-            dr = Command.ExecuteReader(CommandBehavior.Default)
+            dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
         End If
 
         RetVal = Command.Parameters("@return").Value
@@ -491,7 +490,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -524,7 +523,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -562,7 +561,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -642,7 +641,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -675,7 +674,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then
@@ -705,7 +704,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         RetVal = Command.Parameters("@return").Value
         If Not (Command Is Nothing) Then

@@ -61,8 +61,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Returns bandwidth rows for one package between StartDate and EndDate through dr. The reader
-    ''' is left open for the caller, who must close it before running another command on the same
-    ''' connection.
+    ''' is left open for the caller, who must close it.
     ''' </summary>
     Public Shared Function PackageBandwidthGet(ByRef Connection As SqlConnection, ByVal StartDate_param As System.Int64, ByVal EndDate_param As System.Int64, ByVal PackageId_param As System.Int32, ByRef dr As System.Data.IDataReader) As Integer
         Dim SqlComm As New System.Data.SqlClient.SqlCommand
@@ -86,7 +85,7 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
         ' Disposing SqlComm below does not close dr. Closing it is left to the caller.
-        dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
 
         Dim RetVal As System.Int32 = CType(SqlComm.Parameters("@return").Value, Integer)
         If SqlComm IsNot Nothing Then
@@ -150,7 +149,7 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
-        dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
 
         Dim RetVal As System.Int32 = CType(SqlComm.Parameters("@return").Value, Integer)
         If SqlComm IsNot Nothing Then
@@ -255,7 +254,7 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
-        dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
 
         Dim RetVal As System.Int32 = CType(SqlComm.Parameters("@return").Value, Integer)
         If SqlComm IsNot Nothing Then
@@ -284,7 +283,7 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
-        dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
 
         Dim RetVal As System.Int32 = CType(SqlComm.Parameters("@return").Value, Integer)
         If SqlComm IsNot Nothing Then
@@ -349,7 +348,7 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
-        dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
 
         Dim RetVal As System.Int32 = CType(SqlComm.Parameters("@return").Value, Integer)
         If SqlComm IsNot Nothing Then
@@ -517,7 +516,7 @@ Partial Public NotInheritable Class Helm4DB
         SqlComm.Parameters.Add("@return", System.Data.SqlDbType.Int)
         SqlComm.Parameters("@return").Direction = System.Data.ParameterDirection.ReturnValue
 
-        dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
+        dr = BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
 
         Dim RetVal As System.Int32 = CType(SqlComm.Parameters("@return").Value, Integer)
         If SqlComm IsNot Nothing Then
@@ -581,10 +580,10 @@ Partial Public NotInheritable Class Helm4DB
         ' c is set only when caching is enabled, so caching_dr is filled only then. The cache
         ' writer below relies on the same test and never sees a Nothing caching_dr.
         If c IsNot Nothing Then
-            caching_dr = New CacheDataReaderInt(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
+            caching_dr = New CacheDataReaderInt(BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)))
             dr = New CacheDataReader(caching_dr)
         Else
-            dr = SqlComm.ExecuteReader(System.Data.CommandBehavior.Default)
+            dr = BufferReader(SqlComm.ExecuteReader(System.Data.CommandBehavior.Default))
         End If
 
         Dim RetVal As System.Int32 = CType(SqlComm.Parameters("@return").Value, Integer)

@@ -25,9 +25,8 @@ Partial Public NotInheritable Class Helm4DB
     ''' <summary>
     ''' Opens a reader over the limits for one plan and one plan template. The connection must
     ''' already be open, or ExecuteReader throws InvalidOperationException. The caller owns dr
-    ''' and must close it. Without MARS, the connection cannot run another command while dr is
-    ''' open. CommandBehavior.Default means closing dr leaves the connection open for the
-    ''' caller.
+    ''' and must close it. CommandBehavior.Default means closing dr leaves the connection open
+    ''' for the caller.
     ''' </summary>
     Public Shared Function PlanLimitsGet( _
                         ByRef Connection As SqlConnection, _
@@ -53,7 +52,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanLimitsGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -139,7 +138,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Opens a reader over the packages of one plan. The reader-ownership rules are the same as
-    ''' in PlanLimitsGet: the caller closes dr before reusing the connection.
+    ''' in PlanLimitsGet: the caller closes dr.
     ''' </summary>
     Public Shared Function PlanPackagesGet( _
                         ByRef Connection As SqlConnection, _
@@ -159,7 +158,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanPackagesGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -195,7 +194,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlansGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -209,8 +208,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
     ''' <summary>
-    ''' Opens a reader over the plans linked to one account id. The caller closes dr before
-    ''' running anything else on this connection.
+    ''' Opens a reader over the plans linked to one account id. The caller closes dr.
     ''' </summary>
     Public Shared Function PlansGetByAccountId( _
                         ByRef Connection As SqlConnection, _
@@ -230,7 +228,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlansGetByAccountId = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -244,8 +242,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
     ''' <summary>
-    ''' Opens a reader over the plans linked to one account role id. The caller closes dr before
-    ''' running anything else on this connection.
+    ''' Opens a reader over the plans linked to one account role id. The caller closes dr.
     ''' </summary>
     Public Shared Function PlansGetByAccountRoleId( _
                         ByRef Connection As SqlConnection, _
@@ -265,7 +262,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlansGetByAccountRoleId = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -300,7 +297,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlansGetByTemplateId = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -467,7 +464,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanTemplateGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -515,7 +512,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanTemplateLimitGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -549,7 +546,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanTemplateLimitsGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -651,8 +648,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
     ''' <summary>
-    ''' Opens a reader over one provisioning step. The caller closes dr before running anything
-    ''' else on this connection.
+    ''' Opens a reader over one provisioning step. The caller closes dr.
     ''' </summary>
     Public Shared Function PlanTemplateProvisionGet( _
                         ByRef Connection As SqlConnection, _
@@ -672,7 +668,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanTemplateProvisionGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -788,7 +784,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanTemplateProvisionParameterGet = CType(cmd.Parameters("@return").Value, Integer)
 
@@ -830,7 +826,7 @@ Partial Public NotInheritable Class Helm4DB
 
 
         ' Call executereader to return the datareader
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         PlanTemplateProvisionParametersGet = CType(cmd.Parameters("@return").Value, Integer)
 

@@ -107,9 +107,8 @@ Public Shared Function PackageResourceGet(ByRef Connection As SqlConnection, ByV
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
 	' The reader stays open after the command is disposed below, and the caller owns dr and must
-	' close it. With CommandBehavior.Default, closing dr leaves the connection open. Until dr is
-	' closed, the connection cannot run another command unless MARS is enabled.
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	' close it. With CommandBehavior.Default, closing dr leaves the connection open.
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -139,7 +138,7 @@ Public Shared Function PackageResourcesGet(ByRef Connection As SqlConnection, By
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -192,8 +191,7 @@ End Function
 ''' </summary>
 Public Shared Function PackagesGet(ByRef Connection As SqlConnection, ByVal AccountId_param As Integer, ByRef dr As IDataReader) As Integer
 
-	' Reads the packages for one account into dr, which the caller must close before reusing the
-	' connection.
+	' Reads the packages for one account into dr, which the caller must close.
 	Dim Command As SqlCommand
 	Dim Retval As Integer
 	Command = New SqlCommand()
@@ -207,7 +205,7 @@ Public Shared Function PackagesGet(ByRef Connection As SqlConnection, ByVal Acco
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -279,7 +277,7 @@ Public Shared Function PermissionCategoryGet(ByRef Connection As SqlConnection, 
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -308,7 +306,7 @@ Public Shared Function PermissionGet(ByRef Connection As SqlConnection, ByVal Pe
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -336,7 +334,7 @@ Public Shared Function PermissionsGet(ByRef Connection As SqlConnection, ByRef d
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -430,7 +428,7 @@ Public Shared Function PlanAccountRolesGet(ByRef Connection As SqlConnection, By
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -547,7 +545,7 @@ Public Shared Function PlanGet(ByRef Connection As SqlConnection, ByVal PlanId_p
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()
@@ -678,9 +676,8 @@ Public Shared Function PlanLimitGet(ByRef Connection As SqlConnection, ByVal Lim
 	Command.Parameters.Add("@return", SqlDbType.Int) 
 	Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-	' As in the other readers, dr stays open after the command is disposed, and the connection is
-	' tied up until the caller closes it.
-	dr = Command.ExecuteReader(CommandBehavior.Default)
+	' As in the other readers, dr stays open after the command is disposed.
+	dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 	Retval = CType(Command.Parameters("@return").Value, Integer)
 	If Not Command Is Nothing Then
 		Command.Parameters.Clear()

@@ -7,8 +7,7 @@ Partial Public NotInheritable Class Helm4DB
     ''' <summary>
     ''' Runs PluginDataItemsGet for one account, plugin and category. The reader is handed back open
     ''' and the caller must close it. With CommandBehavior.Default, closing the reader leaves the
-    ''' connection open. Until the reader is closed the connection is busy, and another command on
-    ''' it fails unless the connection string enables MARS.
+    ''' connection open.
     ''' </summary>
     Public Shared Function PluginDataItemsGet(ByRef Connection As SqlConnection, ByVal AccountId_param As Integer, ByVal PluginGuid_param As System.Guid, ByVal CategoryName_param As String, ByRef dr As IDataReader) As Integer
 
@@ -34,7 +33,7 @@ Partial Public NotInheritable Class Helm4DB
         ' key used to read it back.
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)
@@ -69,7 +68,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@ItemName").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)
@@ -231,7 +230,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@ProfileItemId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)
@@ -260,7 +259,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@AccountId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)
@@ -442,7 +441,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@ProviderMethodId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)
@@ -473,7 +472,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@MethodName").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)
@@ -595,7 +594,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@ParameterId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)
@@ -624,7 +623,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters("@ProviderMethodId").Direction = ParameterDirection.Input
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         Dim iReturnValue As Integer
         iReturnValue = CInt(cmd.Parameters("@return").Value)

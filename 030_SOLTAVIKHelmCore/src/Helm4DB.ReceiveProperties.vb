@@ -67,7 +67,6 @@ Partial Public NotInheritable Class Helm4DB
 	''' <summary>
 	''' Calls ProviderMethodsGet for one provider and hands the open reader to the caller, who must
 	''' close it. CommandBehavior.Default leaves the connection open after the reader closes.
-	''' Without MARS, no other command can run on this connection while the reader is open.
 	''' </summary>
 	Public Shared Function ProviderMethodsGet(ByRef Connection As SqlConnection, ByVal ProviderGuid_param As System.Guid, ByRef dr As IDataReader) As Integer
 
@@ -81,7 +80,7 @@ Partial Public NotInheritable Class Helm4DB
 		cmd.Parameters("@ProviderGuid").Direction = ParameterDirection.Input
 		cmd.Parameters.Add("@return", SqlDbType.Int)
 		cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-		dr = cmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 		Dim Results As Integer = CInt(cmd.Parameters("@return").Value)
 		If cmd IsNot Nothing Then
 			cmd.Parameters.Clear()
@@ -124,7 +123,7 @@ Partial Public NotInheritable Class Helm4DB
 
 	''' <summary>
 	''' Calls ProviderTypeGet with both codes and hands the open reader to the caller. The caller
-	''' must close it before using this connection for another command, unless MARS is enabled.
+	''' must close it.
 	''' </summary>
 	Public Shared Function ProviderTypeGet(ByRef Connection As SqlConnection, ByVal OnlineServiceTypeCode_param As Integer, ByVal ProviderTypeCode_param As Integer, ByRef dr As IDataReader) As Integer
 
@@ -140,7 +139,7 @@ Partial Public NotInheritable Class Helm4DB
 		cmd.Parameters("@ProviderTypeCode").Direction = ParameterDirection.Input
 		cmd.Parameters.Add("@return", SqlDbType.Int)
 		cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-		dr = cmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 		Dim Results As Integer = CInt(cmd.Parameters("@return").Value)
 		If cmd IsNot Nothing Then
 			cmd.Parameters.Clear()
@@ -165,7 +164,7 @@ Partial Public NotInheritable Class Helm4DB
 		cmd.Parameters("@ProviderGuid").Direction = ParameterDirection.Input
 		cmd.Parameters.Add("@return", SqlDbType.Int)
 		cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-		dr = cmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 		Dim Results As Integer = CInt(cmd.Parameters("@return").Value)
 		If cmd IsNot Nothing Then
 			cmd.Parameters.Clear()
@@ -258,7 +257,7 @@ Partial Public NotInheritable Class Helm4DB
 		cmd.Parameters("@AccountId").Direction = ParameterDirection.Input
 		cmd.Parameters.Add("@return", SqlDbType.Int)
 		cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-		dr = cmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 		Dim Results As Integer = CInt(cmd.Parameters("@return").Value)
 		If cmd IsNot Nothing Then
 			cmd.Parameters.Clear()
@@ -351,7 +350,7 @@ Partial Public NotInheritable Class Helm4DB
 		cmd.Parameters("@AccountId").Direction = ParameterDirection.Input
 		cmd.Parameters.Add("@return", SqlDbType.Int)
 		cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-		dr = cmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 		Dim Results As Integer = CInt(cmd.Parameters("@return").Value)
 		If cmd IsNot Nothing Then
 			cmd.Parameters.Clear()
@@ -475,7 +474,7 @@ Partial Public NotInheritable Class Helm4DB
 		cmd.Parameters("@RegistrarId").Direction = ParameterDirection.Input
 		cmd.Parameters.Add("@return", SqlDbType.Int)
 		cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-		dr = cmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 		Dim Results As Integer = CInt(cmd.Parameters("@return").Value)
 		If cmd IsNot Nothing Then
 			cmd.Parameters.Clear()
@@ -500,7 +499,7 @@ Partial Public NotInheritable Class Helm4DB
 		cmd.Parameters("@RegistrarId").Direction = ParameterDirection.Input
 		cmd.Parameters.Add("@return", SqlDbType.Int)
 		cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
-		dr = cmd.ExecuteReader(CommandBehavior.Default)
+		dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 		Dim Results As Integer = CInt(cmd.Parameters("@return").Value)
 		If cmd IsNot Nothing Then
 			cmd.Parameters.Clear()

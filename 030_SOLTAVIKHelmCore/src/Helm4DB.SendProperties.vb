@@ -32,10 +32,8 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
         ' The reader goes to the caller open, and this method never closes it. With
-        ' CommandBehavior.Default, closing dr leaves Connection open. Until dr is closed, the
-        ' connection cannot run another command unless its connection string enables multiple
-        ' active result sets.
-        dr = Cmd.ExecuteReader(CommandBehavior.Default)
+        ' CommandBehavior.Default, closing dr leaves Connection open.
+        dr = BufferReader(Cmd.ExecuteReader(CommandBehavior.Default))
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -74,9 +72,8 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' Same reader ownership as ResourceServicesGet: dr stays open, and the connection is busy
-        ' until the caller closes it.
-        dr = Cmd.ExecuteReader(CommandBehavior.Default)
+        ' Same reader ownership as ResourceServicesGet: dr stays open until the caller closes it.
+        dr = BufferReader(Cmd.ExecuteReader(CommandBehavior.Default))
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -261,9 +258,8 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' Same reader ownership as ResourceServicesGet: dr stays open, and the connection is busy
-        ' until the caller closes it.
-        dr = Cmd.ExecuteReader(CommandBehavior.Default)
+        ' Same reader ownership as ResourceServicesGet: dr stays open until the caller closes it.
+        dr = BufferReader(Cmd.ExecuteReader(CommandBehavior.Default))
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -375,9 +371,8 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' Same reader ownership as ResourceServicesGet: dr stays open, and the connection is busy
-        ' until the caller closes it.
-        dr = Cmd.ExecuteReader(CommandBehavior.Default)
+        ' Same reader ownership as ResourceServicesGet: dr stays open until the caller closes it.
+        dr = BufferReader(Cmd.ExecuteReader(CommandBehavior.Default))
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -461,9 +456,8 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' Same reader ownership as ResourceServicesGet: dr stays open, and the connection is busy
-        ' until the caller closes it.
-        dr = Cmd.ExecuteReader(CommandBehavior.Default)
+        ' Same reader ownership as ResourceServicesGet: dr stays open until the caller closes it.
+        dr = BufferReader(Cmd.ExecuteReader(CommandBehavior.Default))
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -609,9 +603,8 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' Same reader ownership as ResourceServicesGet: dr stays open, and the connection is busy
-        ' until the caller closes it.
-        dr = Cmd.ExecuteReader(CommandBehavior.Default)
+        ' Same reader ownership as ResourceServicesGet: dr stays open until the caller closes it.
+        dr = BufferReader(Cmd.ExecuteReader(CommandBehavior.Default))
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)

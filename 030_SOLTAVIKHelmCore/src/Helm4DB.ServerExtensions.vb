@@ -12,8 +12,7 @@ Partial Public NotInheritable Class Helm4DB
     ''' <summary>
     ''' Reads one server extension. The extension GUID, version string and server id together
     ''' form its key, and every per-extension method below sends that same trio. The caller owns
-    ''' dr and must close it. Until then the connection cannot run another command unless MARS
-    ''' is enabled.
+    ''' dr and must close it.
     ''' </summary>
     Public Shared Function ServerExtensionGet(ByRef Connection As SqlConnection, ByVal ExtensionGuid_param As System.Guid, ByVal Version_param As String, ByVal ServerId_param As Integer, ByRef dr As IDataReader) As Integer
         Dim cmd As New SqlCommand()
@@ -47,7 +46,7 @@ Partial Public NotInheritable Class Helm4DB
         ' cmd below does not close dr. ExecuteReader never hands back Nothing, so an empty
         ' result is a reader with no rows. A SqlException raised by the procedure surfaces
         ' here, and dr keeps whatever it held before.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerExtensionGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -136,7 +135,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Reads one method of a server extension by the four-part key. The caller owns dr and must
-    ''' close it before reusing the connection.
+    ''' close it.
     ''' </summary>
     Public Shared Function ServerExtensionMethodGet(ByRef Connection As SqlConnection, ByVal ExtensionGuid_param As System.Guid, ByVal Version_param As String, ByVal ServerId_param As Integer, ByVal ProviderMethodId_param As Integer, ByRef dr As IDataReader) As Integer
         Dim cmd As New SqlCommand()
@@ -160,7 +159,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerExtensionMethodGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -276,7 +275,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerExtensionMethodParameterGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -311,7 +310,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerExtensionMethodParametersGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -342,7 +341,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerExtensionMethodsGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -368,7 +367,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerExtensionsGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -391,7 +390,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerExtensionsGetAll = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -452,7 +451,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -482,7 +481,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerGetByName = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -507,7 +506,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerPropertiesGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then
@@ -607,7 +606,7 @@ Partial Public NotInheritable Class Helm4DB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
         ServerPropertyGet = CInt(cmd.Parameters("@return").Value)
         If Not cmd Is Nothing Then

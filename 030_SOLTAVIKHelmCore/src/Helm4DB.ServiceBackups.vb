@@ -79,8 +79,7 @@ Partial Public NotInheritable Class Helm4DB
 #Region " Online Service Property: "
     ''' <summary>
     ''' Opens a reader over all properties of one online service and hands it back through dr. The
-    ''' caller owns the reader and must close it. Until then the connection is busy, and unless MARS
-    ''' is enabled it rejects any other command.
+    ''' caller owns the reader and must close it.
     ''' </summary>
     Public Shared Function OnlineServicePropertiesGet(ByRef Connection As SqlConnection, ByVal OnlineServiceId_param As Integer, ByRef dr As IDataReader) As Integer
         ' Create Instance of Connection and Command Object
@@ -100,7 +99,7 @@ Partial Public NotInheritable Class Helm4DB
 
         ' CommandBehavior.Default leaves the connection open when the reader is closed, so closing
         ' the connection stays the caller's job.
-        dr = myCommand.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(myCommand.ExecuteReader(CommandBehavior.Default))
         Dim RetVal As Integer = myCommand.Parameters("@return").Value
 
         If Not myCommand Is Nothing Then
@@ -195,8 +194,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Returns a reader for one property, selected by name and online service id. The ownership
-    ''' rule of OnlineServicePropertiesGet applies: the caller must close the reader before the
-    ''' connection can run anything else.
+    ''' rule of OnlineServicePropertiesGet applies: the caller must close the reader.
     ''' </summary>
     Public Shared Function OnlineServicePropertyGet(ByRef Connection As SqlConnection, ByVal PropertyName_param As String, ByVal OnlineServiceId_param As Integer, ByRef dr As IDataReader) As Integer
         ' Create Instance of Connection and Command Object
@@ -217,7 +215,7 @@ Partial Public NotInheritable Class Helm4DB
         myCommand.Parameters.Add("@return", SqlDbType.Int)
         myCommand.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = myCommand.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(myCommand.ExecuteReader(CommandBehavior.Default))
         Dim RetVal As Integer = myCommand.Parameters("@return").Value
 
         If Not myCommand Is Nothing Then
@@ -390,8 +388,7 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Returns a reader over the backups of one linked service. The caller must close it before the
-    ''' connection can run another command, unless MARS is enabled.
+    ''' Returns a reader over the backups of one linked service. The caller must close it.
     ''' </summary>
     Public Shared Function OnlineServiceServiceBackupsGet(ByRef Connection As SqlConnection, ByVal OnlineServiceId_param As Integer, ByVal ServiceId_param As Integer, ByRef dr As IDataReader) As Integer
         ' Create Instance of Connection and Command Object
@@ -412,7 +409,7 @@ Partial Public NotInheritable Class Helm4DB
         myCommand.Parameters.Add("@return", SqlDbType.Int)
         myCommand.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = myCommand.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(myCommand.ExecuteReader(CommandBehavior.Default))
         Dim RetVal As Integer = myCommand.Parameters("@return").Value
 
         If Not myCommand Is Nothing Then
@@ -496,7 +493,7 @@ Partial Public NotInheritable Class Helm4DB
         myCommand.Parameters.Add("@return", SqlDbType.Int)
         myCommand.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = myCommand.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(myCommand.ExecuteReader(CommandBehavior.Default))
         Dim RetVal As Integer = myCommand.Parameters("@return").Value
 
         If Not myCommand Is Nothing Then
@@ -570,7 +567,7 @@ Partial Public NotInheritable Class Helm4DB
         myCommand.Parameters.Add("@return", SqlDbType.Int)
         myCommand.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = myCommand.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(myCommand.ExecuteReader(CommandBehavior.Default))
         Dim RetVal As Integer = myCommand.Parameters("@return").Value
 
         If Not myCommand Is Nothing Then
@@ -658,8 +655,7 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Returns a reader for one extension of a linked service. The caller must close it to free the
-    ''' connection.
+    ''' Returns a reader for one extension of a linked service. The caller must close it.
     ''' </summary>
     Public Shared Function OnlineServiceServiceExtensionGet(ByRef Connection As SqlConnection, ByVal OnlineServiceId_param As Integer, ByVal ServiceId_param As Integer, ByVal ServiceExtensionId_param As Integer, ByRef dr As IDataReader) As Integer
         ' Create Instance of Connection and Command Object
@@ -683,7 +679,7 @@ Partial Public NotInheritable Class Helm4DB
         myCommand.Parameters.Add("@return", SqlDbType.Int)
         myCommand.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = myCommand.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(myCommand.ExecuteReader(CommandBehavior.Default))
         Dim RetVal As Integer = myCommand.Parameters("@return").Value
 
         If Not myCommand Is Nothing Then
@@ -717,7 +713,7 @@ Partial Public NotInheritable Class Helm4DB
         myCommand.Parameters.Add("@return", SqlDbType.Int)
         myCommand.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = myCommand.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(myCommand.ExecuteReader(CommandBehavior.Default))
         Dim RetVal As Integer = myCommand.Parameters("@return").Value
 
         If Not myCommand Is Nothing Then

@@ -79,8 +79,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Opens a reader over the service parameters of one provision for one service. The caller
-    ''' owns dr and must close it. Until then the connection is busy, and any other command on
-    ''' it throws unless MARS is enabled.
+    ''' owns dr and must close it.
     ''' </summary>
     Public Shared Function PlanTemplateProvisionServiceParametersGet(ByRef Connection As SqlConnection, ByVal ServiceId_param As Integer, ByVal ProvisionId_param As Integer, ByRef dr As IDataReader) As Integer
         Dim Command As New SqlCommand
@@ -101,7 +100,7 @@ Partial Public NotInheritable Class Helm4DB
         ' With CommandBehavior.Default, closing dr leaves the connection open, so closing the
         ' connection stays with the caller. Disposing the command below does not close this
         ' reader.
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         ' Set output parameters
         retVal = Command.Parameters("@return").Value
@@ -124,7 +123,7 @@ Partial Public NotInheritable Class Helm4DB
 
     ''' <summary>
     ''' Opens a reader over the provisioning steps of one plan template. As with every reader
-    ''' here, the caller must close dr before running anything else on the same connection.
+    ''' here, the caller must close dr.
     ''' </summary>
     Public Shared Function PlanTemplateProvisionsGet(ByRef Connection As SqlConnection, ByVal PlanTemplateId_param As Integer, ByRef dr As IDataReader) As Integer
         Dim Command As New SqlCommand
@@ -140,7 +139,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         ' Set output parameters
         retVal = Command.Parameters("@return").Value
@@ -316,7 +315,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         ' Set output parameters
         retVal = Command.Parameters("@return").Value
@@ -384,7 +383,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         ' Set output parameters
         retVal = Command.Parameters("@return").Value
@@ -470,7 +469,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         ' Set output parameters
         retVal = Command.Parameters("@return").Value
@@ -487,8 +486,7 @@ Partial Public NotInheritable Class Helm4DB
     End Function
 
     ''' <summary>
-    ''' Lists the plan templates for one package id. The caller closes dr before reusing the
-    ''' connection.
+    ''' Lists the plan templates for one package id. The caller closes dr.
     ''' </summary>
     Public Shared Function PlanTemplatesGetByPackageId(ByRef Connection As SqlConnection, ByVal PackageId_param As Integer, ByRef dr As IDataReader) As Integer
         Dim Command As New SqlCommand
@@ -504,7 +502,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         ' Set output parameters
         retVal = Command.Parameters("@return").Value
@@ -707,7 +705,7 @@ Partial Public NotInheritable Class Helm4DB
         Command.Parameters.Add("@return", SqlDbType.Int)
         Command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = Command.ExecuteReader(CommandBehavior.Default)
+        dr = BufferReader(Command.ExecuteReader(CommandBehavior.Default))
 
         ' Set output parameters
         retVal = Command.Parameters("@return").Value

@@ -238,9 +238,8 @@ Namespace Billing
 
 		''' <summary>
 		''' Hands back an open reader that the caller owns and must close. CommandBehavior.Default
-		''' leaves the connection open when the reader closes. Until then, no other command can run
-		''' on this connection unless the connection string enables multiple active result sets.
-		''' Disposing the command below does not close the reader.
+		''' leaves the connection open when the reader closes. Disposing the command below does not
+		''' close the reader.
 		''' </summary>
 		Friend Shared Function Billing_CreditCardGet(ByRef Connection As SqlClient.SqlConnection, _
 																									ByVal CreditCardId_param As Integer, _
@@ -264,7 +263,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim retValue As Integer
 			retValue = CInt(cmd.Parameters.Item("@return").Value)
@@ -281,8 +280,7 @@ Namespace Billing
 		End Function
 
 		''' <summary>
-		''' Same reader ownership as Billing_CreditCardGet: the caller closes dr, and the connection
-		''' stays busy until it does.
+		''' Same reader ownership as Billing_CreditCardGet: the caller closes dr.
 		''' </summary>
 		Friend Shared Function Billing_CreditCardsGet(ByRef Connection As SqlClient.SqlConnection, _
 																									ByVal AccountId_param As Integer, _
@@ -306,7 +304,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim retValue As Integer
 			retValue = CInt(cmd.Parameters.Item("@return").Value)
@@ -604,8 +602,7 @@ Namespace Billing
 		End Function
 
 		''' <summary>
-		''' Same reader ownership as Billing_CreditCardGet: the caller closes dr, and the connection
-		''' stays busy until it does.
+		''' Same reader ownership as Billing_CreditCardGet: the caller closes dr.
 		''' </summary>
 		Friend Shared Function Billing_DeferredPaymentGet(ByRef Connection As SqlClient.SqlConnection, _
 																									ByVal DeferredPaymentId_param As Integer, _
@@ -629,7 +626,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim retValue As Integer
 			retValue = CInt(cmd.Parameters.Item("@return").Value)
@@ -676,7 +673,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim retValue As Integer
 			retValue = CInt(cmd.Parameters.Item("@return").Value)
@@ -824,8 +821,7 @@ Namespace Billing
 		End Function
 
 		''' <summary>
-		''' Same reader ownership as Billing_CreditCardGet: the caller closes dr, and the connection
-		''' stays busy until it does.
+		''' Same reader ownership as Billing_CreditCardGet: the caller closes dr.
 		''' </summary>
 		Friend Shared Function Billing_DeferredPaymentStatusGet(ByRef Connection As SqlClient.SqlConnection, _
 																									ByVal DeferredPaymentStatusId_param As Integer, _
@@ -849,7 +845,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim retValue As Integer
 			retValue = CInt(cmd.Parameters.Item("@return").Value)
@@ -891,7 +887,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim retValue As Integer
 			retValue = CInt(cmd.Parameters.Item("@return").Value)

@@ -164,10 +164,8 @@ Partial NotInheritable Class BillingDB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The caller owns dr and must close it. Until then the connection cannot run another
-        ' command unless multiple active result sets are enabled. Disposing cmd below leaves the
-        ' reader open.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' The caller owns dr and must close it. Disposing cmd below leaves the reader open.
+        dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim tempBillingDeferredPaymentTypeGet As Integer = cmd.Parameters("@return").Value
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -192,8 +190,8 @@ Partial NotInheritable Class BillingDB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The caller owns dr and must close it before Connection is used again.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' The caller owns dr and must close it.
+        dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim tempBillingDeferredPaymentTypesGet As Integer = cmd.Parameters("@return").Value
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -383,8 +381,8 @@ Partial NotInheritable Class BillingDB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The caller owns dr and must close it before Connection is used again.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' The caller owns dr and must close it.
+        dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim tempBillingDeferredPayment_InvoicesGet As Integer = cmd.Parameters("@return").Value
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -468,8 +466,8 @@ Partial NotInheritable Class BillingDB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The caller owns dr and must close it before Connection is used again.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' The caller owns dr and must close it.
+        dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim tempBillingDeferredPayment_OrdersGet As Integer = cmd.Parameters("@return").Value
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -582,8 +580,8 @@ Partial NotInheritable Class BillingDB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The caller owns dr and must close it before Connection is used again.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' The caller owns dr and must close it.
+        dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim tempBillingDirectPaymentAuditGet As Integer = cmd.Parameters("@return").Value
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()
@@ -608,8 +606,8 @@ Partial NotInheritable Class BillingDB
         cmd.Parameters.Add("@return", SqlDbType.Int)
         cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        ' The caller owns dr and must close it before Connection is used again.
-        dr = cmd.ExecuteReader(CommandBehavior.Default)
+        ' The caller owns dr and must close it.
+        dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
         Dim tempBillingDirectPaymentAuditsGet As Integer = cmd.Parameters("@return").Value
         If Not (cmd Is Nothing) Then
             cmd.Parameters.Clear()

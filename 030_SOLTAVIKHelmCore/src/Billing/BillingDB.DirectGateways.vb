@@ -128,10 +128,9 @@ Namespace Billing
 #Region " Billing.DirectPaymentGatewayGet "
 
 		''' <summary>
-		''' The row comes back through dr, which stays open on Connection after the command is
-		''' disposed. The caller owns it and must close it before this connection runs any other
-		''' command, unless MARS is enabled. With CommandBehavior.Default, closing the reader leaves
-		''' the connection open.
+		''' The row comes back through dr, which stays open after the command is disposed. The
+		''' caller owns it and must close it. With CommandBehavior.Default, closing the reader
+		''' leaves the connection open.
 		''' </summary>
 		Friend Shared Function Billing_DirectPaymentGatewayGet(ByRef Connection As SqlConnection, ByVal DirectPaymentGatewayId_param As Int32, ByRef dr As IDataReader) As Int32
 			Dim cmd As New SqlCommand
@@ -145,7 +144,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then
@@ -175,7 +174,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then
@@ -282,7 +281,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then
@@ -355,7 +354,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then
@@ -493,7 +492,7 @@ Namespace Billing
 
 		''' <summary>
 		''' Reads the debit for the DebitId and DomainRegistrationId pair as an open reader. The
-		''' caller must close it before reusing the connection.
+		''' caller must close it.
 		''' </summary>
 		Friend Shared Function Billing_DomainRegistrationTransactionDebitGet(ByRef Connection As SqlConnection, ByVal DebitId_param As Int32, ByVal DomainRegistrationId_param As Int32, ByRef dr As IDataReader) As Int32
 			Dim cmd As New SqlCommand
@@ -510,7 +509,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then
@@ -540,7 +539,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then
@@ -709,7 +708,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then
@@ -739,7 +738,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ret As Int32 = CType(cmd.Parameters("@return").Value, Int32)
 			If (Not (cmd Is Nothing)) Then

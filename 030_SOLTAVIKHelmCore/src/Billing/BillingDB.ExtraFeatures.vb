@@ -193,8 +193,7 @@ Namespace Billing
 
         ''' <summary>
         ''' The caller receives an open reader and owns it: it must close it. With
-        ''' CommandBehavior.Default, closing the reader leaves the connection open. Until the reader
-        ''' is closed, the connection cannot run another command unless MARS is enabled.
+        ''' CommandBehavior.Default, closing the reader leaves the connection open.
         ''' </summary>
         Friend Shared Function Billing_ExtraFeaturePromotionGet(ByRef Connection As SqlConnection, _
                     ByVal PromotionCode_param As String, _
@@ -220,7 +219,7 @@ Namespace Billing
 
             ' Disposing the command below does not close this reader, so rows can still be read
             ' after the function returns.
-            dr = SqlCmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(SqlCmd.ExecuteReader(CommandBehavior.Default))
             Billing_ExtraFeaturePromotionGet = SqlCmd.Parameters("@return").Value
 
             If Not SqlCmd Is Nothing Then
@@ -253,9 +252,8 @@ Namespace Billing
             SqlCmd.Parameters.Add("@return", SqlDbType.Int)
             SqlCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The same reader ownership applies as for a single promotion: the caller closes it,
-            ' and the connection stays busy until then.
-            dr = SqlCmd.ExecuteReader(CommandBehavior.Default)
+            ' The same reader ownership applies as for a single promotion: the caller closes it.
+            dr = Helm4DB.BufferReader(SqlCmd.ExecuteReader(CommandBehavior.Default))
             Billing_ExtraFeaturePromotionsGet = SqlCmd.Parameters("@return").Value
 
             If Not SqlCmd Is Nothing Then
@@ -374,8 +372,7 @@ Namespace Billing
         End Function
 
         ''' <summary>
-        ''' The caller owns the returned reader and must close it before issuing another command on
-        ''' this connection.
+        ''' The caller owns the returned reader and must close it.
         ''' </summary>
         Friend Shared Function Billing_ExtraFeatureRecurringTransactionGet(ByRef Connection As SqlConnection, _
                           ByVal RecurringTransactionId_param As Integer, _
@@ -393,7 +390,7 @@ Namespace Billing
             SqlCmd.Parameters.Add("@return", SqlDbType.Int)
             SqlCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = SqlCmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(SqlCmd.ExecuteReader(CommandBehavior.Default))
             Billing_ExtraFeatureRecurringTransactionGet = SqlCmd.Parameters("@return").Value
 
             If Not SqlCmd Is Nothing Then
@@ -424,7 +421,7 @@ Namespace Billing
             SqlCmd.Parameters.Add("@return", SqlDbType.Int)
             SqlCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = SqlCmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(SqlCmd.ExecuteReader(CommandBehavior.Default))
             Billing_ExtraFeatureRecurringTransactionsByCostGet = SqlCmd.Parameters("@return").Value
 
             If Not SqlCmd Is Nothing Then
@@ -454,7 +451,7 @@ Namespace Billing
             SqlCmd.Parameters.Add("@return", SqlDbType.Int)
             SqlCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = SqlCmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(SqlCmd.ExecuteReader(CommandBehavior.Default))
             Billing_ExtraFeatureRecurringTransactionsGet = SqlCmd.Parameters("@return").Value
 
             If Not SqlCmd Is Nothing Then
@@ -577,7 +574,7 @@ Namespace Billing
             SqlCmd.Parameters.Add("@return", SqlDbType.Int)
             SqlCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = SqlCmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(SqlCmd.ExecuteReader(CommandBehavior.Default))
             Billing_ExtraFeatureTransactionDebitGet = SqlCmd.Parameters("@return").Value
 
             If Not SqlCmd Is Nothing Then
@@ -607,7 +604,7 @@ Namespace Billing
             SqlCmd.Parameters.Add("@return", SqlDbType.Int)
             SqlCmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = SqlCmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(SqlCmd.ExecuteReader(CommandBehavior.Default))
             Billing_ExtraFeatureTransactionDebitsGet = SqlCmd.Parameters("@return").Value
 
             If Not SqlCmd Is Nothing Then

@@ -49,9 +49,7 @@ ByVal TransactionId_param As Integer, _
     End Function
 
     ''' <summary>
-    ''' The reader is handed back open through dr, and the caller owns it and must close it. Until
-    ''' it is closed, the same connection cannot run another command unless multiple active result
-    ''' sets are enabled.
+    ''' The reader is handed back open through dr, and the caller owns it and must close it.
     ''' </summary>
     Friend Shared Function Billing_FormBasedGatewayTransaction_InvoicesGet(ByRef Connection As SqlConnection, _
       ByVal TransactionId_param As Integer, _
@@ -70,7 +68,7 @@ ByVal TransactionId_param As Integer, _
 
             ' ExecuteReader leaves dr positioned before the first row. Disposing the command below
             ' does not close the reader; only the caller's Close or Dispose does.
-            dr = .ExecuteReader
+            dr = Helm4DB.BufferReader(.ExecuteReader)
 
             Billing_FormBasedGatewayTransaction_InvoicesGet = CInt(.Parameters("@return").Value)
         End With
@@ -152,8 +150,7 @@ ByVal TransactionId_param As Integer, _
     End Function
 
     ''' <summary>
-    ''' As with the invoice reader, dr comes back open. The caller must read and close it before the
-    ''' connection is used for anything else.
+    ''' As with the invoice reader, dr comes back open. The caller must read and close it.
     ''' </summary>
     Friend Shared Function Billing_FormBasedGatewayTransaction_OrdersGet(ByRef Connection As SqlConnection, _
     ByVal TransactionId_param As Integer, _
@@ -170,7 +167,7 @@ ByVal TransactionId_param As Integer, _
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader
+            dr = Helm4DB.BufferReader(.ExecuteReader)
 
             Billing_FormBasedGatewayTransaction_OrdersGet = CInt(.Parameters("@return").Value)
         End With
@@ -303,7 +300,7 @@ ByVal TransactionId_param As Integer, _
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader
+            dr = Helm4DB.BufferReader(.ExecuteReader)
 
             Billing_FormBasedPaymentGatewayGet = CInt(.Parameters("@return").Value)
         End With
@@ -332,7 +329,7 @@ ByVal TransactionId_param As Integer, _
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader
+            dr = Helm4DB.BufferReader(.ExecuteReader)
 
             Billing_FormBasedPaymentGatewayPropertiesGet = CInt(.Parameters("@return").Value)
         End With
@@ -464,7 +461,7 @@ ByVal TransactionId_param As Integer, _
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader
+            dr = Helm4DB.BufferReader(.ExecuteReader)
 
             Billing_FormBasedPaymentGatewayPropertyGet = CInt(.Parameters("@return").Value)
         End With
@@ -560,7 +557,7 @@ ByVal TransactionId_param As Integer, _
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader
+            dr = Helm4DB.BufferReader(.ExecuteReader)
 
             Billing_FormBasedPaymentGatewaysGet = CInt(.Parameters("@return").Value)
         End With
@@ -664,8 +661,7 @@ ByVal TransactionId_param As Integer, _
     End Function
 
     ''' <summary>
-    ''' Returns the transaction's row or rows through an open reader. The caller must close it
-    ''' before reusing the connection.
+    ''' Returns the transaction's row or rows through an open reader. The caller must close it.
     ''' </summary>
     Friend Shared Function Billing_FormBasedPaymentGatewayTransactionGet(ByRef Connection As SqlConnection, _
    ByVal TransactionId_param As Integer, _
@@ -682,7 +678,7 @@ ByVal TransactionId_param As Integer, _
             .Parameters.Add("@return", SqlDbType.Int)
             .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = .ExecuteReader
+            dr = Helm4DB.BufferReader(.ExecuteReader)
 
             Billing_FormBasedPaymentGatewayTransactionGet = CInt(.Parameters("@return").Value)
         End With

@@ -7,8 +7,7 @@ Namespace Billing
         ''' its own command on the caller's connection, which must already be open. The connection
         ''' is passed ByRef but is never reassigned or closed here. Reader methods return with dr
         ''' still open, and the caller must close it. Because CommandBehavior.Default is used,
-        ''' closing the reader leaves the connection open. Until the reader is closed, the
-        ''' connection cannot run another command unless MARS is enabled.
+        ''' closing the reader leaves the connection open.
         ''' </summary>
         Friend Shared Function Billing_FormBasedPaymentGatewayTransactionsGet( _
             ByRef Connection As SqlClient.SqlConnection, _
@@ -32,7 +31,7 @@ Namespace Billing
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
             ' From here on, dr is open and belongs to the caller.
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_FormBasedPaymentGatewayTransactionsGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 ' Clearing detaches the SqlParameter objects from this command before it is
@@ -271,7 +270,7 @@ Namespace Billing
             comm.Parameters("@InvoiceId").Direction = ParameterDirection.Input
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_InvoiceDomainRegistrationTransactionDebitsGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 comm.Parameters.Clear()
@@ -292,7 +291,7 @@ Namespace Billing
             comm.Parameters("@InvoiceId").Direction = ParameterDirection.Input
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_InvoiceExtraFeatureTransactionDebitsGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 comm.Parameters.Clear()
@@ -313,7 +312,7 @@ Namespace Billing
             comm.Parameters("@InvoiceId").Direction = ParameterDirection.Input
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_InvoiceGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 comm.Parameters.Clear()
@@ -334,7 +333,7 @@ Namespace Billing
             comm.Parameters("@InvoiceId").Direction = ParameterDirection.Input
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_InvoicePlanTransactionDebitsGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 comm.Parameters.Clear()
@@ -366,7 +365,7 @@ Namespace Billing
             comm.Parameters("@DueDate").Direction = ParameterDirection.Input
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_InvoicesGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 comm.Parameters.Clear()
@@ -397,7 +396,7 @@ Namespace Billing
             comm.Parameters("@DueDate").Direction = ParameterDirection.Input
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_InvoicesUnpaidGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 comm.Parameters.Clear()
@@ -494,7 +493,7 @@ Namespace Billing
             comm.Parameters("@InvoiceId").Direction = ParameterDirection.Input
             comm.Parameters.Add("@return", SqlDbType.Int)
             comm.Parameters("@return").Direction = ParameterDirection.ReturnValue
-            dr = comm.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(comm.ExecuteReader(CommandBehavior.Default))
             Billing_InvoiceVouchersGet = comm.Parameters("@return").Value
             If Not comm Is Nothing Then
                 comm.Parameters.Clear()

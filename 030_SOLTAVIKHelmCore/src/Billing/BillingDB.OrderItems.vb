@@ -138,8 +138,7 @@ Namespace Billing
 
         ''' <summary>
         ''' The open reader in dr belongs to the caller, who must close it. With
-        ''' CommandBehavior.Default, closing the reader does not close the connection. While the
-        ''' reader is open, the connection cannot run another command unless MARS is enabled.
+        ''' CommandBehavior.Default, closing the reader does not close the connection.
         ''' </summary>
         Friend Shared Function Billing_OrderDomainRegistrationGet(ByRef Connection As SqlClient.SqlConnection, ByVal OrderDomainRegistrationId_param As Integer, ByRef dr As System.Data.IDataReader) As Integer
 
@@ -154,7 +153,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
             Billing_OrderDomainRegistrationGet = CType(cmd.Parameters("@return").Value, Integer)
             If (Not cmd Is Nothing) Then
                 cmd.Parameters.Clear()
@@ -179,7 +178,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
             Billing_OrderDomainRegistrationPropertiesGet = CType(cmd.Parameters("@return").Value, Integer)
             If (Not cmd Is Nothing) Then
                 cmd.Parameters.Clear()
@@ -272,7 +271,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
             Billing_OrderDomainRegistrationPropertyGet = CType(cmd.Parameters("@return").Value, Integer)
             If (Not cmd Is Nothing) Then
                 cmd.Parameters.Clear()
@@ -332,7 +331,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
             Billing_OrderDomainRegistrationsGet = CType(cmd.Parameters("@return").Value, Integer)
             If (Not cmd Is Nothing) Then
                 cmd.Parameters.Clear()
@@ -478,7 +477,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
             Billing_OrderExtraFeatureCostGet = CType(cmd.Parameters("@return").Value, Integer)
             If (Not cmd Is Nothing) Then
                 cmd.Parameters.Clear()
@@ -508,7 +507,7 @@ Namespace Billing
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
             ' The caller owns and must close dr. Closing it leaves the connection open.
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
             Billing_OrderExtraFeatureCostsGet = CType(cmd.Parameters("@return").Value, Integer)
             If (Not cmd Is Nothing) Then
                 cmd.Parameters.Clear()
@@ -581,7 +580,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
             Billing_OrderGet = CType(cmd.Parameters("@return").Value, Integer)
             If (Not cmd Is Nothing) Then
                 cmd.Parameters.Clear()

@@ -120,9 +120,7 @@ Namespace Billing
 		End Function
 
 		''' <summary>
-		''' Opens a reader over one order plan cost. The caller owns dr and must close it. Until it
-		''' is closed, the connection cannot run another command unless multiple active result sets
-		''' are enabled.
+		''' Opens a reader over one order plan cost. The caller owns dr and must close it.
 		''' </summary>
 		Friend Shared Function Billing_OrderPlanCostGet( _
 			ByRef Connection As SqlConnection, _
@@ -144,7 +142,7 @@ Namespace Billing
 
 			' With CommandBehavior.Default, closing dr leaves the connection open for further
 			' calls. Disposing cmd below does not close dr.
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ReturnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -181,7 +179,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ReturnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -313,7 +311,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Dim ReturnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -538,8 +536,7 @@ Namespace Billing
         End Function
 
         ''' <summary>
-        ''' Reader over one payment reminder. The caller must close dr before running another
-        ''' command on the same connection.
+        ''' Reader over one payment reminder. The caller must close dr.
         ''' </summary>
         Friend Shared Function Billing_PaymentReminderGet( _
             ByRef Connection As SqlConnection, _
@@ -559,7 +556,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Dim ReturnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -595,7 +592,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Dim ReturnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -792,8 +789,7 @@ Namespace Billing
 		End Function
 
 		''' <summary>
-		''' Reader over one plan cost. The caller must close dr before running another command on
-		''' the same connection.
+		''' Reader over one plan cost. The caller must close dr.
 		''' </summary>
 		Friend Shared Function Billing_PlanCostGet( _
 			ByRef Connection As SqlConnection, _
@@ -813,7 +809,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ReturnValue As Integer = CInt(cmd.Parameters("@return").Value)
 
@@ -849,7 +845,7 @@ Namespace Billing
 			cmd.Parameters.Add("@return", SqlDbType.Int)
 			cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-			dr = cmd.ExecuteReader(CommandBehavior.Default)
+			dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
 			Dim ReturnValue As Integer = CInt(cmd.Parameters("@return").Value)
 

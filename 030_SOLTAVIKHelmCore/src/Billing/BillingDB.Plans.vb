@@ -221,8 +221,7 @@ Namespace Billing
 
 #Region "Billing_PlanPromotionGet"
         ''' <summary>
-        ''' The caller owns dr and must close it. Until it is closed the connection is busy and,
-        ''' without MARS, cannot run another command.
+        ''' The caller owns dr and must close it.
         ''' </summary>
         Friend Shared Function Billing_PlanPromotionGet( _
                     ByRef Connection As SqlConnection, _
@@ -250,7 +249,7 @@ Namespace Billing
 
             ' CommandBehavior.Default leaves the connection open after the reader closes, so
             ' closing the connection stays the caller's job.
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Billing_PlanPromotionGet = CInt(cmd.Parameters("@return").Value)
             If Not cmd Is Nothing Then
@@ -285,8 +284,8 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The caller owns dr and must close it. The connection is held until then.
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            ' The caller owns dr and must close it.
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Billing_PlanPromotionsGet = CInt(cmd.Parameters("@return").Value)
             If Not cmd Is Nothing Then
@@ -416,7 +415,7 @@ Namespace Billing
 #Region "Billing_PlanRecurringTransactionGet"
         ''' <summary>
         ''' The reader is opened for a single recurring transaction id. The caller owns dr and must
-        ''' close it before using this connection for anything else.
+        ''' close it.
         ''' </summary>
         Friend Shared Function Billing_PlanRecurringTransactionGet( _
                     ByRef Connection As SqlConnection, _
@@ -434,7 +433,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Billing_PlanRecurringTransactionGet = CInt(cmd.Parameters("@return").Value)
             If Not cmd Is Nothing Then
@@ -465,7 +464,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Billing_PlanRecurringTransactionsByCostGet = CInt(cmd.Parameters("@return").Value)
             If Not cmd Is Nothing Then
@@ -477,8 +476,7 @@ Namespace Billing
 
 #Region "Billing_PlanRecurringTransactionsGet"
         ''' <summary>
-        ''' This selects by AccountId. The reader may be empty, and the caller must close it before
-        ''' the connection is reused.
+        ''' This selects by AccountId. The reader may be empty, and the caller must close it.
         ''' </summary>
         Friend Shared Function Billing_PlanRecurringTransactionsGet( _
                     ByRef Connection As SqlConnection, _
@@ -496,7 +494,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Billing_PlanRecurringTransactionsGet = CInt(cmd.Parameters("@return").Value)
             If Not cmd Is Nothing Then
@@ -672,7 +670,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Billing_PlanTransactionDebitGet = CInt(cmd.Parameters("@return").Value)
             If Not cmd Is Nothing Then
@@ -685,7 +683,7 @@ Namespace Billing
 #Region "Billing_PlanTransactionDebitsGet"
         ''' <summary>
         ''' This returns every debit for one plan. The reader may be empty, and the caller must
-        ''' close it before running another command on this connection.
+        ''' close it.
         ''' </summary>
         Friend Shared Function Billing_PlanTransactionDebitsGet( _
                     ByRef Connection As SqlConnection, _
@@ -703,7 +701,7 @@ Namespace Billing
             cmd.Parameters.Add("@return", SqlDbType.Int)
             cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = cmd.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(cmd.ExecuteReader(CommandBehavior.Default))
 
             Billing_PlanTransactionDebitsGet = CInt(cmd.Parameters("@return").Value)
             If Not cmd Is Nothing Then

@@ -157,9 +157,7 @@ Partial Friend NotInheritable Class BillingDB
 
         ' Create a SqlCommand object for this query
         Dim command As New SqlClient.SqlCommand()
-        ' Hands back an open reader through dr, and the caller owns it and must close it. While it
-        ' stays open, the connection cannot run another command unless multiple active result sets
-        ' are enabled on it.
+        ' Hands back an open reader through dr, and the caller owns it and must close it.
         command.Connection = Connection
 
         command.CommandText = "Billing_PromotionGet"
@@ -176,7 +174,7 @@ Partial Friend NotInheritable Class BillingDB
 
         ' CommandBehavior.Default means closing the reader leaves the connection open. The caller
         ' stays responsible for closing the connection separately.
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
         Dim output As Integer = CType(command.Parameters("@return").Value, Integer)
 
         If (Not command Is Nothing) Then
@@ -213,7 +211,7 @@ Partial Friend NotInheritable Class BillingDB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
         Dim output As Integer = CType(command.Parameters("@return").Value, Integer)
 
         If (Not command Is Nothing) Then
@@ -501,7 +499,7 @@ Partial Friend NotInheritable Class BillingDB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
         Dim output As Integer = CType(command.Parameters("@return").Value, Integer)
 
         If (Not command Is Nothing) Then
@@ -536,7 +534,7 @@ Partial Friend NotInheritable Class BillingDB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
         Dim output As Integer = CType(command.Parameters("@return").Value, Integer)
 
         If (Not command Is Nothing) Then
@@ -728,9 +726,7 @@ Partial Friend NotInheritable Class BillingDB
 
         ' Create a SqlCommand object for this query
         Dim command As New SqlClient.SqlCommand()
-        ' Same reader ownership rules as Billing_PromotionGet. The caller must close dr before
-        ' running another command on this connection unless multiple active result sets are
-        ' enabled.
+        ' Same reader ownership rules as Billing_PromotionGet. The caller must close dr.
         command.Connection = Connection
 
         command.CommandText = "Billing_SettingGet"
@@ -745,7 +741,7 @@ Partial Friend NotInheritable Class BillingDB
         command.Parameters.Add("@return", SqlDbType.Int)
         command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        dr = command.ExecuteReader(CommandBehavior.Default)
+        dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
         Dim output As Integer = CType(command.Parameters("@return").Value, Integer)
 
         If (Not command Is Nothing) Then

@@ -92,8 +92,7 @@ Namespace Billing
             ' Create the command object
             Dim Cmd As New SqlCommand()
             ' Opens a reader over the accounts attached to one tax band. The caller owns dr and
-            ' must close it. Until then the connection is busy with this result and cannot run
-            ' another command unless MARS is enabled.
+            ' must close it.
             With Cmd
 
                 ' Set the command type
@@ -110,7 +109,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxBandAccountsGet = CInt(.Parameters.Item("@return").Value)
@@ -262,7 +261,7 @@ Namespace Billing
             ' Create the command object
             Dim Cmd As New SqlCommand()
             ' Opens a reader over one tax band's data. The caller reads it with dr.Read() and must
-            ' close it before using the connection again.
+            ' close it.
             With Cmd
 
                 ' Set the command type
@@ -279,7 +278,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxBandGet = CInt(.Parameters.Item("@return").Value)
@@ -325,7 +324,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxBandsGet = CInt(.Parameters.Item("@return").Value)
@@ -641,7 +640,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxRuleCountryGet = CInt(.Parameters.Item("@return").Value)
@@ -670,8 +669,7 @@ Namespace Billing
 
             ' Create the command object
             Dim Cmd As New SqlCommand()
-            ' Opens a reader over every country link of one tax rule. The caller closes dr before
-            ' running anything else on the connection.
+            ' Opens a reader over every country link of one tax rule. The caller closes dr.
             With Cmd
 
                 ' Set the command type
@@ -687,7 +685,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxRuleCountrysGet = CInt(.Parameters.Item("@return").Value)
@@ -909,7 +907,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxRuleCountyGet = CInt(.Parameters.Item("@return").Value)
@@ -938,8 +936,7 @@ Namespace Billing
 
             ' Create the command object
             Dim Cmd As New SqlCommand()
-            ' Opens a reader over every county link of one tax rule. The caller owns dr, and the
-            ' connection stays busy until dr is closed.
+            ' Opens a reader over every county link of one tax rule. The caller owns dr.
             With Cmd
 
                 ' Set the command type
@@ -955,7 +952,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxRuleCountysGet = CInt(.Parameters.Item("@return").Value)
@@ -1117,7 +1114,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxRuleForCountryGet = CInt(.Parameters.Item("@return").Value)
@@ -1172,7 +1169,7 @@ Namespace Billing
                 .Parameters("@return").Direction = ParameterDirection.ReturnValue
 
                 ' Execute the command
-                dr = .ExecuteReader(CommandBehavior.Default)
+                dr = Helm4DB.BufferReader(.ExecuteReader(CommandBehavior.Default))
 
                 ' Retrieve parameter output values
                 Billing_TaxRuleForCountyGet = CInt(.Parameters.Item("@return").Value)

@@ -28,8 +28,7 @@ Namespace Billing
         ''' result. Connection must already be open, or the execute call throws
         ''' InvalidOperationException. The command is never given a SqlTransaction, so the caller
         ''' must not have a local transaction pending on Connection, or the execute call throws as
-        ''' well. This method leaves dr open on Connection, and the caller owns it and must close
-        ''' it.
+        ''' well. This method leaves dr open, and the caller owns it and must close it.
         ''' </summary>
         Friend Shared Function Billing_TaxRuleGet( _
                        ByRef Connection As SqlConnection, _
@@ -51,10 +50,8 @@ Namespace Billing
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
             ' CommandBehavior.Default means closing dr leaves Connection open for the caller to
-            ' reuse or close. Until dr is closed, Connection cannot run another command unless the
-            ' connection string enables multiple active result sets, so callers must close each
-            ' reader before the next call in this class.
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            ' reuse or close.
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TaxRuleGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then
@@ -66,7 +63,7 @@ Namespace Billing
 
         ''' <summary>
         ''' This returns the tax rules for one account and follows the same reader rules as
-        ''' Billing_TaxRuleGet: the caller closes dr before using Connection again.
+        ''' Billing_TaxRuleGet: the caller closes dr.
         ''' </summary>
         Friend Shared Function Billing_TaxRulesGet( _
                        ByRef Connection As SqlConnection, _
@@ -85,7 +82,7 @@ Namespace Billing
             ms.Parameters.Add("@return", SqlDbType.Int)
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TaxRulesGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then
@@ -125,7 +122,7 @@ Namespace Billing
             ms.Parameters.Add("@return", SqlDbType.Int)
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TaxRuleUnavailableCountrysGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then
@@ -162,7 +159,7 @@ Namespace Billing
             ms.Parameters.Add("@return", SqlDbType.Int)
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TaxRuleUnavailableCountysGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then
@@ -420,7 +417,7 @@ Namespace Billing
 
         ''' <summary>
         ''' This reads one credit by id into dr, with the same reader rules as Billing_TaxRuleGet:
-        ''' the caller closes dr before Connection runs another command.
+        ''' the caller closes dr.
         ''' </summary>
         Friend Shared Function Billing_TransactionCreditGet( _
                        ByRef Connection As SqlConnection, _
@@ -439,7 +436,7 @@ Namespace Billing
             ms.Parameters.Add("@return", SqlDbType.Int)
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TransactionCreditGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then
@@ -450,8 +447,8 @@ Namespace Billing
         End Function
 
         ''' <summary>
-        ''' This reads all credits for one account into dr, and the caller closes dr before reusing
-        ''' Connection. An account with no credits yields a reader with no rows, not an error.
+        ''' This reads all credits for one account into dr, and the caller closes dr. An account
+        ''' with no credits yields a reader with no rows, not an error.
         ''' </summary>
         Friend Shared Function Billing_TransactionCreditsGet( _
                        ByRef Connection As SqlConnection, _
@@ -470,7 +467,7 @@ Namespace Billing
             ms.Parameters.Add("@return", SqlDbType.Int)
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TransactionCreditsGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then
@@ -651,8 +648,7 @@ Namespace Billing
         End Function
 
         ''' <summary>
-        ''' This lists the invoice links for one credit in dr. The caller closes dr before
-        ''' Connection runs another command.
+        ''' This lists the invoice links for one credit in dr. The caller closes dr.
         ''' </summary>
         Friend Shared Function Billing_TransactionCredit_InvoicesGet( _
                        ByRef Connection As SqlConnection, _
@@ -671,7 +667,7 @@ Namespace Billing
             ms.Parameters.Add("@return", SqlDbType.Int)
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TransactionCredit_InvoicesGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then
@@ -780,7 +776,7 @@ Namespace Billing
             ms.Parameters.Add("@return", SqlDbType.Int)
             ms.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = ms.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(ms.ExecuteReader(CommandBehavior.Default))
             Billing_TransactionCredit_OrdersGet = ms.Parameters("@return").Value
 
             If Not ms Is Nothing Then

@@ -143,10 +143,9 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The reader is handed to the caller, who must close it. Until then the connection
-            ' cannot run another command unless MARS is enabled. CommandBehavior.Default leaves
+            ' The reader is handed to the caller, who must close it. CommandBehavior.Default leaves
             ' the connection open after the reader closes.
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Dim returnValue As Integer = CInt(command.Parameters("@return").Value)
             If Not command Is Nothing Then
@@ -171,8 +170,8 @@ Namespace Billing
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
             ' Ownership works as in Billing_TransactionDebitGet: the caller must close the
-            ' returned reader before reusing the connection.
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            ' returned reader.
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Dim returnValue As Integer = CInt(command.Parameters("@return").Value)
             If Not command Is Nothing Then
@@ -356,9 +355,8 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The caller owns the returned reader and must close it before the connection can run
-            ' another command without MARS.
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            ' The caller owns the returned reader and must close it.
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Dim returnValue As Integer = CInt(command.Parameters("@return").Value)
             If Not command Is Nothing Then
@@ -382,9 +380,8 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The caller owns the returned reader and must close it before the connection can run
-            ' another command without MARS.
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            ' The caller owns the returned reader and must close it.
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Dim returnValue As Integer = CInt(command.Parameters("@return").Value)
             If Not command Is Nothing Then

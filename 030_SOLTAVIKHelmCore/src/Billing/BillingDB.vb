@@ -43,10 +43,9 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The reader goes back to the caller, who owns it and must close it. Until it is
-            ' closed the connection is busy, and without MARS no other command can run on it.
-            ' Disposing the command below does not close the reader.
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            ' The reader goes back to the caller, who owns it and must close it. Disposing the
+            ' command below does not close the reader.
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Billing_NotAffiliatedTransactionsGet = command.Parameters("@return").Value
 
@@ -335,8 +334,8 @@ Namespace Billing
          ByVal AccountFormBasedPaymentGatewayId_param As Int32, _
          ByRef dr As IDataReader) As Int32
 
-            ' Reads one gateway by its own id. The caller owns the returned reader and must close
-            ' it before reusing the connection.
+            ' Reads one gateway by its own id. The caller owns the returned reader and must
+            ' close it.
             Dim command As New SqlCommand()
 
             command.Connection = Connection
@@ -349,7 +348,7 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Billing_Account_FormBasedPaymentGatewayGet = command.Parameters("@return").Value
 
@@ -383,7 +382,7 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Billing_Account_FormBasedPaymentGatewayPropertiesGet = command.Parameters("@return").Value
 
@@ -512,7 +511,7 @@ Namespace Billing
 
             ' The caller owns this reader. An empty result set is handed back as a reader with no
             ' rows, not as Nothing.
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Billing_Account_FormBasedPaymentGatewayPropertyGet = command.Parameters("@return").Value
 
@@ -598,7 +597,7 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Billing_Account_FormBasedPaymentGatewaysGet = command.Parameters("@return").Value
 
@@ -702,9 +701,8 @@ Namespace Billing
             command.Parameters.Add("@return", SqlDbType.Int)
             command.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-            ' The caller owns this reader and must close it before the connection can run another
-            ' command without MARS.
-            dr = command.ExecuteReader(CommandBehavior.Default)
+            ' The caller owns this reader and must close it.
+            dr = Helm4DB.BufferReader(command.ExecuteReader(CommandBehavior.Default))
 
             Billing_ActiveInvoiceGet = command.Parameters("@return").Value
 
