@@ -262,7 +262,10 @@ Public NotInheritable Class Package
 
             'time based
             filter.Criteria.Add(New HelmCollectionFilterCriteria("StartDateUTC.Ticks", FilterOperators.LessThanOrEqualTo, Date.UtcNow.Ticks.ToString))
-            filter.Criteria.Add(New HelmCollectionFilterCriteria("EndDateTicks", FilterOperators.GreaterThanOrEqualTo, Date.UtcNow.Ticks.ToString))
+            Dim endCriteria As New HelmCollectionFilterCriteria("EndDateTicks", FilterOperators.GreaterThanOrEqualTo, Date.UtcNow.Ticks.ToString)
+            ' An extra feature without an end date (-777745684) has not ended.
+            endCriteria.AddCriteria(New HelmCollectionFilterCriteria("EndDateTicks", FilterOperators.EqualTo, "-777745684"), FilterAssociationEnum.Or)
+            filter.Criteria.Add(endCriteria)
 
             'roles
             filterCriteriaGroup = New HelmCollectionFilterCriteria("IsAvailableToAllRoles", FilterOperators.EqualTo, Boolean.TrueString)

@@ -465,12 +465,12 @@ Public NotInheritable Class Plan
             Dim lnRole As AccountRole = Nothing
 
             For Each lnExtraFeature As ExtraFeature In ExtraFeatures
-                If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
+                If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (lnExtraFeature.EndDateTicks = -777745684 OrElse Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
             Next
 
             If IncludeTemplateExtraFeatures Then
                 For Each lnExtraFeature As ExtraFeature In Me.ParentTemplate.ExtraFeatures
-                    If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
+                    If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (lnExtraFeature.EndDateTicks = -777745684 OrElse Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
                 Next
             End If
 

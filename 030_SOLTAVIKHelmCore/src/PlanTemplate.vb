@@ -418,7 +418,10 @@ Public NotInheritable Class PlanTemplate
                ' Filter Out Extra Features Which Start Date has not Passed.
                Filter.Criteria.Add(New HelmCollectionFilterCriteria("StartDateUTC.Ticks", FilterOperators.LessThanOrEqual, DateTime.UtcNow.Ticks.ToString))
                ' Filter Out Extra Features Which End Date has Passed
-               Filter.Criteria.Add(New HelmCollectionFilterCriteria("EndDateTicks", FilterOperators.GreaterThanOrEqual, DateTime.UtcNow.Ticks.ToString))
+               Dim EndCriteria As New HelmCollectionFilterCriteria("EndDateTicks", FilterOperators.GreaterThanOrEqual, DateTime.UtcNow.Ticks.ToString)
+               ' An extra feature without an end date (-777745684) has not ended.
+               EndCriteria.AddCriteria(New HelmCollectionFilterCriteria("EndDateTicks", FilterOperators.Equal, "-777745684"), FilterAssociationEnum.Or)
+               Filter.Criteria.Add(EndCriteria)
 
                ' The role filter applies only to accounts that have a parent; top-level accounts
                ' see features for every role.
