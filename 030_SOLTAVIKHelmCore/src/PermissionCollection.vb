@@ -101,6 +101,9 @@ Public NotInheritable Class PermissionCollection
         Dim recordSet As New PermissionCollection()
         filter.Criteria.Add(New HelmCollectionFilterCriteria("Name", FilterOperators.Equals, Name))
         Me.Filter(filter, DirectCast(recordSet, HelmObjectList(Of Permission)))
+        If recordSet.Count = 0 Then
+            Return Nothing
+        End If
         ' Only the first matching entry is returned.
         Return recordSet(0)
     End Function
