@@ -1231,8 +1231,8 @@ Friend NotInheritable Class OnlineServiceServiceEngine
     Friend Shared Function ExecuteOnlineServiceServiceBackups(ByRef OnlineServiceServiceRef As OnlineServiceService, _
                                                     ByVal TimeStamp As String) As Result
         ' Runs one broker "Backup" task per entry in OnlineServiceServiceRef.Backups and saves
-        ' each returned XML document to disk. The Result returned is the broker result of the last
-        ' backup only, so a failure on an earlier backup is not visible to the caller.
+        ' each returned XML document to disk. The Result returned is the result of the first failed
+        ' backup, or of the last backup when none failed.
         ' OnlineServiceServiceRef.Parent must be set, because its Services feed the public
         ' properties and it is attached to each task.
         Dim BrokerResultRef As Result = Nothing
@@ -1338,9 +1338,10 @@ Friend NotInheritable Class OnlineServiceServiceEngine
                                                     OnlineServiceServiceRef.Key, ServiceBackupRef.Key))
                     Catch ExceptionObj As IO.IOException
                         '** Log failure of saving backed up data
-                        Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteDomainServiceBackups", _
+                        Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ExecuteDomainServiceBackups", _
                                     String.Format("Failed to back up data for Domain Service {0} on Service Backup {1}.", _
                                                     OnlineServiceServiceRef.Key, ServiceBackupRef.Key))
+                        BrokerTaskResultRef.Status = ResponseStatus.Failure
                     End Try
 
                 Else
@@ -1359,8 +1360,10 @@ Friend NotInheritable Class OnlineServiceServiceEngine
                 '** Clear the StringBuilder
                 PathStringBuilder.Remove(0, PathStringBuilder.Length)
 
-                '** Set the last Result to the object
-                BrokerResultRef = BrokerTaskResultRef
+                '** Keep the first failed Result, else the last one
+                If BrokerResultRef Is Nothing OrElse BrokerResultRef.Status = ResponseStatus.Success Then
+                    BrokerResultRef = BrokerTaskResultRef
+                End If
             Next
         Else
             ' With no backups nothing is executed and a new Success Result is returned.
