@@ -11,11 +11,7 @@ Public Class ConnectionStringTests
     Private Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
 
     Shared Sub New()
-        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
-            Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmcore-" & Guid.NewGuid().ToString("N"))
-            IO.Directory.CreateDirectory(folder)
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", folder)
-        End If
+        UseOwnRegistry()
     End Sub
 
     Public Sub New()

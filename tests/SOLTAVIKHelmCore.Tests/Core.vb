@@ -15,6 +15,15 @@ Friend Module Core
 
     Private ReadOnly Assembly As Assembly = GetType(Domain).Assembly
 
+    ''' <summary>Points Mono's registry at a folder of this run, unless the run names one.</summary>
+    Friend Sub UseOwnRegistry()
+        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
+            Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmcore-" & Guid.NewGuid().ToString("N"))
+            IO.Directory.CreateDirectory(folder)
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", folder)
+        End If
+    End Sub
+
     Friend Function Create(ByVal TypeName As String, ParamArray Args() As Object) As Object
         Return Activator.CreateInstance(Assembly.GetType("SOLTAVIK.Helm.Core." & TypeName, True), Members, Nothing, Args, Nothing)
     End Function

@@ -15,11 +15,7 @@ Public Class CoreEngineTests
     Private ReadOnly _folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmcoreengine-" & Guid.NewGuid().ToString("N"))
 
     Shared Sub New()
-        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
-            Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmcore-" & Guid.NewGuid().ToString("N"))
-            IO.Directory.CreateDirectory(folder)
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", folder)
-        End If
+        UseOwnRegistry()
     End Sub
 
     Public Sub New()

@@ -12,11 +12,7 @@ Imports Xunit
 Public Class PaymentsTests
 
     Shared Sub New()
-        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
-            Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmcore-" & Guid.NewGuid().ToString("N"))
-            IO.Directory.CreateDirectory(folder)
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", folder)
-        End If
+        UseOwnRegistry()
     End Sub
 
     Public Sub New()
