@@ -799,7 +799,7 @@ Namespace Billing
                 ' unchanged card reports success without it.
                 mResult = MyBase.Save()
                 If (mResult.Status = ResponseStatus.Success) Then
-                    If (mDirty OrElse IsNew) Then
+                    If (IsDirty OrElse IsNew) Then
                         If (PermissionEngine.GetInstance().CheckPermission("UpdateCreditCard")) Then
                             Try
                                 ' The modified time is set before the engine save so that the

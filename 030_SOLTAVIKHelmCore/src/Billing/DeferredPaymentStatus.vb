@@ -198,7 +198,7 @@ Namespace Billing
             If ResultRef.Status = ResponseStatus.Success Then
                 ' An unchanged record that is not new skips the database and the permission check.
                 ' It still reports Success.
-                If IsDirtyTemp OrElse Me.IsNew Then
+                If Me.IsDirty OrElse Me.IsNew Then
                     ' Permission is checked at save time, not when properties are set. A user
                     ' without it can edit the object in memory, but the save fails.
                     If PermissionEngine.GetInstance.CheckPermission("UpdateDeferredPayment") Then

@@ -153,7 +153,7 @@ Namespace Billing
             If result.Status = ResponseStatus.Success Then
 
                 'First, let's see if the Deferred Payment Type actually needs to be saved
-                If Not (dirty OrElse IsNew) Then
+                If Not (IsDirty OrElse IsNew) Then
                     'there are no changes to the Deferred Payment Type so no need to save
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("No data has changed for Deferred Payment Type Id {0}. A save is not required.", _DeferredPaymentTypeId))
                     ' Nothing has changed, so this reports success without a permission check or
