@@ -352,6 +352,8 @@ Public NotInheritable Class OnlineServiceLimit
                 ' -777745684, leave it as Add.
                 Case Is = SOLTAVIK.Base.Enumerators.LimitActionType.Add
 
+                    Dim PreviousValue As Long = _usageValue
+
                     If _usageValue <> -777745684 Then
                         If _usageValue > Value Then
 
@@ -371,7 +373,11 @@ Public NotInheritable Class OnlineServiceLimit
                     ParentResult = Save()
 
                     If Not (ParentLimit Is Nothing) Then
-                        ParentResult = ParentLimit.SetUsage(Value, Operation, UpdateHierarchy)
+                        If Operation = SOLTAVIK.Base.Enumerators.LimitActionType.Add Then
+                            ParentResult = ParentLimit.SetUsage(Value, Operation, UpdateHierarchy)
+                        Else
+                            ParentResult = ParentLimit.SetUsage(Math.Abs(Value - PreviousValue), Operation, UpdateHierarchy)
+                        End If
                     End If
 
             End Select
@@ -496,6 +502,10 @@ Public NotInheritable Class OnlineServiceLimit
         Catch ex As Exception
 
             Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("The exception {0} occurred while attempting to save the Online Service Limit.", ex.Message))
+
+            If Result Is Nothing Then
+                Result = New SOLTAVIK.Helm.Response.Result
+            End If
 
             Result.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
             Result.AdvancedErrors = String.Format("The following exception occurred while attempting to save the Online Service Limit: {0}.", ex.StackTrace)
