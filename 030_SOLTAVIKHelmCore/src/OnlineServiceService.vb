@@ -255,7 +255,7 @@ Public Class OnlineServiceService
                     End If
                 Next
             Else
-                _limits.Clear()
+                _limits.Clean()
             End If
             Return _limits
         End Get
