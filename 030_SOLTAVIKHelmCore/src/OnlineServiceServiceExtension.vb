@@ -100,18 +100,18 @@ Public Class OnlineServiceServiceExtension
         Get
             If Me._limits Is Nothing Then
                 Me._limits = New OnlineServiceLimitList
-                Dim l As OnlineServiceLimit
-
-                ' Only limits whose provider guid, provider type code and online service type code
-                ' all match this extension are kept.
-                For Each l In Parent.Parent.Limits()
-                    If l.ProviderGuid.CompareTo(Me.ProviderGuid) = 0 AndAlso l.ProviderType.Code = Me.Type.Code AndAlso l.OnlineServiceType.Code = Me.OnlineServiceType.Code Then
-                        Me._limits.Add(l)
-                    End If
-                Next
             Else
                 Me._limits.Clear()
             End If
+            Dim l As OnlineServiceLimit
+
+            ' Only limits whose provider guid, provider type code and online service type code
+            ' all match this extension are kept.
+            For Each l In Parent.Parent.Limits()
+                If l.ProviderGuid.CompareTo(Me.ProviderGuid) = 0 AndAlso l.ProviderType.Code = Me.Type.Code AndAlso l.OnlineServiceType.Code = Me.OnlineServiceType.Code Then
+                    Me._limits.Add(l)
+                End If
+            Next
             Return Me._limits
         End Get
     End Property
