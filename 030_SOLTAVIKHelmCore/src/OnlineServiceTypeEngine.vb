@@ -100,10 +100,12 @@ Friend NotInheritable Class OnlineServiceTypeEngine
                         New Date(_OutputTable("CreationDate"), DateTimeKind.Utc), _
                         New Date(_OutputTable("LastModifiedDate"), DateTimeKind.Utc))
                     _OutputTable.Close()
-                End If
 
-                Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RetrieveOnlineServiceType", "The stored procedure OnlineServiceTypeGet executed successfully.")
-                actionResultRef.SetResponse(ResponseStatus.Success, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=OnlineServiceTypeGet")
+                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RetrieveOnlineServiceType", "The stored procedure OnlineServiceTypeGet executed successfully.")
+                    actionResultRef.SetResponse(ResponseStatus.Success, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=OnlineServiceTypeGet")
+                Else
+                    actionResultRef.Status = ResponseStatus.Failure
+                End If
             End If
 
         Catch ex As SqlClient.SqlException
