@@ -503,6 +503,7 @@ Public NotInheritable Class Package
                         limitIndex = 0
 
                         For Each packageFeature In Me.ExtraFeatures
+                            limitIndex = 0
                             Do While limitIndex < packageFeature.GetLimits.Count
                                 featureLimit = packageFeature.GetLimits.Item(limitIndex)
 
@@ -541,12 +542,12 @@ Public NotInheritable Class Package
 
         Catch ex As Exception
             Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "DeleteService", _
-             String.Format("The exception {0} occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Package {3}.", _
+             String.Format("The exception {0} occurred while attempting to delete the Service (Service Id: {1}, Provider Guid: {2},  Provider Type Code: {3}) for Package {4}.", _
               ex.Message, ServiceId, ProviderGuid.ToString, Type.Code, Me.Key))
 
             returnResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-            returnResult.AdvancedErrors = String.Format("The following exception occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Package {3}.", _
-             ex.StackTrace, ServiceId, ProviderGuid.ToString, Type.Code, Me.Key)
+            returnResult.AdvancedErrors = String.Format("The following exception occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Package {3}: {4}.", _
+             ServiceId, ProviderGuid.ToString, Type.Code, Me.Key, ex.StackTrace)
         End Try
 
         Return returnResult
@@ -1634,6 +1635,7 @@ Public NotInheritable Class Package
         'no need to pass the original plan cost id since removing of extra features is already included here.
         con.ConnectionString = HelmData.GetInstance.GetConnStr
         con.Open()
+        con.Dispose()
 
         loopCount = 0
         Do While loopCount < Me.ExtraFeatures.Count
