@@ -241,6 +241,11 @@ Public NotInheritable Class PackageExtraFeature
 
                         If parentResult.Status = ResponseStatus.Success Then parentResult = ParentPackage.ApplyExtraFeatures()
 
+                        If parentResult.Status <> ResponseStatus.Success Then
+                            result.SetResponse(ResponseStatus.Error, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError")
+                            result.AppendChild(parentResult)
+                        End If
+
                     Else
 
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
