@@ -113,7 +113,7 @@ Friend Shared Function GetLimit(ByVal LimitName As String, ByVal PackageId As In
                 'Create the PackageLimit
                 PackageLimitRef = New PackageLimit(CStr(DataReader("LimitName")), CStr(DataReader("FriendlyName")), _
                     CType(CByte(DataReader("DataType")), Base.Enumerators.DataTypeEnum), CInt(DataReader("PackageId")), _
-                    If(DataReader("ProviderGuid") Is Nothing, Guid.Empty, DirectCast(DataReader("ProviderGuid"), Guid)), _
+                    If(DataReader("ProviderGuid") Is DBNull.Value, Guid.Empty, DirectCast(DataReader("ProviderGuid"), Guid)), _
                     CInt(DataReader("ProviderTypeCode")), CInt(DataReader("OnlineServiceTypeCode")), _
                     CBool(DataReader("IsInstalled")), CLng(DataReader("Limit")), _
                     CLng(DataReader("ExtendedLimit")), CLng(DataReader("Usage")), _
@@ -185,7 +185,7 @@ Friend Shared Function GetLimits(ByVal PackageId As Integer, ByVal PlanTemplateI
                 'Create the PackageLimit
                 LimitRef = New PackageLimit(CStr(DataReader("LimitName")), CStr(DataReader("FriendlyName")), _
                     CType(CByte(DataReader("DataType")), Base.Enumerators.DataTypeEnum), CInt(DataReader("PackageId")), _
-                    If(DataReader("ProviderGuid") Is Nothing, Guid.Empty, DirectCast(DataReader("ProviderGuid"), Guid)), _
+                    If(DataReader("ProviderGuid") Is DBNull.Value, Guid.Empty, DirectCast(DataReader("ProviderGuid"), Guid)), _
                     CInt(DataReader("ProviderTypeCode")), CInt(DataReader("OnlineServiceTypeCode")), _
                     CBool(DataReader("IsInstalled")), CLng(DataReader("Limit")), _
                     CLng(DataReader("ExtendedLimit")), CLng(DataReader("Usage")), _
@@ -624,6 +624,10 @@ Public Shared Function ProcessOverUsageNotifications(ByRef AccountRef As Account
                                                 If lblnDisabled Then
                                                     AccountRef.SetStatus(AccountStatusEnum.Suspended, False)
                                                     SubResult = AccountRef.Save()
+                                                    If (SubResult.Status <> ResponseStatus.Success) Then
+                                                        Data.AppendChild(SubResult)
+                                                        lblnWasQueued = False
+                                                    End If
                                                 End If 'lblnDisabled
                                             End If
                                         End If
@@ -708,6 +712,10 @@ Public Shared Function ProcessOverUsageNotifications(ByRef AccountRef As Account
                                                 If lblnDisabled Then
                                                     AccountRef.SetStatus(AccountStatusEnum.Suspended, False)
                                                     SubResult = AccountRef.Save()
+                                                    If (SubResult.Status <> ResponseStatus.Success) Then
+                                                        Data.AppendChild(SubResult)
+                                                        lblnWasQueued = False
+                                                    End If
                                                 End If 'lblnDisabled
                                             End If
                                         End If
