@@ -174,6 +174,7 @@ Public NotInheritable Class PackageResource
                     ' against the resource itself on provider Guid, type and online service
                     ' type.
                     If limit.ProviderType.Code > 2000 Then
+                        serviceAdded = False
                         For Each currentService As Service In Services
                             For Each extension As ServiceExtension In currentService.Extensions
                                 If limit.ProviderGuid.CompareTo(extension.ProviderGuid) = 0 AndAlso _
@@ -187,6 +188,7 @@ Public NotInheritable Class PackageResource
                                     Exit For
                                 End If
                             Next
+                            If serviceAdded Then Exit For
                         Next
                     Else
                         If limit.ProviderGuid.CompareTo(Me.ProviderGuid) = 0 AndAlso _
