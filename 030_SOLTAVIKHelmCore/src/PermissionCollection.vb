@@ -500,9 +500,9 @@ Friend NotInheritable Class PermissionEngine
         If AccountRef.HasParent Then
             ' Each account that has a parent must hold the permission in its own role before
             ' the check moves up to that parent. One account in the chain without it makes the
-            ' result False. With IsAutoSignup the category 3 subset is also consulted, but the
-            ' plain Contains on the full role list is tested either way.
-            If (IsAutoSignup AndAlso AccountRef.Role.Permissions.GetByCategory(3).Contains(PermissionName)) OrElse AccountRef.Role.Permissions.Contains(PermissionName) Then
+            ' result False. With IsAutoSignup only the category 3 subset is consulted;
+            ' otherwise the full role list is tested.
+            If (IsAutoSignup AndAlso AccountRef.Role.Permissions.GetByCategory(3).Contains(PermissionName)) OrElse (Not IsAutoSignup AndAlso AccountRef.Role.Permissions.Contains(PermissionName)) Then
                 retval = CheckAccountPermission(AccountRef.Parent, IsAutoSignup, PermissionName)
             End If
         Else
