@@ -144,7 +144,7 @@ Public NotInheritable Class Plan
             End If
 
             ' The end tick itself still counts as within the plan's period.
-            If Date.UtcNow.Ticks > _endDateUTC Then
+            If _endDateUTC <> -777745684L AndAlso Date.UtcNow.Ticks > _endDateUTC Then
                 If CBool(liSB.Length) Then
                     liSB.AppendFormat(", {0}", TranslationEngine.GetInstance.Translation.Translate("7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", 40, String.Format("expirydate={0}", Me.EndDateLocal)))
                 Else
@@ -620,9 +620,9 @@ Public NotInheritable Class Plan
                 lnResult.SetResponse(ResponseStatus.Failure, 25, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanError", String.Format("providerguid={0}|providertypecode={1}", ProviderGuid.ToString, Type.Code))
             End If
         Catch ex As Exception
-            Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "DeleteService", String.Format("The exception {0} occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Plan {3}.", ex.Message, ServiceId, ProviderGuid.ToString, Key))
+            Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "DeleteService", String.Format("The exception {0} occurred while attempting to delete the Service (Service Id: {1}, Provider Guid: {2},  Provider Type Code: {3}) for Plan {4}.", ex.Message, ServiceId, ProviderGuid.ToString, Type.Code, Key))
             lnResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-            lnResult.AdvancedErrors = String.Format("The following exception occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Plan {3}.", ex.StackTrace, ServiceId, ProviderGuid.ToString, Key)
+            lnResult.AdvancedErrors = String.Format("The following exception occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Plan {3}: {4}.", ServiceId, ProviderGuid.ToString, Type.Code, Key, ex.StackTrace)
         End Try
 
         Return lnResult
@@ -855,7 +855,17 @@ Public NotInheritable Class Plan
 
                 If Not lnIsTotalBandwidthRequired Then
                     lnExtraFeatureLimit = lnExtraFeature.GetLimits("MaxTotalBandwidth" & "|" & lnExtraFeature.ExtraFeatureId & "|" & "00000000-0000-0000-0000-000000000000" & "|" & 0)
-                ElseIf Not lnIsTotalDiskspaceRequired Then
+
+                    If Not lnExtraFeatureLimit Is Nothing Then
+                        lnChildResult = lnExtraFeatureLimit.Delete
+
+                        If lnChildResult.Status = ResponseStatus.Failure Then lnResult.AppendChild(lnChildResult)
+                    End If
+
+                    lnExtraFeatureLimit = Nothing
+                End If
+
+                If Not lnIsTotalDiskspaceRequired Then
                     lnExtraFeatureLimit = lnExtraFeature.GetLimits("MaxTotalDiskspace" & "|" & lnExtraFeature.ExtraFeatureId & "|" & "00000000-0000-0000-0000-000000000000" & "|" & 0)
                 End If
 
@@ -1122,7 +1132,7 @@ Public NotInheritable Class Plan
                     Next
                 End If
 
-                If lnChildResult.Status = ResponseStatus.Success Then
+                If lnChildResult.Status = ResponseStatus.Success AndAlso lnResult.AllStatus = ResponseStatus.Success Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateExtraFeature", String.Format("Successfully created an Extra Feature Id {0} for Plan Id {1}.", ExtraFeatureRef.ExtraFeatureId, _planId))
                     lnResult.SetResponse(ResponseStatus.Success, 11, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanSuccess", String.Format("planname={0}", _name))
                     lnResult.SetInteger(ExtraFeatureRef.ExtraFeatureId)
@@ -1267,7 +1277,7 @@ Public NotInheritable Class Plan
                         If ParentAccount.Plans.ContainsName(_name, lnPlan) AndAlso (lnPlan.PlanId <> _planId) Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Unable to save the Plan {0} as a Plan of this name already exists.", _name))
                             lnResult.SetResponse(ResponseStatus.Failure, 24, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanError")
-                        ElseIf _startDateUTC >= _endDateUTC Then
+                        ElseIf _endDateUTC <> -777745684L AndAlso _startDateUTC >= _endDateUTC Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Unable to save the Plan Id {0} as the Start and End Dates are invalid.", _planId))
                             lnResult.SetResponse(ResponseStatus.Failure, 22, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanError")
                         Else
