@@ -143,7 +143,7 @@ Friend NotInheritable Class PlanLimitEngine
                     Dim myDataType As Byte = CByte(myDataReader.Item("DataType"))
                     Dim myPlanId As Integer = CInt(myDataReader.Item("PlanId"))
                     Dim myProviderGuid As Guid
-                    If myDataReader.Item("ProviderGuid") Is Nothing Then
+                    If myDataReader.Item("ProviderGuid") Is Nothing OrElse IsDBNull(myDataReader.Item("ProviderGuid")) Then
                         myProviderGuid = Guid.Empty
                     Else
                         myProviderGuid = CType(myDataReader.Item("ProviderGuid"), Guid)
@@ -277,7 +277,7 @@ Friend NotInheritable Class PlanLimitEngine
                     Dim myDataType As Byte = CByte(myDataReader.Item("DataType"))
                     Dim myPlanId As Integer = CInt(myDataReader.Item("PlanId"))
                     Dim myProviderGuid As Guid
-                    If myDataReader.Item("ProviderGuid") Is Nothing Then
+                    If myDataReader.Item("ProviderGuid") Is Nothing OrElse IsDBNull(myDataReader.Item("ProviderGuid")) Then
                         myProviderGuid = Guid.Empty
                     Else
                         myProviderGuid = CType(myDataReader.Item("ProviderGuid"), Guid)
