@@ -662,7 +662,11 @@ Public NotInheritable Class PlanTemplate
                                                        Match = False
                                                    End If
                                                    If Match Then
-                                                       If ptppp.Count <> 0 Then
+                                                       sm = Nothing
+                                                       For Each esm As ServiceMethod In se.Methods
+                                                           If esm.MethodId = ptpp.ProviderMethodId Then sm = esm
+                                                       Next
+                                                       If ptppp.Count <> 0 AndAlso sm IsNot Nothing Then
                                                            For Each pmp As ServiceMethodParameter In sm.Parameters
                                                                If ptppp.Contains(ptpp.ProvisionId & "|" & pmp.ParameterId, tmpPTPP) Then
                                                                    ptppp.Remove(tmpPTPP)
@@ -770,9 +774,9 @@ Public NotInheritable Class PlanTemplate
 
            Catch ex As Exception
                Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "DeleteService", _
-                   String.Format("The exception {0} occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Plan Template {3}.", ex.Message, ServiceId, ProviderGuid.ToString, Me.Key))
+                   String.Format("The exception {0} occurred while attempting to delete the Service (Service Id: {1}, Provider Guid: {2},  Provider Type Code: {3}) for Plan Template {4}.", ex.Message, ServiceId, ProviderGuid.ToString, Type.Code, Me.Key))
                r.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-               r.AdvancedErrors = String.Format("The following exception occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Plan Template {3}.", ex.StackTrace, ServiceId, ProviderGuid.ToString, Me.Key)
+               r.AdvancedErrors = String.Format("The following exception occurred while attempting to delete the Service (Service Id: {0}, Provider Guid: {1},  Provider Type Code: {2}) for Plan Template {3}: {4}.", ServiceId, ProviderGuid.ToString, Type.Code, Me.Key, ex.StackTrace)
            End Try
 
            Return r
@@ -925,6 +929,13 @@ Public NotInheritable Class PlanTemplate
                For Each ef As ExtraFeature In Me.ExtraFeatures
                    PTL = Nothing
                    If Not BandwidthCollected Then PTL = ef.GetLimits.Entry("MaxTotalBandwidth|" & ef.ExtraFeatureId & "|00000000-0000-0000-0000-000000000000|0")
+                   If PTL IsNot Nothing Then
+                       tmpR = PTL.Delete
+                       If tmpR.Status = ResponseStatus.Failure Then
+                           r.AppendChild(tmpR)
+                       End If
+                   End If
+                   PTL = Nothing
                    If Not DiskspaceCollected Then PTL = ef.GetLimits.Entry("MaxTotalDiskspace|" & ef.ExtraFeatureId & "|00000000-0000-0000-0000-000000000000|0")
                    If PTL IsNot Nothing Then
                        tmpR = PTL.Delete
@@ -2005,8 +2016,8 @@ Public NotInheritable Class PlanTemplate
                        Else
                            ' Turning inheritance off copies each of the parent template's methods
                            ' with its run order and friendly name, then copies every parameter
-                           ' value onto the new method. A failed method create is recorded but
-                           ' does not clear ParentAdded, so the save below still runs.
+                           ' value onto the new method. A failed method create is recorded and
+                           ' clears ParentAdded, so the save below does not run.
                            For Each ptosp As PlanTemplateProvision In ParentPackage.ParentPlan.ParentTemplate.Methods
                                tmpR = PlanTemplateProvisionEngine.GetInstance.Create(_planTemplateId, ptosp.ProviderMethodId, ptosp.RunOrder, ptosp.FriendlyName, tmpPTP)
                                If tmpR.Status = ResponseStatus.Success Then
@@ -2022,6 +2033,8 @@ Public NotInheritable Class PlanTemplate
                                    Next
                                Else
                                    r.AppendChild(tmpR)
+                                   ParentAdded = False
+                                   Exit For
                                End If
                            Next
                        End If
@@ -2527,6 +2540,8 @@ Public NotInheritable Class PlanTemplate
                                                ' Marks this object deleted only when the row delete
                                                ' succeeded.
                                                Me.IsDeleted = True
+                                           Else
+                                               r.AppendChild(tmpR)
                                            End If
 
                                        End If
