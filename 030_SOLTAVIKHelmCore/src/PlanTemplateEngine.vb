@@ -568,7 +568,12 @@ Friend NotInheritable Class PlanTemplateEngine
                 "An exception occurred while attempting to retrieve Online Services for Plan Template Id {0}: {1}", _
                 PlanTemplateId, ex.StackTrace)
         Finally
-            ' Only the connection is cleaned up here. The reader is closed on the success path.
+            ' The reader is disposed before the connection is closed, whether or not reading
+            ' finished.
+            If Not drdReader Is Nothing Then
+                drdReader.Dispose()
+            End If
+
             If cnnConnection.State = ConnectionState.Open Then
                 cnnConnection.Close()
                 cnnConnection.Dispose()
