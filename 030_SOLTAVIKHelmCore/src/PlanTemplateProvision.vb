@@ -519,11 +519,11 @@ Public NotInheritable Class PlanTemplateProvision
                         End If
                     End If
 
-                    ' The reported outcome depends on IsDeleted alone.
+                    ' The reported outcome depends on IsDeleted and on whether the siblings were renumbered.
                     If IsDeleted = True Then
                         ' Indicate the success of the deletion.
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Successfully deleted Plan Template Provision Id {0}.", _provisionId))
-                        objResult.SetResponse(ResponseStatus.Success, 21, CLASS_ID, "PlanTemplateSuccess")
+                        If objResult.Status <> ResponseStatus.Failure Then objResult.SetResponse(ResponseStatus.Success, 21, CLASS_ID, "PlanTemplateSuccess")
                     Else
                         ' Indicate the failure of the deletion.
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Failed to delete Plan Template Provision Id {0}.", _provisionId))
