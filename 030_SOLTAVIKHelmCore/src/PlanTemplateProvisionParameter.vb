@@ -211,7 +211,7 @@ Public NotInheritable Class PlanTemplateProvisionParameter
 					LastModifiedDateUTC = DateTime.UtcNow()
 					result = PlanTemplateProvisionParameterEngine.Save(Me)
 				Else
-					Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("The Plan Template Provision Parameter {0} value {1} is invalid.", Name, Value))
+					Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("The Plan Template Provision Parameter {0} value is invalid.", Name))
 					result.SetResponse(1, 35, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanTemplateError", String.Format("parametername={0}", Name))
 				End If
 			End If
