@@ -93,6 +93,7 @@ Public NotInheritable Class PlanTemplateResource
                 If (planTemplateLimit.IsInstalled) Then
                     If (planTemplateLimit.ProviderType.Code > 2000) Then
                         'package level limit
+                        packageLimit = False
                         For Each serviceItem As Service In Me.Services
                             For Each extension As ServiceExtension In serviceItem.Extensions
                                 ' A package-level limit must match one of this resource's
@@ -109,6 +110,10 @@ Public NotInheritable Class PlanTemplateResource
                                     Exit For
                                 End If
                             Next
+
+                            If (packageLimit) Then
+                                Exit For
+                            End If
                         Next
                     Else
                         'service level limit
