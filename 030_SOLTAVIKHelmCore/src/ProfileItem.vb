@@ -232,10 +232,10 @@ Public NotInheritable Class ProfileItem
 						Try
 							objInnerResponse = ProfileItemEngine.GetInstance.Save(Me)
 
-							'Update the last modified date to the current date/time in UTC.
-							LastModifiedDateUTC = DateTime.UtcNow()
-
 							If (objInnerResponse.Status = ResponseStatus.Success) Then
+								'Update the last modified date to the current date/time in UTC.
+								LastModifiedDateUTC = DateTime.UtcNow()
+
 								' The engine's integer result becomes the id, which is how a
 								' new item gets its stored id.
 								_profileItemId = objInnerResponse.GetInteger
