@@ -307,7 +307,7 @@ Public NotInheritable Class Provider
                 ' Example: "1=One,2=Two" gives {"1","One","2","Two"}.
                 Dim PossibleValuesArray As String() = PossibleValues.Split(",=".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
 
-                EnumeratorValue = New SOLTAVIK.Base.Enumerators.Enumerator(Name(1))
+                EnumeratorValue = New SOLTAVIK.Base.Enumerators.Enumerator(Name)
 
                 For Index As Integer = 0 To PossibleValuesArray.Length - 1 Step 2
                     ' With Type "ENUM|A|B", the pair 1/One is added with value "1", key "B|A|One"
