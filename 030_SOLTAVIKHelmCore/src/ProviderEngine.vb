@@ -589,6 +589,7 @@ Friend NotInheritable Class ProviderEngine
                         AllowTagText = Boolean.Parse(n.Attributes("ShowTagText").Value)
                     End If
 
+                    PermittedTags = String.Empty
                     ' PermittedTags is read only when tag text is allowed. A PermittedTags
                     ' attribute without ShowTagText="True" is ignored.
                     If AllowTagText Then
@@ -878,6 +879,7 @@ Friend NotInheritable Class ProviderEngine
                             AllowTagText = Boolean.Parse(n.Attributes("ShowTagText").Value)
                         End If
 
+                        PermittedTags = String.Empty
                         If AllowTagText Then
                             If n.Attributes("PermittedTags") IsNot Nothing AndAlso n.Attributes("PermittedTags").Value <> String.Empty Then
                                 PermittedTags = n.Attributes("PermittedTags").Value
@@ -1074,9 +1076,9 @@ Friend NotInheritable Class ProviderEngine
                     )
 
                 ErrorResult = New Result
-                ErrorResult.SetResponse(ResponseStatus.Error, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ProviderError", String.Format("providername={0}", ProviderRef.Name))
+                ErrorResult.SetResponse(ResponseStatus.Error, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ProviderError", String.Format("providername={0}", If(ProviderRef Is Nothing, String.Empty, ProviderRef.Name)))
                 ErrorResult.AdvancedErrors = String.Format("The Provider: (Name: {0}, Guid: {1}, Version: {2} has an invalid Config XML document.", _
-                    ProviderRef.Name, ProviderRef.ProviderGuid.ToString, ProviderRef.Version)
+                    If(ProviderRef Is Nothing, String.Empty, ProviderRef.Name), If(ProviderRef Is Nothing, ProviderGuid, ProviderRef.ProviderGuid).ToString, If(ProviderRef Is Nothing, ProviderVersion, ProviderRef.Version))
                 Result.AppendChild(ErrorResult)
             End Try
         Else
@@ -1135,6 +1137,7 @@ Friend NotInheritable Class ProviderEngine
 
                     'Loop through each node and extract info
                     For Each n As XmlNode In Nodes
+                        OnlineServiceType = 1 ' default is web server
                         'check if online service xml tag exists
                         onlineServiceTypeXml = n.SelectSingleNode("./assembly/properties/property[@Name='OnlineServiceType']")
                         If onlineServiceTypeXml IsNot Nothing Then
