@@ -137,6 +137,7 @@ Friend NotInheritable Class ProviderExtensionEngine
                                           "./properties/property[@Name='OnlineServiceType']")
           ' OnlineServiceType is optional. Every other property read below is required, and a
           ' missing one throws NullReferenceException, which aborts the loop.
+          intOnlineServiceType = 1
           If Not objPropertiesNode Is Nothing Then
             intOnlineServiceType = Integer.Parse( _
                                    objPropertiesNode.Attributes("Value").Value)
@@ -434,6 +435,7 @@ Friend NotInheritable Class ProviderExtensionEngine
             End If
 
             ' PermittedTags is read only when ShowTagText is true.
+            strPermittedTags = String.Empty
             If intPermittedTags Then
               If objParameter.Attributes("PermittedTags") IsNot Nothing AndAlso _
                   objParameter.Attributes("PermittedTags").Value <> String.Empty Then
@@ -844,6 +846,7 @@ Friend NotInheritable Class ProviderExtensionEngine
           End If
 
           ' PermittedTags is read only when ShowTagText is true.
+          strPermittedTags = String.Empty
           If intPermittedTags Then
             If objProperty.Attributes("PermittedTags") IsNot Nothing AndAlso _
                 objProperty.Attributes("PermittedTags").Value <> String.Empty Then
@@ -1091,18 +1094,19 @@ Friend NotInheritable Class ProviderExtensionEngine
         resultError = New Result
         resultError.SetResponse(ResponseStatus.Failure, 3, _
         "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ProviderExtensionError", _
-        String.Format("providerextensionname={0}", ProviderExtensionRef.Name))
+        String.Format("providerextensionname={0}", If(ProviderExtensionRef Is Nothing, String.Empty, ProviderExtensionRef.Name)))
         resultError.AdvancedErrors = String.Format("The Provider " & _
         "Extension: (Name: {0}, Guid: {1}, Version: {2} has an invalid " & _
-        "Config XML document.", ProviderExtensionRef.Name, _
-        ProviderExtensionRef.ExtensionGuid.ToString, ProviderExtensionRef.Version)
+        "Config XML document.", If(ProviderExtensionRef Is Nothing, String.Empty, ProviderExtensionRef.Name), _
+        If(ProviderExtensionRef Is Nothing, ServerProviderExtensionGuid.ToString, ProviderExtensionRef.ExtensionGuid.ToString), _
+        If(ProviderExtensionRef Is Nothing, ServerProviderVersion, ProviderExtensionRef.Version.ToString))
         extensionResult.AppendChild(resultError)
 
       End Try
 
       ' SetLimits runs after the Try. An extension whose limit parsing failed partway still
       ' receives the limits parsed before the failure.
-      ProviderExtensionRef.SetLimits(providerExtensionLimits)
+      If ProviderExtensionRef IsNot Nothing Then ProviderExtensionRef.SetLimits(providerExtensionLimits)
 
     End If
 
@@ -1215,10 +1219,9 @@ Friend NotInheritable Class ProviderExtensionEngine
                     ''' If there is a failure for any method parameter we get a failure
                     ''' =================================================================
                     blnSuccess = False
-                    ' Exit For leaves only the parameter loop. The method loop carries on with
-                    ' blnSuccess already False, so later methods are still written while the whole
-                    ' update still reports failure.
-                    Exit For
+                    ' GoTo CleanUp leaves both loops at once, so objResult still holds the failing
+                    ' step when it is reported.
+                    GoTo CleanUp
 
                   End If
 
@@ -1333,7 +1336,7 @@ Friend NotInheritable Class ProviderExtensionEngine
                           ''' If there is a failure for any method parameter we get a failure
                           ''' =================================================================
                           blnSuccess = False
-                          Exit For
+                          GoTo CleanUp
 
                         End If
 
