@@ -97,7 +97,7 @@ Public NotInheritable Class ProviderLimitCollection
 
             tempCollection = New ProviderLimitCollection
 
-            Filter.Criteria.Add(New SOLTAVIK.Base.HelmCollectionFilterCriteria("ProviderMethod", SOLTAVIK.Base.FilterOperators.EqualTo, MethodName))
+            Filter.Criteria.Add(New SOLTAVIK.Base.HelmCollectionFilterCriteria("Method", SOLTAVIK.Base.FilterOperators.EqualTo, MethodName))
             Me.Filter(Filter, tempCollection)
 
             Return tempCollection
