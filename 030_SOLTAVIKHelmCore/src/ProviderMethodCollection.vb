@@ -605,7 +605,14 @@ Public NotInheritable Class ProviderMethodParameterCollection
     ''' <param name="ProviderMethodParameterRef">A reference to the provided parameter variable.</param>
     ''' <returns>Boolean</returns>
     Overloads Function Contains(ByVal ParameterId As Integer, ByRef ProviderMethodParameterRef As ProviderMethodParameter) As Boolean
-        Return Contains(ParameterId.ToString, ProviderMethodParameterRef)
+        Dim i As Integer
+        For i = 0 To Me.Count - 1
+            If Me(i).ParameterId = ParameterId Then
+                ProviderMethodParameterRef = Me(i)
+                Return True
+            End If
+        Next
+        Return False
     End Function
 
     ''' <summary>
