@@ -116,7 +116,7 @@ Friend NotInheritable Class ProviderMethodParameterEngine
                                                                              reader.Item("ParameterName"), _
                                                                              reader.Item("FriendlyName"), _
                                                                              reader.Item("ParameterType"), _
-                                                                             If(reader.Item("ReferenceGuid") Is Nothing, Guid.Empty, reader.Item("ReferenceGuid")), _
+                                                                             If(reader.Item("ReferenceGuid") Is DBNull.Value, Guid.Empty, reader.Item("ReferenceGuid")), _
                                                                              regularExpression, _
                                                                              reader.Item("MinimumValue"), _
                                                                              reader.Item("MaximumValue"), _
@@ -124,7 +124,7 @@ Friend NotInheritable Class ProviderMethodParameterEngine
                                                                              reader.Item("PossibleValues"), _
                                                                              reader.Item("IsRequired"), _
                                                                              reader.Item("AllowTagText"), _
-                                                                             reader.Item("PermittedTags"), _
+                                                                             If(String.Compare(CStr(reader.Item("PermittedTags")), "!$%NULL%$!") = 0, Nothing, reader.Item("PermittedTags")), _
                                                                              New DateTime(reader.Item("CreationDate"), DateTimeKind.Utc), _
                                                                              New DateTime(reader.Item("LastModifiedDate"), DateTimeKind.Utc))
 
@@ -209,7 +209,7 @@ Friend NotInheritable Class ProviderMethodParameterEngine
                                                             reader.Item("ParameterName"), _
                                                             reader.Item("FriendlyName"), _
                                                             reader.Item("ParameterType"), _
-                                                            If(reader.Item("ReferenceGuid") Is Nothing, Guid.Empty, reader.Item("ReferenceGuid")), _
+                                                            If(reader.Item("ReferenceGuid") Is DBNull.Value, Guid.Empty, reader.Item("ReferenceGuid")), _
                                                             regularExpression, _
                                                             reader.Item("MinimumValue"), _
                                                             reader.Item("MaximumValue"), _
@@ -217,7 +217,7 @@ Friend NotInheritable Class ProviderMethodParameterEngine
                                                             reader.Item("PossibleValues"), _
                                                             reader.Item("IsRequired"), _
                                                             reader.Item("AllowTagText"), _
-                                                            reader.Item("PermittedTags"), _
+                                                            If(String.Compare(CStr(reader.Item("PermittedTags")), "!$%NULL%$!") = 0, Nothing, reader.Item("PermittedTags")), _
                                                             New DateTime(reader.Item("CreationDate"), DateTimeKind.Utc), _
                                                             New DateTime(reader.Item("LastModifiedDate"), DateTimeKind.Utc))
 
