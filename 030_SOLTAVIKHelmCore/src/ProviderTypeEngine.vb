@@ -32,8 +32,8 @@ Friend NotInheritable Class ProviderTypeEngine
     ''' <param name="ProviderGuid">The Guid of the Provider instance to which the ProviderType belongs.</param>
     ''' <returns>Returns the ProviderType if successfully retrieved.</returns>
     Friend Shared Function GetProviderType(ByVal ProviderGuid As Guid) As ProviderType
-        ' Stays Nothing if the procedure returns non-zero, returns no row, or raises a
-        ' SqlException; the caller cannot tell these cases apart.
+        ' Stays Nothing if the procedure returns non-zero or returns no row; a
+        ' SqlException is logged and rethrown to the caller.
         Dim retProviderType As ProviderType = Nothing
         Dim conn As New SqlConnection
         Dim rdr As IDataReader = Nothing
@@ -95,6 +95,7 @@ Friend NotInheritable Class ProviderTypeEngine
                                         sqlE.Number, _
                                         sqlE.Message))
             Next
+            Throw
         Finally
             ' The reader is disposed before the connection is closed, since an open reader
             ' keeps the connection busy.
