@@ -142,7 +142,7 @@ Friend NotInheritable Class ReceivePropertyEngine
 					Dim propertyName As String = CType(reader("PropertyName"), String)
 					Dim pluginGuidTmp As Object = reader("PluginGuid")
 
-					If pluginGuidTmp Is Nothing Then
+					If pluginGuidTmp Is Nothing OrElse IsDBNull(pluginGuidTmp) Then
 						rpGuid = Guid.Empty
 					Else
 						rpGuid = CType(pluginGuidTmp, Guid)
@@ -242,7 +242,7 @@ Friend NotInheritable Class ReceivePropertyEngine
 					Dim propertyNameTmp As String = CType(reader("PropertyName"), String)
 					Dim pluginGuidTmp As Object = reader("PluginGuid")
 
-					If pluginGuidTmp Is Nothing Then
+					If pluginGuidTmp Is Nothing OrElse IsDBNull(pluginGuidTmp) Then
 						rpGuid = Guid.Empty
 					Else
 						rpGuid = CType(pluginGuidTmp, Guid)
