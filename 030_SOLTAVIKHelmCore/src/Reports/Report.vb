@@ -356,7 +356,7 @@ Namespace Reports
         ''' <summary>
         ''' Each pair becomes an XSLT variable on the cached engine. Variables from earlier runs on
         ''' this instance stay set unless overwritten. A Nothing collection throws, and the
-        ''' exception is only logged.
+        ''' exception is logged and returned as a failure.
         ''' </summary>
         Public Function Run(ByVal Parameters As System.Collections.Specialized.NameValueCollection) As Result
             Dim returnResult As New Result
@@ -387,6 +387,8 @@ Namespace Reports
                 End If
             Catch ex As Exception
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Run", String.Format("The exception {0} occurred while attempting to run a report.", ex.Message))
+                returnResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                returnResult.AdvancedErrors = String.Format("The following exception occurred while attempting to run the Report: {0}.", ex.StackTrace)
             End Try
 
             Return returnResult
