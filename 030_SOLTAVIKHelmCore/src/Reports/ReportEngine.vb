@@ -173,7 +173,7 @@ Public Class ReportEngine
                      "DomainRegistrationError", 2), _
                   ReportRef.Name)
             Res.AdvancedErrors = _
-                  String.Format(Msg)
+                  Msg
          End If
       Catch ex As SqlException
          ' Only SqlException is caught here; any other exception goes to the caller after Finally
@@ -591,14 +591,22 @@ Public Class ReportEngine
             Next
             ' Recursing only after the loop lets nearer ancestors claim a name before farther
             ' ones.
-            GetParentReports(AccountObj.Parent, ReportsRef)
+            Res = GetParentReports(AccountObj.Parent, ReportsRef)
          End If
       Catch ex As Exception
-
+         Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetParentReports", _
+            String.Format("The exception {0} occurred while " & _
+               "attempting to get parent Reports.", ex.Message))
+         Res = New Result()
+         Res.SetResponse(ResponseStatus.Failure, 1, _
+            "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "Generic")
+         Res.AdvancedErrors = String.Format("The following exception " & _
+            "occurred while attempting to get parent Reports: {0}.", _
+            ex.StackTrace)
       End Try
 
-      ' Res is returned as constructed, with no response set, whether or not an exception ended
-      ' the walk. Reports added before an exception stay in ReportsRef.
+      ' If an exception ended the walk, Res carries a Failure response; otherwise it is returned
+      ' as constructed, with no response set. Reports added before an exception stay in ReportsRef.
       Return Res
    End Function
 
