@@ -379,7 +379,7 @@ Public Class Resource
 
             Try
                 If Me.Services.Contains(ServiceRef.ServiceId) Then
-                    _removedServices.Add(ServiceRef.ServiceId)
+                    If Not _removedServices.Contains(ServiceRef.ServiceId) Then _removedServices.Add(ServiceRef.ServiceId)
                     Me.IsDirty = True
 
                     Log.Debug("SOLTAVIK.Helm.Core.dll", Resource.ClassName, "RemoveService", String.Format("Successfully unassigned Service Id {0} from Resource Id {1}.", ServiceRef.ServiceId, Me._resourceId))
