@@ -121,6 +121,9 @@ Friend NotInheritable Class ResultCacheEngine
             ' Set the Help Desk ID so that customer's know what to reference.
             Response.AdvancedErrors = String.Format("An exception occurred while attempting to convert the Result Cache: {0}", ex.StackTrace)
 
+            ' Return the failure response.
+            Return Response
+
           End Try
 
           ' Close the data reader.
