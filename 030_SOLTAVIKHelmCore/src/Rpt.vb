@@ -30,8 +30,14 @@ Public Class Rpt
 
       SqlConn.Open()
 
-      ' The caller must read and close the reader; SqlConn is not closed in this method.
-      Dim Reader As IDataReader = SqlComm.ExecuteReader(CommandBehavior.Default)
+      ' The caller must read and close the reader; closing it also closes SqlConn.
+      Dim Reader As IDataReader = Nothing
+      Try
+         Reader = SqlComm.ExecuteReader(CommandBehavior.CloseConnection)
+      Catch
+         SqlConn.Dispose()
+         Throw
+      End Try
 
       If Not SqlComm Is Nothing Then
          SqlComm.Parameters.Clear()
