@@ -126,9 +126,9 @@ Namespace Security
 			Dim der As DeriveBytes = Nothing
 
 			Try
-				' generate a random integer ranging from 0 to 13 to select an
+				' generate a random integer ranging from 5 to 13 to select an
 				' algorithm
-				algorithm = New Random(DateTime.UtcNow.TimeOfDay.Milliseconds).Next(0, 14)
+				algorithm = New Random(DateTime.UtcNow.TimeOfDay.Milliseconds).Next(5, 14)
 				sym = GetSymmetricAlgorithm(algorithm)
 
 				' generate random initialisation vector
