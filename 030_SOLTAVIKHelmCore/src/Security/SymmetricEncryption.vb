@@ -36,6 +36,10 @@ Namespace Security
         ''' <param name="AlgorithmNumber">A specified number 0-14 denoting the algorithm & size to be used</param>
         ''' <returns>The Symmetric Algorithm</returns>
         Private Function GetSymmetricAlgorithm(ByVal AlgorithmNumber As Integer) As SymmetricAlgorithm
+            If Not _algorithm Is Nothing Then
+                _algorithm.Clear()
+                _algorithm = Nothing
+            End If
             Select Case AlgorithmNumber
                 Case 0, 1, 2, 3, 4 '0* - 4*
                     _algorithm = New RC2CryptoServiceProvider
