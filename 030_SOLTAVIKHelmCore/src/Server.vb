@@ -718,6 +718,7 @@ Public NotInheritable Class Server
 		Catch _ex As Exception
 			Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "Execute", String.Format("The exception {0} occurred while attempting to execute a Method against a Server Extension.", _ex.Message))
 
+			_result = New Result
 			_result.SetResponse(Response.ResponseStatus.STATUS_FAILED, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
 			_result.AdvancedErrors = String.Format("The following exception occurred while attempting to execute a Method against a Server Extension: {0}", _ex.StackTrace)
 		End Try
@@ -904,7 +905,7 @@ Public NotInheritable Class Server
 		If IsSynchronising Then
 			Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Refresh", String.Format("Unable to start refresh for Server (Ip Address: {0}, NetBios Name: {1}) as a refresh is currently in progress.", _ipAddress, _netBiosName))
 
-			_result.SetResponse(Response.ResponseStatus.STATUS_SUCCESS, 13, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerSuccess")
+			_result.SetResponse(Response.ResponseStatus.STATUS_SUCCESS, 13, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerSuccess")
 		Else
 			Try
 				' Check if the server can be contacted.
@@ -1055,7 +1056,7 @@ Public NotInheritable Class Server
 							_result.AppendChild(_response)
 						End If
 
-						If _response.AllStatus = Response.ResponseStatus.STATUS_SUCCESS Then
+						If _result.AllStatus = Response.ResponseStatus.STATUS_SUCCESS Then
 							Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Refresh", String.Format("Successfully completed refresh for Server (Ip Address: {0}, NetBios Name: {1}).", _ipAddress, _netBiosName))
 							_result.SetResponse(Response.ResponseStatus.STATUS_SUCCESS, 7, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerSuccess")
 						Else
@@ -1417,8 +1418,8 @@ Public NotInheritable Class Server
 				Next
 
 				' The outcome is taken from the last AssignIpAddress response. A range with no
-				' addresses leaves _response as Nothing.
-				If _response.Status = Response.ResponseStatus.STATUS_SUCCESS Then
+				' addresses leaves _response as Nothing, which counts as success.
+				If _response Is Nothing OrElse _response.Status = Response.ResponseStatus.STATUS_SUCCESS Then
 					Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AssignIpAddressRange", String.Format("Successfully assigned the IP Address range to Server Id {0}.", _serverId))
 					_result.SetResponse(Response.ResponseStatus.STATUS_SUCCESS, 10, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerSuccess")
 				Else
@@ -1456,13 +1457,18 @@ Public NotInheritable Class Server
 	''' <returns>A Result object, which encapsulates the success or failure operation.</returns>
 	Friend Function UpdateConfigSettings() As Result
 		' The sync time comes from the remote server's clock through CacheTicks, not from this
-		' machine's clock. When that time cannot be read, CacheTicks yields 0 and 0 is what
-		' gets written.
+		' machine's clock. When that time cannot be read, CacheTicks yields 0; nothing is
+		' written then and a failure is returned.
 		Dim _result As Result = Nothing
 		Dim _time As Long
 
 		' Marks the time when the server was last synchronised.
 		_time = CacheTicks
+		If _time = 0 Then
+			_result = New Result
+			_result.SetResponse(Response.ResponseStatus.STATUS_FAILED, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+			Return _result
+		End If
 
 		' The config file is written first, and the stored value is updated only if that write
 		' succeeds. The two then hold identical ticks, which is what the unforced Refresh
@@ -1790,6 +1796,7 @@ Public NotInheritable Class Server
 								If _response.Status = Response.ResponseStatus.STATUS_FAILED Then
 									Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Failed to delete the Server Property {0} for Server Id {1}.", _serviceScheduledTasksProperty.Key, _serverId))
 									_result.AppendChild(_response)
+									Exit While
 								End If
 							End While
 						End If
@@ -1812,6 +1819,9 @@ Public NotInheritable Class Server
 								_conitnue = False
 								_result.AppendChild(_response)
 							End If
+						Else
+							_conitnue = False
+							_result.AppendChild(_response)
 						End If
 					End If
 
