@@ -182,9 +182,8 @@ Friend NotInheritable Class ServerEngine
     End Function
 
     ''' <summary>
-    ''' Searches for a server by IP address. A SqlException is logged and not rethrown, so the
-    ''' caller gets only the Boolean with no error detail. Other exception types are not caught
-    ''' and reach the caller.
+    ''' Searches for a server by IP address. A SqlException is logged and then rethrown to the
+    ''' caller. Other exception types are not caught and reach the caller.
     ''' </summary>
     Friend Shared Function CheckServerIpAddressExists(ByVal IpAddress As String) As Boolean
 
@@ -225,6 +224,7 @@ Friend NotInheritable Class ServerEngine
                 Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "CheckServerIpAddressExists", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.",
                                                                                                       Err.Procedure, Err.Number, Err.Message))
             Next
+            Throw
         Finally
             'Close the connection
             If Conn.State = ConnectionState.Open Then
@@ -240,7 +240,7 @@ Friend NotInheritable Class ServerEngine
 
     ''' <summary>
     ''' Searches for a server by NetBIOS name, with the same error handling as the IP address
-    ''' search: a SqlException is logged only, and other exceptions propagate.
+    ''' search: a SqlException is logged and rethrown, and other exceptions propagate.
     ''' </summary>
     Friend Shared Function CheckServerNameExists(ByVal NetBiosName As String) As Boolean
 
@@ -277,6 +277,7 @@ Friend NotInheritable Class ServerEngine
                 Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "CheckServerNameExists", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.",
                                                                                                  Err.Procedure, Err.Number, Err.Message))
             Next
+            Throw
         Finally
             'Close the connection
             If Conn.State = ConnectionState.Open Then
