@@ -749,6 +749,7 @@ Friend NotInheritable Class ServerExtensionEngine
                             End If
 
                             ' PermittedTags is read only when ShowTagText is True.
+                            ParameterPermittedTags = String.Empty
                             If ParameterAllowTagText Then
                                 If Not (MyConfigParameterNode.Attributes.Item("PermittedTags") Is Nothing OrElse _
                                         MyConfigParameterNode.Attributes.Item("PermittedTags").Value = String.Empty) Then
@@ -853,9 +854,9 @@ Friend NotInheritable Class ServerExtensionEngine
         ' may go on. Any other call returns Success with code 5 and changes nothing.
         If ParentServerRef.IsSynchronising AndAlso Not IsParentRefreshing Then
 
-            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "UpdateServerExtension", String.Format("Unable to start refresh for Server Extension {0} as a refresh is currentl being performed on the parent Server.", VirtualServerExtensionRef.Key))
+            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "UpdateServerExtension", String.Format("Unable to start refresh for Server Extension {0} as a refresh is currentl being performed on the parent Server.", DirectCast(IIf(VirtualServerExtensionRef Is Nothing, StoredServerExtensionRef, VirtualServerExtensionRef), ServerExtension).Key))
 
-            ResultRef.SetResponse(Response.ResponseStatus.Success, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerExtensionSuccess", String.Format("serverextensionname={0}", VirtualServerExtensionRef.Name))
+            ResultRef.SetResponse(Response.ResponseStatus.Success, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerExtensionSuccess", String.Format("serverextensionname={0}", DirectCast(IIf(VirtualServerExtensionRef Is Nothing, StoredServerExtensionRef, VirtualServerExtensionRef), ServerExtension).Name))
 
         Else
             Try
@@ -989,15 +990,16 @@ Friend NotInheritable Class ServerExtensionEngine
 
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "UpdateServerExtension", "Starting deletion of all existing Server Extension Methods for forced refresh.")
 
-                            ' This loop stops only when Methods is empty, so it depends on each
+                            ' This loop stops when Methods is empty, so it depends on each
                             ' Delete removing item 0 from the collection. A failed Delete is
-                            ' appended to the result and item 0 is read again.
+                            ' appended to the result and ends the loop.
                             Do While StoredServerExtensionRef.Methods.Count <> 0
 
                                 SubResultRef = StoredServerExtensionRef.Methods.Item(0).Delete()
                                 If SubResultRef.Status = Response.ResponseStatus.Failure Then
                                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "UpdateServerExtension", String.Format("Failed to delete Server Extension Method (Key {0}).", StoredServerExtensionRef.Key))
                                     ResultRef.AppendChild(SubResultRef)
+                                    Exit Do
                                 End If
                             Loop
 
@@ -1030,13 +1032,14 @@ Friend NotInheritable Class ServerExtensionEngine
                                     Else
                                         ' The shared module method is rewritten only when
                                         ' CompareDottedNumber, given the latest extension using it
-                                        ' and then the stored extension, returns zero or more. A
+                                        ' and then the stored extension, returns zero or less. A
                                         ' failed lookup is recorded by the check below. A lookup
                                         ' that finds no extension leaves the module method as it
                                         ' was.
+                                        LatestServerExtensionRef = Nothing
                                         SubResultRef = ServerExtensionEngine.GetLatestServerExtensionUsingMethod(StoredServerExtensionRef.ExtensionGuid, StoredVsrvMethodRef.Name, LatestServerExtensionRef)
                                         If SubResultRef.Status = Response.ResponseStatus.Success AndAlso Not LatestServerExtensionRef Is Nothing AndAlso _
-                                                SOLTAVIK.Base.Utility.CompareDottedNumber(LatestServerExtensionRef.Version, StoredServerExtensionRef.Version) >= 0 Then
+                                                SOLTAVIK.Base.Utility.CompareDottedNumber(LatestServerExtensionRef.Version, StoredServerExtensionRef.Version) <= 0 Then
                                             StoredModuleMethodRef.SetFriendlyName(StoredVsrvMethodRef.GetFriendlyName(False))
                                             StoredModuleMethodRef.SetReadOnly(StoredVsrvMethodRef.IsReadOnly)
                                             SubResultRef = StoredModuleMethodRef.Save()
@@ -1173,9 +1176,9 @@ Friend NotInheritable Class ServerExtensionEngine
                                             ' being walked. Names are matched exactly against
                                             ' ProcessedVirtualServerExtensionMethodParametersList,
                                             ' which the loop above filled.
-                                            Do While VirtualServerExtensionMethodParameterIndex < StoredVsrvMethodRef.Parameters.Count
+                                            Do While VirtualServerExtensionMethodParameterIndex < StoredServerExtensionMethodRef.Parameters.Count
 
-                                                StoredServerExtensionMethodParameterRef = StoredVsrvMethodRef.Parameters.Item(VirtualServerExtensionMethodParameterIndex)
+                                                StoredServerExtensionMethodParameterRef = StoredServerExtensionMethodRef.Parameters.Item(VirtualServerExtensionMethodParameterIndex)
 
                                                 If ProcessedVirtualServerExtensionMethodParametersList.Contains(StoredServerExtensionMethodParameterRef.Name) Then
                                                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "UpdateServerExtension", String.Format("The parameter {0} is still in use for method {1} for Server Extension {2}.", StoredServerExtensionMethodParameterRef.Name, StoredServerExtensionMethodParameterRef.Name, StoredServerExtensionRef.Key))
@@ -1504,6 +1507,7 @@ Friend NotInheritable Class ServerExtensionEngine
                             ParameterAllowTagText = Boolean.Parse(MyConfigParameterNode.Attributes.Item("ShowTagText").Value)
                         End If
 
+                        ParameterPermittedTags = String.Empty
                         If ParameterAllowTagText Then
                             If Not (MyConfigParameterNode.Attributes.Item("PermittedTags") Is Nothing OrElse _
                                     MyConfigParameterNode.Attributes.Item("PermittedTags").Value = String.Empty) Then
