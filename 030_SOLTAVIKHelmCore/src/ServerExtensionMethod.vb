@@ -170,9 +170,13 @@ Public NotInheritable Class ServerExtensionMethod
       now _
       )
 
-      ' If Parameters was never read, this creates an empty collection. After that, Parameters
-      ' sees a non-null collection and will not load stored parameters.
-      If _parameters Is Nothing Then _parameters = New ServerExtensionMethodParameterCollection
+      ' If Parameters was never read, the stored parameters of a loaded method are loaded first
+      ' so that the new parameter is added alongside them. A new method, such as one built from
+      ' a remote config, has none stored and starts with an empty collection.
+      If _parameters Is Nothing Then
+         _parameters = New ServerExtensionMethodParameterCollection
+         If Not MyBase.IsNew Then ServerExtensionMethodParameterEngine.GetParameters(Me.ModuleGuid, _version, _serverId, MyBase.MethodId, _parameters)
+      End If
       _parameters.Add(parameter)
    End Sub
 
