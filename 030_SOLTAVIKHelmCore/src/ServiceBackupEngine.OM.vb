@@ -139,9 +139,12 @@ Public Class ServiceBackup
 
 				' FileShare.None blocks any other open of the file while it is being loaded.
 				FileStream = File.Open(System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.None)
-				BackupData.Load(FileStream)
-				FileStream.Close()
-				FileStream.Dispose()
+				Try
+					BackupData.Load(FileStream)
+				Finally
+					FileStream.Close()
+					FileStream.Dispose()
+				End Try
 
 				'Add the task to add content to the domain (if found).
 				Parameters = New ParameterPropertyCollection
