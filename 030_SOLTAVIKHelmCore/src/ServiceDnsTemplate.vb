@@ -110,8 +110,8 @@ Public NotInheritable Class ServiceDnsTemplate
       Dim value As String = "!$%NULL%$!"
       ' A dynamic record reads the parent service's "IPAddress" property on every access, so its
       ' data follows IP changes without re-saving the template. The stored base data is ignored
-      ' while the flag is set.
-      If IsDynamic Then
+      ' while the flag is set and the parent service is found.
+      If IsDynamic AndAlso Me.ParentService IsNot Nothing Then
         value = Me.ParentService.GetProperty("IPAddress").Value
       Else
         value = MyBase.DnsRecordData
