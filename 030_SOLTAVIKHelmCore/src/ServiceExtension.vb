@@ -520,9 +520,12 @@ Public Class ServiceExtension
           ' The file is opened with FileShare.None, so no other process can open it while it is
           ' loaded.
           fs = fi.Open(System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.None)
-          doc.Load(fs)
-          fs.Close()
-          fs.Dispose()
+          Try
+            doc.Load(fs)
+          Finally
+            fs.Close()
+            fs.Dispose()
+          End Try
 
           objParams = New SOLTAVIK.Base.ParameterPropertyCollection()
           ' The whole backup document is passed to the broker as one Base64 RestoreData
@@ -562,17 +565,17 @@ Public Class ServiceExtension
             If objResultServiceExtension Is Nothing = True OrElse objResultServiceExtension.Status = ResponseStatus.Success Then
               SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Restore", String.Format("Successfully restored data for Online Service {0} on Domain Service Extension {1}.", OnlineServiceRef.Key, osse.Key))
             Else
-              SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Restore", String.Format("Failed to create Domain Service based upon Service Extension {0} for Online Service {1}.", osse.Key, OnlineServiceRef.Key))
+              SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Restore", String.Format("Failed to create Domain Service based upon Service Extension {0} for Online Service {1}.", If(osse Is Nothing, Me.Key, osse.Key), OnlineServiceRef.Key))
               objResult.Status = ResponseStatus.Error
               objResult.AppendChild(objResultServiceExtension)
             End If
           Else
             ' objResult already holds the broker's response here.
-            SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Restore", String.Format("Failed to restore data for Online Service {0} on Online Service Service Extension {1}. An error occurred in the Broker.", OnlineServiceRef.Key, osse.Key))
+            SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Restore", String.Format("Failed to restore data for Online Service {0} on Online Service Service Extension {1}. An error occurred in the Broker.", OnlineServiceRef.Key, If(osse Is Nothing, Me.Key, osse.Key)))
           End If
         Else
           SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Restore", String.Format("Unable to restore data for Online Service {0} as the file {1} does not exist.", OnlineServiceRef.Key, sbFileName.ToString()))
-          objResult.SetResponse(ResponseStatus.Error, 39, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("servicefriendlyname={0}|domainname={1}|restorepath={2}", osse.FriendlyName, OnlineServiceRef.Name, sbFileName.ToString()))
+          objResult.SetResponse(ResponseStatus.Error, 39, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("servicefriendlyname={0}|domainname={1}|restorepath={2}", If(osse Is Nothing, Me.FriendlyName, osse.FriendlyName), OnlineServiceRef.Name, sbFileName.ToString()))
         End If
       Else
         SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Restore", String.Format("The Account Id: {0} has insufficient permissions to restore a Domain.", SystemSetting.CurrentLogin.AccountId))
@@ -681,13 +684,13 @@ Public Class ServiceExtension
               objDomain = Nothing
               SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("The Service Extension Id {0} is uninstalled. Attempting to delete Domain Related Data.", Me.ServiceId))
 
-              ' Domains(0) is always read. A successful extension delete removes that domain and
-              ' the counter nets to zero (-1 then +1), so the list shrinks while the counter
-              ' holds. A domain with no matching extension is not removed but the counter
-              ' advances, so the loop still ends. A failed delete leaves the loop with the
-              ' remaining domains untouched.
+              ' The domain at the counter's position is read. A successful extension delete
+              ' removes that domain and the counter nets to zero (-1 then +1), so the list
+              ' shrinks while the counter holds. A domain with no matching extension is not
+              ' removed but the counter advances past it, so the loop still ends. A failed
+              ' delete leaves the loop with the remaining domains untouched.
               While intDomainCount < Me.Domains.Count
-                objDomain = Me.Domains(0)
+                objDomain = Me.Domains(intDomainCount)
                 For Each osse In objDomain.Extensions
                   If osse.ServiceId = Me.ServiceId Then
                     objResultChild = osse.Delete()
