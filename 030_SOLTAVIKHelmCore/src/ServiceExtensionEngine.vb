@@ -159,6 +159,10 @@ Friend NotInheritable Class ServiceExtensionEngine
 
                     Next
 
+                    If _provisioningStatus = False Then
+                        Exit For
+                    End If
+
                 Next
 
             End If
