@@ -457,7 +457,7 @@ Friend NotInheritable Class ServiceLimitEngine
             Next
 
             ' Error event.
-            Result.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve Service Limits (Method Name: {0}, Service Id: {1}): {2}", "GetLimits", ParentRef.ServiceId, ex.StackTrace)
+            Result.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve Service Limits (Method Name: {0}, Service Id: {1}): {2}", Name, ParentRef.ServiceId, ex.StackTrace)
 
         Finally
 
