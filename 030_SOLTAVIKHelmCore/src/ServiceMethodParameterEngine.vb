@@ -88,7 +88,7 @@ Friend NotInheritable Class ServiceMethodParameterEngine
                         expression = New Regex(regexString)
                     End If
                     Dim referenceGuidRaw = dataReader.Item("ReferenceGuid")
-                    If referenceGuidRaw Is Nothing Then
+                    If referenceGuidRaw Is Nothing OrElse Convert.IsDBNull(referenceGuidRaw) Then
                         ' Assigning Nothing to a Guid yields Guid.Empty.
                         referenceGuid = Nothing
                     Else
@@ -112,7 +112,7 @@ Friend NotInheritable Class ServiceMethodParameterEngine
                         CType(dataReader.Item("PossibleValues"), String), _
                         CType(dataReader.Item("IsRequired"), Boolean), _
                         CType(dataReader.Item("AllowTagText"), Boolean), _
-                        CType(dataReader.Item("PermittedTags"), String), _
+                        If(String.Compare(CType(dataReader.Item("PermittedTags"), String), "!$%NULL%$!") = 0, Nothing, CType(dataReader.Item("PermittedTags"), String)), _
                         New Date(CType(dataReader.Item("CreationDate"), Long), DateTimeKind.Utc), _
                         New Date(CType(dataReader.Item("LastModifiedDate"), Long), DateTimeKind.Utc))
                     ' The Finally block disposes the reader in every case, including when no
@@ -172,7 +172,7 @@ Friend NotInheritable Class ServiceMethodParameterEngine
                         expression = New Regex(regexString)
                     End If
                     Dim referenceGuidRaw = dataReader.Item("ReferenceGuid")
-                    If referenceGuidRaw Is Nothing Then
+                    If referenceGuidRaw Is Nothing OrElse Convert.IsDBNull(referenceGuidRaw) Then
                         referenceGuid = Nothing
                     Else
                         referenceGuid = CType(referenceGuidRaw, Guid)
@@ -192,7 +192,7 @@ Friend NotInheritable Class ServiceMethodParameterEngine
                         CType(dataReader.Item("PossibleValues"), String), _
                         CType(dataReader.Item("IsRequired"), Boolean), _
                         CType(dataReader.Item("AllowTagText"), Boolean), _
-                        CType(dataReader.Item("PermittedTags"), String), _
+                        If(String.Compare(CType(dataReader.Item("PermittedTags"), String), "!$%NULL%$!") = 0, Nothing, CType(dataReader.Item("PermittedTags"), String)), _
                         New Date(CType(dataReader.Item("CreationDate"), Long), DateTimeKind.Utc), _
                         New Date(CType(dataReader.Item("LastModifiedDate"), Long), DateTimeKind.Utc))
                     ServiceMethodParametersRef.Add(serviceMethodParameter)
