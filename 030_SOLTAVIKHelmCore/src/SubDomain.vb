@@ -255,9 +255,14 @@ Public NotInheritable Class SubDomain
                             ' One deletion is recorded against MaxSubDomains only after every
                             ' broker task succeeds.
                             BrokerResult = Parent.GetLimit("MaxSubDomains", New Guid("00000000-0000-0000-0000-000000000000"), 0).SetUsage(1, LimitActionType.Deletion, True)
+                            If BrokerResult.Status <> ResponseStatus.Success Then
+                                Result.SetResponse(ResponseStatus.Failure, 51, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError")
+                                Result.AppendChild(BrokerResult)
+                            End If
                         Else
                             ' When the broker fails, BrokerResult stays non-success, so the
                             ' stored record below is kept.
+                            Result.SetResponse(ResponseStatus.Failure, 51, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError")
                             Result.AppendChild(BrokerResult)
                         End If
                         ' The stored record is removed only after the broker tasks and the
