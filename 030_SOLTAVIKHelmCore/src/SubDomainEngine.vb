@@ -327,6 +327,7 @@ Friend NotInheritable Class SubDomainEngine
             Next
 
             response.AdvancedErrors = String.Format("An exception occurred while attempting to check for a Sub Domain: {0}", ex.StackTrace)
+            Throw
         Finally
             If (reader IsNot Nothing) Then
                 reader.Dispose()
@@ -338,8 +339,8 @@ Friend NotInheritable Class SubDomainEngine
             End If
         End Try
 
-        ' False is returned both when the name is free and when the procedure fails with a
-        ' SqlException. The log is the only place the two cases differ.
+        ' False is returned when the name is free. A SqlException is logged and then passed
+        ' on to the caller.
         Return subDomainExists
 
     End Function
@@ -394,6 +395,7 @@ Friend NotInheritable Class SubDomainEngine
             Next
 
             response.AdvancedErrors = String.Format("An exception occurred while attempting to check for a Sub Domain: {0}", ex.StackTrace)
+            Throw
         Finally
             If (reader IsNot Nothing) Then
                 reader.Dispose()
