@@ -71,7 +71,7 @@ Public NotInheritable Class SystemSetting
       configXmlReaderSettings.IgnoreComments = True
       configXmlReaderSettings.IgnoreWhitespace = True
       Try
-        configFileStream = configFileInfo.Open(System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.None)
+        configFileStream = configFileInfo.Open(System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
         configXmlReader = Xml.XmlReader.Create(configFileStream, configXmlReaderSettings)
 
         If configXmlReader.ReadToFollowing("machine_configuration") Then
@@ -92,9 +92,13 @@ Public NotInheritable Class SystemSetting
           End If
         End If
       Finally
-        configXmlReader.Close()
-        configFileStream.Close()
-        configFileStream.Dispose()
+        If Not configXmlReader Is Nothing Then
+          configXmlReader.Close()
+        End If
+        If Not configFileStream Is Nothing Then
+          configFileStream.Close()
+          configFileStream.Dispose()
+        End If
       End Try
 
       Return targetSettings
@@ -775,6 +779,9 @@ Public NotInheritable Class SystemSetting
               Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetLoginMode", String.Format("Unable to set the Login Mode to {0} as the current data does not support the specified Login Mode.", Mode))
               systemSettingResult.SetResponse(ResponseStatus.Failure, 6, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SystemError")
             End If
+          Else
+            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetLoginMode", String.Format("Failed to set the Login Mode to {0}.", Mode))
+            systemSettingResult.SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SystemError")
           End If
         End If
 
@@ -782,6 +789,11 @@ Public NotInheritable Class SystemSetting
         Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "SetLoginMode", String.Format("The exception {0} occurred while attempting to set the Login Mode.", ex.Message))
         systemSettingResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
         systemSettingResult.AdvancedErrors = String.Format("The following exception occurred while attempting to set the Login Mode: {0}.", ex.StackTrace)
+      Finally
+        If Not targetConnection Is Nothing Then
+          targetConnection.Close()
+          targetConnection.Dispose()
+        End If
       End Try
 
     End If
@@ -937,6 +949,7 @@ Public NotInheritable Class SystemSetting
         targetTasks = New TaskCollection
         For Each service As OnlineServiceService In onlineService.Services
           If service.IsBandwidthCollected Then
+            targetTasks = New TaskCollection
             targetParameters = New Base.ParameterPropertyCollection
 
             ' We need to specify the LastFetchDate to the Service Provider
@@ -1051,6 +1064,7 @@ Public NotInheritable Class SystemSetting
         targetTasks = New TaskCollection
         For Each service As OnlineServiceService In onlineService.Services
           If service.IsDiskspaceCollected Then
+            targetTasks = New TaskCollection
             targetParameters = New Base.ParameterPropertyCollection
             targetTask = New Task((targetTasks.Count + 1).ToString(), "DiskSpaceUsage", service, targetParameters, Nothing)
             targetTask.SetOnlineService(onlineService)
