@@ -111,9 +111,9 @@ Public NotInheritable Class TagText
         If _file.Exists Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetTags", String.Format("Attempting open file {0}.", _file.FullName))
 
-            ' No sharing is allowed while the file is read. An open failure here is outside
+            ' Other readers may share the file while it is read. An open failure here is outside
             ' the Try, so it reaches the caller instead of being logged.
-            _stream = _file.Open(FileMode.Open, FileAccess.Read, FileShare.None)
+            _stream = _file.Open(FileMode.Open, FileAccess.Read, FileShare.Read)
 
             Try
                 ' Create the Text Settings
@@ -137,10 +137,9 @@ Public NotInheritable Class TagText
                         _objectName = _reader.GetAttribute("name")
 
                         ' Get Text Strings.
-                        _reader.ReadToFollowing("text")
-                        ' If the next text element has no attributes, nothing is added and the
-                        ' search moves on to later object elements.
-                        If _reader.HasAttributes Then
+                        ' If the object has no text element, or the first one has no attributes,
+                        ' nothing is added and the search moves on to later object elements.
+                        If _reader.ReadToDescendant("text") AndAlso _reader.HasAttributes Then
                             Do
                                 ' With object "Domain" and tag "Name", the tag becomes
                                 ' "[$Domain.Name]".
@@ -195,7 +194,7 @@ Public NotInheritable Class TagText
         If _file.Exists Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetEntities", String.Format("Attempting open file {0}.", _file.FullName))
 
-            _stream = _file.Open(FileMode.Open, FileAccess.Read, FileShare.None)
+            _stream = _file.Open(FileMode.Open, FileAccess.Read, FileShare.Read)
 
             Try
                 ' Create the Text Settings
