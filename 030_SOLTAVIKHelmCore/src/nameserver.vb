@@ -155,7 +155,7 @@ Public NotInheritable Class NameServer
       ' Force skips the default check. Otherwise, deleting is allowed when more than one
       ' default exists, or when exactly one exists and it is not this server. With zero
       ' defaults, even a non-default server cannot be deleted.
-      If Force OrElse ParentService.NameServers.GetDefaults.Count > 1 OrElse (ParentService.NameServers.GetDefaults.Count = 1 AndAlso Not IsDefault) Then
+      If Force OrElse ParentService.NameServers.GetDefaults.Count > 1 OrElse (ParentService.NameServers.GetDefaults.Count = 1 AndAlso Not ParentService.NameServers.GetDefaults.Contains(Key)) Then
          retVal = MyBase.Delete
          If retVal.Status = ResponseStatus.Success Then
             If PermissionEngine.GetInstance.CheckPermission("DeleteNameServer") Then
