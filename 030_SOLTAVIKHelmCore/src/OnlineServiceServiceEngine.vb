@@ -133,6 +133,8 @@ Friend NotInheritable Class OnlineServiceServiceEngine
                     Dim OnlineServiceServicEProperties As ServicePropertyCollection = OnlineServiceServiceExtensionElem.Properties.GetPublic()
 
                     If OnlineServiceServicEProperties.Count Then
+                        '** Determine which values we should highlight
+                        IsHighlightedBln = (OnlineServiceServiceRef.ServerId = OnlineServiceServiceExtensionElem.ServerId)
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "NetBiosName", OnlineServiceServiceExtensionElem.ParentServer.Name, IsHighlightedBln))
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "IPAddress", OnlineServiceServiceExtensionElem.ParentServer.CommunicationIp, IsHighlightedBln))
 
@@ -1020,6 +1022,9 @@ Friend NotInheritable Class OnlineServiceServiceEngine
 
                     '** Add the object's key to the result object
                     ResultRef.SetString(OnlineServiceServiceRef.Key)
+
+                    '** The record now exists, so later saves take the update path
+                    OnlineServiceServiceRef.IsNew = False
                 End If
 
             Catch SQLEC
@@ -1323,7 +1328,7 @@ Friend NotInheritable Class OnlineServiceServiceEngine
                     '** Append the file
                     PathStringBuilder.AppendFormat("\{0}\data.xml", TimeStamp)
 
-                    ' Only IOException is caught around the save, and it is logged at Debug level.
+                    ' Only IOException is caught around the save; it is logged and fails the result.
                     ' Any other exception propagates, as do errors from creating the directories
                     ' above, which sit outside this Try. DirectoryInfo.Create also creates missing
                     ' parent folders. XmlDocument.Save overwrites an existing data.xml for the
