@@ -1,0 +1,37 @@
+Imports Microsoft.Win32
+Imports SOLTAVIK.Base.Enumerators
+Imports SOLTAVIK.Helm.Core
+Imports SOLTAVIK.Helm.Core.Enumerators
+Imports Xunit
+
+''' <summary>
+''' A Plan held in memory with its account and limits. With no Helm settings in the registry (Mono's, in a
+''' folder of this run) the billing lookup fails at once, and billing counts as off.
+''' </summary>
+<Collection("Helm registry")>
+Public Class PlanTests
+
+    ''' <summary>The marker a stored end date carries when the plan has none.</summary>
+    Private Const NoEndDate As Long = -777745684L
+
+    Shared Sub New()
+        UseOwnRegistry()
+    End Sub
+
+    Public Sub New()
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\FenreNex\Helm4\SystemSettings", False)
+    End Sub
+
+    <Fact>
+    Public Sub APlanWithoutEndDateIsNotReportedAsExpired()
+        Dim plan As New Plan(20, 10, 30, "Open", True, -1, Date.UtcNow.AddDays(-1).Ticks, NoEndDate, False, True, Date.UtcNow, Date.UtcNow)
+        Field("Plan", "_account").SetValue(plan, Create("Account", -777745684, 10, "acc10", AccountStatusEnum.Active, 1, "acc10@example.com", "", "", "", "", "", "", "GB", "", False, Date.UtcNow, Date.UtcNow))
+        Dim limits As New PlanLimitCollection
+        limits.Add(DirectCast(Create("PlanLimit", "MaxDomains", "Domains", DataTypeEnum.Integer, 20, Guid.Empty, 0, 0, True, 5L, 0L, False, Date.UtcNow, Date.UtcNow), PlanLimit))
+        Field("Plan", "_limits").SetValue(plan, limits)
+
+        ' Available, with a limit set, started and open to all roles: only the general message.
+        Assert.Equal("Generic:38", plan.Availability)
+    End Sub
+
+End Class
