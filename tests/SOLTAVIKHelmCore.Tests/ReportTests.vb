@@ -31,4 +31,17 @@ Public Class ReportTests
         Assert.Equal(String.Empty, result.GetString)
     End Sub
 
+    <Fact>
+    Public Sub ACardNumberIsNotEncryptedWithRc2()
+        For i As Integer = 1 To 30
+            Dim stored As String = CStr([Call](Nothing, "Security.CardEncryption", "Encrypt", "4111111111111111"))
+
+            ' The first two bytes name the algorithm: 00 to 04 is RC2, which only older stored cards carry.
+            Assert.InRange(Integer.Parse(Text.Encoding.ASCII.GetString(Convert.FromBase64String(stored), 0, 2)), 5, 13)
+
+            ' The algorithm is drawn from a generator seeded with the clock's milliseconds.
+            Threading.Thread.Sleep(1)
+        Next
+    End Sub
+
 End Class
