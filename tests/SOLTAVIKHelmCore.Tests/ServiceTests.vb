@@ -1,0 +1,97 @@
+Imports System.Security.Principal
+Imports System.Threading
+Imports Microsoft.Win32
+Imports SOLTAVIK.Helm.Core
+Imports SOLTAVIK.Helm.Core.Enumerators
+Imports SOLTAVIK.Helm.Response
+Imports Xunit
+
+''' <summary>
+''' A domain's data restored from its backup file (under the backup folder that Mono's registry, in a folder
+''' of this run, names) by an administrator login held in memory. The broker is never reached.
+''' </summary>
+<Collection("Helm registry")>
+Public Class ServiceTests
+    Implements IDisposable
+
+    Private Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
+
+    ''' <summary>The parent id the core takes for a top account: no parent is looked up.</summary>
+    Private Const NoParent As Integer = -777745684
+
+    Private ReadOnly _folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmservice-" & Guid.NewGuid().ToString("N"))
+
+    Shared Sub New()
+        UseOwnRegistry()
+    End Sub
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(_folder)
+        Registry.LocalMachine.DeleteSubKeyTree(Settings, False)
+        Registry.LocalMachine.CreateSubKey(Settings).SetValue("BackUpPath", _folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Registry.LocalMachine.DeleteSubKeyTree(Settings, False)
+        IO.Directory.Delete(_folder, True)
+    End Sub
+
+    ''' <summary>An administrator Login of a top account: every permission is granted, none is looked up.</summary>
+    Private Shared Function NewAdministrator() As Login
+        Dim accountRef As Account = DirectCast(Create("Account", NoParent, 10, "acc10", AccountStatusEnum.Active, 1, "acc10@example.com", "", "", "", "", "", "", "GB", "", False, Date.UtcNow, Date.UtcNow), Account)
+        Dim loginRef As Login = DirectCast(Create("Login", 5, "admin", 10, "", "First", "Last", "admin@example.com", LoginStatusEnum.Active, "en-GB", 3, True, False, Date.UtcNow, Date.UtcNow, 0L), Login)
+        Field("Login", "_account").SetValue(loginRef, accountRef)
+        Dim properties As Object = Create("LoginPropertyCollection")
+        DirectCast(properties, Collections.IList).Add(Create("LoginProperty", "IsAutoSignup", SOLTAVIK.Base.Enumerators.DataTypeEnum.stringType, Boolean.FalseString, 5, Date.UtcNow, Date.UtcNow))
+        Field("Login", "_loginProperties").SetValue(loginRef, properties)
+        Return loginRef
+    End Function
+
+    ''' <summary>A Domain with no services, so it has no service extension either.</summary>
+    Private Shared Function NewBareDomain() As OnlineService
+        Dim domain As Domain = NewDomain(7, "example.com")
+        Field("OnlineService", "_services").SetValue(domain, New OnlineServiceServiceList)
+        Return domain
+    End Function
+
+    <Fact>
+    Public Sub AMalformedBackupFileIsReleasedAfterTheFailedRestore()
+        Dim backup As ServiceBackup = DirectCast(Create("ServiceBackup", 21, 20, 1, "backup", "Backup", New Guid(MsFtpGuid), 1, CInt(OnlineServiceType.Types.DOMAIN), "1.0", True, "Provider", False, Date.UtcNow, Date.UtcNow), ServiceBackup)
+        Dim folder As String = IO.Path.Combine(_folder, "example.com", MsFtpGuid, "20240101")
+        IO.Directory.CreateDirectory(folder)
+        Dim path As String = IO.Path.Combine(folder, "data.xml")
+        IO.File.WriteAllText(path, "<backup><site name=""example.com""")
+        Dim domain As OnlineService = NewBareDomain()
+
+        Dim before As IPrincipal = Thread.CurrentPrincipal
+        Thread.CurrentPrincipal = New UserPrincipal(New UserIdentity(NewAdministrator()))
+        Try
+            Assert.ThrowsAny(Of Xml.XmlException)(Function() backup.Restore(domain, Nothing, "20240101"))
+        Finally
+            Thread.CurrentPrincipal = before
+        End Try
+
+        ' The file can be had alone again.
+        Using other As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMissingBackupFileIsReportedForADomainWithoutTheExtension()
+        Dim extension As ServiceExtension = DirectCast(Create("ServiceExtension", 31, 20, 1, "ext", "Extension", New Guid(SmarterMailGuid), 1, CInt(OnlineServiceType.Types.DOMAIN), "1.0", True, "Provider", False, Date.UtcNow, Date.UtcNow), ServiceExtension)
+        Dim domain As OnlineService = NewBareDomain()
+
+        Dim before As IPrincipal = Thread.CurrentPrincipal
+        Thread.CurrentPrincipal = New UserPrincipal(New UserIdentity(NewAdministrator()))
+        Try
+            Dim result As Result = extension.Restore(domain, "20240101")
+
+            Assert.Equal(ResponseStatus.Error, result.Status)
+            Assert.Equal(39, result.StatusCode)
+            Assert.Equal("DomainError", result.TranslationCategory)
+        Finally
+            Thread.CurrentPrincipal = before
+        End Try
+    End Sub
+
+End Class
