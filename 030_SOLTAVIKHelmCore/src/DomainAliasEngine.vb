@@ -266,8 +266,8 @@ Friend NotInheritable Class DomainAliasEngine
     End Function
 
     ''' <summary>
-    ''' Only the Boolean is returned. A SqlException is logged and the method returns False, the
-    ''' same as when no alias matches.
+    ''' Only the Boolean is returned. A SqlException is logged and then passed on to the
+    ''' caller.
     ''' </summary>
     Friend Shared Overloads Function Exists(ByVal OnlineServiceId As Integer, ByVal Name As String) As Boolean
 
@@ -289,7 +289,7 @@ Friend NotInheritable Class DomainAliasEngine
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Exists", String.Format("Executing stored procedure CheckDomainAliasExists with parameters (@OnlineServiceId: {0}, @Name: {1}).", OnlineServiceId, Name))
 
             ' aliasExists is filled by the call. It stays False if the call returns anything
-            ' other than 0 or throws.
+            ' other than 0.
             Select Case Helm4DB.CheckDomainAliasExists(conn, OnlineServiceId, Name, aliasExists, AliasId)
 
                 Case 0
@@ -313,6 +313,7 @@ Friend NotInheritable Class DomainAliasEngine
             Next
 
             result.AdvancedErrors = String.Format("An exception occurred while attempting to check for a Domain Alias: {0}", ex.StackTrace)
+            Throw
 
         Finally
 
@@ -381,6 +382,7 @@ Friend NotInheritable Class DomainAliasEngine
             Next
 
             result.AdvancedErrors = String.Format("An exception occurred while attempting to check for a Domain Alias: {0}", ex.StackTrace)
+            Throw
 
         Finally
 

@@ -574,8 +574,7 @@ Friend NotInheritable Class OnlineServiceEngine
     'Check if a Online Service exists
     Friend Shared Function Exists(ByVal [Name] As String, ByVal OnlineServiceTypeCode As Integer) As Boolean
         ' Returns the IsActive output of CheckOnlineServiceExists. A SQL failure is logged and
-        ' returns False, the same as a missing record. Exceptions other than SqlException
-        ' reach the caller.
+        ' then passed on to the caller, as are all other exceptions.
         Dim IsActive As Boolean = False
         Dim ResultRef As New Result
         'Connect to the database
@@ -602,6 +601,7 @@ Friend NotInheritable Class OnlineServiceEngine
                 Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Exists", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", Sqle.Procedure, Sqle.Number, Sqle.Message))
             Next
             ResultRef.AdvancedErrors = String.Format("An exception occurred while attempting to check for an Online Service: {0}", ex.StackTrace)
+            Throw
         Finally
             If Not ReaderRef Is Nothing Then
                 ReaderRef.Dispose()
