@@ -872,11 +872,14 @@ Public Class Service
                         Tasks = New TaskCollection
                         '--Open the FileStream and save its contents into the XmlDocument.
                         FileStream = FileInfo.Open(FileMode.Open, FileAccess.Read, FileShare.None)
-                        Xml.Load(FileStream)
-                        ' The stream is closed before the broker call, so the file is not held
-                        ' during the restore.
-                        FileStream.Close()
-                        FileStream.Dispose()
+                        Try
+                            Xml.Load(FileStream)
+                        Finally
+                            ' The stream is closed before the broker call, so the file is not held
+                            ' during the restore.
+                            FileStream.Close()
+                            FileStream.Dispose()
+                        End Try
                         '--Create the Restore Task object.
                         RestoreTaskParams = New ParameterPropertyCollection
                         ' The XML is sent as Base64 text in the RestoreData parameter.
