@@ -296,8 +296,16 @@ Public NotInheritable Class ServiceMethodParameterCollection
     ''' </returns>
     Public Overloads Function Contains(ByVal ParameterId As Integer, _
                                        ByRef ServiceMethodParameterRef As ServiceMethodParameter) As Boolean
-        ' Entries are keyed by the parameter id's string form, so 42 is looked up as "42".
-        Return MyBase.Contains(ParameterId.ToString, ServiceMethodParameterRef)
+        ' Entries are keyed by provider method id and parameter name, so the id is compared
+        ' item by item.
+        Dim i As Integer
+        For i = 0 To Me.Count - 1
+            If Me(i).ParameterId = ParameterId Then
+                ServiceMethodParameterRef = Me(i)
+                Return True
+            End If
+        Next
+        Return False
     End Function
 
     ''' <summary>
