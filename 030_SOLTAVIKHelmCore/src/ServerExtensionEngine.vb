@@ -854,9 +854,9 @@ Friend NotInheritable Class ServerExtensionEngine
         ' may go on. Any other call returns Success with code 5 and changes nothing.
         If ParentServerRef.IsSynchronising AndAlso Not IsParentRefreshing Then
 
-            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "UpdateServerExtension", String.Format("Unable to start refresh for Server Extension {0} as a refresh is currentl being performed on the parent Server.", DirectCast(IIf(VirtualServerExtensionRef Is Nothing, StoredServerExtensionRef, VirtualServerExtensionRef), ServerExtension).Key))
+            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "UpdateServerExtension", String.Format("Unable to start refresh for Server Extension {0} as a refresh is currentl being performed on the parent Server.", If(VirtualServerExtensionRef, StoredServerExtensionRef).Key))
 
-            ResultRef.SetResponse(Response.ResponseStatus.Success, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerExtensionSuccess", String.Format("serverextensionname={0}", DirectCast(IIf(VirtualServerExtensionRef Is Nothing, StoredServerExtensionRef, VirtualServerExtensionRef), ServerExtension).Name))
+            ResultRef.SetResponse(Response.ResponseStatus.Success, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerExtensionSuccess", String.Format("serverextensionname={0}", If(VirtualServerExtensionRef, StoredServerExtensionRef).Name))
 
         Else
             Try
