@@ -8,8 +8,6 @@ Imports Xunit
 <Collection("Helm registry")>
 Public Class ConnectionStringTests
 
-    Private Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
-
     Shared Sub New()
         UseOwnRegistry()
     End Sub

@@ -11,6 +11,9 @@ Friend Module Core
     Friend Const MsFtpGuid As String = "26C5ADFD-EB95-4F35-AC21-1F880E2618B1"
     Friend Const SmarterMailGuid As String = "E2EA7F3E-C089-4E81-9097-55F13621DE4D"
 
+    ''' <summary>Helm's settings key, which the core reads from the registry.</summary>
+    Friend Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
+
     Private Const Members As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
 
     Private ReadOnly Assembly As Assembly = GetType(Domain).Assembly
@@ -51,6 +54,27 @@ Friend Module Core
     ''' <summary>An online service service of a Domain, as the engine reads it.</summary>
     Friend Function NewService(ByVal DomainId As Integer, ByVal ServiceId As Integer, ByVal ProviderGuid As String) As OnlineServiceService
         Return DirectCast(Create("OnlineServiceService", DomainId, ServiceId, "!$%NULL%$!", 1, "svc" & ServiceId, "Service " & ServiceId, New Guid(ProviderGuid), 1, CInt(OnlineServiceType.Types.DOMAIN), "1.0", True, "Provider", False, Date.UtcNow, Date.UtcNow), OnlineServiceService)
+    End Function
+
+    ''' <summary>The parent id the core takes for a top account: no parent is looked up.</summary>
+    Friend Const NoParent As Integer = -777745684
+
+    ''' <summary>An Account as the engine reads it from the database.</summary>
+    Friend Function NewAccount(ByVal ParentAccountId As Integer, ByVal AccountId As Integer, ByVal IsSignUp As Boolean) As Account
+        Return DirectCast(Create("Account", ParentAccountId, AccountId, "acc" & AccountId, Enumerators.AccountStatusEnum.Active, 1, "acc" & AccountId & "@example.com", "", "", "", "", "", "", "GB", "", IsSignUp, Date.UtcNow, Date.UtcNow), Account)
+    End Function
+
+    ''' <summary>A Login of the Account whose role holds no permission; an administrator is granted every one.</summary>
+    Friend Function NewLogin(ByVal AccountRef As Account, ByVal IsAdministrator As Boolean, ByVal IsDemo As Boolean) As Login
+        Dim loginRef As Login = DirectCast(Create("Login", 5, "user", AccountRef.AccountId, "", "First", "Last", "user@example.com", LoginStatusEnum.Active, "en-GB", 3, IsAdministrator, IsDemo, Date.UtcNow, Date.UtcNow, 0L), Login)
+        Field("Login", "_account").SetValue(loginRef, AccountRef)
+        Dim properties As Object = Create("LoginPropertyCollection")
+        DirectCast(properties, Collections.IList).Add(Create("LoginProperty", "IsAutoSignup", SOLTAVIK.Base.Enumerators.DataTypeEnum.stringType, Boolean.FalseString, 5, Date.UtcNow, Date.UtcNow))
+        Field("Login", "_loginProperties").SetValue(loginRef, properties)
+        Dim role As Object = Create("LoginRole", 3, "Role", "", AccountRef.AccountId, Date.UtcNow, Date.UtcNow)
+        Field("LoginRole", "_permissions").SetValue(role, Create("PermissionCollection"))
+        Field("Login", "_loginRole").SetValue(loginRef, role)
+        Return loginRef
     End Function
 
 End Module

@@ -10,8 +10,6 @@ Imports Xunit
 Public Class CoreEngineTests
     Implements IDisposable
 
-    Private Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
-
     Private ReadOnly _folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmcoreengine-" & Guid.NewGuid().ToString("N"))
 
     Shared Sub New()

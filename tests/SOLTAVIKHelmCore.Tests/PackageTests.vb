@@ -7,19 +7,12 @@ Imports Xunit
 ''' </summary>
 Public Class PackageTests
 
-    ''' <summary>The parent id the core takes for a top account: no parent is looked up.</summary>
-    Private Const NoParent As Integer = -777745684
-
-    Private Shared Function NewAccount(ByVal ParentAccountId As Integer, ByVal AccountId As Integer) As Account
-        Return DirectCast(Create("Account", ParentAccountId, AccountId, "acc" & AccountId, AccountStatusEnum.Active, 1, "acc" & AccountId & "@example.com", "", "", "", "", "", "", "GB", "", False, Date.UtcNow, Date.UtcNow), Account)
-    End Function
-
     <Theory>
     <InlineData(False, True)>
     <InlineData(True, False)>
     Public Sub AnAutoSignupLoginHoldsOnlyTheSignupPermissionsOfItsAccountRole(ByVal IsAutoSignup As Boolean, ByVal Expected As Boolean)
-        Dim reseller As Account = NewAccount(NoParent, 10)
-        Dim customer As Account = NewAccount(10, 11)
+        Dim reseller As Account = NewAccount(NoParent, 10, False)
+        Dim customer As Account = NewAccount(10, 11, False)
         Field("Account", "_parent").SetValue(customer, reseller)
         Dim permissions As Object = Create("PermissionCollection")
         DirectCast(permissions, Collections.IList).Add(Create("Permission", 1, "AddDomain", "Add Domain", "", 1, Date.UtcNow, Date.UtcNow))

@@ -16,7 +16,7 @@ Public Class PaymentsTests
     End Sub
 
     Public Sub New()
-        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\FenreNex\Helm4\SystemSettings", False)
+        Registry.LocalMachine.DeleteSubKeyTree(Settings, False)
         Field("Data.HelmData", "_connectionString").SetValue(Nothing, String.Empty)
     End Sub
 

@@ -19,7 +19,7 @@ Public Class PlanTests
     End Sub
 
     Public Sub New()
-        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\FenreNex\Helm4\SystemSettings", False)
+        Registry.LocalMachine.DeleteSubKeyTree(Settings, False)
     End Sub
 
     <Fact>

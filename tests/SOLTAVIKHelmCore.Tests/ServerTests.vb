@@ -11,7 +11,6 @@ Imports Xunit
 Public Class ServerTests
     Implements IDisposable
 
-    Private Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
     Private Const ServerIp As String = "127.0.0.2"
     Private Const StoredTicks As Long = 638000000000000000
 

@@ -14,11 +14,6 @@ Imports Xunit
 Public Class ServiceTests
     Implements IDisposable
 
-    Private Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
-
-    ''' <summary>The parent id the core takes for a top account: no parent is looked up.</summary>
-    Private Const NoParent As Integer = -777745684
-
     Private ReadOnly _folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmservice-" & Guid.NewGuid().ToString("N"))
 
     Shared Sub New()
@@ -35,17 +30,6 @@ Public Class ServiceTests
         Registry.LocalMachine.DeleteSubKeyTree(Settings, False)
         IO.Directory.Delete(_folder, True)
     End Sub
-
-    ''' <summary>An administrator Login of a top account: every permission is granted, none is looked up.</summary>
-    Private Shared Function NewAdministrator() As Login
-        Dim accountRef As Account = DirectCast(Create("Account", NoParent, 10, "acc10", AccountStatusEnum.Active, 1, "acc10@example.com", "", "", "", "", "", "", "GB", "", False, Date.UtcNow, Date.UtcNow), Account)
-        Dim loginRef As Login = DirectCast(Create("Login", 5, "admin", 10, "", "First", "Last", "admin@example.com", LoginStatusEnum.Active, "en-GB", 3, True, False, Date.UtcNow, Date.UtcNow, 0L), Login)
-        Field("Login", "_account").SetValue(loginRef, accountRef)
-        Dim properties As Object = Create("LoginPropertyCollection")
-        DirectCast(properties, Collections.IList).Add(Create("LoginProperty", "IsAutoSignup", SOLTAVIK.Base.Enumerators.DataTypeEnum.stringType, Boolean.FalseString, 5, Date.UtcNow, Date.UtcNow))
-        Field("Login", "_loginProperties").SetValue(loginRef, properties)
-        Return loginRef
-    End Function
 
     ''' <summary>A Domain with no services, so it has no service extension either.</summary>
     Private Shared Function NewBareDomain() As OnlineService
@@ -64,7 +48,7 @@ Public Class ServiceTests
         Dim domain As OnlineService = NewBareDomain()
 
         Dim before As IPrincipal = Thread.CurrentPrincipal
-        Thread.CurrentPrincipal = New UserPrincipal(New UserIdentity(NewAdministrator()))
+        Thread.CurrentPrincipal = New UserPrincipal(New UserIdentity(NewLogin(NewAccount(NoParent, 10, False), True, False)))
         Try
             Assert.ThrowsAny(Of Xml.XmlException)(Function() backup.Restore(domain, Nothing, "20240101"))
         Finally
@@ -82,7 +66,7 @@ Public Class ServiceTests
         Dim domain As OnlineService = NewBareDomain()
 
         Dim before As IPrincipal = Thread.CurrentPrincipal
-        Thread.CurrentPrincipal = New UserPrincipal(New UserIdentity(NewAdministrator()))
+        Thread.CurrentPrincipal = New UserPrincipal(New UserIdentity(NewLogin(NewAccount(NoParent, 10, False), True, False)))
         Try
             Dim result As Result = extension.Restore(domain, "20240101")
 

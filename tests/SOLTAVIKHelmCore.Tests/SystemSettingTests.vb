@@ -11,8 +11,6 @@ Imports Xunit
 Public Class SystemSettingTests
     Implements IDisposable
 
-    Private Const Settings As String = "SOFTWARE\FenreNex\Helm4\SystemSettings"
-
     Private ReadOnly _folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "helmsystemsetting-" & Guid.NewGuid().ToString("N"))
 
     Shared Sub New()
