@@ -75,7 +75,7 @@ Partial Public NotInheritable Class Account
                     ' Unlike MiscOnly, this lookup passes a fixed value instead of this
                     ' account's id, so the name is checked apart from AccountRef.
                     Case LoginModeEnum.EmailOnly
-                        PartialResult = LoginEngine.GetInstance.GetLogin(LoginName, -777745684, LoginRef)
+                        PartialResult = LoginEngine.GetInstance.GetLogin(LoginName, Structures.VoidValue.VoidInteger, LoginRef)
                         If PartialResult.Status = ResponseStatus.Success AndAlso LoginRef Is Nothing Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateLogin", String.Format("Unable to find a Login matching the name {0}. Attempting to create Login...", LoginName))
                             CanCreateLogin = True
@@ -98,14 +98,14 @@ Partial Public NotInheritable Class Account
                     If IsAdministrator Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateLogin", String.Format("Attempting to create administrator Login for Account Id: {0}.", AccountRef.AccountId))
                         ' Create new Login and assign the Administrators Role
-                        NewRoleId = -777745684
+                        NewRoleId = Structures.VoidValue.VoidInteger
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateLogin", String.Format("Attempting to create standard Login for Account Id: {0}.", AccountRef.AccountId))
                         'Create new Login with specified Role
                         If AssignedRole Is Nothing Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateLogin", "No Login Role was provided. Creating an Auto Signup Login.")
 
-                            NewRoleId = -777745684
+                            NewRoleId = Structures.VoidValue.VoidInteger
                         Else
                             NewRoleId = AssignedRole.RoleId
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateLogin", String.Format("Assigning Login Role Id {0} to new Login.", NewRoleId))

@@ -128,7 +128,7 @@ Partial Public NotInheritable Class Account
             Try
 
                 ' Set the AccountNumberPrefix property
-                objResponseResult = AccountPropertyEngine.GetInstance.GetAccountProperties(-777745684, objAccountPropertyList)
+                objResponseResult = AccountPropertyEngine.GetInstance.GetAccountProperties(Structures.VoidValue.VoidInteger, objAccountPropertyList)
                 If CType(objResponseResult, Response.Response).Status = ResponseStatus.Success Then
 
                     For Each objAccountProperty As AccountProperty In objAccountPropertyList

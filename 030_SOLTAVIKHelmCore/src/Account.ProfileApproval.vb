@@ -298,7 +298,7 @@ Partial Public NotInheritable Class Account
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreatePlanTemplate", String.Format("Unable to create the Plan Template {0} as a Plan Template of this name already exists.", TemplateName))
                         objResult.SetResponse(ResponseStatus.Fail, 30, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanTemplateError")
                     Else
-                        objPartialResult = PlanTemplateEngine.Create(Me._accountId, TemplateName, -777745684, False, False, False, PlanTemplateRef)
+                        objPartialResult = PlanTemplateEngine.Create(Me._accountId, TemplateName, Structures.VoidValue.VoidInteger, False, False, False, PlanTemplateRef)
                         If objPartialResult.Status = ResponseStatus.Success Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreatePlanTemplate", _
                             String.Format("Successfully created Plan Template Id {0} for Account Id {1}.", PlanTemplateRef.PlanTemplateId, _accountId))

@@ -52,7 +52,7 @@ Partial Public NotInheritable Class Account
 
             ' A failed engine call is only logged. Filtering still runs over whatever the
             ' collection holds, possibly nothing.
-            engineResult = NameServerEngine.GetInstance().GetNameServers(-777745684, allNameServers)
+            engineResult = NameServerEngine.GetInstance().GetNameServers(Structures.VoidValue.VoidInteger, allNameServers)
             If (engineResult.Status = ResponseStatus.Success) Then
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetNameServers", String.Format("Successfuly retrieved the Name Server(s) for Account Id: {0}", _accountId))
             Else
@@ -106,7 +106,7 @@ Partial Public NotInheritable Class Account
     Public Function GetDiskspace(ByVal StartDate As Date, ByVal EndDate As Date, ByVal OnlineServiceTypeCode As Integer, ByVal Type As ProviderType, ByRef DiskspaceDocumentRef As XmlDocument) As Result
         Dim accountResult As Result = Nothing
         ' Passed to the engine unchanged when Type is Nothing.
-        Dim providerTypeCode As Integer = -777745684
+        Dim providerTypeCode As Integer = Structures.VoidValue.VoidInteger
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetDiskspace", String.Format("Attempting to retrieve the Diskspace for Account Id {0}.", _accountId))
         Try
             ' Equal start and end dates pass. Only a start strictly later than the end is
@@ -147,7 +147,7 @@ Partial Public NotInheritable Class Account
 
     Public Function GetBandwidth(ByVal StartDate As Date, ByVal EndDate As Date, ByVal OnlineServiceTypeCode As Integer, ByVal Type As ProviderType, ByRef BandwidthDocumentRef As XmlDocument) As Result
         Dim accountResult As Result = Nothing
-        Dim providerTypeCode As Integer = -777745684
+        Dim providerTypeCode As Integer = Structures.VoidValue.VoidInteger
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetBandWidth", String.Format("Attempting to retrieve the Bandwidth for Account Id {0}.", _accountId))
         Try
 

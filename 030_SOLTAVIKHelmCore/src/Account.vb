@@ -412,7 +412,7 @@ Partial Public NotInheritable Class Account
         Get
             ' For the parent id -777745684 no lookup is made, so Parent is Nothing and HasParent
             ' is False. A lookup that returns Nothing is repeated on every read.
-            If (_parent Is Nothing) AndAlso (_parentAccountId <> -777745684) Then
+            If (_parent Is Nothing) AndAlso (_parentAccountId <> Structures.VoidValue.VoidInteger) Then
                 AccountEngine.GetInstance().GetAccount(_parentAccountId, _parent)
             End If
             Return _parent
@@ -643,7 +643,7 @@ Partial Public NotInheritable Class Account
             If (_planTemplates Is Nothing) Then
                 _planTemplates = New PlanTemplateCollection
                 If (Me.Parent Is Nothing) Then
-                    PlanTemplateEngine.GetPlanTemplates(-777745684, _planTemplates)
+                    PlanTemplateEngine.GetPlanTemplates(Structures.VoidValue.VoidInteger, _planTemplates)
                 Else
                     For Each pack As Package In Me.Packages
                         _planTemplates.AddRange(pack.PlanTemplates)

@@ -1131,7 +1131,7 @@ Public NotInheritable Class AccountEngine
 
             ' The same number is used for a missing role below, so keep the two values in
             ' step.
-            ParentAccountId = -777745684
+            ParentAccountId = Structures.VoidValue.VoidInteger
 
         Else
 
@@ -1144,7 +1144,7 @@ Public NotInheritable Class AccountEngine
         'Default RoleId to a non existent accountRoleId - this value will be checked by the stored procedures
         If AccountRef.Role Is Nothing Then
 
-            RoleId = -777745684
+            RoleId = Structures.VoidValue.VoidInteger
 
         Else
 

@@ -64,7 +64,7 @@ Friend NotInheritable Class AccountMessageEngine
         Dim CurrentDateUTC As DateTime = DateTime.UtcNow
         ' When the message has no expiry date this default tick value is passed to the new
         ' AccountMessage unchanged; only a set ExpiryDateUTC replaces it.
-        Dim ExpiryDateTicks As Long = -777745684
+        Dim ExpiryDateTicks As Long = Structures.VoidValue.VoidInteger
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", String.Format("Attempting to create a message for Account Id {0}.", AccountId))
 

@@ -346,7 +346,7 @@ Public NotInheritable Class AccountNote
                         ' earlier than the expiry. For example, reminder 500 and expiry 500
                         ' fail with code 54, while 499 and 500 pass. Nothing is written when
                         ' this check fails.
-                        If _ExpiryDateUTC <> -777745684L AndAlso _
+                        If _ExpiryDateUTC <> Structures.VoidValue.VoidInteger64 AndAlso _
                             _reminderDateUTC >= _ExpiryDateUTC Then
                             Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", _
                                     ClassName, "Save", String.Format("Unable to save the Account Note Id {0} as the Reminder and Expiry Dates are invalid.", _noteId))

@@ -70,10 +70,10 @@ Friend NotInheritable Class AccountNoteEngine
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", "Attempting to create an Account Note.")
 
         ' Check if the NotificationDate or ExpiryDate value is the default value and change it so we don't allow zeros.
-        If NotificationDate = 0 Then NotificationDate = -777745684L
+        If NotificationDate = 0 Then NotificationDate = Structures.VoidValue.VoidInteger64
         ' Only an exact zero is replaced. Negative values, including the replacement value
         ' itself, pass through unchanged.
-        If ExpiryDate = 0 Then ExpiryDate = -777745684L
+        If ExpiryDate = 0 Then ExpiryDate = Structures.VoidValue.VoidInteger64
 
         Try
             ' Create the account note object.

@@ -145,7 +145,7 @@ Public NotInheritable Class AccountRoleCollection
                             ' friendly_name and description pass through translation. The
                             ' untranslated name attribute becomes the Template, and every
                             ' template is public.
-                            accountRoleRef = New AccountRole(tempAccountRoleId, -777745684, _
+                            accountRoleRef = New AccountRole(tempAccountRoleId, Structures.VoidValue.VoidInteger, _
                                 SOLTAVIK.Base.TranslationEngine.GetInstance().Translation.Translate(reader.GetAttribute("friendly_name")), _
                                 SOLTAVIK.Base.TranslationEngine.GetInstance().Translation.Translate(reader.GetAttribute("description")), True, reader.GetAttribute("name"), _
                                 DateTime.UtcNow, DateTime.UtcNow)

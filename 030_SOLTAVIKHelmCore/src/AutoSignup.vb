@@ -201,7 +201,7 @@ Public NotInheritable Class AutoSignup
       ' Create the Auto Signup.
       AutoSignupResult = LoginEngine.getInstance().create(AutoSignupLoginName, _
        _accountId, AutoSignupLoginName, "!$%NULL%$!", "!$%NULL%$!", "!$%NULL%$!", _
-       "!$%NULL%$!", -777745684, False, False, AutoSignupLogin)
+       "!$%NULL%$!", Structures.VoidValue.VoidInteger, False, False, AutoSignupLogin)
 
       ' If create fails, res is returned with error 47 and the create result attached.
       If AutoSignupResult.Status = ResponseStatus.success Then

@@ -104,7 +104,7 @@ public NotInheritable Class DnsTemplate
             ' The stored record data is returned only while ResourceId equals the constant the
             ' setter below writes. For any other ResourceId, such as a template linked to a
             ' plan resource, the getter returns the fixed marker string instead.
-            If Me.ResourceId = -777745684 Then
+            If Me.ResourceId = Structures.VoidValue.VoidInteger Then
                 ReturnString = MyBase.DnsRecordData
             End If
             Return ReturnString
@@ -113,7 +113,7 @@ public NotInheritable Class DnsTemplate
             MyBase.DnsRecordData = value
             ' Writing data directly unlinks the template from its resource. ResourceId is set
             ' to the value the getter checks, so the new data becomes readable at once.
-            _resourceId = -777745684
+            _resourceId = Structures.VoidValue.VoidInteger
             ' The cached resource is cleared so the Resource property does not keep returning
             ' the old link after ResourceId changed.
             _resource = Nothing

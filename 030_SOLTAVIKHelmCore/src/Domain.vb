@@ -205,7 +205,7 @@ Public Class Domain
         For Each m_service As OnlineServiceService In MyBase.Services
             m_services.Add(m_service)
         Next
-        If PackageId <> -777745684 Then
+        If PackageId <> Structures.VoidValue.VoidInteger Then
             m_limits = ParentPackage.GetLimits()
         End If
         Return DomainEngine.BuildDnsZone(False, Me, m_services, ParentPlanTemplate.DnsTemplates, m_limits, Overwrite)

@@ -305,7 +305,7 @@ Public NotInheritable Class DomainAlias
                             ' service's main task when it has no backups, otherwise the last
                             ' backup task created for that service. Limits are skipped
                             ' entirely when the parent's PackageId equals this value.
-                            If Not Me.Parent.PackageId = -777745684 Then
+                            If Not Me.Parent.PackageId = Structures.VoidValue.VoidInteger Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", "Setting Limits.")
                                 Task.SetLimits(Me.Parent.ParentPackage.GetLimits())
                             End If

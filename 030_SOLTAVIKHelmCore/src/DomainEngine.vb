@@ -547,7 +547,7 @@ Public NotInheritable Class DomainEngine
                 ' ParentPackage, so the three places must keep using the same number. This
                 ' runs before the Try, so a Nothing AccountRef or PlanTemplateRef throws out
                 ' of this method instead of becoming a Result.
-                DomainRef = New Domain(-1, 1, DomainName, AccountRef.AccountId, -777745684, PlanTemplateRef.PlanTemplateId, Date.UtcNow, Date.UtcNow)
+                DomainRef = New Domain(-1, 1, DomainName, AccountRef.AccountId, Structures.VoidValue.VoidInteger, PlanTemplateRef.PlanTemplateId, Date.UtcNow, Date.UtcNow)
             Else
                 ' With a package, the Domain carries the real PackageId, so the later zone
                 ' steps will read limits from its ParentPackage.
@@ -1036,7 +1036,7 @@ Public NotInheritable Class DomainEngine
                         lobTasks.Add(lobTaskDependency)
                         ' This is the same fixed value InstallDomain stores when there is no
                         ' package. Any other PackageId means ParentPackage is read for limits.
-                        If DomainRef.PackageId <> -777745684 Then
+                        If DomainRef.PackageId <> Structures.VoidValue.VoidInteger Then
                             SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", _
                                                            CLASS_NAME, _
                                                            "BuildDnsZone", _
@@ -1137,7 +1137,7 @@ Public NotInheritable Class DomainEngine
                         lboSuccess = True
 
                         'Try to lookup an ip address or record data.
-                        If lopDnsTemplate.ResourceId = -777745684 Then
+                        If lopDnsTemplate.ResourceId = Structures.VoidValue.VoidInteger Then
                             ' A template whose ResourceId equals the fixed value takes its
                             ' record data as written. Any other ResourceId takes the IpAddress
                             ' of the service whose provider matches the resource.
@@ -1403,7 +1403,7 @@ Public NotInheritable Class DomainEngine
                     lboSuccess = True
 
                     'Try to lookup an ip address or record data.
-                    If lopDnsTemplate.ResourceId = -777745684 Then
+                    If lopDnsTemplate.ResourceId = Structures.VoidValue.VoidInteger Then
                         ' A template with the fixed ResourceId uses its own record data and
                         ' needs no service.
                         lsBuilder.Append(lopDnsTemplate.DnsRecordData)
@@ -1715,7 +1715,7 @@ Public NotInheritable Class DomainEngine
                 lopDnsService = lobDnsServices(0)
                 ' Package limits are attached only when the Domain does not hold the fixed
                 ' no-package value.
-                If DomainRef.PackageId <> -777745684 Then lobLimits = DomainRef.ParentPackage.Limits
+                If DomainRef.PackageId <> Structures.VoidValue.VoidInteger Then lobLimits = DomainRef.ParentPackage.Limits
 
                 'Loop through the services collection to find a match that provides an IP Address.
                 'We need to link this service to the respective DNS record type (iteration, A, CName, etc...).

@@ -339,7 +339,7 @@ Friend NotInheritable Class DomainServiceEngine
                     ' Package id -777745684 is refused in the same way as a reached limit.
                     ' OrElse means ParentPackage is not evaluated for that id. CheckLimit is
                     ' asked whether one more unit fits. No tasks are queued on refusal.
-                    If DomainServiceRef.Parent.PackageId = -777745684 OrElse Not DomainServiceRef.Parent.ParentPackage().CheckLimit(IpLimit.Name, 1) Then
+                    If DomainServiceRef.Parent.PackageId = Structures.VoidValue.VoidInteger OrElse Not DomainServiceRef.Parent.ParentPackage().CheckLimit(IpLimit.Name, 1) Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetIpBased", String.Format("Unable to set Domain Service (Domain Id {0}, Service Id: {1}) to be IP-based as the limit {2} has been reached.", DomainServiceRef.OnlineServiceId, DomainServiceRef.ServiceId, IpLimit.Name))
                         result = New Result
                         result.SetResponse(ResponseStatus.Failure, 80, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("friendlyname={0}", DomainServiceRef.FriendlyName))

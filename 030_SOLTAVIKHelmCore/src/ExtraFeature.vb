@@ -230,7 +230,7 @@ Public Class ExtraFeature
                 End If
             End If
 
-            If Me._endDateUTC <> -777745684 AndAlso DateTime.UtcNow.Ticks > Me._endDateUTC Then
+            If Me._endDateUTC <> Structures.VoidValue.VoidInteger AndAlso DateTime.UtcNow.Ticks > Me._endDateUTC Then
                 If sb.Length = 0 Then
                     sb.Append(TranslationEngine.GetInstance.Translation.Translate("7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", 40, String.Format("expirydate={0}", Me.EndDateLocal)))
                 Else
@@ -268,7 +268,7 @@ Public Class ExtraFeature
                     ' Turning the flag on first calls the engine with -777745684 as the role
                     ' Id. The flag, the dirty state and the cached Roles change only if that
                     ' call succeeds; otherwise the set is silently dropped.
-                    Result = ExtraFeatureEngine.RemoveAccountRole(Me._extraFeatureId, -777745684)
+                    Result = ExtraFeatureEngine.RemoveAccountRole(Me._extraFeatureId, Structures.VoidValue.VoidInteger)
 
                     If Result.Status = ResponseStatus.Success Then
                         Me._isAvailableToAllRoles = value
@@ -332,7 +332,7 @@ Public Class ExtraFeature
             Dim result As Date? = Nothing
 
             ' -777745684 means no end date, which reads back as Nothing.
-            If Me._endDateUTC <> -777745684 Then
+            If Me._endDateUTC <> Structures.VoidValue.VoidInteger Then
                 Dim dt As New Date(Me._endDateUTC, DateTimeKind.Utc)
                 result = dt
             End If
@@ -347,8 +347,8 @@ Public Class ExtraFeature
                     Me._endDateUTC = Value.Value.Ticks
                     Me.IsDirty = True
 
-                ElseIf (Not Value.HasValue AndAlso Not Me._endDateUTC = -777745684) Then
-                    Me._endDateUTC = -777745684
+                ElseIf (Not Value.HasValue AndAlso Not Me._endDateUTC = Structures.VoidValue.VoidInteger) Then
+                    Me._endDateUTC = Structures.VoidValue.VoidInteger
                     Me.IsDirty = True
                 End If
             End If
@@ -378,7 +378,7 @@ Public Class ExtraFeature
         Get
             Dim localtime As DateTime? = Nothing
             ' -777745684 means no end date, which gives Nothing instead of a local time.
-            If Me._endDateUTC <> -777745684 Then
+            If Me._endDateUTC <> Structures.VoidValue.VoidInteger Then
                 Dim unspec As New DateTime(Me._endDateUTC, DateTimeKind.Utc)
                 localtime = unspec.ToLocalTime()
             End If
@@ -495,7 +495,7 @@ Public Class ExtraFeature
             If Me._planTemplate Is Nothing Then
                 ' -777745684 here means the feature belongs to a plan, so the template is
                 ' taken from that plan.
-                If Me._planTemplateId = -777745684 Then
+                If Me._planTemplateId = Structures.VoidValue.VoidInteger Then
                     Me._planTemplate = Me.ParentPlan.ParentTemplate
                 Else
                     PlanTemplateEngine.GetPlanTemplate(Me._planTemplateId, Me._planTemplate)
@@ -522,7 +522,7 @@ Public Class ExtraFeature
             'If the Extra Feature was instantiated from a Master Plan Template, the parent would be a 
             '      Master Plan Template. If it was instantiated from a Customer Plan Template, the parent 
             '      would be a Customer Plan Template.
-            If Me._planId = -777745684 Then
+            If Me._planId = Structures.VoidValue.VoidInteger Then
                 'Extra Feature was instantiated from a Plan Template
                 result = Me.ParentPlanTemplate.ParentAccount
             Else
@@ -726,7 +726,7 @@ Public Class ExtraFeature
     ''' </remarks>
     Public Function AddLimit(ByRef LimitRef As Limit, ByVal IsUnlimited As Boolean) As Result
         ' Unlimited overload: Quantity is passed as -777745684.
-        Return Me.AddLimit(LimitRef, IsUnlimited, -777745684)
+        Return Me.AddLimit(LimitRef, IsUnlimited, Structures.VoidValue.VoidInteger)
     End Function
 
     Private Function AddLimit(ByRef LimitRef As Limit, ByVal IsUnlimited As Boolean, ByVal Quantity As Long) As Result
@@ -933,8 +933,8 @@ Public Class ExtraFeature
         Dim r As New Result
         Dim InnerResult As Result = Nothing
         Dim ef As ExtraFeature = Nothing
-        Dim PlanTemplateId As Int32 = -777745684
-        Dim PlanId As Int32 = -777745684
+        Dim PlanTemplateId As Int32 = Structures.VoidValue.VoidInteger
+        Dim PlanId As Int32 = Structures.VoidValue.VoidInteger
         Dim AccountRole As AccountRole = Nothing
         Dim limit As ExtraFeatureLimit = Nothing
         Dim limitObj As ExtraFeatureLimit = Nothing
@@ -1062,7 +1062,7 @@ Public Class ExtraFeature
                     Try
                         ' When an end date is set, start must be strictly earlier than the stored
                         ' end ticks, so equal values are rejected as well. Raw tick counts are compared.
-                        If Me._endDateUTC <> -777745684 AndAlso Me._startDateUTC >= Me._endDateUTC Then
+                        If Me._endDateUTC <> Structures.VoidValue.VoidInteger AndAlso Me._startDateUTC >= Me._endDateUTC Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", _
                                       String.Format("Unable to save the Extra Feature Id {0} as the Start and End Dates are invalid.", Me._extraFeatureId))
                             r.SetResponse(ResponseStatus.Failure, 16, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError")

@@ -228,16 +228,16 @@ End Class
                     If objDomain.SubDomains.Count > 0 Then
                         SubDomainId = objDomain.SubDomains.Item(0).SubDomainId
                     Else
-                        SubDomainId = -777745684
+                        SubDomainId = Structures.VoidValue.VoidInteger
                     End If
                     If objDomain.Aliases.Count > 0 Then
                         DomainAliasId = objDomain.Aliases.Item(0).DomainAliasId
                     Else
-                        DomainAliasId = -777745684
+                        DomainAliasId = Structures.VoidValue.VoidInteger
                     End If
                     ' WebSiteInterfaceId is always -777745684 and both FP fields are always empty
                     ' here.
-                    Dim NewAPIDomain As New APIDomain(objDomain.OnlineServiceId.ToString, objDomain.PackageId.ToString, objDomain.Name, CInt(objDomain.Status).ToString, SubDomainId.ToString, DomainAliasId.ToString, objDomain.LastModifiedDateLocal.ToString, (-777745684).ToString, _
+                    Dim NewAPIDomain As New APIDomain(objDomain.OnlineServiceId.ToString, objDomain.PackageId.ToString, objDomain.Name, CInt(objDomain.Status).ToString, SubDomainId.ToString, DomainAliasId.ToString, objDomain.LastModifiedDateLocal.ToString, Structures.VoidValue.VoidInteger.ToString, _
                      objDomain.GetDiskspace.GetInteger.ToString, "", "", PackageName, CustomerAccount.Name, CustomersMasterAccount)
                     Me.List.Add(NewAPIDomain)
                 Next

@@ -272,7 +272,7 @@ Public NotInheritable Class InternetProtocolAddress
         Get
 
             'Check if this is the server's IP Address or if this is an OnlineService's IP Address.
-            If (ServerId <> -777745684 AndAlso ParentServer.CommunicationIp = _ipAddress) _
+            If (ServerId <> Structures.VoidValue.VoidInteger AndAlso ParentServer.CommunicationIp = _ipAddress) _
                 OrElse Not ParentService Is Nothing Then
 
                 ' Reached in two cases: the parent server's CommunicationIp equals this

@@ -172,7 +172,7 @@ Public NotInheritable Class Login
     Get
       Dim _lastLogInDate As Nullable(Of Date) = Nothing
 
-      If _lastLogInDateUTC <> -777745684L Then
+      If _lastLogInDateUTC <> Structures.VoidValue.VoidInteger64 Then
         Dim _date As New Date(_lastLogInDateUTC, DateTimeKind.Utc)
         _lastLogInDate = _date
       End If
@@ -193,7 +193,7 @@ Public NotInheritable Class Login
     Get
       Dim _lastLogInDate As Nullable(Of Date) = Nothing
 
-      If _lastLogInDateUTC <> -777745684L Then
+      If _lastLogInDateUTC <> Structures.VoidValue.VoidInteger64 Then
         Dim _date As New Date(_lastLogInDateUTC, DateTimeKind.Utc)
         _lastLogInDate = _date.ToLocalTime()
       End If
@@ -658,7 +658,7 @@ Public NotInheritable Class Login
 
           Else
             _loginRole = Nothing
-            _logInRoleId = -777745684
+            _logInRoleId = Structures.VoidValue.VoidInteger
             _isAdministrator = True
             Me.IsDirty = True
             _response = Me.Save()

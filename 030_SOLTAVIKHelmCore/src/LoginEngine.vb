@@ -73,7 +73,7 @@ Friend NotInheritable Class LoginEngine
             ' A new login gets id -1 and status Active, and the same UTC instant serves as
             ' both its creation and last-modified date.
             LoginRef = New Login(-1, LoginName, AccountId, encryptedPassword, FirstName, LastName, EmailAddress, LoginStatusEnum.Active, _
-                                 LoginCulture, LoginRoleId, IsAdministrator, IsDemo, currentDate, currentDate, -777745684L)
+                                 LoginCulture, LoginRoleId, IsAdministrator, IsDemo, currentDate, currentDate, Structures.VoidValue.VoidInteger64)
             ' LoginRef is assigned before the save, so the caller holds the object even when
             ' the save fails.
             currentResult = LoginRef.Save()
@@ -635,7 +635,7 @@ Friend NotInheritable Class LoginEngine
             ' With no role, the fixed placeholder id is sent in place of a role id, both for
             ' an add and for an update.
             If LoginRef.Role Is Nothing Then
-                intRoleId = -777745684 ' Random number.
+                intRoleId = Structures.VoidValue.VoidInteger
             Else
                 intRoleId = LoginRef.Role.RoleId
             End If
@@ -694,7 +694,7 @@ Friend NotInheritable Class LoginEngine
             End Try
         ElseIf LoginRef.IsDirty Then
             If LoginRef.Role Is Nothing Then
-                intRoleId = -777745684 ' Random number.
+                intRoleId = Structures.VoidValue.VoidInteger
             Else
                 intRoleId = LoginRef.Role.RoleId
             End If

@@ -151,7 +151,7 @@ Public Class Message
             Dim dateTimeUTC As DateTime? = Nothing
 
             'Test for valid expiry date.
-            If (_expiryDateUTC <> -777745684L) Then
+            If (_expiryDateUTC <> Structures.VoidValue.VoidInteger64) Then
                 ' Any other value must be a tick count from 0 to DateTime.MaxValue.Ticks,
                 ' otherwise the DateTime constructor throws ArgumentOutOfRangeException.
                 dateTimeUTC = New DateTime(_expiryDateUTC, DateTimeKind.Utc)
@@ -169,7 +169,7 @@ Public Class Message
             Dim dateTimeLocal As DateTime? = Nothing
 
             'Test for valid expiry date.
-            If (_expiryDateUTC <> -777745684L) Then
+            If (_expiryDateUTC <> Structures.VoidValue.VoidInteger64) Then
                 Dim dateTimeUTC As New DateTime(_expiryDateUTC, DateTimeKind.Utc)
                 ' The conversion uses the time zone of the machine running the code, so two
                 ' servers can show different local expiry times for the same message.
@@ -248,7 +248,7 @@ Public Class Message
                                 ' An author id with no matching account is replaced before
                                 ' storing by the same constant the expiry properties treat as
                                 ' unset.
-                                _authorId = -777745684
+                                _authorId = Structures.VoidValue.VoidInteger
                             End If
 
                             'Update timestamp.

@@ -317,7 +317,7 @@ Friend NotInheritable Class MessageEngine
         Dim Connection As New SqlConnection
         ' This value is sent as @ExpiryDate whenever ExpiryDateUTC has no value. Readers of
         ' the ExpiryDate column must treat it as the marker for no expiry, not as real ticks.
-        Dim TVarLong As Long = -777745684L
+        Dim TVarLong As Long = Structures.VoidValue.VoidInteger64
         Dim InsertedId, RowsAffected As Integer
         Dim SqlError As SqlError
         Dim StringBuilder As New StringBuilder

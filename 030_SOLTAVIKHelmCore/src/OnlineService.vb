@@ -118,7 +118,7 @@ Public Class OnlineService
 
     Public ReadOnly Property ParentPackage() As Package
         Get
-            If _package Is Nothing AndAlso PackageId <> -777745684 Then
+            If _package Is Nothing AndAlso PackageId <> Structures.VoidValue.VoidInteger Then
                 PackageEngine.GetPackage(_packageId, _package)
             End If
             Return _package
@@ -394,7 +394,7 @@ Public Class OnlineService
                 End If
                 m_task = New Task(CStr(m_taskCollection.Count + 1), "Suspend", m_service, m_parameters, OnlineServiceServiceEngine.GetPublicProperties(m_service, Services))
                 m_task.SetOnlineService(Me)
-                If Me.PackageId <> -777745684 Then
+                If Me.PackageId <> Structures.VoidValue.VoidInteger Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Disable", "Setting Limits for Suspend task.")
                     m_task.SetLimits(ParentPackage.GetLimits)
                 End If
@@ -448,11 +448,11 @@ Public Class OnlineService
                             Dim m_onlineServiceService As OnlineServiceService = Nothing
                             m_subParts = ResultRef.Key.Substring(4).Split(CChar("|"))
                             If Services.Contains(Integer.Parse(m_subParts(0)), Integer.Parse(m_subParts(1)), m_onlineServiceService) = True Then
-                                If m_onlineServiceService.Settings.Contains(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, -777745684, m_resultSetting.Name, m_onlineServiceServiceSetting) Then
+                                If m_onlineServiceService.Settings.Contains(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, Structures.VoidValue.VoidInteger, m_resultSetting.Name, m_onlineServiceServiceSetting) Then
                                     m_onlineServiceServiceSetting.SettingValue = m_resultSetting.Value
                                     m_result = m_onlineServiceServiceSetting.Save
                                 Else
-                                    m_result = OnlineServiceServiceSettingEngine.Create(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, -777745684, m_resultSetting.Name, m_resultSetting.Value, m_onlineServiceServiceSetting)
+                                    m_result = OnlineServiceServiceSettingEngine.Create(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, Structures.VoidValue.VoidInteger, m_resultSetting.Name, m_resultSetting.Value, m_onlineServiceServiceSetting)
                                     If m_result.Status = ResponseStatus.Success Then
                                         m_onlineServiceService.Settings.Add(m_onlineServiceServiceSetting)
                                     End If
@@ -464,11 +464,11 @@ Public Class OnlineService
                         ElseIf ResultRef.Key.StartsWith("s:") = True Then
                             Dim m_onlineServiceService As OnlineServiceService = Nothing
                             If Services.Contains(OnlineServiceId, Integer.Parse(ResultRef.Key.Substring(2)), m_onlineServiceService) = True Then
-                                If m_onlineServiceService.Settings.Contains(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, -777745684, m_resultSetting.Name, m_onlineServiceServiceSetting) Then
+                                If m_onlineServiceService.Settings.Contains(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, Structures.VoidValue.VoidInteger, m_resultSetting.Name, m_onlineServiceServiceSetting) Then
                                     m_onlineServiceServiceSetting.SettingValue = m_resultSetting.Value
                                     m_result = m_onlineServiceServiceSetting.Save
                                 Else
-                                    m_result = OnlineServiceServiceSettingEngine.Create(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, -777745684, m_resultSetting.Name, m_resultSetting.Value, m_onlineServiceServiceSetting)
+                                    m_result = OnlineServiceServiceSettingEngine.Create(m_onlineServiceService.OnlineServiceId, m_onlineServiceService.ServiceId, Structures.VoidValue.VoidInteger, m_resultSetting.Name, m_resultSetting.Value, m_onlineServiceServiceSetting)
                                     If m_result.Status = ResponseStatus.Success Then
                                         m_onlineServiceService.Settings.Add(m_onlineServiceServiceSetting)
                                     End If
@@ -553,7 +553,7 @@ Public Class OnlineService
 
     Public Function GetDiskspace(ByVal StartDate As Date, ByVal EndDate As Date, ByVal Type As ProviderType, ByRef DiskspaceDocument As Xml.XmlDocument) As Result
         Dim m_diskspace As Result = Nothing
-        Dim m_type As Int32 = -777745684
+        Dim m_type As Int32 = Structures.VoidValue.VoidInteger
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDiskspace", String.Format("Attempting to retrieve the Diskspace for Online Service Id {0}.", OnlineServiceId))
         Try
@@ -611,7 +611,7 @@ Public Class OnlineService
 
     Public Function GetBandwidth(ByVal StartDate As Date, ByVal EndDate As Date, ByVal Type As ProviderType, ByRef BandwidthDocument As Xml.XmlDocument) As Result
         Dim m_bandwidth As Result = Nothing
-        Dim m_type As Int32 = -777745684
+        Dim m_type As Int32 = Structures.VoidValue.VoidInteger
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandWidth", String.Format("Attempting to retrieve the Bandwidth for Online Service Id {0}.", OnlineServiceId))
         Try

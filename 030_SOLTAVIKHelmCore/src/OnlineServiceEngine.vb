@@ -770,7 +770,7 @@ Friend NotInheritable Class OnlineServiceEngine
             If PackageResourceRef.Parent.ParentPlan.ParentTemplate.PrimaryResource Is Nothing Then
                 ' This value is assigned whenever the template has no primary resource.
                 ' ParentId is only compared with ResourceId below.
-                ParentId = -777745684
+                ParentId = Structures.VoidValue.VoidInteger
             Else
                 ParentId = PackageResourceRef.Parent.ParentPlan.ParentTemplate.PrimaryResource.ResourceId
             End If
@@ -780,7 +780,7 @@ Friend NotInheritable Class OnlineServiceEngine
             ServicesRef = PlanTemplateResourceRef.Services
             DistributionPrimary = PlanTemplateResourceRef.IsDistributedToPrimaryResource
             If PlanTemplateResourceRef.ParentTemplate.PrimaryResource Is Nothing Then
-                ParentId = -777745684
+                ParentId = Structures.VoidValue.VoidInteger
             Else
                 ParentId = PlanTemplateResourceRef.ParentTemplate.PrimaryResource.ResourceId
             End If
@@ -1024,12 +1024,12 @@ Friend NotInheritable Class OnlineServiceEngine
         Else
             Try
                 If PlanTemplateRef.PrimaryResource Is Nothing Then
-                    ReturnValue = -777745684
+                    ReturnValue = Structures.VoidValue.VoidInteger
                 Else
                     ReturnValue = CType(PlanTemplateRef.PrimaryResource.ResourceId, Integer)
                 End If
 
-                If ReturnValue = -777745684 Then
+                If ReturnValue = Structures.VoidValue.VoidInteger Then
                     'Primary Resource does not exist
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SelectServices", "No Primary Resource was specified. Resources will be selected from the Plan Template.")
                     PlanTemplateResourcesRef = PlanTemplateRef.Resources

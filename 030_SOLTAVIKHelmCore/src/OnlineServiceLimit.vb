@@ -98,7 +98,7 @@ Public NotInheritable Class OnlineServiceLimit
 
             ' When the package id is -777745684, no package check is made and the limit counts
             ' as available.
-            If Parent.PackageId <> -777745684 Then
+            If Parent.PackageId <> Structures.VoidValue.VoidInteger Then
                 Available = Parent.ParentPackage.CheckLimitIsAvailable(Name, _
                                                                        ProviderGuid, _
                                                                        ProviderType.Code, _
@@ -120,7 +120,7 @@ Public NotInheritable Class OnlineServiceLimit
             Dim Reached As Boolean = True
 
             ' When the package id is -777745684, the limit always counts as reached.
-            If Parent.PackageId <> -777745684 Then
+            If Parent.PackageId <> Structures.VoidValue.VoidInteger Then
                 ' For a Boolean limit, reached is the same as the package reporting it
                 ' available. Other types ask the package whether one more increment is
                 ' allowed.
@@ -181,7 +181,7 @@ Public NotInheritable Class OnlineServiceLimit
             ' When the package id is -777745684 there is no package limit to read, so the
             ' assigned value is this limit's own usage. Otherwise it comes from the owning
             ' package's limit of the same name, provider and type.
-            If Parent.PackageId = -777745684 Then
+            If Parent.PackageId = Structures.VoidValue.VoidInteger Then
 
                 LimitValue = Usage
 
@@ -274,7 +274,7 @@ Public NotInheritable Class OnlineServiceLimit
             ' The parent package limit is looked up before any change, and only when hierarchy
             ' updates are requested and the package id is not -777745684. Otherwise
             ' ParentLimit stays Nothing and only this limit changes.
-            If Parent.PackageId <> -777745684 AndAlso UpdateHierarchy Then
+            If Parent.PackageId <> Structures.VoidValue.VoidInteger AndAlso UpdateHierarchy Then
 
                 ParentLimit = Parent.ParentPackage.GetLimit(Name, ProviderGuid, ProviderType.Code, OnlineServiceType.Code)
 
@@ -309,7 +309,7 @@ Public NotInheritable Class OnlineServiceLimit
 
                     ' Usage already at Long.MaxValue or at -777745684 is not incremented, and
                     ' no save happens for this limit.
-                    If _usageValue = Long.MaxValue OrElse _usageValue = -777745684 Then
+                    If _usageValue = Long.MaxValue OrElse _usageValue = Structures.VoidValue.VoidInteger Then
 
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetUsage", String.Format("Unable to increment the usage value for Online Service Id {0} as the Usage is currently set to the highest possible value.", _onlineServiceId))
 
@@ -354,7 +354,7 @@ Public NotInheritable Class OnlineServiceLimit
 
                     Dim PreviousValue As Long = _usageValue
 
-                    If _usageValue <> -777745684 Then
+                    If _usageValue <> Structures.VoidValue.VoidInteger Then
                         If _usageValue > Value Then
 
                             Operation = SOLTAVIK.Base.Enumerators.LimitActionType.Decrement

@@ -94,7 +94,7 @@ Public Class OnlineServiceService
             ' instead of reloading.
             If _settings Is Nothing Then
                 _settings = New OnlineServiceServiceSettingList
-                OnlineServiceServiceSettingEngine.GetSettings(_onlineServiceId, MyBase.ServiceId, -777745684, _settings)
+                OnlineServiceServiceSettingEngine.GetSettings(_onlineServiceId, MyBase.ServiceId, Structures.VoidValue.VoidInteger, _settings)
             Else
                 _settings.Clean()
             End If
@@ -487,7 +487,7 @@ Public Class OnlineServiceService
                         _tasks.Add(_task)
                         ' Package limits are attached to the task only when PackageId differs
                         ' from -777745684. With that value the broker runs without limits.
-                        If Parent.PackageId <> -777745684 Then
+                        If Parent.PackageId <> Structures.VoidValue.VoidInteger Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Execute", "Setting Limits.")
                             _task.SetLimits(Parent.ParentPackage.GetLimits)
                         End If
@@ -535,11 +535,11 @@ Public Class OnlineServiceService
     Public Function GetSetting(ByVal Name As String) As OnlineServiceServiceSetting
         Dim _setting As OnlineServiceServiceSetting = Nothing
         ' The lookup uses the same -777745684 argument as the load in Settings.
-        _setting = Settings(_onlineServiceId, ServiceId, -777745684, Name)
+        _setting = Settings(_onlineServiceId, ServiceId, Structures.VoidValue.VoidInteger, Name)
         If _setting Is Nothing Then
             ' A missing setting comes back as a new object with an empty value and index
             ' Settings.Count. It is not added to Settings here.
-            _setting = New OnlineServiceServiceSetting(Settings.Count, _onlineServiceId, ServiceId, -777745684, Name, String.Empty, DateTime.Now, DateTime.Now)
+            _setting = New OnlineServiceServiceSetting(Settings.Count, _onlineServiceId, ServiceId, Structures.VoidValue.VoidInteger, Name, String.Empty, DateTime.Now, DateTime.Now)
         End If
         Return _setting
     End Function
@@ -658,7 +658,7 @@ Public Class OnlineServiceService
                                     _task.SetOnlineService(Parent)
                                     _tasks.Add(_task)
                                     ' Set the Limits for the Delete process.
-                                    If Parent.PackageId <> -777745684 Then
+                                    If Parent.PackageId <> Structures.VoidValue.VoidInteger Then
                                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "Setting Limits for Uninstall task.")
                                         _task.SetLimits(Parent.ParentPackage.GetLimits())
                                     End If

@@ -209,7 +209,7 @@ Public NotInheritable Class OnlineServiceServiceBackup
                             Dim t2 As String = "Uninstall"
                             t = New Task(t1, t2, Me, Parameters, OnlineServiceServiceEngine.GetPublicProperties(Me, Me.Parent.Parent.Services))
                             t.SetOnlineService(Me.Parent.Parent)
-                            If Me.Parent.Parent.PackageId <> 0 - 777745684 Then
+                            If Me.Parent.Parent.PackageId <> Structures.VoidValue.VoidInteger Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "Setting Limits for Uninstall task.")
                                 t.SetLimits(Me.Parent.Parent.ParentPackage.GetLimits)
                             End If

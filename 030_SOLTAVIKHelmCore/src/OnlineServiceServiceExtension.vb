@@ -88,7 +88,7 @@ Public Class OnlineServiceServiceExtension
         Get
             If Me._settings Is Nothing Then
                 Me._settings = New OnlineServiceServiceSettingList
-                OnlineServiceServiceSettingEngine.GetSettings(Me._onlineServiceId, Me.ServiceId, -777745684, Me._settings)
+                OnlineServiceServiceSettingEngine.GetSettings(Me._onlineServiceId, Me.ServiceId, Structures.VoidValue.VoidInteger, Me._settings)
             Else
                 Me._settings.Clean()
             End If
@@ -296,7 +296,7 @@ Public Class OnlineServiceServiceExtension
 
                         ' This compares against the same value passed to GetSettings. When
                         ' PackageId equals it, the task is sent without package limits.
-                        If Not Parent.Parent.PackageId = -777745684 Then
+                        If Not Parent.Parent.PackageId = Structures.VoidValue.VoidInteger Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Execute", "Setting Limits.")
                             oTask.SetLimits(Parent.Parent.ParentPackage.GetLimits)
                         End If
@@ -454,7 +454,7 @@ Public Class OnlineServiceServiceExtension
                         tColl.Add(oTask)
 
                         ' Package limits are attached under the same PackageId rule as in Execute.
-                        If Not Parent.Parent.PackageId = -777745684 Then
+                        If Not Parent.Parent.PackageId = Structures.VoidValue.VoidInteger Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "Setting Limits for Uninstall task.")
                             oTask.SetLimits(Parent.Parent.ParentPackage.GetLimits)
                         End If

@@ -71,7 +71,7 @@ Public NotInheritable Class PackageLimit
             ' stays 0.
             If Type <> Base.Enumerators.DataTypeEnum.Bool OrElse x <> 1 Then
                 ' If the value of the extended value is default value the extended value is ignored.
-                If x <> -777745684L Then
+                If x <> Structures.VoidValue.VoidInteger64 Then
                     ' Combine the value and extended value.
                     x = x + _limitValue
                 End If
@@ -99,7 +99,7 @@ Public NotInheritable Class PackageLimit
     ''' </summary>
     Public ReadOnly Property IsExtended() As Boolean
         Get
-            Return (_extendedValue <> -777745684L)
+            Return (_extendedValue <> Structures.VoidValue.VoidInteger64)
         End Get
     End Property
 
@@ -216,7 +216,7 @@ Public NotInheritable Class PackageLimit
             Dim r As New DateTime?
             ' The date is stored as UTC ticks, and the marker value means no date is set, so the
             ' property returns Nothing.
-            If _nextUsageNotificationDateUTC <> -777745684L Then
+            If _nextUsageNotificationDateUTC <> Structures.VoidValue.VoidInteger64 Then
                 Dim d As New DateTime(_nextUsageNotificationDateUTC, DateTimeKind.Utc)
                 r = d
             End If
@@ -235,7 +235,7 @@ Public NotInheritable Class PackageLimit
     Public ReadOnly Property NextUsageNotificationDateLocal() As DateTime?
         Get
             Dim r As New DateTime?
-            If _nextUsageNotificationDateUTC <> -777745684L Then
+            If _nextUsageNotificationDateUTC <> Structures.VoidValue.VoidInteger64 Then
                 Dim d As New DateTime(_nextUsageNotificationDateUTC, DateTimeKind.Utc)
                 r = d.ToLocalTime()
             End If
@@ -443,7 +443,7 @@ Public NotInheritable Class PackageLimit
                 Case Base.Enumerators.LimitActionType.Increment
                     ' Incrementing is refused once usage equals Long.MaxValue or the marker value,
                     ' and a failure is returned without saving.
-                    If _usageValue = Long.MaxValue OrElse _usageValue = -777745684L Then
+                    If _usageValue = Long.MaxValue OrElse _usageValue = Structures.VoidValue.VoidInteger64 Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetUsage", $"Unable to increment the usage value for Package Id {_packageId} as the Usage is currently set to the highest possible value.")
 
                         r.SetResponse(ResponseStatus.Failure, 4, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PackageError")
@@ -473,7 +473,7 @@ Public NotInheritable Class PackageLimit
                 Case Base.Enumerators.LimitActionType.OverwriteEvaluate
                     ' When usage holds the marker value, the operation passed to the plan stays
                     ' OverwriteEvaluate.
-                    If _usageValue <> -777745684L Then
+                    If _usageValue <> Structures.VoidValue.VoidInteger64 Then
                         If Value > _usageValue Then
                             Operation = Base.Enumerators.LimitActionType.Decrement
                         ElseIf Value < _usageValue Then

@@ -54,7 +54,7 @@ Friend Shared Function Create(ByRef LimitRef As Limit, ByVal PackageId As Intege
 
     Try
         'Instaniate the PackageLimit
-        PackageLimitRef = New PackageLimit(LimitRef.Name, LimitRef.GetFriendlyName(False), LimitRef.Type, PackageId, LimitRef.ProviderGuid, LimitRef.ProviderType.Code, LimitRef.OnlineServiceType.Code, True, LimitValue, -777745684L, UsageValue, Unlimited, -777745684, -777745684L, CurrentDate, CurrentDate)
+        PackageLimitRef = New PackageLimit(LimitRef.Name, LimitRef.GetFriendlyName(False), LimitRef.Type, PackageId, LimitRef.ProviderGuid, LimitRef.ProviderType.Code, LimitRef.OnlineServiceType.Code, True, LimitValue, Structures.VoidValue.VoidInteger64, UsageValue, Unlimited, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger64, CurrentDate, CurrentDate)
         'Set this object to be new
         PackageLimitRef.IsNew = True
         'Save the changes
@@ -414,7 +414,7 @@ Public Shared Function ProcessOverUsageNotifications() As Result
     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "ProcessOverUsageNotifications", "Processing Overusage Notifications for the Administrator Account")
 
     'Load the Administrator Account
-    Data = AccountEngine.GetInstance.GetAccount(-777745684, lobjAdminAccount)
+    Data = AccountEngine.GetInstance.GetAccount(Structures.VoidValue.VoidInteger, lobjAdminAccount)
 
     ' If the administrator account cannot be loaded, or comes back as Nothing, the load
     ' Result is returned as it stands and no customer is processed.

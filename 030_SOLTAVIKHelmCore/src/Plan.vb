@@ -144,7 +144,7 @@ Public NotInheritable Class Plan
             End If
 
             ' The end tick itself still counts as within the plan's period.
-            If _endDateUTC <> -777745684L AndAlso Date.UtcNow.Ticks > _endDateUTC Then
+            If _endDateUTC <> Structures.VoidValue.VoidInteger64 AndAlso Date.UtcNow.Ticks > _endDateUTC Then
                 If CBool(liSB.Length) Then
                     liSB.AppendFormat(", {0}", TranslationEngine.GetInstance.Translation.Translate("7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", 40, String.Format("expirydate={0}", Me.EndDateLocal)))
                 Else
@@ -214,7 +214,7 @@ Public NotInheritable Class Plan
 
             ' The marker value stored in _endDateUTC means no end date is set. This getter and
             ' EndDateLocal return Nothing for it.
-            If _endDateUTC <> -777745684L Then lnReturnValue = New Date(_endDateUTC, DateTimeKind.Utc)
+            If _endDateUTC <> Structures.VoidValue.VoidInteger64 Then lnReturnValue = New Date(_endDateUTC, DateTimeKind.Utc)
 
             Return lnReturnValue
         End Get
@@ -226,8 +226,8 @@ Public NotInheritable Class Plan
                 If value.HasValue AndAlso (value.Value.Ticks <> _endDateUTC) Then
                     _endDateUTC = value.Value.Ticks
                     IsDirty = True
-                ElseIf Not value.HasValue AndAlso (_endDateUTC <> -777745684L) Then
-                    _endDateUTC = -777745684L
+                ElseIf Not value.HasValue AndAlso (_endDateUTC <> Structures.VoidValue.VoidInteger64) Then
+                    _endDateUTC = Structures.VoidValue.VoidInteger64
                     IsDirty = True
                 End If
             End If
@@ -254,7 +254,7 @@ Public NotInheritable Class Plan
             ' off makes no store call and leaves Roles as it is.
             If (value <> _isAvailableToAllRoles) AndAlso (PermissionEngine.GetInstance().CheckPermission("UpdatePlan")) Then
                 If value Then
-                    lnResult = PlanEngine.RemoveAccountRole(_planId, -777745684)
+                    lnResult = PlanEngine.RemoveAccountRole(_planId, Structures.VoidValue.VoidInteger)
                     If lnResult.Status = ResponseStatus.Success Then
                         _isAvailableToAllRoles = value
                         IsDirty = True
@@ -288,7 +288,7 @@ Public NotInheritable Class Plan
             ' Local variables
             Dim lnUTCDate As Date
 
-            If _endDateUTC <> -777745684L Then
+            If _endDateUTC <> Structures.VoidValue.VoidInteger64 Then
                 lnUTCDate = New Date(_endDateUTC, DateTimeKind.Utc)
                 lnReturnValue = lnUTCDate.ToLocalTime
             End If
@@ -465,12 +465,12 @@ Public NotInheritable Class Plan
             Dim lnRole As AccountRole = Nothing
 
             For Each lnExtraFeature As ExtraFeature In ExtraFeatures
-                If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (lnExtraFeature.EndDateTicks = -777745684 OrElse Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
+                If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (lnExtraFeature.EndDateTicks = Structures.VoidValue.VoidInteger OrElse Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
             Next
 
             If IncludeTemplateExtraFeatures Then
                 For Each lnExtraFeature As ExtraFeature In Me.ParentTemplate.ExtraFeatures
-                    If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (lnExtraFeature.EndDateTicks = -777745684 OrElse Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
+                    If lnExtraFeature.IsAvailable AndAlso ((Date.Now.ToUniversalTime.Ticks >= lnExtraFeature.StartDateUTC.Ticks) AndAlso (lnExtraFeature.EndDateTicks = Structures.VoidValue.VoidInteger OrElse Date.Now.ToUniversalTime.Ticks <= lnExtraFeature.EndDateTicks)) AndAlso (lnExtraFeature.IsAvailableToAllRoles OrElse ParentAccount.Role Is Nothing OrElse lnExtraFeature.Roles.Contains(ParentAccount.Role.AccountRoleId, lnRole)) AndAlso (Not ParentAccount.Billing.IsBillingEnabled OrElse lnExtraFeature.Billing.ExtraFeatureCosts.Count > 0) Then lnExtraFeatureCollection.Add(lnExtraFeature)
                 Next
             End If
 
@@ -482,7 +482,7 @@ Public NotInheritable Class Plan
         Get
             If _extraFeatures Is Nothing Then
                 _extraFeatures = New ExtraFeatureCollection
-                ExtraFeatureEngine.GetExtraFeatures(_planId, -777745684, _extraFeatures)
+                ExtraFeatureEngine.GetExtraFeatures(_planId, Structures.VoidValue.VoidInteger, _extraFeatures)
             Else
                 _extraFeatures.Clean()
             End If
@@ -943,7 +943,7 @@ Public NotInheritable Class Plan
 
                             For Each lnPlanLimit As PlanLimit In GetLimits.Initialised
                                 If lnPlanLimit.ProviderType Is Nothing Then
-                                    lnProviderTypeCode = -777745684
+                                    lnProviderTypeCode = Structures.VoidValue.VoidInteger
                                 Else
                                     lnProviderTypeCode = lnPlanLimit.ProviderType.Code
                                 End If
@@ -1157,7 +1157,7 @@ Public NotInheritable Class Plan
         ' Defaults
         Dim lnResult As New Result
         Dim lnChildResult As Result = Nothing
-        Dim lnUTCDate As Long = -777745684L
+        Dim lnUTCDate As Long = Structures.VoidValue.VoidInteger64
         Dim lnDuplicate As Boolean = False
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateExtraFeature", String.Format("Attempting to create an Extra Feature for Plan Id {0}.", _planId))
@@ -1187,7 +1187,7 @@ Public NotInheritable Class Plan
                     ' value as local time. Nothing keeps the no-end marker.
                     If EndDate.HasValue Then lnUTCDate = EndDate.Value.ToUniversalTime.Ticks
 
-                    lnChildResult = ExtraFeatureEngine.Create(_planId, -777745684, Name, Description, IsAvailable, StartDate.ToUniversalTime.Ticks, lnUTCDate, AvailableToAllRoles, -777745684, -777745684, ExtraFeatureRef)
+                    lnChildResult = ExtraFeatureEngine.Create(_planId, Structures.VoidValue.VoidInteger, Name, Description, IsAvailable, StartDate.ToUniversalTime.Ticks, lnUTCDate, AvailableToAllRoles, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, ExtraFeatureRef)
 
                     If lnChildResult.Status = ResponseStatus.Success Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateExtraFeature", String.Format("Successfully created Extra Feature Id {0} for Plan Id {1}.", ExtraFeatureRef.ExtraFeatureId, _planId))
@@ -1277,7 +1277,7 @@ Public NotInheritable Class Plan
                         If ParentAccount.Plans.ContainsName(_name, lnPlan) AndAlso (lnPlan.PlanId <> _planId) Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Unable to save the Plan {0} as a Plan of this name already exists.", _name))
                             lnResult.SetResponse(ResponseStatus.Failure, 24, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanError")
-                        ElseIf _endDateUTC <> -777745684L AndAlso _startDateUTC >= _endDateUTC Then
+                        ElseIf _endDateUTC <> Structures.VoidValue.VoidInteger64 AndAlso _startDateUTC >= _endDateUTC Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Unable to save the Plan Id {0} as the Start and End Dates are invalid.", _planId))
                             lnResult.SetResponse(ResponseStatus.Failure, 22, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanError")
                         Else

@@ -197,7 +197,7 @@ Public NotInheritable Class PlanLimit
       ' The package limit is looked up only when UpdateHierarchy is set and the template's
       ' PackageId differs from this value. Otherwise oPackageLimit stays Nothing and only this
       ' plan limit changes.
-      If ParentPlan.ParentTemplate.PackageId <> -777745684 AndAlso UpdateHierarchy Then
+      If ParentPlan.ParentTemplate.PackageId <> Structures.VoidValue.VoidInteger AndAlso UpdateHierarchy Then
         oPackageLimit = ParentPlan.ParentTemplate.ParentPackage.GetLimit(Name, ProviderGuid, ProviderType.Code, OnlineServiceType.Code)
       End If
 
@@ -221,7 +221,7 @@ Public NotInheritable Class PlanLimit
         Case LimitActionType.Increment
           ' Increment is refused when usage is Int64.MaxValue or equals this value. The stored
           ' usage then stays unchanged.
-          If _usageValue = Int64.MaxValue OrElse _usageValue = -777745684 Then
+          If _usageValue = Int64.MaxValue OrElse _usageValue = Structures.VoidValue.VoidInteger Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetUsage", String.Format("Unable to increment the usage value for Plan Id {0} as the Usage is currently set to the lowest possible value.", _planId))
             oResult.SetResponse(ResponseStatus.Error, 3, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanError", String.Format("limitname={0}", Name))
           Else
@@ -250,7 +250,7 @@ Public NotInheritable Class PlanLimit
           ' The package call below receives the operation chosen here, together with Value
           ' rather than a difference. When usage already equals Value, or holds the value tested
           ' here, Reset is passed on unchanged.
-          If _usageValue <> -777745684 Then
+          If _usageValue <> Structures.VoidValue.VoidInteger Then
             If Value > _usageValue Then
               Operation = LimitActionType.Decrement
             ElseIf Value < _usageValue Then

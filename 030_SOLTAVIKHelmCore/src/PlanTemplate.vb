@@ -171,7 +171,7 @@ Public NotInheritable Class PlanTemplate
            Get
                Dim results As New DomainCollection
                For Each d As Domain In Domains
-                   If d.PackageId = -777745684 Then results.Add(d)
+                   If d.PackageId = Structures.VoidValue.VoidInteger Then results.Add(d)
                Next
                Return results
            End Get
@@ -393,7 +393,7 @@ Public NotInheritable Class PlanTemplate
                    ' The same constant is passed in the account argument as in
                    ' CreateExtraFeature, so only features stored against this template are
                    ' loaded.
-                   ExtraFeatureEngine.GetExtraFeatures(-777745684, _planTemplateId, _extraFeatures)
+                   ExtraFeatureEngine.GetExtraFeatures(Structures.VoidValue.VoidInteger, _planTemplateId, _extraFeatures)
                Else
                    _extraFeatures.Clean()
                End If
@@ -1095,7 +1095,7 @@ Public NotInheritable Class PlanTemplate
            Dim r As New Result
            Dim tmpR As Result = Nothing
            ' Used as the end ticks when no end date is given.
-           Dim DateTicksEndDate As Long = -777745684
+           Dim DateTicksEndDate As Long = Structures.VoidValue.VoidInteger
 
            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreatePlan", _
                                           String.Format("Attempting to create Plan {0} for Account Id {1}.", Name, _accountId))
@@ -1294,7 +1294,7 @@ Public NotInheritable Class PlanTemplate
            Dim tmpR As Result = Nothing
            Dim DnsTemplateRef As DnsTemplate = Nothing
            ' Stays as the resource id when no resource reference is passed.
-           Dim PlanTemplateRId As Integer = -777745684
+           Dim PlanTemplateRId As Integer = Structures.VoidValue.VoidInteger
 
            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddDnsTemplate", _
                                           String.Format("Attempting to add a DNS Template to Plan Template Id {0}.", _planTemplateId))
@@ -1318,7 +1318,7 @@ Public NotInheritable Class PlanTemplate
 
                        ' The resource reference must belong to this template before an entry can
                        ' be tied to it.
-                       If PlanTemplateRId <> -777745684 AndAlso (PlanTemplateRId = -777745684 OrElse Not Me.Resources.Contains(PlanTemplateResourceRef.ResourceId)) Then
+                       If PlanTemplateRId <> Structures.VoidValue.VoidInteger AndAlso (PlanTemplateRId = Structures.VoidValue.VoidInteger OrElse Not Me.Resources.Contains(PlanTemplateResourceRef.ResourceId)) Then
                            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddDnsTemplate", _
                               String.Format("The Plan Template Resource (Plan Template Id: {0}, Resource Id: {1}) is not assigned to Plan Template Id {2}.", PlanTemplateResourceRef.PlanTemplateId, PlanTemplateResourceRef.ResourceId, _planTemplateId))
                            r.SetResponse(ResponseStatus.Failure, 13, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanTemplateError")
@@ -1389,7 +1389,7 @@ Public NotInheritable Class PlanTemplate
            Else
                ' Passes the same constant used as the default resource id in place of a
                ' preference.
-               r = AddDnsTemplate(DnsRecordName, DnsRecordData, -777745684, TemplateType, PlanTemplateResourceRef)
+               r = AddDnsTemplate(DnsRecordName, DnsRecordData, Structures.VoidValue.VoidInteger, TemplateType, PlanTemplateResourceRef)
            End If
 
            Return r
@@ -1568,7 +1568,7 @@ Public NotInheritable Class PlanTemplate
                                ' Parked domains are built with id -1, so they count as new, and
                                ' the same constant is used as the package id that DirectDomains
                                ' filters on.
-                               newDomain = New Domain(-1, 1, DomainName, _accountId, -777745684, _planTemplateId, DateCreated, DateCreated)
+                               newDomain = New Domain(-1, 1, DomainName, _accountId, Structures.VoidValue.VoidInteger, _planTemplateId, DateCreated, DateCreated)
                                tmpR = DomainEngine.Create(newDomain, Nothing)
                                r.AppendChild(tmpR)
 
@@ -2226,7 +2226,7 @@ Public NotInheritable Class PlanTemplate
            Dim r As New Result
            Dim tmpR As Result = Nothing
            ' Used as the end ticks when no end date is given.
-           Dim DateTicksEndDate As Long = -777745684
+           Dim DateTicksEndDate As Long = Structures.VoidValue.VoidInteger
 
            If CoreEngine.GetInstance.IsCurrentLoginDemo Then
 
@@ -2256,7 +2256,7 @@ Public NotInheritable Class PlanTemplate
                        ' The end date is converted to UTC ticks.
                        If EndDate.HasValue Then DateTicksEndDate = EndDate.Value.ToUniversalTime.Ticks
                        ' The same constant is passed for the account and the last two arguments.
-                       tmpR = ExtraFeatureEngine.Create(-777745684, _planTemplateId, Name, Description, IsAvailable, StartDate.ToUniversalTime.Ticks, DateTicksEndDate, IsAvailableToAllRoles, -777745684, -777745684, ExtraFeatureRef)
+                       tmpR = ExtraFeatureEngine.Create(Structures.VoidValue.VoidInteger, _planTemplateId, Name, Description, IsAvailable, StartDate.ToUniversalTime.Ticks, DateTicksEndDate, IsAvailableToAllRoles, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, ExtraFeatureRef)
                        If tmpR.Status = ResponseStatus.Success Then
                            Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateExtraFeature", _
                                  String.Format("Successfully created Extra Feature Id {0} for Plan Template Id {1}.", ExtraFeatureRef.ExtraFeatureId, _planTemplateId))

@@ -912,7 +912,7 @@ Friend NotInheritable Class ProviderEngine
                         ' IsRequired. Every other field gets the fixed values written here,
                         ' and tag text is always off.
                         Method.Parameters.Add(New ProviderMethodParameter(-1, -1, ParameterName, "!$%NULL%$!", Type, _
-                            ReferenceGuid, Nothing, -777745684, -777745684, "!$%NULL%$!", "!$%NULL%$!", IsRequired, False, _
+                            ReferenceGuid, Nothing, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", "!$%NULL%$!", IsRequired, False, _
                             String.Empty, DataDate, DataDate))
                     Next
 

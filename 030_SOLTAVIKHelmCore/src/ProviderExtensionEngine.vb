@@ -472,7 +472,7 @@ Friend NotInheritable Class ProviderExtensionEngine
             ' and maximum both to the same fixed value.
             objProviderMethod.Parameters.Add(New ProviderMethodParameter(-1, -1, _
               strParameterName, "!$%NULL%$!", strParameterType, intReferenceGuid, Nothing, _
-              -777745684, -777745684, "!$%NULL%$!", "!$%NULL%$!", blnIsRequired, _
+              Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", "!$%NULL%$!", blnIsRequired, _
               False, String.Empty, dttStartDate, dttStartDate))
 
           Next

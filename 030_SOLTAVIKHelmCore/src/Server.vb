@@ -508,7 +508,7 @@ Public NotInheritable Class Server
 			_result.SetResponse(Response.ResponseStatus.STATUS_FAILED, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
 		ElseIf PermissionEngine.GetInstance.CheckPermission("UpdateServer") Then
 			Try
-				For Each _onlineService As OnlineService In SystemSetting.OnlineServices(-777745684)
+				For Each _onlineService As OnlineService In SystemSetting.OnlineServices(Structures.VoidValue.VoidInteger)
 					' A new task collection is built for each online service. Only its
 					' services hosted on this server get a task, and
 					' OnlineServiceEngine.GetDiskspace is called even when the collection is
@@ -1195,7 +1195,7 @@ Public NotInheritable Class Server
 									Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddService", String.Format("Successfully created Service Id {0} on the database.", _serviceObject.ServiceId))
 
 									' Add the IP Address to the Service
-									_response = _serviceObject.SetProperty("IpAddress", String.Format("{0}|Properties|1", "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70"), "String", False, New Regex("\b(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b"), -777745684, -777745684, IpAddressRef.Ip, "!$%NULL%$!", True, False, String.Empty)
+									_response = _serviceObject.SetProperty("IpAddress", String.Format("{0}|Properties|1", "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70"), "String", False, New Regex("\b(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b"), Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, IpAddressRef.Ip, "!$%NULL%$!", True, False, String.Empty)
 									If _response.Status = Response.ResponseStatus.STATUS_FAILED Then
 										Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddService", String.Format("Failed to create IP Address for Service Id {0} on the database.", _serviceObject.ServiceId))
 										_success = False
@@ -1294,7 +1294,7 @@ Public NotInheritable Class Server
 					_result.SetResponse(Response.ResponseStatus.STATUS_FAILED, 25, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerError")
 				Else
 					' Checks if the IP Address is unassigned or has no services linked to it.
-					If (IpAddressRef.ServerId = -777745684) OrElse (IpAddressRef.Services.Count = 0) Then
+					If (IpAddressRef.ServerId = Structures.VoidValue.VoidInteger) OrElse (IpAddressRef.Services.Count = 0) Then
 						' Mark the IpAddress Object with the ServerId.
 						IpAddressRef.SetServerId(_serverId)
 
@@ -1353,7 +1353,7 @@ Public NotInheritable Class Server
 					' Checks for services linked to the IP Address.
 					If _ip.Services.Count = 0 Then
 						' Mark the IpAddress Object with an Empty ServerId.
-						_ip.SetServerId(-777745684)
+						_ip.SetServerId(Structures.VoidValue.VoidInteger)
 
 						' Changes the assignment to database.
 						_response = _ip.Save()
@@ -1619,7 +1619,7 @@ Public NotInheritable Class Server
 								If _ip.IsDedicated Then
 									Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Unable to assign the dedicated IP Address {0} to Server {1}.", _ip.Ip, ServerId))
 									_result.SetResponse(Response.ResponseStatus.STATUS_FAILED, 31, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerError")
-								ElseIf (_ip.ServerId <> -777745684) AndAlso (_ip.ServerId <> _serverId) Then
+								ElseIf (_ip.ServerId <> Structures.VoidValue.VoidInteger) AndAlso (_ip.ServerId <> _serverId) Then
 									Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Unable to assign the IP Address {0} to Server {1} as the IP Address is currently assigned to Server {2}.", _ip.Ip, ServerId, _ip.ServerId))
 
 									_result.SetResponse(Response.ResponseStatus.STATUS_FAILED, 25, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServerError")
@@ -1661,7 +1661,7 @@ Public NotInheritable Class Server
 											' Assignment goes through AssignIpAddress, so it is
 											' subject to that method's demo-login and
 											' UpdateServer checks as well.
-											If _ip.ServerId = -777745684 Then
+											If _ip.ServerId = Structures.VoidValue.VoidInteger Then
 												Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("The IP Address {0} is not currently assigned to a Server. Assigning to Server {1}.", _ip.Ip, ServerId))
 											Else
 												Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("The IP Address {0} is currently assigned to Server {1}. Assigning to Server {2}.", _ip.Ip, _ip.ServerId, ServerId))

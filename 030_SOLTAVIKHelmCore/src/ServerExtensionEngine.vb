@@ -779,7 +779,7 @@ Friend NotInheritable Class ServerExtensionEngine
                             ' Reference parameters take only Name, ReferenceGuid, Type and
                             ' IsRequired from the XML. Every other field gets the fixed values
                             ' written here, and tag text is off.
-                            Method.AddParameter(ParameterName, "!$%NULL%$!", ParameterType, ParameterReferenceGuid, Nothing, -777745684, -777745684, "!$%NULL%$!", "!$%NULL%$!", ParameterIsRequired, False, String.Empty)
+                            Method.AddParameter(ParameterName, "!$%NULL%$!", ParameterType, ParameterReferenceGuid, Nothing, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", "!$%NULL%$!", ParameterIsRequired, False, String.Empty)
 
                         Next
                     Next
@@ -1531,7 +1531,7 @@ Friend NotInheritable Class ServerExtensionEngine
                             ParameterIsRequired = CType(MyConfigParameterNode.Attributes.Item("IsRequired").Value, Boolean)
                         End If
 
-                        Method.AddParameter(ParameterName, "!$%NULL%$!", ParameterType, ParameterReferenceGuid, Nothing, -777745684, -777745684, "!$%NULL%$!", "!$%NULL%$!", ParameterIsRequired, False, String.Empty)
+                        Method.AddParameter(ParameterName, "!$%NULL%$!", ParameterType, ParameterReferenceGuid, Nothing, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", "!$%NULL%$!", ParameterIsRequired, False, String.Empty)
                     Next
                 Next
             Catch err As Exception

@@ -337,7 +337,7 @@ Public Class Service
                                     ' parent plan template and passes no limits. Any other id
                                     ' goes through the parent package's plan template and
                                     ' passes the package limits.
-                                    If OnlineServiceRef.PackageId = -777745684 Then
+                                    If OnlineServiceRef.PackageId = Structures.VoidValue.VoidInteger Then
                                         CreateResult = DomainEngine.BuildDnsZone(Type.Code = 3, CType(OnlineServiceRef, Domain), Services, OnlineServiceRef.ParentPlanTemplate.DnsTemplates, Nothing, False)
                                         ReturnVal.AppendChild(CreateResult)
                                     Else
@@ -1146,7 +1146,7 @@ Public Class Service
             ReturnVal = New Result
             ReturnVal.SetResponse(ResponseStatus.Error, 28, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceError")
         Else
-            ReturnVal = Me.AddDnsTemplate(DnsRecordName, DnsRecordData, -777745684, TemplateType)
+            ReturnVal = Me.AddDnsTemplate(DnsRecordName, DnsRecordData, Structures.VoidValue.VoidInteger, TemplateType)
         End If
         Return ReturnVal
     End Function
@@ -1162,7 +1162,7 @@ Public Class Service
         If IsIpRequired Then
             ' The record data is the Service's current IpAddress property value, stored as a
             ' dynamic Host record.
-            ReturnVal = Me.AddDnsTemplate(DnsRecordName, True, Me.GetProperty("IpAddress").Value, -777745684, DnsTemplateTypeEnum.Host)
+            ReturnVal = Me.AddDnsTemplate(DnsRecordName, True, Me.GetProperty("IpAddress").Value, Structures.VoidValue.VoidInteger, DnsTemplateTypeEnum.Host)
         Else
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddDnsTemplate", String.Format("Unable to add an A-Record DNS Template for Service Id {0} as the Service does not required an IP Address.", ServiceId))
             ReturnVal = New Result
@@ -1291,7 +1291,7 @@ Public Class Service
                                                 ' When this Service is itself a backup, its backup
                                                 ' link records are removed by passing -777745684
                                                 ' with its id.
-                                                DeleteResult = ServiceBackupEngine.Delete(-777745684, ServiceId)
+                                                DeleteResult = ServiceBackupEngine.Delete(Structures.VoidValue.VoidInteger, ServiceId)
                                                 If DeleteResult.Status = ResponseStatus.Error Then ReturnVal.AppendChild(DeleteResult)
                                             End If
                                             '--Delete the Backup Service records for the Service.

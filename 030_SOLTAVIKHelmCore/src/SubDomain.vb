@@ -241,7 +241,7 @@ Public NotInheritable Class SubDomain
                             End If
 
                             'Set the limits for the last task
-                            If Parent.PackageId <> -777745684 Then
+                            If Parent.PackageId <> Structures.VoidValue.VoidInteger Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", "Setting Limits.")
                                 Task.SetLimits(Parent.ParentPackage.GetLimits)
                             End If

@@ -35,7 +35,7 @@ Public NotInheritable Class SystemSetting
   Private Shared _geographicSettings As GeographicalSettings = Nothing
 
   'Static private varaible that holds the maxmium number of domains
-  Private Shared _maximumDomains As Integer = -777745684
+  Private Shared _maximumDomains As Integer = Structures.VoidValue.VoidInteger
 
 #Region "Constructor"
   Shared Sub New()
@@ -113,7 +113,7 @@ Public NotInheritable Class SystemSetting
       Dim admin As Account = Nothing
       Dim result As Result = Nothing
 
-      result = AccountEngine.GetInstance().GetAccount(-777745684, admin)
+      result = AccountEngine.GetInstance().GetAccount(Structures.VoidValue.VoidInteger, admin)
       If result.Status = ResponseStatus.Success Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Administrator", "Successfully retrieved the Administrator Account.")
       Else
@@ -161,7 +161,7 @@ Public NotInheritable Class SystemSetting
   ''' <exception cref="Exception">Thrown if an exception occurs (including an exception thrown by the underlying provider).</exception>
   Public Shared ReadOnly Property MaximumDomains() As Integer
     Get
-      If _maximumDomains = -777745684 Then
+      If _maximumDomains = Structures.VoidValue.VoidInteger Then
         _maximumDomains = Integer.Parse(LicenceEngine.GetInstance().GetProperty("MaxDomains"))
       End If
       Return _maximumDomains
@@ -183,8 +183,8 @@ Public NotInheritable Class SystemSetting
   Public Shared ReadOnly Property CachePeriod() As Decimal
     Get
       Dim period As Decimal = New Decimal
-      period = Decimal.Parse(GetConfigurationSetting("Core", "CachePeriod", (-777745684).ToString))
-      If Not (period = -777745684) Then
+      period = Decimal.Parse(GetConfigurationSetting("Core", "CachePeriod", Structures.VoidValue.VoidInteger.ToString))
+      If Not (period = Structures.VoidValue.VoidInteger) Then
         period /= 35999687500D
       End If
       Return period
@@ -246,7 +246,7 @@ Public NotInheritable Class SystemSetting
       Dim result As Result = Nothing
       Dim targetServices As New ServiceCollection
 
-      result = ServiceEngine.GetServices(-777745684, IncludeExtensions, targetServices)
+      result = ServiceEngine.GetServices(Structures.VoidValue.VoidInteger, IncludeExtensions, targetServices)
 
       If result.Status = ResponseStatus.Failure Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Services", "Failed to retrieve the System Services.")
@@ -289,7 +289,7 @@ Public NotInheritable Class SystemSetting
       Dim result As Result = Nothing
       Dim targetResources As New ResourceCollection
 
-      result = ResourceEngine.GetResources(-777745684, targetResources)
+      result = ResourceEngine.GetResources(Structures.VoidValue.VoidInteger, targetResources)
 
       If result.Status = ResponseStatus.Failure Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Resources", "Failed to retrieve the System Resources.")
@@ -370,7 +370,7 @@ Public NotInheritable Class SystemSetting
       Dim targetOnlineServices As New SOLTAVIK.Base.HelmObjectList(Of OnlineService)
       Dim result As Result = Nothing
 
-      result = OnlineServiceEngine.GetOnlineServices(-777745684, OnlineServiceTypeCode, targetOnlineServices)
+      result = OnlineServiceEngine.GetOnlineServices(Structures.VoidValue.VoidInteger, OnlineServiceTypeCode, targetOnlineServices)
       If result.Status = ResponseStatus.Failure Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "OnlineServices", "Failed to retrieve the System OnlineServices.")
       End If
@@ -1016,7 +1016,7 @@ Public NotInheritable Class SystemSetting
       result.SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
     Else
 
-      targetResult = AccountEngine.GetInstance().GetAccount(-777745684, targetAccount)
+      targetResult = AccountEngine.GetInstance().GetAccount(Structures.VoidValue.VoidInteger, targetAccount)
       If targetResult.Status = ResponseStatus.Success Then
         For Each targetPlanTemplate As PlanTemplate In targetAccount.PlanTemplates
           targetResult = targetPlanTemplate.RefreshUsage(IsRealTime)
@@ -1259,7 +1259,7 @@ Public NotInheritable Class SystemSetting
   ''' <returns>The result of this action</returns>
   ''' <exception cref="Exception">Thrown if an exception occurs (including an exception thrown by the underlying provider).</exception>
   Public Shared Function AddIpAddress(ByVal IpAddress As String, ByVal IpMask As String, ByVal NatAddress As String, ByVal IsDedicatedIp As Boolean) As Result
-    Return SystemSetting.IpAddresses.Add(IpAddress, IpMask, NatAddress, IsDedicatedIp, -777745684)
+    Return SystemSetting.IpAddresses.Add(IpAddress, IpMask, NatAddress, IsDedicatedIp, Structures.VoidValue.VoidInteger)
   End Function
 
   ''' <summary>
@@ -1273,7 +1273,7 @@ Public NotInheritable Class SystemSetting
   ''' <returns>The result of this action</returns>
   ''' <exception cref="Exception">Thrown if an exception occurs (including an exception thrown by the underlying provider).</exception>
   Public Shared Function AddIpAddressRange(ByVal FromIpAddress As String, ByVal EndIpValue As Byte, ByVal IpMask As String, ByVal NatAddress As String, ByVal DedicatedIp As Boolean) As Result
-    Return SystemSetting.IpAddresses.AddRange(FromIpAddress, EndIpValue, IpMask, NatAddress, DedicatedIp, -777745684)
+    Return SystemSetting.IpAddresses.AddRange(FromIpAddress, EndIpValue, IpMask, NatAddress, DedicatedIp, Structures.VoidValue.VoidInteger)
   End Function
 
 #End Region

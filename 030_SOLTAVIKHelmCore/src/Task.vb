@@ -739,7 +739,7 @@ Public NotInheritable Class Task
         Get
             ' This initial value is returned unchanged for Server, ServerExtension and any
             ' other type without a case.
-            Dim Value As Integer = -777745684
+            Dim Value As Integer = Structures.VoidValue.VoidInteger
             Select Case Me._taskType
                 Case SOLTAVIK.Helm.Core.Enumerators.TaskTypeEnum.Service
                     Value = CType(Me._target, SOLTAVIK.Helm.Core.Service).ServiceId
@@ -771,7 +771,7 @@ Public NotInheritable Class Task
         Get
             ' Only extension task types replace this initial value. Every other type returns
             ' it as is.
-            Dim Value As Integer = -777745684
+            Dim Value As Integer = Structures.VoidValue.VoidInteger
             Select Case Me._taskType
                 Case SOLTAVIK.Helm.Core.Enumerators.TaskTypeEnum.ServiceExtension
                     Value = CType(Me._target, SOLTAVIK.Helm.Core.ServiceExtension).ServiceId

@@ -530,7 +530,7 @@ Namespace Billing
             Get
                 If _invoices Is Nothing Then
                     _invoices = New InvoiceCollection
-                    InvoiceEngine.GetInstance.GetInvoices(_accountId, 1, CType(-777745684, Long), _invoices)
+                    InvoiceEngine.GetInstance.GetInvoices(_accountId, 1, Structures.VoidValue.VoidInteger64, _invoices)
                 Else
                     _invoices.Clean()
                 End If
@@ -1397,7 +1397,7 @@ Namespace Billing
             Dim _response As New SOLTAVIK.Helm.Response.Result
             Dim _innerResponse As Result = Nothing
             Dim _credit As TransactionCredit = Nothing
-            Dim _creditCardId As Integer = CType(-777745684, Int32)
+            Dim _creditCardId As Integer = Structures.VoidValue.VoidInteger
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddCredit", String.Format("Attempting add a Transaction Credit for Account Id: {0}", _accountId))
 
@@ -1533,7 +1533,7 @@ Namespace Billing
             Dim _response As New SOLTAVIK.Helm.Response.Result
             Dim _innerResponse As Result = Nothing
             Dim _credit As TransactionCredit = Nothing
-            Dim _creditCardId As Integer = CType(-777745684, Int32)
+            Dim _creditCardId As Integer = Structures.VoidValue.VoidInteger
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddCredit", String.Format("Attempting add a Transaction Credit for Account Id: {0}", _accountId))
 
@@ -2119,7 +2119,7 @@ Namespace Billing
                                                                                                CType(ExtraFeatureCostRef.RecurrenceType, RecurringTransactionIntervalEnum), _
                                                                                                ExtraFeatureCostRef.RecurringFee, _
                                                                                                StartDate, _
-                                                                                               CType(-777745684, Long), _
+                                                                                               Structures.VoidValue.VoidInteger64, _
                                                                                                CType(_promotion, Promotion), _
                                                                                                Quantity, _
                                                                                                _recurringTransaction)
@@ -2294,7 +2294,7 @@ Namespace Billing
                     If InvoiceRef Is Nothing AndAlso CreateIfNone Then
                         ' _datePaid is never assigned, so the default DateTime value is passed as
                         ' the paid date.
-                        _innerResponse = InvoiceEngine.GetInstance.Create(_accountId, "!$%NULL%$!", InvoiceDueDataUTC, CType(-777745684, Decimal), CType(-777745684, Decimal), CType(-777745684, Decimal), CType(-777745684, Decimal), CType(-777745684, Decimal), "!$%NULL%$!", CType(-777745684, Int32), CType(-777745684, Decimal), CType(-777745684, Decimal), False, "!$%NULL%$!", CType(-777745684, Decimal), False, _datePaid, InvoiceRef)
+                        _innerResponse = InvoiceEngine.GetInstance.Create(_accountId, "!$%NULL%$!", InvoiceDueDataUTC, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, False, "!$%NULL%$!", Structures.VoidValue.VoidInteger, False, _datePaid, InvoiceRef)
                         If _innerResponse.Status = ResponseStatus.Fail Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetOpenInvoice", String.Format("Failed to create a new Invoice for Account Id {0}.", _accountId))
                             _success = False
@@ -2362,7 +2362,7 @@ Namespace Billing
                     ' The first Active order in collection order wins. The new order is built with
                     ' id -1, the parent's and this account's ids and the translated ShoppingCart
                     ' name, and is added to the cached Orders.
-                    OrderRef = New Order(CType(-1, Int32), Me.ParentAccount.Parent.AccountId, Me.ParentAccount.AccountId, TranslationEngine.GetInstance.Translation.Translate("Helm4_Interface_Billing", "ShoppingCart", 1), OrderStatus.Active, CType(-777745684, Decimal), CType(-777745684, Decimal), CType(-777745684, Decimal), "!$%NULL%$!", CType(-777745684, Decimal), CType(-777745684, Decimal), "!$%NULL%$!", CType(-777745684, Decimal), CType(-777745684, Decimal), CType(-777745684, Decimal), DateTime.Now, DateTime.Now)
+                    OrderRef = New Order(CType(-1, Int32), Me.ParentAccount.Parent.AccountId, Me.ParentAccount.AccountId, TranslationEngine.GetInstance.Translation.Translate("Helm4_Interface_Billing", "ShoppingCart", 1), OrderStatus.Active, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, DateTime.Now, DateTime.Now)
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CurrentOrder", "Order successfully created.")
                     _response.SetResponse(ResponseStatus.Success, 6, "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingOrderSuccess")
                     'Add order created to current collection

@@ -297,7 +297,7 @@ Public NotInheritable Class BillingEngine
                             'Create Calculated Discount
                             'PlanTransactionDebitObj is set to NOTHING above.
                             'This is to ensure that the Transaction Throws an Exception with a broken Database Spoc
-                            GenericResultObj = InvoiceObj.AddPlanDebit(PlanRecurringTransactionObj.ParentPlanCost.PlanId, PlanRecurringTransactionObj.PackageId, "!$%NULL%$!", 0, -777745684, CostIntervalTypeEnum.None, Decimal.Zero, PlanRecurringTransactionObj.RecurringTransactionId, PlanRecurringTransactionObj.Description, RecurringFee, Tax, PlanRecurringTransactionObj.Quantity, PlanRecurringTransactionObj.ParentPlanCost.PlanCostId, PromotionCode, SavingFromPromotion, -777745684D, PlanTransactionDebitObj)
+                            GenericResultObj = InvoiceObj.AddPlanDebit(PlanRecurringTransactionObj.ParentPlanCost.PlanId, PlanRecurringTransactionObj.PackageId, "!$%NULL%$!", 0, Structures.VoidValue.VoidInteger, CostIntervalTypeEnum.None, Decimal.Zero, PlanRecurringTransactionObj.RecurringTransactionId, PlanRecurringTransactionObj.Description, RecurringFee, Tax, PlanRecurringTransactionObj.Quantity, PlanRecurringTransactionObj.ParentPlanCost.PlanCostId, PromotionCode, SavingFromPromotion, -777745684D, PlanTransactionDebitObj)
 
                             If (GenericResultObj.Status = Response.ResponseStatus.Success) Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "ProcessRecurringTransactions", String.Format("Successfully created Plan Transaction Debit Id {0} from Recurring Transaction Id {1}.", GenericResultObj.GetInteger, RecurringTransactionObj.RecurringTransactionId))
@@ -335,7 +335,7 @@ Public NotInheritable Class BillingEngine
                                 'Create Calculated Discount
                                 GenericResultObj = InvoiceObj.AddExtraFeatureDebit(ExtraFeatureRecurringTransactionObj.ParentExtraFeatureCost.ExtraFeatureId,
                                 ExtraFeatureRecurringTransactionObj.PackageExtraFeatureId,
-                                -777745684, PackageId, -777745684, CostIntervalTypeEnum.None, Decimal.Zero,
+                                Structures.VoidValue.VoidInteger, PackageId, Structures.VoidValue.VoidInteger, CostIntervalTypeEnum.None, Decimal.Zero,
                                 ExtraFeatureRecurringTransactionObj.RecurringTransactionId, ExtraFeatureRecurringTransactionObj.Description, RecurringFee,
                                 Tax, ExtraFeatureRecurringTransactionObj.Quantity, ExtraFeatureRecurringTransactionObj.ExtraFeatureCostId,
                                PromotionCode, SavingFromPromotion, -777745684D, ExtraFeatureTransactionDebitObj)
@@ -355,7 +355,7 @@ Public NotInheritable Class BillingEngine
                             End If
                             'The Discount should be set by the user to be mutually exclusive (front)
                             GenericResultObj = InvoiceObj.AddDebit(RecurringTransactionObj.Description, RecurringFee, Tax,
-                                                            RecurringTransactionObj.Quantity, PromotionCode, SavingFromPromotion, CollectionFromPromo, -777745684)
+                                                            RecurringTransactionObj.Quantity, PromotionCode, SavingFromPromotion, CollectionFromPromo, Structures.VoidValue.VoidInteger)
 
                             If (GenericResultObj.Status = Response.ResponseStatus.Success) Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "ProcessRecurringTransactions", String.Format("Successfully created Transaction Debit Id {0} from Recurring Transaction Id {1}.", GenericResultObj.GetInteger, RecurringTransactionObj.RecurringTransactionId))
@@ -509,7 +509,7 @@ Public NotInheritable Class BillingEngine
             End If
 
             ' If this lookup fails, its result is returned as is and no accounts are processed.
-            ResultObj = Core.AccountEngine.GetInstance().GetAccount(-777745684, FundHolderAccountObj)
+            ResultObj = Core.AccountEngine.GetInstance().GetAccount(Structures.VoidValue.VoidInteger, FundHolderAccountObj)
 
             If (ResultObj.Status = Response.ResponseStatus.Success) Then
 

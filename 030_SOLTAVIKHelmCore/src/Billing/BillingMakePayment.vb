@@ -1711,7 +1711,7 @@ Public NotInheritable Class BillingMakePayment
                         ' notifications and sending alerts run under normal permission checks.
                         ReturnValue = AccountObj.Billing.AddCredit(Description, CreditTypeEnum.Visa, CreditCardObj, AmountToPay, gatewayTransDetail.PaymentReference, _
                                   False, gatewayTransDetail.AuthorisationNumber, CreditCardObj.DisplayCardNumber, TransactionCreditPaymentSourceType.SYSTEM, _
-                                  -777745684, OrdersRef, InvoicesRef)
+                                  Structures.VoidValue.VoidInteger, OrdersRef, InvoicesRef)
                         CoreEngine.GetInstance.OverridePermissionChecks = False
 
                         ' The success notification is queued once the gateway call succeeded. It
@@ -1861,7 +1861,7 @@ Public NotInheritable Class BillingMakePayment
                         CoreEngine.GetInstance.OverridePermissionChecks = True
                         ReturnValue = AccountObj.Billing.AddCredit(Description, CreditTypeEnum.Visa, CreditCardObj, AmountToPay, gatewayTransDetail.PaymentReference, _
                                   False, gatewayTransDetail.AuthorisationNumber, CreditCardObj.DisplayCardNumber, TransactionCreditPaymentSourceType.SYSTEM, _
-                                  -777745684, AutoAllocateMoney)
+                                  Structures.VoidValue.VoidInteger, AutoAllocateMoney)
                         ' Reset before the notifications for the same reason as in the overload
                         ' above.
                         CoreEngine.GetInstance.OverridePermissionChecks = False

@@ -75,7 +75,7 @@ Namespace Billing
             Try
 
                 ' Bang.
-                ExtraFeatureTransactionDebitRef = New ExtraFeatureTransactionDebit(-1, InvoiceRef.InvoiceId, ExtraFeatureId, PackageExtraFeatureId, PlanTransactionDebitId, PackageId, Recurrence, RecurrenceType, RecurringFee, RecurringTransactionId, Description, Status, 0D, 0D, 0D, GrossAmount, TaxPercentage, 0D, "!$%NULL%$!", -777745684, Quantity, CostId, creationDate, creationDate)
+                ExtraFeatureTransactionDebitRef = New ExtraFeatureTransactionDebit(-1, InvoiceRef.InvoiceId, ExtraFeatureId, PackageExtraFeatureId, PlanTransactionDebitId, PackageId, Recurrence, RecurrenceType, RecurringFee, RecurringTransactionId, Description, Status, 0D, 0D, 0D, GrossAmount, TaxPercentage, 0D, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Quantity, CostId, creationDate, creationDate)
                 ' The parent is attached before Save runs, so the invoice link is in place
                 ' whatever Save returns.
                 ExtraFeatureTransactionDebitRef.SetParent(InvoiceRef)

@@ -305,7 +305,7 @@ Namespace Billing
                         ' Only when RecurringTransactionId holds exactly this value is the extra
                         ' feature bought and added to the package. Any other value skips the
                         ' purchase and only marks the debit complete through the base class.
-                        If (Me.RecurringTransactionId = -777745684) Then
+                        If (Me.RecurringTransactionId = Structures.VoidValue.VoidInteger) Then
 
                             ' ... #1.2.1 Retrieve The Associated Extra Feature
                             _result = ExtraFeatureEngine.GetExtraFeature(Me.ExtraFeatureId, _extraFeature)

@@ -85,7 +85,7 @@ Namespace Billing
 			Get
 				' An owner account id equal to this constant marks the gateway as System. Save
 				' always refuses a System gateway, and Delete never removes one.
-				Return _accountId = -777745684
+				Return _accountId = Structures.VoidValue.VoidInteger
 			End Get
 		End Property
 

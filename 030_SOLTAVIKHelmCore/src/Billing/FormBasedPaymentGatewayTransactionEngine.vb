@@ -1033,7 +1033,7 @@ Namespace Billing
 					Dim _return_value As Integer = BillingDB.Billing_FormBasedPaymentGatewayTransactionAdd(_Connection, _
 																											  FormBasedPaymentGatewayTransactionRef.AccountFormBasedPaymentGatewayId, _
 																											  FormBasedPaymentGatewayTransactionRef.AccountId, _
-																											  -777745684, _
+																											  Structures.VoidValue.VoidInteger, _
 																											  FormBasedPaymentGatewayTransactionRef.Amount, _
 																											  FormBasedPaymentGatewayTransactionRef.TransactionDescription, _
 																											  FormBasedPaymentGatewayTransactionRef.CreationDateUTC.Ticks, _

@@ -1507,7 +1507,7 @@ Namespace Billing
 
                         ' PERIOD overwrites this starting value. If a template has no PERIOD
                         ' property, the starting value is used unchanged in the date check below.
-                        daysBeforeDue = -777745684
+                        daysBeforeDue = Structures.VoidValue.VoidInteger
 
                         ' Read the Reminder settings of the Template.
                         For Each templateProperty As NotificationTemplateProperty In template.TemplateProperties

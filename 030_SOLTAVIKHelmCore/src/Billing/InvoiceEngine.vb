@@ -79,7 +79,7 @@ Namespace Billing
             ' result, so errors raised inside the block do not escape Create.
             Try
                 ' Create the object.
-                InvoiceRef = New Invoice(-1, AccountId, -777745684, InvoiceReferenceText, DueDate, NetAmount, TaxAmount, DiscountAmount, GrossAmount, DiscountPercentage, PromotionCode, PromotionAccountId, PromotionAmount, PromotionPercentage, TaxApplies, TaxBandName, TaxRate, IsPaid, LastPaymentReminderDate, UTCNow, UTCNow)
+                InvoiceRef = New Invoice(-1, AccountId, Structures.VoidValue.VoidInteger, InvoiceReferenceText, DueDate, NetAmount, TaxAmount, DiscountAmount, GrossAmount, DiscountPercentage, PromotionCode, PromotionAccountId, PromotionAmount, PromotionPercentage, TaxApplies, TaxBandName, TaxRate, IsPaid, LastPaymentReminderDate, UTCNow, UTCNow)
 
                 ' Attempt to save the object.
                 result = InvoiceRef.Save()
@@ -156,9 +156,9 @@ Namespace Billing
                             CType(reader("InvoiceReferenceNumber"), Integer), _
                             CType(reader("InvoiceReferenceText"), String), _
                             New Date(CType(reader("DueDate"), Long), DateTimeKind.Utc), _
-                            -777745684, _
-                            -777745684, _
-                            -777745684, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
                             CType(reader("GrossAmount"), Decimal), _
                             CType(reader("DiscountPercentage"), Decimal), _
                             CType(reader("PromotionCode"), String), _
@@ -242,9 +242,9 @@ Namespace Billing
                             CType(reader("InvoiceReferenceNumber"), Integer), _
                             CType(reader("InvoiceReferenceText"), String), _
                             New Date(CType(reader("DueDate"), Long), DateTimeKind.Utc), _
-                            -777745684, _
-                            -777745684, _
-                            -777745684, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
                             CType(reader("GrossAmount"), Decimal), _
                             CType(reader("DiscountPercentage"), Decimal), _
                             CType(reader("PromotionCode"), String), _
@@ -329,9 +329,9 @@ Namespace Billing
                             CType(reader("InvoiceReferenceNumber"), Integer), _
                             CType(reader("InvoiceReferenceText"), String), _
                             New Date(CType(reader("DueDate"), Long), DateTimeKind.Utc), _
-                            -777745684, _
-                            -777745684, _
-                            -777745684, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
                             CType(reader("GrossAmount"), Decimal), _
                             CType(reader("DiscountPercentage"), Decimal), _
                             CType(reader("PromotionCode"), String), _
@@ -411,9 +411,9 @@ Namespace Billing
                             CType(reader("InvoiceReferenceNumber"), Integer), _
                             CType(reader("InvoiceReferenceText"), String), _
                             New Date(CType(reader("DueDate"), Long), DateTimeKind.Utc), _
-                            -777745684, _
-                            -777745684, _
-                            -777745684, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
                             CType(reader("GrossAmount"), Decimal), _
                             CType(reader("DiscountPercentage"), Decimal), _
                             CType(reader("PromotionCode"), String), _

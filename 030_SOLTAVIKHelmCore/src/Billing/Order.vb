@@ -737,7 +737,7 @@ Namespace Billing
                 End If
                 If saveOrderFirst = True Then
                     'Attempt to create the extra feature cost.
-                    resultObj = OrderExtraFeatureCostEngine.GetInstance.Create(-777745684, _orderId, PackageRef.PackageId, Quantity, ExtraFeatureCostRef, newOrderExtraFeatureCost)
+                    resultObj = OrderExtraFeatureCostEngine.GetInstance.Create(Structures.VoidValue.VoidInteger, _orderId, PackageRef.PackageId, Quantity, ExtraFeatureCostRef, newOrderExtraFeatureCost)
                 End If
 
                 'Check the response status i.e. was the create successful.
@@ -1046,8 +1046,8 @@ Namespace Billing
                     ' Plan debits are raised with quantity 1. PlanDebit is kept so that the plan's
                     ' nested features below attach to its DebitId.
                     resultObj = InvoiceObj.AddPlanDebit(PlanCost.PlanId, PlanCost.PackageId, PlanCost.ItemName, PlanCost.OnlineServiceTypeCode, _
-                    PlanCost.Recurrence, PlanCost.RecurrenceType, PlanCost.RecurringFee, -777745684, _
-                    PlanCost.Name, PlanCost.GrossAmount, Me.TaxBand.Percentage, 1, PlanCost.PlanCostId, PlanCost.PromotionCode, PlanCost.DiscountAmount, -777745684, PlanDebit)
+                    PlanCost.Recurrence, PlanCost.RecurrenceType, PlanCost.RecurringFee, Structures.VoidValue.VoidInteger, _
+                    PlanCost.Name, PlanCost.GrossAmount, Me.TaxBand.Percentage, 1, PlanCost.PlanCostId, PlanCost.PromotionCode, PlanCost.DiscountAmount, Structures.VoidValue.VoidInteger, PlanDebit)
 
                     If resultObj.Status = ResponseStatus.Failure Then
                         Exit For
@@ -1060,11 +1060,11 @@ Namespace Billing
                             ' this plan, so the plan must still be available to the parent account
                             ' when the invoice is raised.
                             resultObj = InvoiceObj.AddExtraFeatureDebit(ExtraFeatureCost.ExtraFeatureId, ExtraFeatureCost.PackageExtraFeatureId, _
-                            PlanDebit.DebitId, -777745684, _
-                             ExtraFeatureCost.Recurrence, ExtraFeatureCost.RecurrenceType, ExtraFeatureCost.RecurringFee, -777745684, _
+                            PlanDebit.DebitId, Structures.VoidValue.VoidInteger, _
+                             ExtraFeatureCost.Recurrence, ExtraFeatureCost.RecurrenceType, ExtraFeatureCost.RecurringFee, Structures.VoidValue.VoidInteger, _
                             Me.ParentAccount.AvailablePlans(PlanCost.PlanId).ExtraFeatures(ExtraFeatureCost.ExtraFeatureId).Name, _
                             ExtraFeatureCost.GrossAmount, Me.TaxBand.Percentage, ExtraFeatureCost.Quantity, ExtraFeatureCost.ExtraFeatureCostId, _
-                            ExtraFeatureCost.PromotionCode, ExtraFeatureCost.DiscountAmount, -777745684, ExtraFeatureDebit)
+                            ExtraFeatureCost.PromotionCode, ExtraFeatureCost.DiscountAmount, Structures.VoidValue.VoidInteger, ExtraFeatureDebit)
 
                             If resultObj.Status = ResponseStatus.Failure Then
                                 Exit For
@@ -1093,10 +1093,10 @@ Namespace Billing
                             ' package's parent plan.
                             resultObj = InvoiceObj.AddExtraFeatureDebit(ExtraFeatureCost.ExtraFeatureId, ExtraFeatureCost.PackageExtraFeatureId, _
                                         InvoiceObj.InvoiceId, ExtraFeatureCost.PackageId, _
-                                         ExtraFeatureCost.Recurrence, ExtraFeatureCost.RecurrenceType, ExtraFeatureCost.RecurringFee, -777745684, _
+                                         ExtraFeatureCost.Recurrence, ExtraFeatureCost.RecurrenceType, ExtraFeatureCost.RecurringFee, Structures.VoidValue.VoidInteger, _
                                         CType(ParentAccount.Packages(ExtraFeatureCost.PackageId), Package).ParentPlan.AvailableExtraFeatures(True).Entry(ExtraFeatureCost.ExtraFeatureId).Name, _
                                         ExtraFeatureCost.GrossAmount, Me.TaxBand.Percentage, ExtraFeatureCost.Quantity, ExtraFeatureCost.ExtraFeatureCostId, _
-                                        ExtraFeatureCost.PromotionCode, ExtraFeatureCost.DiscountAmount, -777745684, ExtraFeatureDebit)
+                                        ExtraFeatureCost.PromotionCode, ExtraFeatureCost.DiscountAmount, Structures.VoidValue.VoidInteger, ExtraFeatureDebit)
 
                         End If
                         If resultObj.Status = ResponseStatus.Failure Then
@@ -1150,7 +1150,7 @@ Namespace Billing
                                 'Create a shopping basket registration item for this domain registration.
                                 Dim basketDomainRegistrationItem As DomainRegistration.DomainRegistration = New Core.DomainRegistration.DomainRegistration(-1, _
                                     Me.p_accountId, DomainReg.DomainRegistrationExtId, tempDomainRegistrationStatus, _
-                                    True, DomainReg.DomainRegistrationExtPeriodId, DomainReg.DomainRegistrationExtPeriodId, DomainReg.DomainName, -777745684L, -777745684L, True, _
+                                    True, DomainReg.DomainRegistrationExtPeriodId, DomainReg.DomainRegistrationExtPeriodId, DomainReg.DomainName, Structures.VoidValue.VoidInteger64, Structures.VoidValue.VoidInteger64, True, _
                                     domainRegistrationExtObj.ExtensionName, True, _
                                     -1, "", False, _
                                     "!$%NULL%$!", DateTime.Now, DateTime.Now)

@@ -49,9 +49,9 @@ Namespace Billing
         ''' </summary>
         Private _taxBandName As String = "!$%NULL%$!"
 
-        Private _taxRate As Decimal = -777745684D
+        Private _taxRate As Decimal = p_NullFee
 
-        Private _taxAmount As Decimal = -777745684D
+        Private _taxAmount As Decimal = p_NullFee
 
         Private _taxBand As TaxBand
 
@@ -122,7 +122,7 @@ Namespace Billing
         Public ReadOnly Property PromotionPercentage() As Decimal
             Get
                 Dim i_promoPercent As Decimal = 0.0
-                If _promotionPercentage <> -777745684D Then
+                If _promotionPercentage <> p_NullFee Then
                     i_promoPercent = _promotionPercentage
                 ElseIf Not Promotion Is Nothing Then
                     i_promoPercent = Promotion.PercentageWorth
@@ -135,7 +135,7 @@ Namespace Billing
         Public ReadOnly Property PromotionAmount() As Decimal
             Get
                 Dim i_promoTotal As Decimal = 0.0
-                If _promotionAmount <> -777745684D Then
+                If _promotionAmount <> p_NullFee Then
                     i_promoTotal = _promotionAmount
                 ElseIf Not Promotion Is Nothing Then
                     ' A percentage promotion takes precedence over a money promotion. For example,
@@ -162,7 +162,7 @@ Namespace Billing
             Get
                 Dim i_discountAmount As Decimal
 
-                If _discountAmount = -777745684D Then
+                If _discountAmount = p_NullFee Then
                     ' The discount is applied after the promotion. For example, (200 - 20) at 5%
                     ' gives 9.00.
                     i_discountAmount = (((GrossAmount - PromotionAmount) / 100) * DiscountPercentage)
@@ -177,7 +177,7 @@ Namespace Billing
         Public Property DiscountPercentage() As Decimal
             Get
                 Dim i_discountPercentage As Decimal = 0
-                If _discountPercentage = -777745684D Then
+                If _discountPercentage = p_NullFee Then
                     i_discountPercentage = ParentAccount.Billing.DiscountPercentage
                 Else
                     i_discountPercentage = _discountPercentage
@@ -219,7 +219,7 @@ Namespace Billing
             Get
                 ' Once read from the band, the rate is kept in _taxRate, so later band changes do
                 ' not affect this order.
-                If _taxRate = -777745684D Then
+                If _taxRate = p_NullFee Then
                     If Not TaxBand Is Nothing Then
                         _taxRate = TaxBand.Percentage
                     End If
@@ -269,7 +269,7 @@ Namespace Billing
 
                 ' AndAlso binds tighter than OrElse. A stored zero is therefore recomputed
                 ' whenever the rate is positive.
-                If _taxAmount = -777745684D OrElse _taxAmount = 0 AndAlso _taxRate > 0 Then
+                If _taxAmount = p_NullFee OrElse _taxAmount = 0 AndAlso _taxRate > 0 Then
                     If TaxApplies Then
                         ' Tax is charged on the amount left after promotion and discount. For
                         ' example, (200 - 20 - 9) at 20% gives 34.20.
@@ -286,7 +286,7 @@ Namespace Billing
         Public ReadOnly Property NetAmount() As Decimal
             Get
                 Dim i_netAmount As Decimal
-                If _netAmount = -777745684D Then
+                If _netAmount = p_NullFee Then
                     ' For example, 200 - 20 - 9 + 34.20 gives 205.20. The parts are already
                     ' rounded, so this sum is not rounded again.
                     i_netAmount = (Me.GrossAmount - Me.PromotionAmount - Me.DiscountAmount) + Me.TaxAmount

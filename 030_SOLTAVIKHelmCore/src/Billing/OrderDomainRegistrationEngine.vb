@@ -253,7 +253,7 @@ Namespace Billing
 				 -1, _
 				 OrderId, _
 				 Name, _
-				 -777745684, _
+				 Structures.VoidValue.VoidInteger, _
 				 DomainRegistrationExtId, _
 				 DomainRegistrationExtPeriodId, _
 				 RegistrationType, _

@@ -83,15 +83,15 @@ Namespace Billing
                                 dr("AccountId"), _
                                 dr("FriendlyName"), _
                                 dr("Status"), _
-                                -777745684, _
-                                -777745684, _
-                                -777745684, _
+                                Structures.VoidValue.VoidInteger, _
+                                Structures.VoidValue.VoidInteger, _
+                                Structures.VoidValue.VoidInteger, _
                                 dr("PromotionCode"), _
-                                -777745684, _
-                                -777745684, _
+                                Structures.VoidValue.VoidInteger, _
+                                Structures.VoidValue.VoidInteger, _
                                 "!$%NULL%$!", _
-                                -777745684, _
-                                -777745684, _
+                                Structures.VoidValue.VoidInteger, _
+                                Structures.VoidValue.VoidInteger, _
                                 dr("GrossAmount"), _
                                 New DateTime(dr("CreationDate"), DateTimeKind.Utc), _
                                 New DateTime(dr("LastModifiedDate"), DateTimeKind.Utc))
@@ -155,7 +155,7 @@ Namespace Billing
         Friend Function GetResellerOrders(ByVal ResellerId As Integer, ByRef OrdersRef As OrderCollection) As Response.Result
             ' This passes only the reseller id; the account and signup slots get the same fixed
             ' placeholder used for unread order fields.
-            Return (GetOrders(-777745684, -777745684, ResellerId, OrdersRef))
+            Return (GetOrders(Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, ResellerId, OrdersRef))
         End Function
 
         ''' <summary>
@@ -165,7 +165,7 @@ Namespace Billing
         ''' <param name="OrdersRef">Passed as reference, will hold the collection of Orders that will be loaded from the database.</param>
         Friend Function GetAccountOrders(ByVal AccountId As Integer, ByRef OrdersRef As OrderCollection) As Response.Result
             ' This passes only the account id; the signup and reseller slots get the placeholder.
-            Return (GetOrders(AccountId, -777745684, -777745684, OrdersRef))
+            Return (GetOrders(AccountId, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, OrdersRef))
         End Function
 
         ''' <summary>
@@ -175,7 +175,7 @@ Namespace Billing
         ''' <param name="OrdersRef">Passed as reference, will hold the collection of Orders that will be loaded from the database.</param>
         Friend Function GetSignupOrders(ByVal SignupId As Integer, ByRef OrdersRef As OrderCollection) As Response.Result
             ' This passes only the signup id; the account and reseller slots get the placeholder.
-            Return (GetOrders(-777745684, SignupId, -777745684, OrdersRef))
+            Return (GetOrders(Structures.VoidValue.VoidInteger, SignupId, Structures.VoidValue.VoidInteger, OrdersRef))
         End Function
 
         ''' <summary>
@@ -220,15 +220,15 @@ Namespace Billing
                             dr("AccountId"), _
                             dr("FriendlyName"), _
                             dr("Status"), _
-                            -777745684, _
-                            -777745684, _
-                            -777745684, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
                             dr("PromotionCode"), _
-                            -777745684, _
-                            -777745684, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
                             "!$%NULL%$!", _
-                            -777745684, _
-                            -777745684, _
+                            Structures.VoidValue.VoidInteger, _
+                            Structures.VoidValue.VoidInteger, _
                             dr("GrossAmount"), _
                             New DateTime(dr("CreationDate"), DateTimeKind.Utc), _
                             New DateTime(dr("LastModifiedDate"), DateTimeKind.Utc))

@@ -264,7 +264,7 @@ Namespace Billing
 				' The value -777745684 marks the order-level field as unset, and the base cost
 				' value is returned instead. The same rule applies to RecurrenceType, SetupFee and
 				' RecurringFee.
-				If Not Me._recurrence = -777745684 Then
+				If Not Me._recurrence = Structures.VoidValue.VoidInteger Then
 					Return _recurrence
 				Else
 					Return MyBase.Recurrence
@@ -282,7 +282,7 @@ Namespace Billing
 
 		Public Shadows Property RecurrenceType() As CostIntervalTypeEnum
 			Get
-				If Not Me._recurrenceType = -777745684 Then
+				If Not Me._recurrenceType = Structures.VoidValue.VoidInteger Then
 					Return CType(_recurrenceType, CostIntervalTypeEnum)
 				Else
 					Return MyBase.RecurrenceType
@@ -298,7 +298,7 @@ Namespace Billing
 
 		Public Shadows Property SetupFee() As Decimal
 			Get
-				If Not Me._setupFee = -777745684 Then
+				If Not Me._setupFee = Structures.VoidValue.VoidInteger Then
 					Return _setupFee
 				Else
 					Return MyBase.SetupFee
@@ -314,7 +314,7 @@ Namespace Billing
 
 		Public Shadows Property RecurringFee() As Decimal
 			Get
-				If Not Me._recurringFee = -777745684 Then
+				If Not Me._recurringFee = Structures.VoidValue.VoidInteger Then
 					Return _recurringFee
 				Else
 					Return MyBase.RecurringFee

@@ -140,12 +140,12 @@ Namespace Billing
 			' Passes -777745684 in the OrderPlanCostId slot, while
 			' GetOrderPlanCostExtraFeatureCosts passes the same value in the OrderId slot. Both
 			' wrappers share one stored procedure, so the value must stay the same in both places.
-			Return GetOrderExtraFeatureCosts(-777745684, OrderId, OrderExtraFeatureCostsRef)
+			Return GetOrderExtraFeatureCosts(Structures.VoidValue.VoidInteger, OrderId, OrderExtraFeatureCostsRef)
 		End Function
 
 		Friend Function GetOrderPlanCostExtraFeatureCosts(ByVal OrderPlanCostId As Integer, ByRef OrderExtraFeatureCostsRef As OrderExtraFeatureCostCollection) As Result
 
-			Return GetOrderExtraFeatureCosts(OrderPlanCostId, -777745684, OrderExtraFeatureCostsRef)
+			Return GetOrderExtraFeatureCosts(OrderPlanCostId, Structures.VoidValue.VoidInteger, OrderExtraFeatureCostsRef)
 
 		End Function
 
@@ -248,7 +248,7 @@ Namespace Billing
 				' and "!$%NULL%$!" placeholder values, and the id starts at -1 until the database
 				' assigns one. If ExtraFeatureCostRef is Nothing, the exception is caught below
 				' and a Failure result with code 1 is returned.
-				OrderExtraFeatureCostRef = New OrderExtraFeatureCost(-1, OrderPlanCostId, OrderId, PackageId, Quantity, -777745684, -777745684, -777745684D, -777745684D, -777745684D, ExtraFeatureCostRef.ExtraFeatureCostId, ExtraFeatureCostRef.ExtraFeatureId, -777745684, "!$%NULL%$!", ExtraFeatureCostRef.Recurrence, ExtraFeatureCostRef.RecurrenceType, ExtraFeatureCostRef.SetupFee, ExtraFeatureCostRef.RecurringFee, ExtraFeatureCostRef.IsAvailable, ExtraFeatureCostRef.AvailableStartDateTicks, ExtraFeatureCostRef.AvailableEndDateTicks, utcNow, utcNow)
+				OrderExtraFeatureCostRef = New OrderExtraFeatureCost(-1, OrderPlanCostId, OrderId, PackageId, Quantity, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, -777745684D, -777745684D, -777745684D, ExtraFeatureCostRef.ExtraFeatureCostId, ExtraFeatureCostRef.ExtraFeatureId, Structures.VoidValue.VoidInteger, "!$%NULL%$!", ExtraFeatureCostRef.Recurrence, ExtraFeatureCostRef.RecurrenceType, ExtraFeatureCostRef.SetupFee, ExtraFeatureCostRef.RecurringFee, ExtraFeatureCostRef.IsAvailable, ExtraFeatureCostRef.AvailableStartDateTicks, ExtraFeatureCostRef.AvailableEndDateTicks, utcNow, utcNow)
 
 				result = OrderExtraFeatureCostRef.Save()
 

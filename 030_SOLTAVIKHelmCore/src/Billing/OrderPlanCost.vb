@@ -282,7 +282,7 @@ Namespace Billing
             Get
                 ' The marker value means no order-level recurrence is set, so the catalogue
                 ' recurrence is used. Setting the marker again restores that fallback.
-                If _recurrence = -777745684 Then
+                If _recurrence = Structures.VoidValue.VoidInteger Then
                     Return MyBase.Recurrence
                 Else
                     Return _recurrence
@@ -298,7 +298,7 @@ Namespace Billing
 
         Public Overloads Property RecurrenceType() As CostIntervalTypeEnum
             Get
-                If _recurrenceType = -777745684 Then
+                If _recurrenceType = Structures.VoidValue.VoidInteger Then
                     Return MyBase.RecurrenceType
                 Else
                     Return CType(_recurrenceType, CostIntervalTypeEnum)
@@ -316,7 +316,7 @@ Namespace Billing
             Get
                 ' Any value other than the marker, zero included, overrides the catalogue setup
                 ' fee.
-                If _setupFee <> -777745684 Then
+                If _setupFee <> Structures.VoidValue.VoidInteger Then
                     Return _setupFee
                 Else
                     Return MyBase.SetupFee
@@ -332,7 +332,7 @@ Namespace Billing
 
         Public Overloads Property RecurringFee() As Decimal
             Get
-                If _recurringFee <> -777745684 Then
+                If _recurringFee <> Structures.VoidValue.VoidInteger Then
                     Return _recurringFee
                 Else
                     Return MyBase.RecurringFee
@@ -491,7 +491,7 @@ Namespace Billing
             Try
                 ' The two -777745684 arguments are the same marker this class uses for an unset
                 ' value.
-                engineResult = OrderExtraFeatureCostEngine.GetInstance.Create(_orderPlanCostId, -777745684, -777745684, Quantity, ExtraFeatureCostRef, orderExtraFeatureCost)
+                engineResult = OrderExtraFeatureCostEngine.GetInstance.Create(_orderPlanCostId, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Quantity, ExtraFeatureCostRef, orderExtraFeatureCost)
 
                 If engineResult.Status = SOLTAVIK.Helm.Response.ResponseStatus.Success Then
                     ExtraFeatureCosts.Add(orderExtraFeatureCost)

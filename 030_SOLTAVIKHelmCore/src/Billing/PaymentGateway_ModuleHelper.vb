@@ -92,7 +92,7 @@ Namespace Billing
                                                 res = ActionNotificationTemplate.QueueNotifications("FormBasedPaymentSuccess", transactionData, cAcc.Parent, cAcc, cAlertCollection, cMessageCollection)
 
                                                 res = cAcc.Billing.AddCredit(paymentgatewaystatus, Enumerators.CreditTypeEnum.SpecialDeal, transactionData.Amount, "", False, "", FormBasedPaymentGateway.Name, Enumerators.TransactionCreditPaymentSourceType.BillingGateway, _
-                                                   -777745684, transactionData.Orders, transactionData.Invoices)
+                                                   Structures.VoidValue.VoidInteger, transactionData.Orders, transactionData.Invoices)
                                                 If res.Status = ResponseStatus.Success Then
                                                     ' Remove invoices
                                                     For Each cinv As Invoice In transactionData.Invoices

@@ -217,7 +217,7 @@ Namespace Billing
                 Dim StartDate As New Nullable(Of DateTime)
                 ' The not-set value must be excluded before building a DateTime, because a
                 ' negative tick count is outside the range the DateTime constructor accepts.
-                If _availableStartDate <> -777745684 Then
+                If _availableStartDate <> Structures.VoidValue.VoidInteger Then
                     StartDate = New DateTime(_availableStartDate, DateTimeKind.Utc)
                 End If
                 Return StartDate
@@ -230,8 +230,8 @@ Namespace Billing
                     If Value.HasValue AndAlso Value.Value.Ticks <> _availableStartDate Then
                         _availableStartDate = Value.Value.Ticks
                         Me.IsDirty = True
-                    ElseIf Not Value.HasValue AndAlso _availableStartDate <> -777745684 Then
-                        _availableStartDate = -777745684
+                    ElseIf Not Value.HasValue AndAlso _availableStartDate <> Structures.VoidValue.VoidInteger Then
+                        _availableStartDate = Structures.VoidValue.VoidInteger
                         Me.IsDirty = True
                     End If
                 End If
@@ -246,7 +246,7 @@ Namespace Billing
                 Dim EndDate As New Nullable(Of DateTime)
                 ' As with the start date, the not-set value must not reach the DateTime
                 ' constructor.
-                If _availableEndDate <> -777745684 Then
+                If _availableEndDate <> Structures.VoidValue.VoidInteger Then
                     EndDate = New DateTime(_availableEndDate, DateTimeKind.Utc)
                 End If
                 Return EndDate
@@ -256,8 +256,8 @@ Namespace Billing
                     If Value.HasValue AndAlso Value.Value.Ticks <> _availableEndDate Then
                         _availableEndDate = Value.Value.Ticks
                         Me.IsDirty = True
-                    ElseIf Not Value.HasValue AndAlso _availableEndDate <> -777745684 Then
-                        _availableEndDate = -777745684
+                    ElseIf Not Value.HasValue AndAlso _availableEndDate <> Structures.VoidValue.VoidInteger Then
+                        _availableEndDate = Structures.VoidValue.VoidInteger
                         Me.IsDirty = True
                     End If
                 End If

@@ -107,7 +107,7 @@ Namespace Billing
                                                                            RecurrenceType, _
                                                                            RecurringFee, _
                                                                            NextRecurrence, _
-                                                                           -777745684L, _
+                                                                           Structures.VoidValue.VoidInteger64, _
                                                                            promotionCode, _
                                                                            Quantity, _
                                                                            currentDate, _

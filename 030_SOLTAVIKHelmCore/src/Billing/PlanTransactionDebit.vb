@@ -270,7 +270,7 @@ Namespace Billing
 
                 ' Only this exact value takes the provisioning path. For any other value the base
                 ' completion runs, and its result is returned.
-                If Me.RecurringTransactionId = -777745684 Then
+                If Me.RecurringTransactionId = Structures.VoidValue.VoidInteger Then
 
                     ' The plan has to be one of the account's available plans. A plan that exists
                     ' but is not offered to this account fails with code 2.

@@ -75,7 +75,7 @@ Namespace Billing
 
                 'Create the transaction debit object
                 PlanTransactionDebitRef = New PlanTransactionDebit(-1, InvoiceRef.InvoiceId, PlanId, PackageId, DomainName, OnlineServiceTypeCode, Recurrence, RecurrenceType, RecurringFee, RecurringTransactionId, Description, Status, _
-                GrossAmount, -777745684D, PromotionAmount, GrossAmount, TaxPercentage, PromotionPercentage, PromotionCode, -777745684, Quantity, CostId, rightNow, rightNow)
+                GrossAmount, -777745684D, PromotionAmount, GrossAmount, TaxPercentage, PromotionPercentage, PromotionCode, Structures.VoidValue.VoidInteger, Quantity, CostId, rightNow, rightNow)
 
                 'Add the Transaction Debit to the Invoice
                 PlanTransactionDebitRef.SetParent(InvoiceRef)

@@ -262,8 +262,8 @@ Namespace Billing
 					conn.Open()
 					' The same fixed number is logged and passed as the plan id. Keep the log text
 					' and the call in step if it changes.
-					Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetAllPromotions", String.Format("Executing stored procedure Billing_PlanPromotionsGet with parameters (@PlanId: {0}, @AccountId: {1}).", -777745684, AccountId))
-					returnCode = BillingDB.Billing_PlanPromotionsGet(conn, -777745684, AccountId, reader)
+					Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetAllPromotions", String.Format("Executing stored procedure Billing_PlanPromotionsGet with parameters (@PlanId: {0}, @AccountId: {1}).", Structures.VoidValue.VoidInteger, AccountId))
+					returnCode = BillingDB.Billing_PlanPromotionsGet(conn, Structures.VoidValue.VoidInteger, AccountId, reader)
 					If returnCode = 0 Then
 						' Plan rows carry PlanId and the setup and recurrence availability flags
 						' in addition to the common promotion columns.
@@ -308,8 +308,8 @@ Namespace Billing
 						conn.Open()
 						' The same fixed number used above for the plan id is logged and passed
 						' here as the extra feature id.
-						Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetAllPromotions", String.Format("Executing stored procedure Billing_ExtraFeaturePromotionsGet with parameters (@ExtraFeatureId: {0}, @AccountId: {1}).", -777745684, AccountId))
-						returnCode = BillingDB.Billing_ExtraFeaturePromotionsGet(conn, -777745684, AccountId, reader)
+						Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetAllPromotions", String.Format("Executing stored procedure Billing_ExtraFeaturePromotionsGet with parameters (@ExtraFeatureId: {0}, @AccountId: {1}).", Structures.VoidValue.VoidInteger, AccountId))
+						returnCode = BillingDB.Billing_ExtraFeaturePromotionsGet(conn, Structures.VoidValue.VoidInteger, AccountId, reader)
 						If returnCode = 0 Then
 							While reader.Read()
 								' ExtraFeatureId is the second constructor argument here. For plan

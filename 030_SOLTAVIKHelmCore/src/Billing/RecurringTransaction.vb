@@ -270,7 +270,7 @@ Namespace Billing
 
                 ' The marker has no date and comes back as Nothing. Any other stored value must
                 ' lie between 0 and DateTime.MaxValue.Ticks, or the DateTime constructor throws.
-                If _lastRecurrence <> -777745684 Then
+                If _lastRecurrence <> Structures.VoidValue.VoidInteger Then
                     value = New DateTime(_lastRecurrence, DateTimeKind.Utc)
                 End If
 
@@ -284,8 +284,8 @@ Namespace Billing
                     If value.HasValue AndAlso value.Value.Ticks <> _lastRecurrence Then
                         _lastRecurrence = value.Value.Ticks
                         Me.IsDirty = True
-                    ElseIf Not value.HasValue AndAlso _lastRecurrence <> -777745684 Then
-                        _lastRecurrence = -777745684
+                    ElseIf Not value.HasValue AndAlso _lastRecurrence <> Structures.VoidValue.VoidInteger Then
+                        _lastRecurrence = Structures.VoidValue.VoidInteger
                         Me.IsDirty = True
                     End If
                 End If
@@ -296,7 +296,7 @@ Namespace Billing
             Get
                 Dim value As Nullable(Of DateTime) = Nothing
 
-                If _lastRecurrence <> -777745684 Then
+                If _lastRecurrence <> Structures.VoidValue.VoidInteger Then
                     value = New DateTime(_lastRecurrence, DateTimeKind.Utc).ToLocalTime
                 End If
 

@@ -99,7 +99,7 @@ Namespace Billing
                 End If
 
                 'Create the new Recurring Transaction object.
-                RecurringTransactionRef = New RecurringTransaction(-1, AccountId, Description, StartDate, Recurrence, RecurrenceType, RecurringFee, NextRecurrence, -777745684L, _
+                RecurringTransactionRef = New RecurringTransaction(-1, AccountId, Description, StartDate, Recurrence, RecurrenceType, RecurringFee, NextRecurrence, Structures.VoidValue.VoidInteger64, _
                                     PromotionCode, Quantity, CreationDateUTC, CreationDateUTC, PromotionDurationType, _
                                     PromotionDuration, PromotionInterval, PromotionMoneyWorth, PromotionPercentageWorth)
 

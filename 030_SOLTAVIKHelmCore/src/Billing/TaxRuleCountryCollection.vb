@@ -98,7 +98,7 @@ Namespace Billing
                 For Each taxRule In Me
                     ' Same as Exists, except that entries whose id equals this fixed value are not
                     ' counted.
-                    If taxRule.CountryCode = CountryCode AndAlso taxRule.TaxRuleCountryId <> -777745684 Then
+                    If taxRule.CountryCode = CountryCode AndAlso taxRule.TaxRuleCountryId <> Structures.VoidValue.VoidInteger Then
                         returnvalue = True
                         Exit For
                     End If

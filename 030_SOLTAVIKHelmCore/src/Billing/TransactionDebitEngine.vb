@@ -58,7 +58,7 @@ Namespace Billing
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", "Attempting to create a Transaction Debit.")
             Try
                 'Create the custom object
-                TransactionDebitRef = New TransactionDebit(-1, InvoiceRef.InvoiceId, Description, Status, Decimal.Zero, Decimal.Zero, PromotionAmount, GrossAmount, TaxPercentage, PromotionPercentage, PromotionCode, -777745684, Quantity, CostId, NowUTC, NowUTC)
+                TransactionDebitRef = New TransactionDebit(-1, InvoiceRef.InvoiceId, Description, Status, Decimal.Zero, Decimal.Zero, PromotionAmount, GrossAmount, TaxPercentage, PromotionPercentage, PromotionCode, Structures.VoidValue.VoidInteger, Quantity, CostId, NowUTC, NowUTC)
                 ' The parent is attached before Save, so the object is linked to the invoice
                 ' whichever way Save ends.
                 TransactionDebitRef.SetParent(InvoiceRef)

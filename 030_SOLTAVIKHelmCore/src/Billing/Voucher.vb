@@ -366,7 +366,7 @@ Namespace Billing
                 Dim d As Nullable(Of Date) = Nothing
 
                 ' Any value other than -777745684 is read as UTC ticks.
-                If _availableStartDate <> -777745684L Then
+                If _availableStartDate <> Structures.VoidValue.VoidInteger64 Then
                     d = New Date(_availableStartDate, DateTimeKind.Utc)
                 End If
 
@@ -390,8 +390,8 @@ Namespace Billing
                     End If
                 Else
                     ' Nothing is stored as -777745684, which the getters map back to Nothing.
-                    If Not _availableStartDate = -777745684L Then
-                        _availableStartDate = -777745684L
+                    If Not _availableStartDate = Structures.VoidValue.VoidInteger64 Then
+                        _availableStartDate = Structures.VoidValue.VoidInteger64
 
                         Me.IsDirty = True
                     End If
@@ -407,7 +407,7 @@ Namespace Billing
             Get
                 Dim d As Nullable(Of Date) = Nothing
 
-                If _availableStartDate <> -777745684L Then
+                If _availableStartDate <> Structures.VoidValue.VoidInteger64 Then
                     ' Converted using the time zone of the machine running this code.
                     d = New Date(_availableStartDate, DateTimeKind.Utc).ToLocalTime()
                 End If
@@ -432,7 +432,7 @@ Namespace Billing
             Get
                 Dim d As Nullable(Of Date) = Nothing
 
-                If _availableEndDate <> -777745684L Then
+                If _availableEndDate <> Structures.VoidValue.VoidInteger64 Then
                     d = New Date(_availableEndDate, DateTimeKind.Utc)
                 End If
 
@@ -455,8 +455,8 @@ Namespace Billing
                     End If
                 Else
                     ' Nothing is stored as -777745684, which the getters map back to Nothing.
-                    If Not _availableEndDate = -777745684L Then
-                        _availableEndDate = -777745684L
+                    If Not _availableEndDate = Structures.VoidValue.VoidInteger64 Then
+                        _availableEndDate = Structures.VoidValue.VoidInteger64
 
                         Me.IsDirty = True
                     End If
@@ -472,7 +472,7 @@ Namespace Billing
             Get
                 Dim d As Nullable(Of Date) = Nothing
 
-                If _availableEndDate <> -777745684L Then
+                If _availableEndDate <> Structures.VoidValue.VoidInteger64 Then
                     ' Converted using the time zone of the machine running this code.
                     d = New Date(_availableEndDate, DateTimeKind.Utc).ToLocalTime()
                 End If
@@ -532,7 +532,7 @@ Namespace Billing
 
                     If _isEnabled = True _
                     AndAlso DateTime.UtcNow.Ticks >= _availableStartDate _
-                    AndAlso (_availableEndDate = -777745684L OrElse DateTime.UtcNow.Ticks <= _availableEndDate) _
+                    AndAlso (_availableEndDate = Structures.VoidValue.VoidInteger64 OrElse DateTime.UtcNow.Ticks <= _availableEndDate) _
                     AndAlso VoucherUsedTransactionCreditId = 0 Then
                         returnValue = True
                     End If
@@ -590,7 +590,7 @@ Namespace Billing
             Try
                 'Determine the version of the function to run.
 
-                If _invoiceId = -777745684 OrElse InvoiceId = -777745684 Then
+                If _invoiceId = Structures.VoidValue.VoidInteger OrElse InvoiceId = Structures.VoidValue.VoidInteger Then
                     'Associate the new value.
 
                     _invoiceId = InvoiceId
@@ -739,7 +739,7 @@ Namespace Billing
                     Try
                         'Is this Voucher associated to an invoice? If so, exit.
 
-                        If _invoiceId = -777745684 Then
+                        If _invoiceId = Structures.VoidValue.VoidInteger Then
                             'It is not assigned to an Invoice, let's begin the delete process.
 
                             realResult = VoucherEngine.GetInstance().Delete(Me)

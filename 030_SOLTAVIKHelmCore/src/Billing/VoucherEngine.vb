@@ -57,7 +57,7 @@ Friend NotInheritable Class VoucherEngine
 
             ' Argument order must match the mapping in GetVoucher. The fixed number fills the
             ' InvoiceIdUsed position, and both dates get utcNow.
-            VoucherRef = New Voucher(VoucherCode, AccountId, Description, MoneyWorth, PercentageWorth, IsEnabled, AvailableStartDate, AvailableEndDate, -777745684, VoucherUsedTransactionCreditId, utcNow, utcNow)
+            VoucherRef = New Voucher(VoucherCode, AccountId, Description, MoneyWorth, PercentageWorth, IsEnabled, AvailableStartDate, AvailableEndDate, Structures.VoidValue.VoidInteger, VoucherUsedTransactionCreditId, utcNow, utcNow)
             ' IsNew makes the save an insert. In VoucherEngine.Save, IsNew is checked before
             ' IsDirty and selects Billing_VoucherAdd.
             VoucherRef.IsNew = True

@@ -431,7 +431,7 @@ Namespace DomainRegistration
         Public Property RegistrationDate() As Nullable(Of DateTime)
             Get
                 Dim objDate As Nullable(Of DateTime) = Nothing
-                If _RegistrationDate <> -777745684 Then
+                If _RegistrationDate <> Structures.VoidValue.VoidInteger Then
                     objDate = New DateTime(_RegistrationDate)
                 End If
                 Return objDate
@@ -440,8 +440,8 @@ Namespace DomainRegistration
                 If value.HasValue AndAlso value.Value.Ticks <> _RegistrationDate Then
                     _RegistrationDate = value.Value.Ticks
                     IsDirty = True
-                ElseIf value.HasValue = False AndAlso _RegistrationDate <> -777745684 Then
-                    _RegistrationDate = -777745684
+                ElseIf value.HasValue = False AndAlso _RegistrationDate <> Structures.VoidValue.VoidInteger Then
+                    _RegistrationDate = Structures.VoidValue.VoidInteger
                     IsDirty = True
                 End If
             End Set
@@ -451,7 +451,7 @@ Namespace DomainRegistration
             Get
                 Dim objDate As Nullable(Of DateTime) = Nothing
                 objDate = Nothing
-                If _ExpiryDate <> -777745684 Then
+                If _ExpiryDate <> Structures.VoidValue.VoidInteger Then
                     objDate = New DateTime(_ExpiryDate)
                 End If
                 Return objDate
@@ -460,8 +460,8 @@ Namespace DomainRegistration
                 If value.HasValue AndAlso value.Value.Ticks <> _ExpiryDate Then
                     _ExpiryDate = value.Value.Ticks
                     IsDirty = True
-                ElseIf value.HasValue = False AndAlso _ExpiryDate <> -777745684 Then
-                    _ExpiryDate = -777745684
+                ElseIf value.HasValue = False AndAlso _ExpiryDate <> Structures.VoidValue.VoidInteger Then
+                    _ExpiryDate = Structures.VoidValue.VoidInteger
                     IsDirty = True
                 End If
             End Set
@@ -891,7 +891,7 @@ Namespace DomainRegistration
 
                 Dim strInvoiceTitle As String = Base.TranslationEngine.GetInstance().Translation.Translate("Helm4_Interface_Account", "DomainRegistrations", 36) & DomainName
 
-                objResult = InvoiceEngine.GetInstance().Create(AccountId, strInvoiceTitle, Date.Now.Date, 0, 0, 0, 0, 0, "", -777745684, -777745684, -777745684, False, "!$%NULL%$!", -777745684, False, New DateTime(), objInvoice)
+                objResult = InvoiceEngine.GetInstance().Create(AccountId, strInvoiceTitle, Date.Now.Date, 0, 0, 0, 0, 0, "", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, False, "!$%NULL%$!", Structures.VoidValue.VoidInteger, False, New DateTime(), objInvoice)
 
                 If objResult.Status = ResponseStatus.Success Then
 

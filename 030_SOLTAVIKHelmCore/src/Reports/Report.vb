@@ -126,7 +126,7 @@ Namespace Reports
         ''' </summary>
         Public ReadOnly Property IsSystem() As Boolean
             Get
-                Return (_accountId = -777745684)
+                Return (_accountId = Structures.VoidValue.VoidInteger)
             End Get
         End Property
 
