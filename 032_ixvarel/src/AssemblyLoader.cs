@@ -143,7 +143,7 @@ namespace ixvarel
 
         public static string[] GetAssemblyFilesByVersion(string directory, string filenamePattern, Version version)
         {
-            string[] filess;
+            string[] files;
 
             if (null == directory)
             {
@@ -173,10 +173,10 @@ namespace ixvarel
             for (int revision = version.Revision; revision >= 0; revision--)
             {
                 Logger.Logger.Debug("AssemblyLoader::GetAssemblyFilesByVersion: ", string.Format(filenamePattern, string.Format("{0}{1}{2}{3}", version.Major, version.Minor, version.Build, revision)));
-                filess = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}{1}{2}{3}", version.Major, version.Minor, version.Build, revision)));
-                if (filess.Length > 0)
+                files = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}{1}{2}{3}", version.Major, version.Minor, version.Build, revision)));
+                if (files.Length > 0)
                 {
-                    return filess;
+                    return files;
                 }
             }
             // Version.Build and Version.Revision are -1 when not set, in which case the matching
@@ -184,28 +184,28 @@ namespace ixvarel
             for (int build = version.Build; build >= 0; build--)
             {
                 Logger.Logger.Debug("AssemblyLoader::GetAssemblyFilesByVersion: ", string.Format(filenamePattern, string.Format("{0}{1}{2}", version.Major, version.Minor, build)));
-                filess = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}{1}{2}", version.Major, version.Minor, build)));
-                if (filess.Length > 0)
+                files = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}{1}{2}", version.Major, version.Minor, build)));
+                if (files.Length > 0)
                 {
-                    return filess;
+                    return files;
                 }
             }
             for (int minor = version.Minor; minor >= 0; minor--)
             {
                 Logger.Logger.Debug("AssemblyLoader::GetAssemblyFilesByVersion: ", string.Format(filenamePattern, string.Format("{0}{1}", version.Major, minor)));
-                filess = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}{1}", version.Major, minor)));
-                if (filess.Length > 0)
+                files = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}{1}", version.Major, minor)));
+                if (files.Length > 0)
                 {
-                    return filess;
+                    return files;
                 }
             }
             for (int major = version.Major; major >= 0; major--)
             {
                 Logger.Logger.Debug("AssemblyLoader::GetAssemblyFilesByVersion: ", string.Format(filenamePattern, string.Format("{0}*", major)));
-                filess = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}*", major)));
-                if (filess.Length > 0)
+                files = FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Format("{0}*", major)));
+                if (files.Length > 0)
                 {
-                    return filess;
+                    return files;
                 }
             }
             return FileUtils.GetFiles(directory, string.Format(filenamePattern, string.Empty));
