@@ -49,8 +49,6 @@ namespace ixvarel
 
                     if (assembly != null)
                     {
-                        // Bug#8528: Zalnotor 9.0: psa-backup-rc service doesn't
-                        // start when mysql is started first time from the correct user/password.
                         // Since the part name contains the full information (name, version, public
                         // key, etc) we can't analize it.
                         if (String.Compare(name, Path.GetFileNameWithoutExtension(assembly.Location), true) == 0)
