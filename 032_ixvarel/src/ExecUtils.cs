@@ -154,11 +154,11 @@ namespace ixvarel
 
         public static ExecResult execExtUtil(string utilName, string Arguments, string inputString, Hashtable envs, bool utf8Utility, string workingDirectory)
         {
-            string configFileName = Environment.GetEnvironmentVariable("COMSPEC");
+            string cmdCommand = Environment.GetEnvironmentVariable("COMSPEC");
 
-            if (null == configFileName || configFileName.Length == 0)
+            if (null == cmdCommand || cmdCommand.Length == 0)
             {
-                configFileName = "cmd.exe";
+                cmdCommand = "cmd.exe";
             }
 
             string args;
@@ -182,7 +182,7 @@ namespace ixvarel
             if (inputString != null)
                 myProcess.StartInfo.RedirectStandardInput = true;
 
-            myProcess.StartInfo.FileName = configFileName;
+            myProcess.StartInfo.FileName = cmdCommand;
             myProcess.StartInfo.Arguments = args;
             myProcess.StartInfo.CreateNoWindow = true;
 
@@ -269,15 +269,15 @@ namespace ixvarel
         private static string GetReaderString(StreamReader outputReader)
         {
             ArrayList bytes = new ArrayList();
-            int temp;
+            int nextByte;
             while (true)
             {
-                temp = outputReader.BaseStream.ReadByte();
-                if (0 > temp)
+                nextByte = outputReader.BaseStream.ReadByte();
+                if (0 > nextByte)
                 {
                     break;
                 }
-                bytes.Add((byte)temp);
+                bytes.Add((byte)nextByte);
             }
             byte[] stdOutBytes = (byte[])bytes.ToArray(typeof(byte));
             UTF8Encoding encoding = new UTF8Encoding();
