@@ -134,12 +134,12 @@ namespace ixvarel
         /// <returns>OutputString from execute program</returns>
         public static ExecResult execExtUtil(string utilName, string Arguments)
         {
-            return execExtUtil(utilName, Arguments, (string)null, (Hashtable)null, false);
+            return execExtUtil(utilName, Arguments, null, null, false);
         }
 
         public static ExecResult execExtUtil(string utilName, string Arguments, bool utf8Utility)
         {
-            return execExtUtil(utilName, Arguments, (string)null, (Hashtable)null, utf8Utility);
+            return execExtUtil(utilName, Arguments, null, null, utf8Utility);
         }
 
         public static ExecResult execExtUtil(string utilName, string Arguments, string inputString, Hashtable envs)
