@@ -281,8 +281,7 @@ namespace ixvarel
             }
             byte[] stdOutBytes = (byte[])bytes.ToArray(typeof(byte));
             UTF8Encoding encoding = new UTF8Encoding();
-            string stdOutString = encoding.GetString(stdOutBytes);
-            return stdOutString;
+            return encoding.GetString(stdOutBytes);
         }
 
         /// <summary>
