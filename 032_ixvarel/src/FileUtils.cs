@@ -150,9 +150,9 @@ namespace ixvarel
 			public uint nFileSizeLow;  
 			public uint dwReserved0;   
 			public uint dwReserved1;   
-			[MarshalAs(UnmanagedType.ByValTStr, SizeConst=(int)260)]
+			[MarshalAs(UnmanagedType.ByValTStr, SizeConst=260)]
 			public string cFileName;
-			[MarshalAs(UnmanagedType.ByValTStr, SizeConst=(int)14)]
+			[MarshalAs(UnmanagedType.ByValTStr, SizeConst=14)]
 			public string  cAlternateFileName;
 		}
 
@@ -1018,7 +1018,7 @@ namespace ixvarel
                 REPARSE_GUID_DATA_BUFFER rgd;
                 
                 rgd.ReparseTag = IO_REPARSE_TAG_MOUNT_POINT;
-                rgd.ReparseDataLength = (ushort)0;
+                rgd.ReparseDataLength = 0;
                 rgd.ReparseGuid = Guid.Empty;
                 rgd.Reserved = 0;
 
@@ -1032,10 +1032,10 @@ namespace ixvarel
                 // With the values shown, the control code is (0x9 << 16) | (0 << 14) | (0x2B << 2)
                 // | 0, which is 0x90000 | 0xAC = 0x900AC.
                 uint ctrlCode = CTL_CODE(
-                    (uint)/*FILE_DEVICE_FILE_SYSTEM*/0x9,
-                    (uint)/*FSCTL_DELETE_REPARSE_POINT*/0x2B,
-                    (uint)/*METHOD_BUFFERED*/0x0,
-                    (uint)/*FILE_ANY_ACCESS*/0x0);
+                    /*FILE_DEVICE_FILE_SYSTEM*/0x9,
+                    /*FSCTL_DELETE_REPARSE_POINT*/0x2B,
+                    /*METHOD_BUFFERED*/0x0,
+                    /*FILE_ANY_ACCESS*/0x0);
 
                 // The request passes only the tag header as input and expects no output.
                 if (!deviceIoControl(hHandle,
