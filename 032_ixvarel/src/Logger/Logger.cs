@@ -147,9 +147,9 @@ namespace ixvarel.Logger
 		private System.IO.StreamWriter GetWriter()
 		{
 			String fileName = m_fileName;
-			int delay = 0;
+			int tries = 0;
 
-			while (delay < 5)
+			while (tries < 5)
 			{
 				try
 				{
@@ -168,7 +168,7 @@ namespace ixvarel.Logger
 				catch (System.IO.IOException)
 				{
 					System.Threading.Thread.Sleep(15);
-					delay++;
+					tries++;
 				}
 			}
 
