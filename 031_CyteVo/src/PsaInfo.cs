@@ -501,8 +501,8 @@ namespace CyteVo
             {
                 while (recordset.next())
                 {
-                    string path = recordset[0];
-                    getDomainResourceUsage(domainsResourceUsage, path).AddComponent("mail", "true");
+                    string domainAscName = recordset[0];
+                    getDomainResourceUsage(domainsResourceUsage, domainAscName).AddComponent("mail", "true");
                 }
             }
         }
