@@ -486,7 +486,7 @@ namespace CyteVo
             getUsedSpamFilterResource(m_domainsResourceUsage);
             getUsedAntivirusResource(m_domainsResourceUsage);
             getUsedWebmail(m_domainsResourceUsage);
-            getAxfrNetworksUsageInDnzZone(m_domainsResourceUsage);
+            getAxfrNetworksUsageInDnsZone(m_domainsResourceUsage);
             getUsedMail(m_domainsResourceUsage);
             getUsedDns(m_domainsResourceUsage);
             getUsedStatistic(m_domainsResourceUsage);
@@ -1031,7 +1031,7 @@ namespace CyteVo
             }
         }
 
-        private void getAxfrNetworksUsageInDnzZone(Dictionary<string, CapabilityInfo> domainsResourceUsage)
+        private void getAxfrNetworksUsageInDnsZone(Dictionary<string, CapabilityInfo> domainsResourceUsage)
         {
             using (PsaFactory.IPSARecordset recordset = PsaFactory.Psafactory.psa.db.query(
                                 "SELECT d.name FROM (domains AS d INNER JOIN dns_zone AS dz ON d.dns_zone_id = dz.id) INNER JOIN dns_recs as dr ON dz.id = dr.dns_zone_id WHERE dr.`type` = 'AXFR' AND dr.opt <> ''"))
