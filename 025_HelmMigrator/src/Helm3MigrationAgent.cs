@@ -114,9 +114,9 @@ namespace HelmMigrator
 
                     foreach (CIPAddress addr in CIPAddress.SearchByServer(service_info.ServerId))
                     {
-                        XmlElement qaddr = doc.CreateElement("ip-address");
-                        qaddr.SetAttribute("ip", addr.Address);
-                        root.AppendChild(qaddr);
+                        XmlElement other = doc.CreateElement("ip-address");
+                        other.SetAttribute("ip", addr.Address);
+                        root.AppendChild(other);
                     }
 
                     doc.Save(Console.Out);
@@ -138,15 +138,15 @@ namespace HelmMigrator
             XmlNode root = doc.CreateElement("ip-addresses");
             doc.AppendChild(root);
 
-            XmlElement qaddr = doc.CreateElement("ip-address");
-            qaddr.SetAttribute("ip", server.IPAddress);
-            root.AppendChild(qaddr);
+            XmlElement primary = doc.CreateElement("ip-address");
+            primary.SetAttribute("ip", server.IPAddress);
+            root.AppendChild(primary);
 
             foreach (CIPAddress addr in CIPAddress.SearchByServer(server.Id))
             {
-                XmlElement qqaddr = doc.CreateElement("ip-address");
-                qqaddr.SetAttribute("ip", addr.Address);
-                root.AppendChild(qqaddr);
+                XmlElement other = doc.CreateElement("ip-address");
+                other.SetAttribute("ip", addr.Address);
+                root.AppendChild(other);
             }
 
             doc.Save(Console.Out);
