@@ -750,7 +750,7 @@ Namespace Billing
             ' Demo logins are refused before the permission check. Both cases return Fail without
             ' calling the engine.
             If (PermissionEngine.GetInstance.CheckPermission("CreatePaymentGateway") = True) Then
-                _innerResponse = FormBasedPaymentGatewayEngine.GetInstance.Create(_accountId, CType(-1, Integer), GatewayName, GatewayURL, GatewayTestURL, SuccessField, SuccessValue, TransactionCodeField, "", PlugInGuid, DllRequired, ReturnedPaymentRefField, FormBasedPaymentGatewayRef)
+                _innerResponse = FormBasedPaymentGatewayEngine.GetInstance.Create(_accountId, -1, GatewayName, GatewayURL, GatewayTestURL, SuccessField, SuccessValue, TransactionCodeField, "", PlugInGuid, DllRequired, ReturnedPaymentRefField, FormBasedPaymentGatewayRef)
 
                 If _innerResponse.Status = ResponseStatus.Success Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", _
@@ -2362,7 +2362,7 @@ Namespace Billing
                     ' The first Active order in collection order wins. The new order is built with
                     ' id -1, the parent's and this account's ids and the translated ShoppingCart
                     ' name, and is added to the cached Orders.
-                    OrderRef = New Order(CType(-1, Int32), Me.ParentAccount.Parent.AccountId, Me.ParentAccount.AccountId, TranslationEngine.GetInstance.Translation.Translate("Helm4_Interface_Billing", "ShoppingCart", 1), OrderStatus.Active, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, DateTime.Now, DateTime.Now)
+                    OrderRef = New Order(-1, Me.ParentAccount.Parent.AccountId, Me.ParentAccount.AccountId, TranslationEngine.GetInstance.Translation.Translate("Helm4_Interface_Billing", "ShoppingCart", 1), OrderStatus.Active, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, DateTime.Now, DateTime.Now)
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CurrentOrder", "Order successfully created.")
                     _response.SetResponse(ResponseStatus.Success, 6, "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingOrderSuccess")
                     'Add order created to current collection

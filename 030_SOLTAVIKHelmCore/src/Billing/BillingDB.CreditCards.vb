@@ -169,7 +169,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			RecordsAffected = CInt(cmd.ExecuteNonQuery)
+			RecordsAffected = cmd.ExecuteNonQuery
 
 			' This has to run after execution and before Parameters.Clear below, because the
 			' output value is only there in between. If the procedure leaves the id NULL, Value is
@@ -539,7 +539,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			RecordsAffected = CInt(cmd.ExecuteNonQuery)
+			RecordsAffected = cmd.ExecuteNonQuery
 
 			' Read between execution and Parameters.Clear; a NULL id from the procedure makes CInt
 			' throw InvalidCastException.
@@ -758,7 +758,7 @@ Namespace Billing
 			cmd.Parameters.Item("@return").Direction = ParameterDirection.ReturnValue
 
 			' execute sp
-			RecordsAffected = CInt(cmd.ExecuteNonQuery)
+			RecordsAffected = cmd.ExecuteNonQuery
 
 			' Read between execution and Parameters.Clear; a NULL id from the procedure makes CInt
 			' throw InvalidCastException.

@@ -333,7 +333,7 @@ Public NotInheritable Class BillingMakePayment
             ' Amount in hundredths as a whole number: 12.34 becomes "1234". Convert.ToInt32 rounds
             ' half to even, so 12.345 gives "1234". It throws OverflowException from about
             ' 21474836.48 upwards.
-            actualAmount = Convert.ToInt32(CDec(_amount * 100)).ToString
+            actualAmount = Convert.ToInt32(_amount * 100).ToString
             Return actualAmount
 
         End Get

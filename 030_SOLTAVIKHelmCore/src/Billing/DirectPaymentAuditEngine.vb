@@ -34,7 +34,7 @@ Namespace Billing
             ' The time is read once, so the creation and last-modified dates hold the same
             ' instant.
             Dim CurrentDateTime As Date = Date.UtcNow
-            Dim res As Response.Result = CType(Nothing, Response.Result)
+            Dim res As Response.Result = Nothing
 
             Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", "Attempting to create a DirectPaymentAudit.")
 

@@ -37,7 +37,7 @@ Namespace Billing
                 _engine = New ExtraFeatureCostEngine
             End If
 
-            Return CType(_engine, ExtraFeatureCostEngine)
+            Return _engine
         End Function
 
 #End Region

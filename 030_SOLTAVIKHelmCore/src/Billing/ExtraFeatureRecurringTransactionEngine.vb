@@ -351,9 +351,9 @@ Namespace Billing
                     ' If the call itself throws a SqlException, no response code is examined and
                     ' the Catch sets the Error response.
                     Select Case BillingDB.Billing_ExtraFeatureRecurringTransactionAdd(cn, _
-                                CType(ExtraFeatureRecurringTransactionRef.RecurringTransactionId, Int32), _
-                                CType(ExtraFeatureRecurringTransactionRef.PackageExtraFeatureId, Int32), _
-                                CType(ExtraFeatureRecurringTransactionRef.ExtraFeatureCostId, Int32), _
+                                ExtraFeatureRecurringTransactionRef.RecurringTransactionId, _
+                                ExtraFeatureRecurringTransactionRef.PackageExtraFeatureId, _
+                                ExtraFeatureRecurringTransactionRef.ExtraFeatureCostId, _
                                 identity)
                         Case 0
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", "The stored procedure Billing_ExtraFeatureRecurringTransactionAdd executed successfully.")
@@ -399,7 +399,7 @@ Namespace Billing
                 cn.Open()
 
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Executing stored procedure Billing_ExtraFeatureRecurringTransactionDelete with parameters (@RecurringTransactionId: {0}).", ExtraFeatureRecurringTransactionRef.RecurringTransactionId))
-                Select Case BillingDB.Billing_ExtraFeatureRecurringTransactionDelete(cn, CType(ExtraFeatureRecurringTransactionRef.RecurringTransactionId, Int32), Nothing)
+                Select Case BillingDB.Billing_ExtraFeatureRecurringTransactionDelete(cn, ExtraFeatureRecurringTransactionRef.RecurringTransactionId, Nothing)
                     Case 0
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", "The stored procedure Billing_ExtraFeatureRecurringTransactionDelete executed successfully.")
                         result.SetResponse(ResponseStatus.Success, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=Billing_ExtraFeatureRecurringTransactionDelete")

@@ -74,7 +74,7 @@ Namespace Billing
 
 			' A gateway whose id is -1 counts as new; Save treats it as needing a write even when
 			' nothing is dirty.
-			IsNew = (_formBasedPaymentGatewayId = CType(-1, Integer))
+			IsNew = (_formBasedPaymentGatewayId = -1)
 		End Sub
 
 		''' <summary>

@@ -283,8 +283,8 @@ Namespace Billing
                 Try
                     ' This text is only for the debug log. The values reach the procedure through
                     ' the BillingDB call below.
-                    sql.AppendFormat("(@TaxRuleId: {0}, @CountyCode: {1}, ", CType(TaxRuleCountyRef.TaxRuleId, Object), CType(TaxRuleCountyRef.CountyCode, Object))
-                    sql.AppendFormat("@CountryCode: {0}, @CreationDate: {1})", CType(TaxRuleCountyRef.CountryCode, Object), CType(TaxRuleCountyRef.CreationDateUTC.Ticks, Object))
+                    sql.AppendFormat("(@TaxRuleId: {0}, @CountyCode: {1}, ", TaxRuleCountyRef.TaxRuleId, TaxRuleCountyRef.CountyCode)
+                    sql.AppendFormat("@CountryCode: {0}, @CreationDate: {1})", TaxRuleCountyRef.CountryCode, TaxRuleCountyRef.CreationDateUTC.Ticks)
                     cn.Open()
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure Billing_TaxRuleCountyAdd with parameters {0}.", sql.ToString()))
                     ' After the call, newTaxRuleCountyId is read as the id of the added row.
@@ -327,11 +327,11 @@ Namespace Billing
             ElseIf TaxRuleCountyRef.IsDirty Then
                 cn.ConnectionString = BillingData.GetInstance().GetConnStr()
                 Try
-                    sql.AppendFormat("(@TaxRuleCountyId: {0}, @TaxRuleId: {1}, ", CType(TaxRuleCountyRef.TaxRuleCountyId, Object), CType(TaxRuleCountyRef.TaxRuleId, Object))
-                    sql.AppendFormat("(@CountyCode: {0}, @CountryCode: {1}, ", CType(TaxRuleCountyRef.CountyCode, Object), CType(TaxRuleCountyRef.CountryCode, Object))
+                    sql.AppendFormat("(@TaxRuleCountyId: {0}, @TaxRuleId: {1}, ", TaxRuleCountyRef.TaxRuleCountyId, TaxRuleCountyRef.TaxRuleId)
+                    sql.AppendFormat("(@CountyCode: {0}, @CountryCode: {1}, ", TaxRuleCountyRef.CountyCode, TaxRuleCountyRef.CountryCode)
                     ' The log label reads @CreationDate, but the value is LastModifiedDateUTC
                     ' ticks, the same value passed to the update.
-                    sql.AppendFormat("@CreationDate: {0})", CType(TaxRuleCountyRef.LastModifiedDateUTC.Ticks, Object))
+                    sql.AppendFormat("@CreationDate: {0})", TaxRuleCountyRef.LastModifiedDateUTC.Ticks)
                     cn.Open()
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure Billing_TaxRuleCountyUpdate with parameters {0}.", sql.ToString()))
                     ' The last-modified value sent is whatever the object already holds. This

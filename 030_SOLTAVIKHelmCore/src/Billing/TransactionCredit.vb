@@ -833,7 +833,7 @@ Public Class TransactionCredit : Inherits HelmDataObject
                     '==========================================================================================
                     '' We only need to authorise Payments that have been Direct Debited.
                     '==========================================================================================
-                    Select Case CType(PaymentSourceType, TransactionCreditPaymentSourceType)
+                    Select Case PaymentSourceType
 
                         ' Only Direct sources go to the gateway. Every other source type falls
                         ' through and is marked authorised with no external call, the same as a
