@@ -98,16 +98,16 @@ Namespace Billing
         ''' <param name="StatusDescription">The status description to search for.</param>
         ''' <param name="IgnoreThisId">Will ignore the item with this id value during the search.</param>
         Public Overloads Function Exists(ByVal StatusDescription As String, ByVal IgnoreThisId As Integer) As Boolean
-            Dim Loop1 As DeferredPaymentStatus
+            Dim loopStatus As DeferredPaymentStatus
 
             With Me
-                For Each Loop1 In Me
+                For Each loopStatus In Me
                     ' The description match ignores case and uses the invariant culture, so "Paid"
                     ' and "PAID" count as duplicates on any machine locale. The item whose id
                     ' equals IgnoreThisId is skipped, which lets an edited status keep its own
                     ' description.
-                    If Loop1.DeferredPaymentStatusId <> IgnoreThisId AndAlso _
-                        String.Compare(Loop1.StatusDescription, StatusDescription, True, System.Globalization.CultureInfo.InvariantCulture) = 0 Then
+                    If loopStatus.DeferredPaymentStatusId <> IgnoreThisId AndAlso _
+                        String.Compare(loopStatus.StatusDescription, StatusDescription, True, System.Globalization.CultureInfo.InvariantCulture) = 0 Then
 
                         Return True
                     End If
@@ -195,17 +195,17 @@ Namespace Billing
                 Dim Translator As Translator = TranslationEngine.GetInstance.Translation
                 Dim WarnMsgBuilder As New StringBuilder
 
-                For Each Loop1 As DeferredPaymentStatus In Me
+                For Each loopStatus As DeferredPaymentStatus In Me
                     ' Count the number of initial and success status.
-                    If Loop1.InitialStatus Then
+                    If loopStatus.InitialStatus Then
                         InitCount += 1
 
-                        If Loop1.PaymentFailed Then
+                        If loopStatus.PaymentFailed Then
                             HasFailed = True
                         End If
                     End If
 
-                    If Loop1.TriggersPayment Then PaySuccCount += 1
+                    If loopStatus.TriggersPayment Then PaySuccCount += 1
                 Next
 
                 ' Verify the initial statuses.

@@ -91,12 +91,12 @@ Namespace Billing
             For Each pgw As DirectPaymentGateway In Me
                 If pgw.Enabled Then
                     ' Each enabled gateway fetches its properties from the engine again.
-                    For Each property1 As DirectPaymentGatewayProperty In pgw.GatewayProperties
+                    For Each gatewayProperty As DirectPaymentGatewayProperty In pgw.GatewayProperties
                         ' The name must be longer than the 14-character prefix, so a property
                         ' named just "CreditCardType" is never counted.
-                        If property1.PropertyName.Length > 14 Then
-                            If property1.PropertyName.Substring(0, 14) = "CreditCardType" And _
-                            property1.Value = "True" Then
+                        If gatewayProperty.PropertyName.Length > 14 Then
+                            If gatewayProperty.PropertyName.Substring(0, 14) = "CreditCardType" And _
+                            gatewayProperty.Value = "True" Then
                                 rtnval += 1
                             End If
 

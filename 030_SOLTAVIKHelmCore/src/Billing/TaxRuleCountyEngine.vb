@@ -267,7 +267,7 @@ Namespace Billing
         ''' </summary>
         Friend Function Save(ByRef TaxRuleCountyRef As TaxRuleCounty) As Result
             Dim res As New Result
-            Dim result2 As Integer
+            Dim returnCode As Integer
             Dim cn As New SqlConnection
             Dim sql As StringBuilder = New StringBuilder
             Dim ex As SqlException
@@ -289,13 +289,13 @@ Namespace Billing
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure Billing_TaxRuleCountyAdd with parameters {0}.", sql.ToString()))
                     ' After the call, newTaxRuleCountyId is read as the id of the added row.
                     ' rowsaffected is not examined.
-                    result2 = BillingDB.Billing_TaxRuleCountyAdd( _
+                    returnCode = BillingDB.Billing_TaxRuleCountyAdd( _
                         cn, TaxRuleCountyRef.TaxRuleId, _
                         TaxRuleCountyRef.CountyCode, _
                         TaxRuleCountyRef.CountryCode, _
                         TaxRuleCountyRef.CreationDateUTC.Ticks, newTaxRuleCountyId, rowsaffected)
 
-                    If result2 = 0 Then
+                    If returnCode = 0 Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", "The stored procedure Billing_TaxRuleCountyAdd executed successfully.")
                         res.SetResponse(ResponseStatus.Success, ResponseCode.OK, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=Billing_TaxRuleCountyAdd")
                         ' The new id is returned only through the result. This method does not
@@ -304,7 +304,7 @@ Namespace Billing
                         ' Prevent another save
                         TaxRuleCountyRef.IsNew = False
                         TaxRuleCountyRef.IsDirty = False
-                    ElseIf result2 = 666 Then
+                    ElseIf returnCode = 666 Then
                         ' A return of 666 is reported as BillingTaxError and carries the county
                         ' code. Other nonzero returns leave res with no response set, and the
                         ' flags stay unchanged.
@@ -336,13 +336,13 @@ Namespace Billing
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("Executing stored procedure Billing_TaxRuleCountyUpdate with parameters {0}.", sql.ToString()))
                     ' The last-modified value sent is whatever the object already holds. This
                     ' method does not refresh it before the update.
-                    result2 = BillingDB.Billing_TaxRuleCountyUpdate( _
+                    returnCode = BillingDB.Billing_TaxRuleCountyUpdate( _
                         cn, TaxRuleCountyRef.TaxRuleCountyId, TaxRuleCountyRef.TaxRuleId, _
                         TaxRuleCountyRef.CountyCode, _
                         TaxRuleCountyRef.CountryCode, _
                         TaxRuleCountyRef.LastModifiedDateUTC.Ticks, rowsaffected)
 
-                    If result2 = 0 Then
+                    If returnCode = 0 Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", "The stored procedure Billing_TaxRuleCountyUpdate executed successfully.")
                         res.SetResponse(ResponseStatus.Success, ResponseCode.OK, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=Billing_TaxRuleCountyUpdate")
                         ' An update returns the existing id, so callers can read the id from the

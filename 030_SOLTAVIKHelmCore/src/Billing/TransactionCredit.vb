@@ -802,7 +802,7 @@ Public Class TransactionCredit : Inherits HelmDataObject
         Dim thisResult As Result
         Dim tmpResult As Result = Nothing
         Dim doNextStep As Boolean
-        Dim jtmpResult As Result
+        Dim itemResult As Result
         '==========================================================================================
         ' Create the instances of each of the entities that we require.
         '==========================================================================================
@@ -914,9 +914,9 @@ Public Class TransactionCredit : Inherits HelmDataObject
                         ' Paying and advancing come before the removal loops, because those loops
                         ' delete the links that tie invoices and orders to this credit.
                         If Not thisInvoice.IsPaid Then
-                            jtmpResult = thisInvoice.Pay()
-                            If jtmpResult.Status = ResponseStatus.Failure Then
-                                thisResult.AppendChild(jtmpResult)
+                            itemResult = thisInvoice.Pay()
+                            If itemResult.Status = ResponseStatus.Failure Then
+                                thisResult.AppendChild(itemResult)
                             End If
                         End If
                     Next
@@ -924,9 +924,9 @@ Public Class TransactionCredit : Inherits HelmDataObject
                     ' Loop through all Orders and increment their status if necessary.
                     For Each thisOrder As Order In Orders
                         If thisOrder.Status = OrderStatus.AwaitingPayment Then
-                            jtmpResult = thisOrder.IncrementStatus(True)
-                            If jtmpResult.Status = ResponseStatus.Failure Then
-                                thisResult.AppendChild(jtmpResult)
+                            itemResult = thisOrder.IncrementStatus(True)
+                            If itemResult.Status = ResponseStatus.Failure Then
+                                thisResult.AppendChild(itemResult)
                             End If
                         End If
                     Next
@@ -936,17 +936,17 @@ Public Class TransactionCredit : Inherits HelmDataObject
                         ' Links are removed whether or not the invoice was paid above, so after a
                         ' failed Pay the invoice is left unpaid and no longer linked to this
                         ' credit.
-                        jtmpResult = RemoveInvoice(thisInvoice)
-                        If jtmpResult.Status = ResponseStatus.Failure Then
-                            thisResult.AppendChild(jtmpResult)
+                        itemResult = RemoveInvoice(thisInvoice)
+                        If itemResult.Status = ResponseStatus.Failure Then
+                            thisResult.AppendChild(itemResult)
                         End If
                     Next
 
                     ' Loop through all Orders and remove them.
                     For Each thisOrder As Order In Orders
-                        jtmpResult = RemoveOrder(thisOrder)
-                        If jtmpResult.Status = ResponseStatus.Failure Then
-                            thisResult.AppendChild(jtmpResult)
+                        itemResult = RemoveOrder(thisOrder)
+                        If itemResult.Status = ResponseStatus.Failure Then
+                            thisResult.AppendChild(itemResult)
                         End If
                     Next
 
