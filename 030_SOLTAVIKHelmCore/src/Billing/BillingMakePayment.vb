@@ -1053,12 +1053,12 @@ Public NotInheritable Class BillingMakePayment
 
         Dim PropertyValue As String = ""
 
-        Dim Template_PropertObj As DirectPaymentGatewayTemplateProperty
-        For Each Template_PropertObj In TemplateUserProperties
+        Dim Template_PropertyObj As DirectPaymentGatewayTemplateProperty
+        For Each Template_PropertyObj In TemplateUserProperties
 
-            If Template_PropertObj.PropertyName.ToUpper <> "URL" Then
+            If Template_PropertyObj.PropertyName.ToUpper <> "URL" Then
 
-                If GatewayUserProperties.Contains(Template_PropertObj.PropertyName, PropertyObj) = True Then
+                If GatewayUserProperties.Contains(Template_PropertyObj.PropertyName, PropertyObj) = True Then
 
                     PropertyValue = PropertyObj.Value
 
@@ -1068,7 +1068,7 @@ Public NotInheritable Class BillingMakePayment
 
                 End If
 
-                ReturnHashTable.Add(Template_PropertObj.PropertyName, PropertyValue)
+                ReturnHashTable.Add(Template_PropertyObj.PropertyName, PropertyValue)
 
             End If
 

@@ -847,8 +847,8 @@ Namespace Billing
             If (mResult.Status = ResponseStatus.Success) Then
                 If (PermissionEngine.GetInstance().CheckPermission("DeleteCreditCard")) Then
                     Try
-                        Dim mHasTranasactions As Boolean = False
-                        If (Not mHasTranasactions) Then
+                        Dim mHasTransactions As Boolean = False
+                        If (Not mHasTransactions) Then
                             mInnerResult = CreditCardEngine.Delete(Me)
                             If (mInnerResult.Status = ResponseStatus.Success) Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Successfully deleted Credit Card Id: {0}.", _creditCardId))

@@ -214,7 +214,7 @@ Namespace Billing
                         Dim tmpMaximumValue As Integer = CType(dbReader("MaximumValue"), Integer)
                         Dim tmpDefaultValue As String = CType(dbReader("DefaultValue"), String)
                         Dim tmpRequired As Boolean = CType(dbReader("Required"), Boolean)
-                        Dim tmpDisplaOOrder As Integer = CType(dbReader("DisplayOrder"), Integer)
+                        Dim tmpDisplayOrder As Integer = CType(dbReader("DisplayOrder"), Integer)
 
                         ' CreationDate and LastModifiedDate are stored as Int64 tick counts and
                         ' rebuilt here as UTC. These are the same Ticks values that Save writes.
@@ -227,7 +227,7 @@ Namespace Billing
                         ' the caller's variable keeps whatever it held before, yet the result
                         ' below still reports Success. Callers must check the reference as well as
                         ' the status.
-                        FormBasedPaymentGatewayPropertyRef = New FormBasedPaymentGatewayProperty(tmpFormBasedPaymentGatewayId, tmpPropertyName, tmpFriendlyName, CType(tmpPropertyType, FormBasedPaymentGatewayProperty.enumGatewayPropertyType), tmpDataType, tmpRegularExpression, tmpMinimumValue, tmpMaximumValue, tmpDefaultValue, tmpRequired, tmpDisplaOOrder, tmpCreationDate, tmpLastModifiedDate)
+                        FormBasedPaymentGatewayPropertyRef = New FormBasedPaymentGatewayProperty(tmpFormBasedPaymentGatewayId, tmpPropertyName, tmpFriendlyName, CType(tmpPropertyType, FormBasedPaymentGatewayProperty.enumGatewayPropertyType), tmpDataType, tmpRegularExpression, tmpMinimumValue, tmpMaximumValue, tmpDefaultValue, tmpRequired, tmpDisplayOrder, tmpCreationDate, tmpLastModifiedDate)
 
                         ' The reader is closed here only when a row was read; the Finally block
                         ' disposes it in every case.
@@ -311,12 +311,12 @@ Namespace Billing
                         Dim tmpMaximumValue As Integer = CType(dbReader("MaximumValue"), Integer)
                         Dim tmpDefaultValue As String = CType(dbReader("DefaultValue"), String)
                         Dim tmpRequired As Boolean = CType(dbReader("Required"), Boolean)
-                        Dim tmpDisplaOOrder As Integer = CType(dbReader("DisplayOrder"), Integer)
+                        Dim tmpDisplayOrder As Integer = CType(dbReader("DisplayOrder"), Integer)
                         Dim tmpCreationDate = New DateTime(CType(dbReader("CreationDate"), Long), DateTimeKind.Utc)
                         Dim tmpLastModifiedDate = New DateTime(CType(dbReader("LastModifiedDate"), Long), DateTimeKind.Utc)
 
                         Dim FormBasedPaymentGatewayProperty As FormBasedPaymentGatewayProperty
-                        FormBasedPaymentGatewayProperty = New FormBasedPaymentGatewayProperty(tmpFormBasedPaymentGatewayId, tmpPropertyName, tmpFriendlyName, CType(tmpPropertyType, FormBasedPaymentGatewayProperty.enumGatewayPropertyType), tmpDataType, tmpRegularExpression, tmpMinimumValue, tmpMaximumValue, tmpDefaultValue, tmpRequired, tmpDisplaOOrder, tmpCreationDate, tmpLastModifiedDate)
+                        FormBasedPaymentGatewayProperty = New FormBasedPaymentGatewayProperty(tmpFormBasedPaymentGatewayId, tmpPropertyName, tmpFriendlyName, CType(tmpPropertyType, FormBasedPaymentGatewayProperty.enumGatewayPropertyType), tmpDataType, tmpRegularExpression, tmpMinimumValue, tmpMaximumValue, tmpDefaultValue, tmpRequired, tmpDisplayOrder, tmpCreationDate, tmpLastModifiedDate)
 
                         ' Properties keep the order in which the procedure returns rows.
                         FormBasedPaymentGatewayPropertiesRef.Add(FormBasedPaymentGatewayProperty)

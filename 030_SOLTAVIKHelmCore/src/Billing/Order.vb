@@ -574,7 +574,7 @@ Namespace Billing
         Public Function AddDomainRegistration(ByVal Name As String, ByVal DomainRegistrationId As Integer, ByVal DomainRegistrationExtId As Integer, ByVal DomainRegistrationExtPeriodId As Integer, ByVal RegistrationType As DomainRegistration.Enumerators.DomainRegistrationTypeEnum, ByVal DomainName As String, ByVal TaxPercentage As Decimal, ByVal Cost As Decimal, ByVal PromotionCode As String, ByRef OrderDomainRegistrationRef As OrderDomainRegistration) As Result
 
             Dim OrderDomainRegistrationObject As Result = New Result
-            Dim responsObj As Result = Nothing
+            Dim responseObj As Result = Nothing
             Dim newOrderDomainRegistration As OrderDomainRegistration = Nothing
             Dim SaveOrderFirst As Boolean = True
 
@@ -586,9 +586,9 @@ Namespace Billing
                 If IsNew Then
 
                     'Attempt to save the order object, i.e. create.
-                    responsObj = Save()
+                    responseObj = Save()
 
-                    If responsObj.Status = ResponseStatus.Failure Then
+                    If responseObj.Status = ResponseStatus.Failure Then
                         ' When the parent save fails the create is skipped, and the failed save
                         ' result drives the failure branch below.
                         OrderDomainRegistrationObject.AdvancedErrors = "Could not save the parent Order"
@@ -597,11 +597,11 @@ Namespace Billing
                 End If
                 If SaveOrderFirst = True Then
                     'Attempt to create the OrderDomainRegistration.
-                    responsObj = OrderDomainRegistrationEngine.GetInstance.Create(_orderId, Name, DomainRegistrationExtId, DomainRegistrationExtPeriodId, RegistrationType, DomainName, TaxPercentage, Cost, PromotionCode, newOrderDomainRegistration)
+                    responseObj = OrderDomainRegistrationEngine.GetInstance.Create(_orderId, Name, DomainRegistrationExtId, DomainRegistrationExtPeriodId, RegistrationType, DomainName, TaxPercentage, Cost, PromotionCode, newOrderDomainRegistration)
                 End If
 
                 'Check the response status i.e. was the create successful.
-                If responsObj.Status = ResponseStatus.Success Then
+                If responseObj.Status = ResponseStatus.Success Then
 
                     'Add to the integer to the result object.
                     OrderDomainRegistrationObject.SetInteger(newOrderDomainRegistration.orderDomainRegistrationId)
@@ -621,7 +621,7 @@ Namespace Billing
 
                     'Failed to add the OrderDomainRegistration, forward the response.
                     OrderDomainRegistrationObject.SetResponse(ResponseStatus.Failure, 1, "ABF77B7D-C6CA-4805-9BFB-4AC8C3129CD4", "BillingDomainRegistrationError", String.Format("OrderDomainRegistrationId={0}", newOrderDomainRegistration.orderDomainRegistrationId))
-                    OrderDomainRegistrationObject.AppendChild(responsObj)
+                    OrderDomainRegistrationObject.AppendChild(responseObj)
 
                 End If
             Catch exp As Exception

@@ -586,7 +586,7 @@ Namespace Billing
 			Get
 
 				Dim returnValue As OrderExtraFeatureCost = Nothing
-				Dim rsult As Result = Nothing
+				Dim result As Result = Nothing
 
 				Try
 					' Items already in the collection are returned without touching storage.
@@ -594,12 +594,12 @@ Namespace Billing
 
 						Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Entry", String.Format("OrderExtraFeatureCost Id '{0}' is not in the collection. Attempting to retrieve the OrderExtraFeatureCost from the database.", OrderExtraFeatureCostId))
 
-						rsult = OrderExtraFeatureCostEngine.GetInstance.GetOrderExtraFeatureCost(OrderExtraFeatureCostId, returnValue)
+						result = OrderExtraFeatureCostEngine.GetInstance.GetOrderExtraFeatureCost(OrderExtraFeatureCostId, returnValue)
 
 						' A loaded item is cached in the collection so later lookups for the same
 						' id find it directly. If the load fails, the result is Nothing, and
 						' exceptions are only logged.
-						If rsult.Status = ResponseStatus.Success AndAlso Not returnValue Is Nothing Then
+						If result.Status = ResponseStatus.Success AndAlso Not returnValue Is Nothing Then
 							' If the OrderExtraFeatureCost has been successfully located then add the
 							'OrderExtraFeatureCost item to the collection.
 							Me.Add(returnValue)

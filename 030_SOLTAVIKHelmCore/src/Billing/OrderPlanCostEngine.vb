@@ -290,7 +290,7 @@ Namespace Billing
             Dim sqlReader As IDataReader = Nothing
             ' Each row builds a new object, so items already added to the collection are not
             ' changed by later rows.
-            Dim orderPlanCot As OrderPlanCost = Nothing
+            Dim orderPlanCost As OrderPlanCost = Nothing
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetOrderPlanCosts", "Attempting to retrieve OrderPlanCosts from the database.")
 
@@ -317,7 +317,7 @@ Namespace Billing
                     While sqlReader.Read()
 
                         'Create a OrderPlanCost object based on the record that was read.
-                        orderPlanCot = New OrderPlanCost(
+                        orderPlanCost = New OrderPlanCost(
                             CInt(sqlReader("OrderPlanCostId")),
                             CInt(sqlReader("OrderId")),
                             CInt(sqlReader("PlanCostId")),
@@ -343,7 +343,7 @@ Namespace Billing
                             New DateTime(CLng(sqlReader("LastModifiedDate")), DateTimeKind.Utc))
 
                         'Add the OrderPlanCost object to the collection.
-                        OrderPlanCostsRef.Add(orderPlanCot)
+                        OrderPlanCostsRef.Add(orderPlanCost)
 
                     End While
 
