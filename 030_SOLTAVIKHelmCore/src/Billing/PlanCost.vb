@@ -50,7 +50,7 @@ Namespace Billing
 
             ' A PlanCostId of -1 marks an unsaved cost. Save then saves it even if no property has
             ' changed.
-            Me.IsNew = (PlanCostId = -1)
+            Me.IsNew = (PlanCostId = PLANCOST_DEFAULT_NEW_PLANCOSTID)
         End Sub
 
 #End Region
