@@ -63,7 +63,7 @@ Namespace Billing
 
             ' One UTC timestamp fills both the creation and last-modified fields, so a newly
             ' created Plan Cost always has equal values in the two.
-            Dim currentDate As Date = Date.UtcNow  'Ticket#2006030810000014 - added UTC
+            Dim currentDate As Date = Date.UtcNow
             Dim result As Response.Result = Nothing
 
             Log.Debug(CORE_DLL_NAME, ClassName, "Create", "Attempting to create a Plan Cost.")
@@ -536,7 +536,6 @@ Namespace Billing
                     paramsList.AppendFormat("(@PlanId: {0}, @Recurrence: {1}, ", PlanCostRef.PlanId, PlanCostRef.Recurrence)
                     paramsList.AppendFormat("@SetupFee: {0}, @RecurringFee: {1}, ", PlanCostRef.SetupFee, PlanCostRef.RecurringFee)
                     paramsList.AppendFormat("@IsAvailable: {0}, @AvailableStartDate: {1}, ", PlanCostRef.IsAvailable, PlanCostRef.AvailableStartDateTicks)
-                    'Ticket #2006030810000014 - added UTC
                     paramsList.AppendFormat("@AvailableEndDate: {0}, @CreationDate: {1}, ", PlanCostRef.AvailableEndDateTicks, PlanCostRef.CreationDateUTC.Ticks)
                     paramsList.AppendFormat("@CreationDate: {0})", PlanCostRef.CreationDateUTC.Ticks)
 
@@ -604,7 +603,6 @@ Namespace Billing
                         paramsList.AppendFormat("@Recurrence: {0} @SetupFee: {1}, ", PlanCostRef.Recurrence, PlanCostRef.SetupFee)
                         paramsList.AppendFormat("@RecurringFee: {0}, @IsAvailable: {1}, ", PlanCostRef.RecurringFee, PlanCostRef.IsAvailable)
                         paramsList.AppendFormat("@AvailableStartDate: {0}, @AvailableEndDate: {1}, ", PlanCostRef.AvailableStartDateTicks, PlanCostRef.AvailableEndDateTicks)
-                        'Ticket #2006030810000014 - added UTC
                         paramsList.AppendFormat("@LastModifiedDate: {0})", PlanCostRef.LastModifiedDateUTC.Ticks)
 
                         cn.Open()
