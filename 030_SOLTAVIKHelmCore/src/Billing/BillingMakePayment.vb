@@ -1346,9 +1346,7 @@ Public NotInheritable Class BillingMakePayment
                 ' incomplete markup.
                 writer.Close()
 
-                Dim sPaymentHTML As String = sb.ToString()
-
-                PaymentHTML = sPaymentHTML
+                PaymentHTML = sb.ToString()
             End If
         End If
 
@@ -1594,9 +1592,7 @@ Public NotInheritable Class BillingMakePayment
                 PaymentDoc.Save(writer)
                 writer.Close()
 
-                Dim sPaymentHTML As String = sb.ToString()
-
-                PaymentHTML = sPaymentHTML
+                PaymentHTML = sb.ToString()
             End If
         End If
 
