@@ -226,8 +226,7 @@ Namespace Billing
             Get
 
                 If _order Is Nothing Then
-                    Dim orderEngineHelper As OrderEngine = OrderEngine.GetInstance
-                    orderEngineHelper.GetOrder(_orderId, _order)
+                    OrderEngine.GetInstance.GetOrder(_orderId, _order)
                 End If
 
                 Return _order
@@ -268,8 +267,7 @@ Namespace Billing
             Get
                 If _extraFeatureCosts Is Nothing Then
                     _extraFeatureCosts = New OrderExtraFeatureCostCollection
-                    Dim orderEngineHelper As OrderExtraFeatureCostEngine = OrderExtraFeatureCostEngine.GetInstance
-                    orderEngineHelper.GetOrderPlanCostExtraFeatureCosts(_orderPlanCostId, _extraFeatureCosts)
+                    OrderExtraFeatureCostEngine.GetInstance.GetOrderPlanCostExtraFeatureCosts(_orderPlanCostId, _extraFeatureCosts)
                 Else
                     _extraFeatureCosts.Clean()
                 End If
