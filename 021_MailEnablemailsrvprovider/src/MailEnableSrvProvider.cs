@@ -22,7 +22,7 @@ namespace MailEnablemailsrvprovider
         Type mailboxClass;
 
         public MailEnableSrvProvider()
-            : base((MailSrvProviderFlags)19)
+            : base(MailSrvProviderFlags.BackupMessages | MailSrvProviderFlags.RestoreMessages | MailSrvProviderFlags.CheckAccount)
         {
             mailboxClass = Type.GetTypeFromProgID("MEAOPO.MailBox");
         }
