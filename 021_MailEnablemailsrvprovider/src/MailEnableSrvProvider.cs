@@ -127,22 +127,22 @@ namespace MailEnablemailsrvprovider
             return (int)mailboxClass.InvokeMember("GetMailBox", BindingFlags.InvokeMethod, null, mb, null) == 1;
         }
 
-        private static string s_mainEnableMailRootPath;
+        private static string s_mailEnableMailRootPath;
         /// <summary>
         /// The value is read once and cached for all instances. The connector key is tried before
         /// the main key. If neither key exists, connecting fails.
         /// </summary>
-        private string mainEnableMailRootPath
+        private string mailEnableMailRootPath
         {
             get
             {
-                if (s_mainEnableMailRootPath == null)
+                if (s_mailEnableMailRootPath == null)
                 {
                     using (Microsoft.Win32.RegistryKey meMailRootKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(MAIL_ENABLE_MAIL_ROOT))
                     {
                         if (meMailRootKey != null)
                         {
-                            s_mainEnableMailRootPath = (String)meMailRootKey.GetValue("Mail Root Directory");
+                            s_mailEnableMailRootPath = (String)meMailRootKey.GetValue("Mail Root Directory");
                         }
                         else
                         {
@@ -150,7 +150,7 @@ namespace MailEnablemailsrvprovider
                             {
                                 if (meRootKey != null)
                                 {
-                                    s_mainEnableMailRootPath = (String)meRootKey.GetValue("Mail Root");
+                                    s_mailEnableMailRootPath = (String)meRootKey.GetValue("Mail Root");
                                 }
                                 else
                                 {
@@ -160,23 +160,23 @@ namespace MailEnablemailsrvprovider
                         }
                     }
                 }
-                return s_mainEnableMailRootPath;
+                return s_mailEnableMailRootPath;
             }
         }
 
-        private static string s_mainEnableDataPath;
-        private string mainEnableDataPath
+        private static string s_mailEnableDataPath;
+        private string mailEnableDataPath
         {
             get
             {
-                if (s_mainEnableDataPath == null)
+                if (s_mailEnableDataPath == null)
                 {
                     using (Microsoft.Win32.RegistryKey meKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(MAIL_ENABLE_PATH))
                     {
-                        s_mainEnableDataPath = meKey == null ? null : (String)meKey.GetValue("Data Directory");
+                        s_mailEnableDataPath = meKey == null ? null : (String)meKey.GetValue("Data Directory");
                     }
                 }
-                return s_mainEnableDataPath;
+                return s_mailEnableDataPath;
             }
         }
 
@@ -230,10 +230,10 @@ namespace MailEnablemailsrvprovider
         /// </summary>
         private string getMailAccountFolder(CMailAccount MailAccount)
         {
-            String mr = mainEnableMailRootPath;
+            String mr = mailEnableMailRootPath;
             if ((mr.StartsWith(@"\") && !mr.StartsWith(@"\\")) || !Path.IsPathRooted(mr))
             {
-                String data = mainEnableDataPath;
+                String data = mailEnableDataPath;
                 if (data != null)
                 {
                     if (mr.StartsWith(@"\"))
