@@ -70,7 +70,7 @@ namespace MailEnablemailsrvprovider
         {
             get
             {
-                return 30;
+                return HIGH_PRIORITY;
             }
         }
 
