@@ -112,7 +112,7 @@ namespace hMailmailsrvprovider
     {
       get
       {
-        return 30;
+        return HIGH_PRIORITY;
       }
     }
 
