@@ -247,7 +247,7 @@ namespace Merakmailsrvprovider
 		{
 			get
 			{
-				return 30;
+				return HIGH_PRIORITY;
 			}
 		}
 
