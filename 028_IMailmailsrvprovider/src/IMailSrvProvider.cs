@@ -103,7 +103,7 @@ namespace IMailmailsrvprovider
         {
             get
             {
-                return 30;
+                return HIGH_PRIORITY;
             }
         }
         private static string getVersion()
