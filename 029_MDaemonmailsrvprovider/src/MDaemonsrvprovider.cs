@@ -56,7 +56,7 @@ namespace MDaemonmailsrvprovider
         {
             get
             {
-                return 30;
+                return HIGH_PRIORITY;
             }
         }
 
