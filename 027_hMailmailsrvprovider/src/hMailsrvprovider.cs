@@ -554,7 +554,7 @@ namespace hMailmailsrvprovider
               }
               while(reader.Read())
               {
-                CIMAP4MailMessageFlags flags = (CIMAP4MailMessageFlags)0;
+                CIMAP4MailMessageFlags flags = CIMAP4MailMessageFlags.None;
                 // A message with no folder column keeps -1. That id is not a key in imapFolders,
                 // so no folder name is set for it.
                 int imapFolderId = -1;
