@@ -305,7 +305,7 @@ namespace hMailmailsrvprovider
     /// </summary>
     protected virtual string doGetDataPath()
     {
-      string localServer = null;
+      string clsid = null;
       string binPath =null;
       using(RegistryKey psKey = Registry.ClassesRoot.OpenSubKey(getClassName()))
       {
@@ -317,14 +317,14 @@ namespace hMailmailsrvprovider
 		        if(subKey!=null)
 		        {
               MailLogger.Debug("Open key:"+subKey.Name);
-              localServer = subKey.GetValue(null) as string;
+              clsid = subKey.GetValue(null) as string;
             }
           }
         }
       }
-      if(localServer!=null)
+      if(clsid!=null)
       {
-        using(RegistryKey clsRoot = Registry.ClassesRoot.OpenSubKey("CLSID\\"+localServer))
+        using(RegistryKey clsRoot = Registry.ClassesRoot.OpenSubKey("CLSID\\"+clsid))
         {
           if(clsRoot!=null)
           {
@@ -377,15 +377,15 @@ namespace hMailmailsrvprovider
         {
           string dataPath = this.getDataPath();
           // The INI sits in Bin beside Data, under the data path's parent directory.
-          string dataHmailBase = Path.Combine(Path.GetDirectoryName(dataPath),@"Bin\hMailServer.INI");
+          string iniPath = Path.Combine(Path.GetDirectoryName(dataPath),@"Bin\hMailServer.INI");
 
-          string typeOfDB = IniFile.GetStringFromIniFile("Database","type",string.Empty,dataHmailBase);
-          string username = IniFile.GetStringFromIniFile("Database","username",string.Empty,dataHmailBase);
-          string password = IniFile.GetStringFromIniFile("Database","password",string.Empty,dataHmailBase);
-          string passwordencryption = IniFile.GetStringFromIniFile("Database","passwordencryption",string.Empty,dataHmailBase);
-          string host = IniFile.GetStringFromIniFile("Database","server",string.Empty,dataHmailBase);
-          string port = IniFile.GetStringFromIniFile("Database","port",string.Empty,dataHmailBase);
-          string database = IniFile.GetStringFromIniFile("Database","database",string.Empty,dataHmailBase);
+          string typeOfDB = IniFile.GetStringFromIniFile("Database","type",string.Empty,iniPath);
+          string username = IniFile.GetStringFromIniFile("Database","username",string.Empty,iniPath);
+          string password = IniFile.GetStringFromIniFile("Database","password",string.Empty,iniPath);
+          string passwordencryption = IniFile.GetStringFromIniFile("Database","passwordencryption",string.Empty,iniPath);
+          string host = IniFile.GetStringFromIniFile("Database","server",string.Empty,iniPath);
+          string port = IniFile.GetStringFromIniFile("Database","port",string.Empty,iniPath);
+          string database = IniFile.GetStringFromIniFile("Database","database",string.Empty,iniPath);
 
           // When the INI marks the password as encrypted, the server's own Utilities object
           // decrypts it.
