@@ -42,7 +42,7 @@ namespace hMail3mailsrvprovider
         {
             // The property is read late bound through reflection on the COM object, and the result
             // is cast straight to int, so a non-integer or null value throws here.
-            var eStartup = (int)mailApp.GetType().InvokeMember(
+            var serviceState = (int)mailApp.GetType().InvokeMember(
                 "ServiceState",
                 System.Reflection.BindingFlags.GetProperty,
                 null,
@@ -54,7 +54,7 @@ namespace hMail3mailsrvprovider
             // Only when ServiceState reads 4 is the service stopped and started again; any other
             // state returns without touching the service, so a stopped service is not started
             // here.
-            if (eStartup == 4)
+            if (serviceState == 4)
 
             {
                 // Stop must come before Start; both receive the same single argument as the state
