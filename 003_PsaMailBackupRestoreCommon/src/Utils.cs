@@ -276,19 +276,19 @@ namespace PsaMailBackupRestoreCommon
 				logPrefix.Append(fi.CreationTime.ToString("yyyy_MM_dd_HH"));
 				string[] names = Directory.GetFiles(Path.GetDirectoryName(logPath), logPrefix + "*");
 
-				int  i1, i2, val;
+				int  openPos, closePos, val;
 				int maxLogCounter = 0;
 				string name;
 				foreach(string path in names)
 				{
 					name = Path.GetFileName(path);
-					i1 = name.IndexOf('[');
-					i2 = name.IndexOf(']');
+					openPos = name.IndexOf('[');
+					closePos = name.IndexOf(']');
 					try
 					{
 						// Files with no bracketed number throw here and are skipped, so they do
 						// not count toward the maximum.
-						val = int.Parse(name.Substring(i1+1, i2-i1-1));
+						val = int.Parse(name.Substring(openPos+1, closePos-openPos-1));
 						if (maxLogCounter < val)
 							maxLogCounter = val;
 					}
