@@ -261,8 +261,7 @@ namespace psacommon
             }
             Byte[] b = (Byte[])ar.ToArray(System.Type.GetType("System.Byte"));
             UTF8Encoding enc = new UTF8Encoding();
-            string outBuffer = enc.GetString(b);
-            return outBuffer;
+            return enc.GetString(b);
         }
 
         public static string execUtil(string utilName, string Arguments)
