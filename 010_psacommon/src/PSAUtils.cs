@@ -36,11 +36,11 @@ namespace psacommon {
 						string pi = installer.get_ProductInfo(productCode, "Version");
 						if (pi.Length <= 0)
 							continue;
-						int host = int.Parse (pi);
+						int packedVersion = int.Parse (pi);
 						// The packed version keeps the major in the top byte, the minor in the
 						// next byte and the build in the low byte; bits 8-15 are dropped. Example:
 						// 0x0A030005 gives 10.3.5.
-						Version prodVer = new Version (host >> 24, (host >> 16) & 255, host & 255);
+						Version prodVer = new Version (packedVersion >> 24, (packedVersion >> 16) & 255, packedVersion & 255);
 						if (ver == null || ver < prodVer)
 							ver = prodVer;
 					} catch (Exception ex) {
