@@ -994,12 +994,11 @@ namespace MailMsgMigrMng
 		/// </summary>
 		static Translator()
 		{
-			string _module = _moduleName;
 			// Directory of results
 			string localeDir = MailMigratorConfig.MailMigratorLocaleDirectory;
 
 			// create translator with default exclude options
-			m_translator = new NewTranslator(localeDir, _module);
+			m_translator = new NewTranslator(localeDir, _moduleName);
 		}
 		/// <summary>
 		/// Any lookup failure returns the key itself. Format has no such fallback and lets errors
