@@ -150,7 +150,7 @@ namespace MDaemonmailsrvprovider
             Hashtable flags = new Hashtable();
 
             path = Path.Combine(path, "Imap.mrk");
-            // The flag file is read backwards from the end: `position` is the number of whole
+            // The flag file is read backwards from the end: `recordCount` is the number of whole
             // 36-byte records, and the start is moved past any leading bytes that do not form a
             // full record. For example, a length of 80 gives 2 records and a start offset of 8.
             if (File.Exists(path))
@@ -163,8 +163,8 @@ namespace MDaemonmailsrvprovider
                         byte[] buffer = new byte[messageMarkRecordSize];
                         if (fs.Length > messageMarkRecordSize)
                         {
-                            long position = fs.Length / messageMarkRecordSize;
-                            fs.Position = fs.Length - position * messageMarkRecordSize;
+                            long recordCount = fs.Length / messageMarkRecordSize;
+                            fs.Position = fs.Length - recordCount * messageMarkRecordSize;
                             while (fs.Read(buffer, 0, messageMarkRecordSize) == messageMarkRecordSize)
                             {
                                 string filename = string.Empty;
