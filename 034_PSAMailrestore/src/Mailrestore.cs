@@ -76,7 +76,7 @@ namespace PSAMailrestore
 
 				// With no account file, account XML is read from the console instead.
 				if (accountInfo == null) {
-					Utils.ReportWarning("Accounts are not given. Please enter valid accounts information manually:", (string)null);
+					Utils.ReportWarning("Accounts are not given. Please enter valid accounts information manually:", null);
 					accountInfo = Utils.ReadXmlFromConsole();
 				}
 
@@ -119,8 +119,8 @@ namespace PSAMailrestore
             } catch (Exception e) {
 				// Every failure, including bad arguments, ends here with exit code -1.
 				Msc.HandleException(e, false, true);	//be sure that the exception is handled at least once
-				Utils.ReportError(e.Message, (string)null);
-				Utils.ReportError("Exit with error", (string)null);
+				Utils.ReportError(e.Message, null);
+				Utils.ReportError("Exit with error", null);
 				return -1;
 			}
             return 0;
