@@ -129,9 +129,8 @@ namespace PSAMailrestore
 		private static void parentProcess_Exited(Object sender, EventArgs e)
 		{
 			// ParentProcess was killed by user => kill mail_restore process
-			Process currentProccess = Process.GetCurrentProcess();
 			// Kill ends the process at once, so no finally block or "Restore finished" log runs.
-			currentProccess.Kill();
+			Process.GetCurrentProcess().Kill();
 		}
 
 		private static void usage()
