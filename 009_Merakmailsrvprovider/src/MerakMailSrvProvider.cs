@@ -921,7 +921,7 @@ namespace Merakmailsrvprovider
 			}
 		}
 
-		private string getString(string s, int len)
+		private string padWithZeros(string s, int len)
 		{
 			while (s.Length < len)
 				s = '0' + s;
@@ -937,11 +937,11 @@ namespace Merakmailsrvprovider
 				// Example: with m_messageCount 26, an IMAP name is the eight-digit date, then
 				// "0001A-00000000.imap". A POP3 name is the date, then "00000026.tmp". The counter
 				// is static, so it is shared across all instances and accounts and never resets.
-				sRet += getString(m_messageCount.ToString("X"), 5) + "-00000000.imap"; //5+8 hex numbers + preffix(8) + extension(4)
+				sRet += padWithZeros(m_messageCount.ToString("X"), 5) + "-00000000.imap"; //5+8 hex numbers + preffix(8) + extension(4)
 			}
 			else
 			{
-				sRet += getString(m_messageCount.ToString(), 8) + ".tmp"; //8 dec numbers + preffix(8) + extension(4)
+				sRet += padWithZeros(m_messageCount.ToString(), 8) + ".tmp"; //8 dec numbers + preffix(8) + extension(4)
 			}
 
 			return sRet;
