@@ -90,11 +90,11 @@ Friend NotInheritable Class OnlineServiceEngine
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", "Successfully created the Online Service Limits on the database.")
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("Successfully added Online Service Id {0}.", OnlineServiceRef.OnlineServiceId))
                     'STEP x: Send Notification
-                    ResultRef.SetResponse(ResponseStatus.Success, 41, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                    ResultRef.SetResponse(ResponseStatus.Success, 41, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", String.Format("domainname={0}", OnlineServiceRef.Name))
                     ResultRef.SetString(OnlineServiceRef.Key)
                 Else
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("Failed to created Online Service Id {0} as the required Limits could not be updated.", OnlineServiceRef.OnlineServiceId))
-                    ResultRef.SetResponse(ResponseStatus.Fail, 47, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                    ResultRef.SetResponse(ResponseStatus.Fail, 47, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", OnlineServiceRef.Name))
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("Preparing to delete Online Service Id {0} from the database.", OnlineServiceRef.OnlineServiceId))
                     'STEP 1.CRITICAL: DELETE Online Service
                     If Not DeletedFlag Then
@@ -102,7 +102,7 @@ Friend NotInheritable Class OnlineServiceEngine
                     End If
                 End If
             Else
-                ResultRef.SetResponse(ResponseStatus.Fail, 47, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                ResultRef.SetResponse(ResponseStatus.Fail, 47, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", OnlineServiceRef.Name))
                 ResultRef.AppendChild(InnerResultRef)
             End If
         Catch ex As Exception
@@ -1026,7 +1026,7 @@ Friend NotInheritable Class OnlineServiceEngine
                 If PlanTemplateRef.PrimaryResource Is Nothing Then
                     ReturnValue = Structures.VoidValue.VoidInteger
                 Else
-                    ReturnValue = CType(PlanTemplateRef.PrimaryResource.ResourceId, Integer)
+                    ReturnValue = PlanTemplateRef.PrimaryResource.ResourceId
                 End If
 
                 If ReturnValue = Structures.VoidValue.VoidInteger Then
@@ -1379,7 +1379,7 @@ Friend NotInheritable Class OnlineServiceEngine
                             ' parts, and the second part is the service id. Example: the key
                             ' "b:7|42" gives ServiceId 42. A key without these parts throws,
                             ' and the outer catch fails the call.
-                            ServiceKey = CType(InnerResultRef.Key, String).Split(New Char() {":"c})
+                            ServiceKey = InnerResultRef.Key.Split(New Char() {":"c})
                             'We need to get the Service Id
                             ServiceKeyValues = ServiceKey(1).Split(New Char() {"|"c})
                             ServiceId = Integer.Parse(ServiceKeyValues(1))
@@ -1405,7 +1405,7 @@ Friend NotInheritable Class OnlineServiceEngine
                                         'Save the last bandwidth values
                                         UpdateResultRef = UpdateBandwidth(TodayDate, OnlineServiceRef.OnlineServiceId, ServiceId, OnlineServiceRef.PackageId, BytesIn, BytesOut)
                                         If UpdateResultRef.Status = ResponseStatus.Fail Then
-                                            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to update the Bandwidth for Service Id {0}.", CType(InnerResultRef.Key, String)))
+                                            Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to update the Bandwidth for Service Id {0}.", InnerResultRef.Key))
                                             FinalResultRef.AppendChild(LimitResultRef)
                                             RollBackFailedFlag = True
                                             BandwidthHasError = True
@@ -1431,7 +1431,7 @@ Friend NotInheritable Class OnlineServiceEngine
                                 If Not TodayDate = -1 Then
                                     UpdateResultRef = UpdateBandwidth(TodayDate, OnlineServiceRef.OnlineServiceId, ServiceId, OnlineServiceRef.PackageId, BytesIn, BytesOut)
                                     If UpdateResultRef.Status = ResponseStatus.Fail Then
-                                        Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to update the Bandwidth for Service Id {0}.", CType(InnerResultRef.Key, String)))
+                                        Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to update the Bandwidth for Service Id {0}.", InnerResultRef.Key))
                                         FinalResultRef.AppendChild(LimitResultRef)
                                         RollBackFailedFlag = True
                                         BandwidthHasError = True
@@ -1441,7 +1441,7 @@ Friend NotInheritable Class OnlineServiceEngine
                         End If
                     Else
                         'Desired bandwidth cannot be retrieved since some servers where unavailable
-                        Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to retrieve the Bandwidth data for Online Service Id {0}, Key={1}, Error: {2}", OnlineServiceRef.OnlineServiceId, CType(InnerResultRef.Key, String), InnerResultRef.AdvancedErrors))
+                        Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to retrieve the Bandwidth data for Online Service Id {0}, Key={1}, Error: {2}", OnlineServiceRef.OnlineServiceId, InnerResultRef.Key, InnerResultRef.AdvancedErrors))
                         FinalResultRef.AppendChild(LimitResultRef)
                         BandwidthHasError = True
                     End If
@@ -1470,16 +1470,16 @@ Friend NotInheritable Class OnlineServiceEngine
             'STEP x: Send Notification Message
             If ExecuteFlag Then
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Successfully retrieved the Bandwidth data for Online Service Id {0}.", OnlineServiceRef.OnlineServiceId))
-                FinalResultRef.SetResponse(ResponseStatus.Success, 51, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                FinalResultRef.SetResponse(ResponseStatus.Success, 51, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", String.Format("domainname={0}", OnlineServiceRef.Name))
             Else
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetBandwidth", String.Format("Failed to retrieve the Bandwidth data for Online Service Id {0}.", OnlineServiceRef.OnlineServiceId))
-                FinalResultRef.SetResponse(ResponseStatus.Fail, 56, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                FinalResultRef.SetResponse(ResponseStatus.Fail, 56, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", OnlineServiceRef.Name))
             End If
             ' A failed broker result or daily write overrides a success response, so the call reports failure
             ' even when the usage update succeeded.
             If BandwidthHasError Then
                 'Desired bandwidth cannot be retrieved since some servers where unavailable
-                FinalResultRef.SetResponse(ResponseStatus.Fail, 56, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                FinalResultRef.SetResponse(ResponseStatus.Fail, 56, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", OnlineServiceRef.Name))
             End If
         Catch ex As Exception
             'WE QUICK ABORT HERE
@@ -1853,7 +1853,7 @@ Friend NotInheritable Class OnlineServiceEngine
                             ServiceNodesRef = DiskInfoXmlRef.SelectNodes("//diskspace/diskspace_usage")
                             ' Same key rule as for bandwidth: ":" followed by at least two "|"
                             ' parts, the second being the service id.
-                            ServiceKey = CType(InnerResultRef.Key, String).Split(New Char() {":"c})
+                            ServiceKey = InnerResultRef.Key.Split(New Char() {":"c})
                             'We need to get the Service Id
                             Values = ServiceKey(1).Split(New Char() {"|"c})
                             ServiceId = Integer.Parse(Values(1))
@@ -1863,7 +1863,7 @@ Friend NotInheritable Class OnlineServiceEngine
                                 ' the call.
                                 DiskspaceResultRef = UpdateDiskspace(Long.Parse(DiskUsageNodeRef.Attributes("date").Value), OnlineServiceRef.OnlineServiceId, ServiceId, OnlineServiceRef.PackageId, Long.Parse(DiskUsageNodeRef.Attributes("used_bytes").Value))
                                 If DiskspaceResultRef.Status = ResponseStatus.Fail Then
-                                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDiskspace", String.Format("Failed to update the Diskpace for Service Id {0}.", CType(InnerResultRef.Key, String)))
+                                    Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDiskspace", String.Format("Failed to update the Diskpace for Service Id {0}.", InnerResultRef.Key))
                                     FinalResultRef.AppendChild(LimitResultRef)
                                     ExecuteFlag = False
                                     ' Only this result's remaining nodes are skipped. Other
@@ -1874,7 +1874,7 @@ Friend NotInheritable Class OnlineServiceEngine
                         End If
                     Else
                         'Desired diskspace cannot be retrieved since some servers where unavailable
-                        Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDiskspace", String.Format("Failed to retrieve the Diskspace data for Online Service Id {0}, Key={1}, Error: {2}", OnlineServiceRef.OnlineServiceId, CType(InnerResultRef.Key, String), InnerResultRef.AdvancedErrors))
+                        Log.[Error]("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDiskspace", String.Format("Failed to retrieve the Diskspace data for Online Service Id {0}, Key={1}, Error: {2}", OnlineServiceRef.OnlineServiceId, InnerResultRef.Key, InnerResultRef.AdvancedErrors))
                         FinalResultRef.AppendChild(InnerResultRef)
                         DiskHasError = True
                     End If
@@ -1893,16 +1893,16 @@ Friend NotInheritable Class OnlineServiceEngine
             If ExecuteFlag = True Then
                 'STEP x: Send Notification
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDiskspace", String.Format("Successfully retrieved the Diskspace data for Online Service Id {0}.", OnlineServiceRef.OnlineServiceId))
-                FinalResultRef.SetResponse(ResponseStatus.Success, 44, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                FinalResultRef.SetResponse(ResponseStatus.Success, 44, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", String.Format("domainname={0}", OnlineServiceRef.Name))
             Else
                 'STEP x: Send Notification
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDiskspace", String.Format("Failed to retrieve the Diskspace data for Online Service Id {0}.", OnlineServiceRef.OnlineServiceId))
-                FinalResultRef.SetResponse(ResponseStatus.Fail, 58, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                FinalResultRef.SetResponse(ResponseStatus.Fail, 58, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", OnlineServiceRef.Name))
             End If
             ' A failed broker result overrides a success response, as in GetBandWidth.
             If DiskHasError Then
                 'Desired diskspace cannot be retrieved since some servers where unavailable
-                FinalResultRef.SetResponse(ResponseStatus.Fail, 58, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", CStr(OnlineServiceRef.Name)))
+                FinalResultRef.SetResponse(ResponseStatus.Fail, 58, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", String.Format("domainname={0}", OnlineServiceRef.Name))
             End If
         Catch ex As Exception
             'WE QUICK ABORT HERE

@@ -317,7 +317,7 @@ Public NotInheritable Class OnlineServiceLimit
 
                     Else
 
-                        _usageValue = _usageValue + CType(Value, Long)
+                        _usageValue = _usageValue + Value
 
                         IsDirty = True
 

@@ -26,7 +26,7 @@ Public NotInheritable Class OnlineServiceLimitList
             ' Boolean.TrueString.
             collectionFilter.Criteria.Add(New HelmCollectionFilterCriteria("IsSystem", FilterOperators.Equals, Boolean.TrueString))
 
-            Me.Filter(collectionFilter, CType(list, HelmObjectList(Of OnlineServiceLimit)))
+            Me.Filter(collectionFilter, list)
 
             Return list
         End Get
@@ -44,7 +44,7 @@ Public NotInheritable Class OnlineServiceLimitList
             collectionFilter.Criteria.Add(New HelmCollectionFilterCriteria("OnlineServiceType.Code", FilterOperators.Equals, OnlineServiceTypeCode.ToString))
             collectionFilter.Criteria.Add(New HelmCollectionFilterCriteria("IsSystem", FilterOperators.Equals, IsSystem.ToString))
 
-            Me.Filter(collectionFilter, CType(list, HelmObjectList(Of OnlineServiceLimit)))
+            Me.Filter(collectionFilter, list)
 
             Return list
         End Get
@@ -71,7 +71,7 @@ Public NotInheritable Class OnlineServiceLimitList
                                                                              FilterOperators.Equals, _
                                                                              "1"), FilterAssociationEnum.AndAlso)
 
-            Me.Filter(collectionFilter, CType(list, HelmObjectList(Of OnlineServiceLimit)))
+            Me.Filter(collectionFilter, list)
 
             Return list
         End Get

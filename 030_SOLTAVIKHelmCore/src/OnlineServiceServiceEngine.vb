@@ -503,8 +503,8 @@ Friend NotInheritable Class OnlineServiceServiceEngine
                             CBool(SqlDRRef("IsInstalled")), _
                             CStr(SqlDRRef("ProviderFriendlyName")), _
                             CBool(SqlDRRef("IsIpRequired")), _
-                            CDate(New Date(CLng(SqlDRRef("CreationDate")), DateTimeKind.Utc)), _
-                            CDate(New Date(CLng(SqlDRRef("LastModifiedDate")), DateTimeKind.Utc)))
+                            New Date(CLng(SqlDRRef("CreationDate")), DateTimeKind.Utc), _
+                            New Date(CLng(SqlDRRef("LastModifiedDate")), DateTimeKind.Utc))
                 End If
 
                 '** Close the data reader

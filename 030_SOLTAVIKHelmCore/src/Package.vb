@@ -508,7 +508,7 @@ Public NotInheritable Class Package
                                 featureLimit = packageFeature.GetLimits.Item(limitIndex)
 
                                 'need to delete the extended feature limits associated with the packgae limit being removed
-                                If deletedLimits.Contains(featureLimit.Name & "|" & packageFeature.PackageId & "|" & ProviderGuid.ToString.ToUpper & "|" & CInt(Type.Code)) Then
+                                If deletedLimits.Contains(featureLimit.Name & "|" & packageFeature.PackageId & "|" & ProviderGuid.ToString.ToUpper & "|" & Type.Code) Then
                                     resourceResult = featureLimit.Delete
                                     If resourceResult.Status = ResponseStatus.Success Then
                                         'do nothing here

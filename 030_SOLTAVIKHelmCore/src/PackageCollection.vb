@@ -106,7 +106,7 @@ Public NotInheritable Class PackageCollection
            oFilter.Criteria.Add(New HelmCollectionFilterCriteria("IsShared", FilterOperators.Equals, Boolean.TrueString))
            oFilter.Criteria.Add(New HelmCollectionFilterCriteria("AccountId", FilterOperators.Equals, AccountId.ToString))
            oFilter.Criteria.Add(New HelmCollectionFilterCriteria("ParentPlan.TemplateId", FilterOperators.Equals, PlanTemplateId.ToString))
-           Me.Filter(oFilter, CType(sharedCollection, SOLTAVIK.Base.HelmObjectList(Of Package)))
+           Me.Filter(oFilter, sharedCollection)
            Return sharedCollection
        End Function
        Public Function ContainsName(ByVal Name As String) As Boolean

@@ -92,7 +92,7 @@ Public NotInheritable Class PermissionCollection
         ' CategoryId is compared in its string form, matching how the filter criteria take
         ' values.
         filter.Criteria.Add(New HelmCollectionFilterCriteria("CategoryId", FilterOperators.Equals, CategoryId.ToString()))
-        Me.Filter(filter, DirectCast(recordSet, HelmObjectList(Of Permission)))
+        Me.Filter(filter, recordSet)
         Return recordSet
     End Function
 
@@ -100,7 +100,7 @@ Public NotInheritable Class PermissionCollection
         Dim filter As New HelmCollectionFilter()
         Dim recordSet As New PermissionCollection()
         filter.Criteria.Add(New HelmCollectionFilterCriteria("Name", FilterOperators.Equals, Name))
-        Me.Filter(filter, DirectCast(recordSet, HelmObjectList(Of Permission)))
+        Me.Filter(filter, recordSet)
         If recordSet.Count = 0 Then
             Return Nothing
         End If

@@ -58,7 +58,7 @@ Public NotInheritable Class PlanCollection : Inherits HelmObjectList(Of Plan)
         Dim myList As New PlanCollection
         myFilter.Criteria.Add(New HelmCollectionFilterCriteria("Name", FilterOperators.IsEqualTo, Name))
         ' Matches go into a throwaway list, and only whether it is empty matters.
-        Me.Filter(myFilter, DirectCast(myList, HelmObjectList(Of Plan)))
+        Me.Filter(myFilter, myList)
         Return (myList.Count > 0)
     End Function
 

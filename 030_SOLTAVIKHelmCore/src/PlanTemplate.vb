@@ -635,7 +635,7 @@ Public NotInheritable Class PlanTemplate
                        While count < Me.Methods.Count
 
                            ' Methods is read again on each pass, so the count reflects deletions.
-                           ptpp = CType(Me.Methods(count), PlanTemplateProvision)
+                           ptpp = Me.Methods(count)
                            ptppp.Clear()
                            Match = False
                            ' For a method of the provider being removed, all its stored
@@ -2004,7 +2004,7 @@ Public NotInheritable Class PlanTemplate
                            ' Always deletes item 0, so each deleted method must leave Methods or
                            ' this loop will not end.
                            While Methods.Count <> 0
-                               tmpR = CType(Me.Methods(0), PlanTemplateProvision).Delete()
+                               tmpR = Me.Methods(0).Delete()
                                ' The first failed delete stops the loop and the template stays in
                                ' its old mode.
                                If tmpR.Status = ResponseStatus.Failure Then
@@ -2112,7 +2112,7 @@ Public NotInheritable Class PlanTemplate
                            While (ct < DnsTemplates.Count)
                                ' DnsTemplates is read again on each pass, so the count reflects
                                ' deletions.
-                               tmpDNST = CType(DnsTemplates(ct), DnsTemplate)
+                               tmpDNST = DnsTemplates(ct)
                                If tmpDNST.PlanTemplateId = _planTemplateId Then
                                    tmpR = tmpDNST.Delete()
                                    ' The first failed delete stops the loop.
@@ -2307,7 +2307,7 @@ Public NotInheritable Class PlanTemplate
            ' The index advances only past methods that are still available.
            While ct < Me.Methods.Count
                ' Methods is read again on each pass, so the count reflects deletions.
-               tmpPTP = CType(Me.Methods(ct), PlanTemplateProvision)
+               tmpPTP = Me.Methods(ct)
                If tmpPTP.IsAvailable Then
                    ct = ct + 1
                Else

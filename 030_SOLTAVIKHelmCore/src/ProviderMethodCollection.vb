@@ -473,7 +473,7 @@ Public Class ProviderMethodParameter
         'Update Common properties
         tempResult = MyBase.Save()
 
-        If CType(tempResult, SOLTAVIK.Helm.Response.Response).Status = Response.ResponseStatus.Success Then
+        If tempResult.Status = Response.ResponseStatus.Success Then
 
             Try
 
@@ -488,7 +488,7 @@ Public Class ProviderMethodParameter
 
                     tempResult = ProviderMethodParameterEngine.Save(Me)
 
-                    If CType(tempResult, SOLTAVIK.Helm.Response.Response).Status = Response.ResponseStatus.Success Then
+                    If tempResult.Status = Response.ResponseStatus.Success Then
                         ' On success the result carries the parameter id, e.g. replacing -1
                         ' for a new parameter. It is assigned to the field directly, so
                         ' IsDirty is not touched.
@@ -504,8 +504,8 @@ Public Class ProviderMethodParameter
                 ' An exception turns whatever result was held into an InternalFailure, with
                 ' the stack trace in AdvancedErrors. It is not rethrown.
                 Log.[Error]("SOLTAVIK.Helm.Core.dll", ClassName, "Save", String.Format("The exception {0} occurred while attempting to save the Provider Method Paramter.", ex.Message))
-                CType(tempResult, SOLTAVIK.Helm.Response.Response).SetResponse(Response.ResponseStatus.InternalFailure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-                CType(tempResult, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("The following exception occurred while attempting to save the Provider Method Parameter: {0}.", ex.StackTrace)
+                tempResult.SetResponse(Response.ResponseStatus.InternalFailure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                tempResult.AdvancedErrors = String.Format("The following exception occurred while attempting to save the Provider Method Parameter: {0}.", ex.StackTrace)
             End Try
         End If
 
@@ -525,12 +525,12 @@ Public Class ProviderMethodParameter
 
         ' The engine delete runs only after the base delete succeeds, and only for the exact
         ' ProviderMethodParameter type. For a derived type only the base delete runs here.
-        deleteObject = (CType(tempResult, SOLTAVIK.Helm.Response.Response).Status = Response.ResponseStatus.Success AndAlso Me.GetType Is GetType(ProviderMethodParameter))
+        deleteObject = (tempResult.Status = Response.ResponseStatus.Success AndAlso Me.GetType Is GetType(ProviderMethodParameter))
         If deleteObject Then
 
             tempResult = ProviderMethodParameterEngine.Delete(Me)
 
-            If CType(tempResult, SOLTAVIK.Helm.Response.Response).Status = Response.ResponseStatus.Success Then
+            If tempResult.Status = Response.ResponseStatus.Success Then
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Successfully deleted Provider Method Parameter {0}.", Key))
                 ' IsDeleted is set only when the engine delete succeeds.
                 IsDeleted = True
@@ -585,7 +585,7 @@ Public NotInheritable Class ProviderMethodParameterCollection
                     tempResult = ProviderMethodParameterEngine.GetParameter(ParameterId, tempProviderMethodParameter)
 
                     ' --- If the ProviderMethodParameter is successfully loaded from the database, add it to the collection.
-                    If (CType(tempResult, SOLTAVIK.Helm.Response.Response).Status = SOLTAVIK.Helm.Response.ResponseStatus.Success) AndAlso tempProviderMethodParameter IsNot Nothing Then
+                    If (tempResult.Status = SOLTAVIK.Helm.Response.ResponseStatus.Success) AndAlso tempProviderMethodParameter IsNot Nothing Then
                         Me.Add(tempProviderMethodParameter)
                     End If
                 End If
