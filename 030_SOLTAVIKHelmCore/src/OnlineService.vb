@@ -388,7 +388,7 @@ Public Class OnlineService
         Try
             For Each m_service As OnlineServiceService In Services
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Disable", String.Format("Creating Suspend task for Service Id {0}.", m_service.ServiceId))
-                If Me.OnlineServiceType.Code = 1 Then
+                If Me.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN Then
                     m_parameters = New SOLTAVIK.Base.ParameterPropertyCollection
                     m_parameters.Add("DomainName", Name)
                 End If

@@ -646,7 +646,7 @@ Friend NotInheritable Class OnlineServiceEngine
                     Dim CreationDate As DateTime = New DateTime(CType(ReaderRef.Item("CreationDate"), Long), DateTimeKind.Utc)
                     Dim LastModifiedDate As DateTime = New DateTime(CType(ReaderRef.Item("LastModifiedDate"), Long), DateTimeKind.Utc)
                     OnlineServiceInnerRef = New OnlineService(InnerOnlineServiceId, OnlineServiceTypeCode, OnlineServiceName, AccountId, PackageId, PlanTemplateId, CreationDate, LastModifiedDate)
-                    IsDomain = (OnlineServiceInnerRef.OnlineServiceType.Code = 1)
+                    IsDomain = (OnlineServiceInnerRef.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN)
                     If IsDomain Then
                         OnlineServiceRef = New Domain(OnlineServiceInnerRef)
                     Else
@@ -679,7 +679,7 @@ Friend NotInheritable Class OnlineServiceEngine
 
     Friend Shared Function GetOnlineServices(ByVal AccountId As Integer, ByRef OnlineServicesRef As HelmObjectList(Of OnlineService)) As Result
         ' Same query with the fixed type code 255.
-        Return GetOnlineServices(AccountId, 255, OnlineServicesRef)
+        Return GetOnlineServices(AccountId, OnlineServiceType.Types.ALL, OnlineServicesRef)
     End Function
 
     Friend Shared Function GetOnlineServices(ByVal AccountId As Integer, ByVal OnlineServiceTypeCode As Integer, ByRef OnlineServicesRef As HelmObjectList(Of OnlineService)) As Result
@@ -711,7 +711,7 @@ Friend NotInheritable Class OnlineServiceEngine
                     Dim CreationDate As DateTime = New DateTime(CType(ReaderRef.Item("CreationDate"), Long), DateTimeKind.Utc)
                     Dim LastModifiedDate As DateTime = New DateTime(CType(ReaderRef.Item("LastModifiedDate"), Long), DateTimeKind.Utc)
                     OnlineServiceInnerRef = New OnlineService(InnerOnlineServiceId, InnerOnlineServiceTypeCode, InnerName, InnerAccountId, InnerPackageId, InnerPlanTemplateId, CreationDate, LastModifiedDate)
-                    IsDomain = (OnlineServiceInnerRef.OnlineServiceType.Code = 1)
+                    IsDomain = (OnlineServiceInnerRef.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN)
                     If IsDomain Then
                         OnlineServicesRef.Add(New Domain(OnlineServiceInnerRef))
                     Else

@@ -58,10 +58,10 @@ Public NotInheritable Class OnlineServiceType
         Get
             Dim serviceType As OnlineServiceType = Nothing
 
-            ' Code 0 is the same as Types.SYSTEM. The engine is queried on every access, and
+            ' The engine is queried on every access, and
             ' the Result it returns is ignored, so the property returns Nothing if the engine
             ' leaves the reference unset.
-            OnlineServiceTypeEngine.GetOnlineServiceType(0, serviceType)
+            OnlineServiceTypeEngine.GetOnlineServiceType(Types.SYSTEM, serviceType)
 
             Return serviceType
         End Get

@@ -317,7 +317,7 @@ Friend NotInheritable Class PackageEngine
             For Each onlineService As OnlineService In onlineServices
                 ' Only services whose type code is 1 are turned into Domain objects, and all
                 ' other services are skipped.
-                If onlineService.OnlineServiceType.Code = 1 Then
+                If onlineService.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN Then
                     ' DomainsRef must already exist. Entries are added without clearing it, so
                     ' repeated calls accumulate duplicates.
                     DomainsRef.Add(New Domain( _
