@@ -1674,7 +1674,7 @@ Public NotInheritable Class Package
                     planTransaction.RecurringFee = DestinationPlanCost.RecurringFee
 
                     planTransaction.PromotionCode = "!$%NULL%$!"
-                    planTransaction.PromotionDurationType = 0
+                    planTransaction.PromotionDurationType = PromotionDurationTypeEnum.None
                     planTransaction.PromotionDuration = 0
                     planTransaction.PromotionInterval = Core.Enumerators.CostIntervalTypeEnum.None
                     planTransaction.PromotionMoneyWorth = 0

@@ -56,7 +56,7 @@ Friend NotInheritable Class PlanTemplateProvisionEngine
 			PlanTemplateProvisionRef = New PlanTemplateProvision(-1, PlanTemplateId, ProviderMethodId, RunOrder, FriendlyName, currentDateTime, currentDateTime)
 			result = PlanTemplateProvisionRef.Save()
 
-			If result.Status = 0 Then
+			If result.Status = ResponseStatus.Success Then
 				Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", String.Format("Successfully created Plan Template Provision Id {0} for Provider Method Id {1}.", PlanTemplateProvisionRef.ProvisionId, ProviderMethodId))
 			Else
 				Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", String.Format("Failed to create Plan Template Provision for Provider Method Id {0}.", ProviderMethodId))

@@ -203,7 +203,7 @@ Public NotInheritable Class PlanTemplateProvisionParameter
 		result = MyBase.Save()
 
 		' The base save runs first, and if it fails the parameter is not written.
-		If result.Status = 0 Then
+		If result.Status = ResponseStatus.Success Then
 			If (IsDirty OrElse IsNew) Then
 				' Nothing is written unless the value passes the type, pattern, range and tag
 				' checks. A failed check returns code 35 with the parameter name.
@@ -230,11 +230,11 @@ Public NotInheritable Class PlanTemplateProvisionParameter
 
 		result = MyBase.Delete()
 
-		If result.Status = 0 Then
+		If result.Status = ResponseStatus.Success Then
 			' IsDeleted is set only after the database delete also succeeds.
 			result = PlanTemplateProvisionParameterEngine.Delete(Me)
 
-			If result.Status = 0 Then
+			If result.Status = ResponseStatus.Success Then
 				Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Successfully deleted Plan Template Provision Parameter {0}.", Key))
 				IsDeleted = True
 			Else

@@ -49,7 +49,7 @@ Public NotInheritable Class PlanTemplateProvisionParameterCollection
 
 					' Only a successful lookup that returned an object is cached. Anything
 					' else is not stored, so the next call queries the database again.
-					If result.Status = 0 And PlanTemplateProvisionParameterRef IsNot Nothing Then
+					If result.Status = ResponseStatus.Success And PlanTemplateProvisionParameterRef IsNot Nothing Then
 						Add(PlanTemplateProvisionParameterRef)
 					End If
 				End If
