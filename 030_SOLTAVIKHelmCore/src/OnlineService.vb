@@ -161,7 +161,7 @@ Public Class OnlineService
             Dim m_bandwidth As Int64 = 0
 
             If _onlineServiceId <> -1 Then
-                m_limit = GetLimit("MaxTotalBandwidth", New Guid("00000000-0000-0000-0000-000000000000"), 0)
+                m_limit = GetLimit("MaxTotalBandwidth", Guid.Empty, 0)
                 If Not m_limit Is Nothing Then
                     m_bandwidth = m_limit.Usage
                 End If
@@ -177,7 +177,7 @@ Public Class OnlineService
             Dim m_diskspace As Int64 = 0
 
             If _onlineServiceId <> -1 Then
-                m_limit = GetLimit("MaxTotalDiskspace", New Guid("00000000-0000-0000-0000-000000000000"), 0)
+                m_limit = GetLimit("MaxTotalDiskspace", Guid.Empty, 0)
                 If Not m_limit Is Nothing Then
                     m_diskspace = m_limit.Usage
                 End If
@@ -248,14 +248,14 @@ Public Class OnlineService
             Next
 
             If m_readCAP = False Then
-                m_limit = m_limits.Entry(Me, "MaxTotalBandwidth", New Guid("00000000-0000-0000-0000-000000000000"), 0, _onlineServiceTypeCode)
+                m_limit = m_limits.Entry(Me, "MaxTotalBandwidth", Guid.Empty, 0, _onlineServiceTypeCode)
                 If m_limit IsNot Nothing Then
                     m_limits.Remove(m_limit)
                 End If
             End If
 
             If m_readCPD = False Then
-                m_limit = m_limits.Entry(Me, "MaxTotalDiskspace", New Guid("00000000-0000-0000-0000-000000000000"), 0, _onlineServiceTypeCode)
+                m_limit = m_limits.Entry(Me, "MaxTotalDiskspace", Guid.Empty, 0, _onlineServiceTypeCode)
                 If m_limit IsNot Nothing Then
                     m_limits.Remove(m_limit)
                 End If

@@ -906,7 +906,7 @@ Public NotInheritable Class Package
                         returnResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError")
                     ElseIf IsParked Then
                         returnResult = New Result()
-                        If Me.CheckLimit("MaxParkedDomains", New Guid("00000000-0000-0000-0000-000000000000"), 0, 1, LimitActionType.Add) Then
+                        If Me.CheckLimit("MaxParkedDomains", Guid.Empty, 0, 1, LimitActionType.Add) Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateDomain",
                                  String.Format("Unable to create Domain {0} as the Limit {1} has been reached.",
                                   DomainName, "MaxParkedDomains"))
@@ -920,7 +920,7 @@ Public NotInheritable Class Package
 
                             If internalResult.Status = ResponseStatus.Success Then
                                 internalResult = newDomain.SetStatus(DomainStatusEnum.Parked)
-                                If internalResult.Status = ResponseStatus.Success Then internalResult = newDomain.GetLimit("MaxParkedDomains", New Guid("00000000-0000-0000-0000-000000000000"), 0).SetUsage(1, LimitActionType.Add, True)
+                                If internalResult.Status = ResponseStatus.Success Then internalResult = newDomain.GetLimit("MaxParkedDomains", Guid.Empty, 0).SetUsage(1, LimitActionType.Add, True)
                             End If
 
                             If internalResult.Status = ResponseStatus.Success Then
@@ -951,7 +951,7 @@ Public NotInheritable Class Package
                             If internalResult.Status = ResponseStatus.Success Then
                                 internalResult = newDomain.SetStatus(DomainStatusEnum.Active)
                                 If internalResult.Status = ResponseStatus.Success Then
-                                    internalResult = newDomain.GetLimit("MaxDomains", New Guid("00000000-0000-0000-0000-000000000000"), 0).SetUsage(1, LimitActionType.Add, True)
+                                    internalResult = newDomain.GetLimit("MaxDomains", Guid.Empty, 0).SetUsage(1, LimitActionType.Add, True)
                                     If internalResult.Status = ResponseStatus.Success Then
                                         If newDomain.SetServiceSettings(returnResult) Then
                                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "CreateDomain",
@@ -1079,7 +1079,7 @@ Public NotInheritable Class Package
 
     'MARKED FOR DEPRECATION
     Public Function CheckLimit(ByVal LimitName As String, ByVal OnlineServiceTypeCode As Integer) As Boolean
-        Return Me.CheckLimit(LimitName, New Guid("00000000-0000-0000-0000-000000000000"), 0, OnlineServiceTypeCode, LimitActionType.Add)
+        Return Me.CheckLimit(LimitName, Guid.Empty, 0, OnlineServiceTypeCode, LimitActionType.Add)
     End Function
 
     Friend Function CheckLimit(ByVal LimitName As String, ByVal ProviderGuid As Guid, ByVal ProviderTypeCode As Integer, ByVal OnlineServiceTypeCode As Integer, ByVal Operation As LimitActionType) As Boolean

@@ -1578,7 +1578,7 @@ Public NotInheritable Class PlanTemplate
                                    tmpR = newDomain.SetStatus(DomainStatusEnum.Parked)
                                    If tmpR.Status = ResponseStatus.Success Then
                                        ' Parked domains count one against MaxParkedDomains.
-                                       tmpR = newDomain.GetLimit("MaxParkedDomains", New System.Guid("00000000-0000-0000-0000-000000000000"), 0).SetUsage(1, SOLTAVIK.Base.Enumerators.LimitActionType.Add, True)
+                                       tmpR = newDomain.GetLimit("MaxParkedDomains", System.Guid.Empty, 0).SetUsage(1, SOLTAVIK.Base.Enumerators.LimitActionType.Add, True)
                                        r.AppendChild(tmpR)
                                    End If
                                End If
@@ -1603,7 +1603,7 @@ Public NotInheritable Class PlanTemplate
                                        tmpR = newDomain.SetStatus(DomainStatusEnum.Active)
                                        If tmpR.Status = ResponseStatus.Success Then
                                            ' Active domains count one against MaxDomains.
-                                           tmpR = newDomain.GetLimit("MaxDomains", New System.Guid("00000000-0000-0000-0000-000000000000"), 0).SetUsage(1, SOLTAVIK.Base.Enumerators.LimitActionType.Add, True)
+                                           tmpR = newDomain.GetLimit("MaxDomains", System.Guid.Empty, 0).SetUsage(1, SOLTAVIK.Base.Enumerators.LimitActionType.Add, True)
                                            r.AppendChild(tmpR)
 
                                            ' Service settings are applied only after the usage

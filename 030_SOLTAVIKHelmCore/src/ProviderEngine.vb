@@ -888,7 +888,7 @@ Friend NotInheritable Class ProviderEngine
 
                         ' Plain Parameters reference nothing, so they get the all-zero Guid.
                         Method.Parameters.Add(New ProviderMethodParameter(-1, -1, ParameterName, FriendlyName, Type, _
-                            New Guid("00000000-0000-0000-0000-000000000000"), RegExp, MinimumValue, MaximumValue, DefaultValue, PossibleValues, _
+                            Guid.Empty, RegExp, MinimumValue, MaximumValue, DefaultValue, PossibleValues, _
                             IsRequired, AllowTagText, PermittedTags, DataDate, DataDate))
 
                     Next

@@ -445,7 +445,7 @@ Friend NotInheritable Class ProviderExtensionEngine
 
             objProviderMethod.Parameters.Add(New ProviderMethodParameter(-1, -1, _
               strParameterName, strParameterFriendlyName, strParameterType, _
-              New Guid("00000000-0000-0000-0000-000000000000"), regExp, intMinimumValue, _
+              Guid.Empty, regExp, intMinimumValue, _
               intMaximumValue, strDefaultValue, strPossibleValues, blnIsRequired, _
               intPermittedTags, strPermittedTags, dttStartDate, dttStartDate))
 
