@@ -205,9 +205,7 @@ Public NotInheritable Class OnlineServiceServiceBackup
                         ' Only these two options send an Uninstall task to the broker. Every other
                         ' option deletes the record without uninstalling.
                         Case DeleteOptionsEnum.DoUninstall, DeleteOptionsEnum.ForceDelete
-                            Dim t1 As String = CStr(tc.Count + 1)
-                            Dim t2 As String = "Uninstall"
-                            t = New Task(t1, t2, Me, Parameters, OnlineServiceServiceEngine.GetPublicProperties(Me, Me.Parent.Parent.Services))
+                            t = New Task(CStr(tc.Count + 1), "Uninstall", Me, Parameters, OnlineServiceServiceEngine.GetPublicProperties(Me, Me.Parent.Parent.Services))
                             t.SetOnlineService(Me.Parent.Parent)
                             If Me.Parent.Parent.PackageId <> Structures.VoidValue.VoidInteger Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "Setting Limits for Uninstall task.")

@@ -161,17 +161,13 @@ Friend NotInheritable Class PlanLimitEngine
                     Dim myCreationDateUTC As DateTime = _
                        New DateTime(CLng(myDataReader("CreationDate")))
 
-                    ' No time zone conversion happens here; the local name holds the same UTC
-                    ' value.
-                    Dim myCreationDate As DateTime = myCreationDateUTC
-
                     Dim myLastModifiedDateUTC As DateTime = _
                         New DateTime(CLng(myDataReader.Item("LastModifiedDate")))
 
                     PlanLimitRef = New PlanLimit(myLimitName, myFriendlyName, CType(myDataType, DataTypeEnum), _
                         myPlanId, myProviderGuid, myProviderType, _
                         myOnlineServiceType, myIsInstalled, myValue, _
-                        myUsage, myIsUnlimited, myCreationDate, _
+                        myUsage, myIsUnlimited, myCreationDateUTC, _
                         myLastModifiedDateUTC)
 
                     ' The reader is closed as soon as the single row has been read; the
@@ -292,15 +288,13 @@ Friend NotInheritable Class PlanLimitEngine
                     Dim myCreationDateUTC As DateTime = _
                        New DateTime(CLng(myDataReader("CreationDate")))
 
-                    Dim myCreationDate As DateTime = myCreationDateUTC
-
                     Dim myLastModifiedDateUTC As DateTime = _
                         New DateTime(CLng(myDataReader.Item("LastModifiedDate")))
 
                     myPlanLimit = New PlanLimit(myLimitName, myFriendlyName, CType(myDataType, DataTypeEnum), _
                         myPlanId, myProviderGuid, myProviderType, _
                         myOnlineServiceType, myIsInstalled, myValue, _
-                        myUsage, myIsUnlimited, myCreationDate, _
+                        myUsage, myIsUnlimited, myCreationDateUTC, _
                         myLastModifiedDateUTC)
 
                     ' If a later row fails, the rows added before it stay in the caller's

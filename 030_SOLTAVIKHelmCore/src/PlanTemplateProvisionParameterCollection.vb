@@ -72,11 +72,9 @@ Public NotInheritable Class PlanTemplateProvisionParameterCollection
 		ByVal ParameterId As Integer,
 		ByRef PlanTemplateProvisionParameterRef As PlanTemplateProvisionParameter
 	) As Boolean
-		Dim rv As Boolean
 		' This must match PlanTemplateProvisionParameter.Key, for example "12|3".
 		Dim planTemplateProvisionParameterKey As String = String.Concat(ProvisionId, "|", ParameterId)
-		rv = MyBase.Contains(planTemplateProvisionParameterKey, PlanTemplateProvisionParameterRef)
-		Return rv
+		Return MyBase.Contains(planTemplateProvisionParameterKey, PlanTemplateProvisionParameterRef)
 	End Function
 
 End Class
