@@ -73,8 +73,8 @@ Public NotInheritable Class OnlineServiceServiceBackup
     ''' Result that holds the stack trace in AdvancedErrors.
     ''' </summary>
     Friend Shared Function Create(ByRef OnlineServiceServiceRef As OnlineServiceService, ByRef ServiceBackupRef As ServiceBackup, ByRef OnlineServiceServiceBackupRef As OnlineServiceServiceBackup) As Result
-        Dim c As Result = Nothing
-        Dim c2 As Result = Nothing
+        Dim brokerResult As Result = Nothing
+        Dim createResult As Result = Nothing
         Dim t As Task = Nothing
         Dim tc As New TaskCollection
         Dim pc As PublicPropertiesCollection = Nothing
@@ -100,21 +100,21 @@ Public NotInheritable Class OnlineServiceServiceBackup
                 t.SetLimits(OnlineServiceServiceRef.Parent.ParentPackage.GetLimits)
             End If
             tc.Add(t)
-            c = CoreEngine.GetInstance.ExecuteBrokerTasks(tc)
+            brokerResult = CoreEngine.GetInstance.ExecuteBrokerTasks(tc)
 
             ' AllStatus must be Success, not just the top-level Status. On failure the broker
             ' result is returned as it is and no record is created.
-            If c.AllStatus = ResponseStatus.Success Then
-                c2 = OnlineServiceServiceBackupEngine.Create(OnlineServiceServiceRef, ServiceBackupRef, OnlineServiceServiceBackupRef)
-                c.AppendChild(c2)
+            If brokerResult.AllStatus = ResponseStatus.Success Then
+                createResult = OnlineServiceServiceBackupEngine.Create(OnlineServiceServiceRef, ServiceBackupRef, OnlineServiceServiceBackupRef)
+                brokerResult.AppendChild(createResult)
             End If
         Catch ex As Exception
             Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("The exception {0} occurred while attempting to assign a Backup Service to an Online Service Service.", ex.Message))
-            c = New Result
-            c.SetResponse(ResponseStatus.Error, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-            c.AdvancedErrors = String.Format("The following exception occurred while attempting to assign a Backup Service to Online Service Service {0}: {1}.", OnlineServiceServiceRef.Key, ex.StackTrace)
+            brokerResult = New Result
+            brokerResult.SetResponse(ResponseStatus.Error, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+            brokerResult.AdvancedErrors = String.Format("The following exception occurred while attempting to assign a Backup Service to Online Service Service {0}: {1}.", OnlineServiceServiceRef.Key, ex.StackTrace)
         End Try
-        Return c
+        Return brokerResult
     End Function
 #End Region
 
@@ -125,7 +125,7 @@ Public NotInheritable Class OnlineServiceServiceBackup
     ''' </summary>
     Public Overrides Function Save() As Result
         Dim r As Result = Nothing
-        Dim r2 As Result = Nothing
+        Dim saveResult As Result = Nothing
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Attempting to save Online Service Service Backup {0}).", Me.Key))
         r = MyBase.Save()
         If r.Status = ResponseStatus.Success Then
@@ -137,14 +137,14 @@ Public NotInheritable Class OnlineServiceServiceBackup
                             ' Set before the engine save so the stored record carries it. The
                             ' object keeps the new time even if the save then fails.
                             Me.LastModifiedDateUTC = Date.UtcNow
-                            r2 = OnlineServiceServiceBackupEngine.Save(Me)
-                            If r2.Status = ResponseStatus.Success Then
+                            saveResult = OnlineServiceServiceBackupEngine.Save(Me)
+                            If saveResult.Status = ResponseStatus.Success Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Successfully saved Online Service Service Backup {0}).", Me.Key))
                                 r.SetResponse(ResponseStatus.Success, 54, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess")
                             Else
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Failed to save Online Service Service Backup {0}.", Me.Key))
                                 r.SetResponse(ResponseStatus.Error, 87, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError")
-                                r.AppendChild(r2)
+                                r.AppendChild(saveResult)
                             End If
                         Catch ex As Exception
                             Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("The exception {0} occurred while attempting to save the Online Service Service Backup {1}.", ex.Message, Me.Key))
@@ -182,12 +182,12 @@ Public NotInheritable Class OnlineServiceServiceBackup
     ''' <remarks>This method uninstalls and deletes an OnlineServiceServiceBackup object.</remarks>
     Public Overloads Function Delete(ByVal DeleteOptions As DeleteOptionsEnum, ByVal PerformCheck As Boolean, ByRef Parameters As ParameterPropertyCollection) As Result
         Dim r As Result = Nothing
-        Dim r2 As Result = Nothing
+        Dim innerResult As Result = Nothing
         Dim t As Task = Nothing
         Dim tc As New TaskCollection
         Dim childResult As Result = Nothing
-        Dim uok As Boolean = False
-        Dim olc As OnlineServiceLimitList = Nothing
+        Dim uninstallOk As Boolean = False
+        Dim inUseLimits As OnlineServiceLimitList = Nothing
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Attempting to delete Online Service Service Backup {0}.", Me.Key))
         ' Both the Delete permission and the UpdateOnlineService permission are required. If
         ' either is missing, the result is a SecurityError and nothing is touched.
@@ -213,45 +213,45 @@ Public NotInheritable Class OnlineServiceServiceBackup
                             End If
                             tc.Add(t)
                             Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Attempting to Uninstall Online Service Service Backup {0} for Online Service Id {1}.", Key, OnlineServiceId))
-                            r2 = CoreEngine.GetInstance.ExecuteBrokerTasks(tc)
-                            If r2.AllStatus = ResponseStatus.Success Then
-                                uok = True
+                            innerResult = CoreEngine.GetInstance.ExecuteBrokerTasks(tc)
+                            If innerResult.AllStatus = ResponseStatus.Success Then
+                                uninstallOk = True
                             Else
                                 'OK so we failed to uninstall the Backup Service. If every error returned
                                 'has error code -4, let it go and just delete the backup.
-                                childResult = r2
-                                uok = True
-                                ' The walk starts at r2 itself and then follows r2.NextChild until
+                                childResult = innerResult
+                                uninstallOk = True
+                                ' The walk starts at innerResult itself and then follows innerResult.NextChild until
                                 ' that returns Nothing. Results that are not errors pass whatever
                                 ' their code.
                                 Do
                                     If childResult.Status = ResponseStatus.Error AndAlso _
                                         childResult.ErrorCode <> -4 Then
-                                        uok = False
+                                        uninstallOk = False
                                         Exit Do
                                     End If
-                                    childResult = r2.NextChild
+                                    childResult = innerResult.NextChild
                                 Loop While Not (childResult Is Nothing)
                             End If
-                            If uok Then
+                            If uninstallOk Then
                                 ' Each in-use online service limit is matched against this
                                 ' backup's limits by name (case-sensitive, invariant culture),
                                 ' provider GUID and provider type code. A matching limit has its
                                 ' usage set to 0, and the search moves on after the first match.
-                                olc = Parent.Parent.GetLimits.InUse
-                                For Each limit As OnlineServiceLimit In olc
+                                inUseLimits = Parent.Parent.GetLimits.InUse
+                                For Each limit As OnlineServiceLimit In inUseLimits
                                     For Each l As ServiceLimit In Limits
                                         If String.Compare(limit.Name, l.Name, False, System.Globalization.CultureInfo.InvariantCulture) = 0 AndAlso _
                                             limit.ProviderGuid.CompareTo(l.ProviderGuid) = 0 AndAlso _
                                             limit.ProviderType.Code = l.ProviderType.Code Then
-                                            r2 = limit.SetUsage(0, LimitActionType.SetUsage, True)
-                                            If r2.Status = ResponseStatus.Success Then
+                                            innerResult = limit.SetUsage(0, LimitActionType.SetUsage, True)
+                                            If innerResult.Status = ResponseStatus.Success Then
                                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Successfully set Limit {0} for Online Service Service Backup {1} to zero.", limit.Key, Key))
                                             Else
                                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Failed to set Limit {0} for Online Service Service backup {1} to zero.", limit.Key, Key))
                                                 ' A failed reset is recorded on r but does not stop
                                                 ' the record from being deleted.
-                                                r.AppendChild(r2)
+                                                r.AppendChild(innerResult)
                                             End If
                                             Exit For
                                         End If
@@ -263,12 +263,12 @@ Public NotInheritable Class OnlineServiceServiceBackup
                     End Select
                     ' The record is kept only when DoUninstall was asked for and the uninstall
                     ' failed. ForceDelete removes the record even after a failed uninstall.
-                    If Not (DeleteOptions = DeleteOptionsEnum.DoUninstall AndAlso Not uok) Then
-                        r2 = OnlineServiceServiceBackupEngine.Delete(Me)
+                    If Not (DeleteOptions = DeleteOptionsEnum.DoUninstall AndAlso Not uninstallOk) Then
+                        innerResult = OnlineServiceServiceBackupEngine.Delete(Me)
                     End If
-                    ' When the record delete was skipped, r2 still holds the broker result, and
+                    ' When the record delete was skipped, innerResult still holds the broker result, and
                     ' that result decides the outcome here.
-                    If r2.Status = ResponseStatus.Success Then
+                    If innerResult.Status = ResponseStatus.Success Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Successfully deleted the Online Service Service Backup {0}.", Me.Key))
                         r.SetResponse(ResponseStatus.Success, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "OnlineServiceSuccess", String.Format("friendlyname={0}", FriendlyName))
                         r.SetString(Me.Key)
@@ -277,7 +277,7 @@ Public NotInheritable Class OnlineServiceServiceBackup
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Failed to delete the Online Service Service Backup {0}.", Me.Key))
                         r.SetResponse(ResponseStatus.Error, 6, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "OnlineServiceError", String.Format("friendlyname={0}", FriendlyName))
-                        r.AppendChild(r2)
+                        r.AppendChild(innerResult)
                     End If
                 Catch ex As Exception
                     Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("The exception {0} occurred while attempting to delete Online Service ServiceBackup {1}.", ex.Message, Me.Key))
