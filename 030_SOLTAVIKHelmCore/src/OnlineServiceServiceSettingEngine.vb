@@ -137,7 +137,7 @@ Friend NotInheritable Class OnlineServiceServiceSettingEngine
         ' Initialize the resultObj and DB references
         Dim resultObj As Result = New Result()
         Dim connectionObj As New System.Data.SqlClient.SqlConnection()
-        Dim onlineservicetypeObj As OnlineServiceServiceSetting = Nothing
+        Dim settingObj As OnlineServiceServiceSetting = Nothing
 
         ' Retrieve the online service service settings from the database
         Log.Debug("SOLTAVIK.Helm.Core.dll", _
@@ -184,7 +184,7 @@ Friend NotInheritable Class OnlineServiceServiceSettingEngine
                     ' Create a new online service setting instance
                     Dim settingId As Integer = CInt(dataReader("SettingId"))
                     ' Each row carries its own ids, which are used instead of the arguments.
-                    Dim onlineServiceIdtmp As Integer = CInt(dataReader("OnlineServiceId"))
+                    Dim settingOnlineServiceId As Integer = CInt(dataReader("OnlineServiceId"))
                     Dim settingServiceId As Integer = CInt(dataReader("ServiceId"))
                     Dim settingServiceExtensionId As Integer = CInt(dataReader("ServiceExtensionId"))
                     ' CStr on a DBNull column throws an InvalidCastException, so name and
@@ -195,9 +195,9 @@ Friend NotInheritable Class OnlineServiceServiceSettingEngine
                     ' ticks is one second; they are rebuilt with UTC kind.
                     Dim creationDate As DateTime = New DateTime(CLng(dataReader("CreationDate")), DateTimeKind.Utc)
                     Dim lastModifiedDate As DateTime = New DateTime(CLng(dataReader("LastModifiedDate")), DateTimeKind.Utc)
-                    onlineservicetypeObj = New OnlineServiceServiceSetting( _
+                    settingObj = New OnlineServiceServiceSetting( _
                         settingId, _
-                        onlineServiceIdtmp, _
+                        settingOnlineServiceId, _
                         settingServiceId, _
                         settingServiceExtensionId, _
                         name, _
@@ -206,7 +206,7 @@ Friend NotInheritable Class OnlineServiceServiceSettingEngine
                         lastModifiedDate)
                     ' If a row fails to convert, the rows before it are already in the
                     ' caller's list even though no success is reported.
-                    OnlineServiceServiceSettingsRef.Add(onlineservicetypeObj)
+                    OnlineServiceServiceSettingsRef.Add(settingObj)
 
                 Loop
 
@@ -755,21 +755,21 @@ Public Class OnlineServiceServiceSettingList
     ''' </summary>
     Default Friend Overloads ReadOnly Property Entry(ByVal OnlineServiceId As Integer, ByVal ServiceId As Integer, ByVal ServiceExtensionId As Integer, ByVal Name As String) As OnlineServiceServiceSetting
         Get
-            Dim onlineservicetypeObj As OnlineServiceServiceSetting = Nothing
+            Dim settingObj As OnlineServiceServiceSetting = Nothing
             Dim serviceResult As Result = Nothing
 
             Try
                 ' Check to see if the collection contains Online Service Service Setting instance
                 ' for the requested Online Service Service Setting.
-                If Me.Contains(OnlineServiceId, ServiceId, ServiceExtensionId, Name, onlineservicetypeObj) = False Then
+                If Me.Contains(OnlineServiceId, ServiceId, ServiceExtensionId, Name, settingObj) = False Then
 
                     ' Not found in the collection, try getting it from the database
-                    serviceResult = OnlineServiceServiceSettingEngine.GetSetting(OnlineServiceId, ServiceId, ServiceExtensionId, Name, onlineservicetypeObj)
+                    serviceResult = OnlineServiceServiceSettingEngine.GetSetting(OnlineServiceId, ServiceId, ServiceExtensionId, Name, settingObj)
                     ' A setting that is not found is not cached, so each later lookup for it
                     ' queries the database again.
-                    If serviceResult.Status = ResponseStatus.Success AndAlso Not (onlineservicetypeObj Is Nothing) Then
+                    If serviceResult.Status = ResponseStatus.Success AndAlso Not (settingObj Is Nothing) Then
                         ' Add it to the collection
-                        Me.Add(onlineservicetypeObj)
+                        Me.Add(settingObj)
                     End If
                 End If
             Catch exc As Exception
@@ -782,7 +782,7 @@ Public Class OnlineServiceServiceSettingList
             End Try
 
             ' Return the online service setting object
-            Return onlineservicetypeObj
+            Return settingObj
         End Get
     End Property
 
