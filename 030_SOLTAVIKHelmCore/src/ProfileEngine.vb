@@ -134,16 +134,16 @@ Friend NotInheritable Class ProfileEngine
                 Dim found As Boolean = reader.Read()
                 If found Then
 
-                    Dim i As Integer = CInt(reader.Item("ProfileItemId"))
-                    Dim iv As Integer = CInt(reader.Item("AccountId"))
-                    Dim pv As String = CStr(reader.Item("ItemValue"))
+                    Dim itemId As Integer = CInt(reader.Item("ProfileItemId"))
+                    Dim itemAccountId As Integer = CInt(reader.Item("AccountId"))
+                    Dim itemValue As String = CStr(reader.Item("ItemValue"))
                     ' Dates are stored as DateTime tick counts (100-nanosecond units since
                     ' 0001-01-01), so they are rebuilt as UTC. 621355968000000000 ticks gives
                     ' 1970-01-01 00:00 UTC.
-                    Dim c As New DateTime(CLng(reader.Item("CreationDate")), DateTimeKind.Utc)
-                    Dim lm As New DateTime(CLng(reader.Item("LastModifiedDate")), DateTimeKind.Utc)
+                    Dim creationDate As New DateTime(CLng(reader.Item("CreationDate")), DateTimeKind.Utc)
+                    Dim lastModifiedDate As New DateTime(CLng(reader.Item("LastModifiedDate")), DateTimeKind.Utc)
 
-                    ProfileRef = New Profile(i, iv, pv, c, lm)
+                    ProfileRef = New Profile(itemId, itemAccountId, itemValue, creationDate, lastModifiedDate)
                     ' The reader is closed only when a row was read; otherwise the Finally
                     ' block disposes it.
                     reader.Close()
@@ -212,14 +212,14 @@ Friend NotInheritable Class ProfileEngine
                 ' collection is unchanged.
                 Do While reader.Read()
 
-                    Dim i As Integer = CInt(reader.Item("ProfileItemId"))
-                    Dim iv As Integer = CInt(reader.Item("AccountId"))
-                    Dim pv As String = CStr(reader.Item("ItemValue"))
+                    Dim itemId As Integer = CInt(reader.Item("ProfileItemId"))
+                    Dim itemAccountId As Integer = CInt(reader.Item("AccountId"))
+                    Dim itemValue As String = CStr(reader.Item("ItemValue"))
                     ' Ticks are read back as UTC, matching the tick values written by Save.
-                    Dim c As New DateTime(CLng(reader.Item("CreationDate")), DateTimeKind.Utc)
-                    Dim lm As New DateTime(CLng(reader.Item("LastModifiedDate")), DateTimeKind.Utc)
+                    Dim creationDate As New DateTime(CLng(reader.Item("CreationDate")), DateTimeKind.Utc)
+                    Dim lastModifiedDate As New DateTime(CLng(reader.Item("LastModifiedDate")), DateTimeKind.Utc)
 
-                    profile = New Profile(i, iv, pv, c, lm)
+                    profile = New Profile(itemId, itemAccountId, itemValue, creationDate, lastModifiedDate)
                     ProfileRef.Add(profile)
 
                 Loop
