@@ -110,19 +110,19 @@ Friend NotInheritable Class PlanTemplateResourceEngine
         Dim dr As IDataReader = Nothing
         Dim rowsAffected As Integer
         Dim err As SqlClient.SqlError
-        Dim pid As Integer
-        Dim rid As Integer
-        Dim ap As Boolean
-        Dim ip As Boolean
-        Dim cb As Boolean
-        Dim cd As Boolean
-        Dim rn As String
-        Dim rpg As Guid
-        Dim rpc As Integer
-        Dim osc As Integer
-        Dim dt As Byte
-        Dim pr As Boolean
-        Dim iu As Boolean
+        Dim planTemplateId As Integer
+        Dim rowResourceId As Integer
+        Dim allowStaticIps As Boolean
+        Dim isPrimary As Boolean
+        Dim collectBandwidth As Boolean
+        Dim collectDiskspace As Boolean
+        Dim resourceName As String
+        Dim providerGuid As Guid
+        Dim providerTypeCode As Integer
+        Dim onlineServiceTypeCode As Integer
+        Dim distributionType As Byte
+        Dim isDistributedToPrimary As Boolean
+        Dim isInUse As Boolean
         Dim creation As Date
         Dim modified As Date
 
@@ -151,22 +151,22 @@ Friend NotInheritable Class PlanTemplateResourceEngine
                 ' Only the first row is read; any further rows for the same ids are ignored.
                 If dr.Read Then
                     'populate the plantemplate instance
-                    pid = PlanTemplateRef.PlanTemplateId
-                    rid = CInt(dr("ResourceId"))
-                    ap = CBool(dr("AllowStaticIPs"))
-                    ip = CBool(dr("IsPrimary"))
-                    cb = CBool(dr("CollectBandwidth"))
-                    cd = CBool(dr("CollectDiskspace"))
-                    rn = CStr(dr("ResourceName"))
+                    planTemplateId = PlanTemplateRef.PlanTemplateId
+                    rowResourceId = CInt(dr("ResourceId"))
+                    allowStaticIps = CBool(dr("AllowStaticIPs"))
+                    isPrimary = CBool(dr("IsPrimary"))
+                    collectBandwidth = CBool(dr("CollectBandwidth"))
+                    collectDiskspace = CBool(dr("CollectDiskspace"))
+                    resourceName = CStr(dr("ResourceName"))
                     ' DirectCast requires the column to hold a Guid already; a DBNull here
                     ' throws InvalidCastException, as CStr does for the name.
-                    rpg = DirectCast(dr("ProviderGuid"), Guid)
-                    rpc = CInt(dr("ProviderTypeCode"))
-                    osc = CInt(dr("OnlineServiceTypeCode"))
+                    providerGuid = DirectCast(dr("ProviderGuid"), Guid)
+                    providerTypeCode = CInt(dr("ProviderTypeCode"))
+                    onlineServiceTypeCode = CInt(dr("OnlineServiceTypeCode"))
                     ' CByte throws OverflowException for a stored value outside 0 to 255.
-                    dt = CByte(dr("DistributionType"))
-                    pr = CBool(dr("IsDistributedToPrimaryResource"))
-                    iu = CBool(dr("IsInUse"))
+                    distributionType = CByte(dr("DistributionType"))
+                    isDistributedToPrimary = CBool(dr("IsDistributedToPrimaryResource"))
+                    isInUse = CBool(dr("IsInUse"))
                     ' Dates are stored as tick counts of 100 nanoseconds and rebuilt as UTC;
                     ' for example, 10,000,000 ticks is one second past the zero point. A
                     ' negative count, or one above Date.MaxValue.Ticks, throws
@@ -174,7 +174,7 @@ Friend NotInheritable Class PlanTemplateResourceEngine
                     creation = New Date(CLng(dr("CreationDate")), DateTimeKind.Utc)
                     modified = New Date(CLng(dr("LastModifiedDate")), DateTimeKind.Utc)
 
-                    PlanTemplateResourceRef = New PlanTemplateResource(pid, rid, ap, ip, cb, cd, rn, rpg, rpc, osc, dt, pr, iu, creation, modified)
+                    PlanTemplateResourceRef = New PlanTemplateResource(planTemplateId, rowResourceId, allowStaticIps, isPrimary, collectBandwidth, collectDiskspace, resourceName, providerGuid, providerTypeCode, onlineServiceTypeCode, distributionType, isDistributedToPrimary, isInUse, creation, modified)
 
                     'close the data reader
                     dr.Close()
@@ -237,22 +237,22 @@ Friend NotInheritable Class PlanTemplateResourceEngine
 
         Dim conn As New SqlClient.SqlConnection()
         Dim dr As IDataReader = Nothing
-        Dim pt As PlanTemplateResource = Nothing
+        Dim templateResource As PlanTemplateResource = Nothing
         Dim rowsAffected As Integer
         Dim err As SqlClient.SqlError
-        Dim pid As Integer
-        Dim rid As Integer
-        Dim ap As Boolean
-        Dim ip As Boolean
-        Dim cb As Boolean
-        Dim cd As Boolean
-        Dim rn As String
-        Dim rpg As Guid
-        Dim rpc As Integer
-        Dim osc As Integer
-        Dim dt As Byte
-        Dim pr As Boolean
-        Dim iu As Boolean
+        Dim planTemplateId As Integer
+        Dim rowResourceId As Integer
+        Dim allowStaticIps As Boolean
+        Dim isPrimary As Boolean
+        Dim collectBandwidth As Boolean
+        Dim collectDiskspace As Boolean
+        Dim resourceName As String
+        Dim providerGuid As Guid
+        Dim providerTypeCode As Integer
+        Dim onlineServiceTypeCode As Integer
+        Dim distributionType As Byte
+        Dim isDistributedToPrimary As Boolean
+        Dim isInUse As Boolean
         Dim creation As Date
         Dim modified As Date
 
@@ -278,28 +278,28 @@ Friend NotInheritable Class PlanTemplateResourceEngine
                 ' rows before it already in the collection.
                 While dr.Read
                     'populate the plantemplate instance
-                    pid = PlanTemplateRef.PlanTemplateId
-                    rid = CInt(dr("ResourceId"))
-                    ap = CBool(dr("AllowStaticIPs"))
-                    ip = CBool(dr("IsPrimary"))
-                    cb = CBool(dr("CollectBandwidth"))
-                    cd = CBool(dr("CollectDiskspace"))
-                    rn = CStr(dr("ResourceName"))
-                    rpg = DirectCast(dr("ProviderGuid"), Guid)
-                    rpc = CInt(dr("ProviderTypeCode"))
-                    osc = CInt(dr("OnlineServiceTypeCode"))
-                    dt = CByte(dr("DistributionType"))
-                    pr = CBool(dr("IsDistributedToPrimaryResource"))
-                    iu = CBool(dr("IsInUse"))
+                    planTemplateId = PlanTemplateRef.PlanTemplateId
+                    rowResourceId = CInt(dr("ResourceId"))
+                    allowStaticIps = CBool(dr("AllowStaticIPs"))
+                    isPrimary = CBool(dr("IsPrimary"))
+                    collectBandwidth = CBool(dr("CollectBandwidth"))
+                    collectDiskspace = CBool(dr("CollectDiskspace"))
+                    resourceName = CStr(dr("ResourceName"))
+                    providerGuid = DirectCast(dr("ProviderGuid"), Guid)
+                    providerTypeCode = CInt(dr("ProviderTypeCode"))
+                    onlineServiceTypeCode = CInt(dr("OnlineServiceTypeCode"))
+                    distributionType = CByte(dr("DistributionType"))
+                    isDistributedToPrimary = CBool(dr("IsDistributedToPrimaryResource"))
+                    isInUse = CBool(dr("IsInUse"))
                     creation = New Date(CLng(dr("CreationDate")), DateTimeKind.Utc)
                     modified = New Date(CLng(dr("LastModifiedDate")), DateTimeKind.Utc)
 
                     ' A new object is made per row; reusing one instance would put the same
                     ' reference into the collection many times.
-                    pt = New PlanTemplateResource(pid, rid, ap, ip, cb, cd, rn, rpg, rpc, osc, dt, pr, iu, creation, modified)
+                    templateResource = New PlanTemplateResource(planTemplateId, rowResourceId, allowStaticIps, isPrimary, collectBandwidth, collectDiskspace, resourceName, providerGuid, providerTypeCode, onlineServiceTypeCode, distributionType, isDistributedToPrimary, isInUse, creation, modified)
 
                     'add the plantemplate to the collection
-                    PlanTemplateResourcesRef.Add(pt)
+                    PlanTemplateResourcesRef.Add(templateResource)
                 End While
 
                 'close the data reader
