@@ -271,14 +271,14 @@ Friend NotInheritable Class ProviderExtensionEngine
     Dim objResponse As Result = Nothing
     Dim objResultError As Result = Nothing
     Dim objTasks As New TaskCollection
-    Dim objParameters2 As New SOLTAVIK.Base.ParameterPropertyCollection
+    Dim objTaskParameters As New SOLTAVIK.Base.ParameterPropertyCollection
     Dim objXmlDoc As XmlDocument = Nothing
     Dim objNodes As XmlNodeList = Nothing
     Dim objNameNode As XmlNode = Nothing
     Dim regExp As System.Text.RegularExpressions.Regex = Nothing
     Dim objProviderMethod As ProviderMethod = Nothing
-    Dim intReferenceGuid As Guid = Nothing
-    Dim intPermittedTags As Boolean = False
+    Dim guidReference As Guid = Nothing
+    Dim blnPermittedTags As Boolean = False
     Dim strPermittedTags As String = String.Empty
 
     ''' =========================================================================
@@ -297,10 +297,10 @@ Friend NotInheritable Class ProviderExtensionEngine
     ''' server, for the given Provider Extension.
     ''' =========================================================================
 
-    objParameters2.Add("ExtensionGuid", ProviderExtensionRef.ExtensionGuid.ToString.ToUpper)
-    objParameters2.Add("ExtensionVersion", ProviderExtensionRef.Version)
+    objTaskParameters.Add("ExtensionGuid", ProviderExtensionRef.ExtensionGuid.ToString.ToUpper)
+    objTaskParameters.Add("ExtensionVersion", ProviderExtensionRef.Version)
     objTasks.Add("GetProviderExtensionMethods", ProviderExtensionRef.ParentServer, _
-                  objParameters2, IsSynchronising)
+                  objTaskParameters, IsSynchronising)
 
     ''' =========================================================================
     ''' Execute the task as either a synchronous or asynchronous operation on the
@@ -427,16 +427,16 @@ Friend NotInheritable Class ProviderExtensionEngine
 
             If objParameter.Attributes("ShowTagText") Is Nothing OrElse _
                   objParameter.Attributes("ShowTagText").Value = String.Empty Then
-              intPermittedTags = False
+              blnPermittedTags = False
             Else
               ' ShowTagText uses Boolean.Parse, so only true or false is accepted and 1 throws.
-              intPermittedTags = _
+              blnPermittedTags = _
                 Boolean.Parse(objParameter.Attributes("ShowTagText").Value)
             End If
 
             ' PermittedTags is read only when ShowTagText is true.
             strPermittedTags = String.Empty
-            If intPermittedTags Then
+            If blnPermittedTags Then
               If objParameter.Attributes("PermittedTags") IsNot Nothing AndAlso _
                   objParameter.Attributes("PermittedTags").Value <> String.Empty Then
                 strPermittedTags = objParameter.Attributes("PermittedTags").Value
@@ -447,7 +447,7 @@ Friend NotInheritable Class ProviderExtensionEngine
               strParameterName, strParameterFriendlyName, strParameterType, _
               Guid.Empty, regExp, intMinimumValue, _
               intMaximumValue, strDefaultValue, strPossibleValues, blnIsRequired, _
-              intPermittedTags, strPermittedTags, dttStartDate, dttStartDate))
+              blnPermittedTags, strPermittedTags, dttStartDate, dttStartDate))
 
           Next
 
@@ -459,7 +459,7 @@ Friend NotInheritable Class ProviderExtensionEngine
           For Each objParameter In objParameters
 
             strParameterName = objParameter.Attributes("Name").Value
-            intReferenceGuid = New Guid(objParameter.Attributes("ReferenceGuid").Value)
+            guidReference = New Guid(objParameter.Attributes("ReferenceGuid").Value)
             strParameterType = objParameter.Attributes("Type").Value
             If objParameter.Attributes("IsRequired") Is Nothing Then
               blnIsRequired = False
@@ -471,7 +471,7 @@ Friend NotInheritable Class ProviderExtensionEngine
             ' Friendly name, default and possible values are set to the marker string, and minimum
             ' and maximum both to the same fixed value.
             objProviderMethod.Parameters.Add(New ProviderMethodParameter(-1, -1, _
-              strParameterName, "!$%NULL%$!", strParameterType, intReferenceGuid, Nothing, _
+              strParameterName, "!$%NULL%$!", strParameterType, guidReference, Nothing, _
               Structures.VoidValue.VoidInteger, Structures.VoidValue.VoidInteger, "!$%NULL%$!", "!$%NULL%$!", blnIsRequired, _
               False, String.Empty, dttStartDate, dttStartDate))
 
@@ -552,7 +552,7 @@ Friend NotInheritable Class ProviderExtensionEngine
     Dim objLimitMethod As XmlNode
     Dim objLimitMethods As XmlNodeList
     Dim strLimitMethod As String
-    Dim intIsPassThrough As Boolean
+    Dim blnIsPassThrough As Boolean
     Dim objActionType As SOLTAVIK.Base.Enumerators.LimitActionType
     Dim objDataType As SOLTAVIK.Base.Enumerators.DataTypeEnum
     Dim strFriendlyName As String
@@ -618,8 +618,8 @@ Friend NotInheritable Class ProviderExtensionEngine
           objDataType = SOLTAVIK.Base.Enumerators.DataType.ConvertToDataType(objNameNode.Attributes("Type").Value)
           ' IsPassThrough is required and goes through Boolean.Parse, which accepts only true or
           ' false in any case. Text such as 1 throws.
-          intIsPassThrough = Boolean.Parse(objNameNode.Attributes("IsPassThrough").Value)
-          If intIsPassThrough Then
+          blnIsPassThrough = Boolean.Parse(objNameNode.Attributes("IsPassThrough").Value)
+          If blnIsPassThrough Then
             ExtensionLimitsRef.Add(New ProviderLimit(strName, strFriendlyName, objDataType, _
             ProviderExtensionRef.ExtensionGuid, ProviderExtensionRef.Type.Code, _
             ProviderExtensionRef.OnlineServiceType.Code, String.Empty, _
@@ -728,7 +728,7 @@ Friend NotInheritable Class ProviderExtensionEngine
     Dim objXmlDoc As XmlDocument = Nothing
     Dim objNodes As XmlNodeList = Nothing
     Dim strPermittedTags As String = String.Empty
-    Dim intPermittedTags As Boolean = False
+    Dim blnPermittedTags As Boolean = False
     Dim name As String
     Dim friendlyname As String
     Dim type As String
@@ -838,16 +838,16 @@ Friend NotInheritable Class ProviderExtensionEngine
 
           If objProperty.Attributes("ShowTagText") Is Nothing OrElse _
                 objProperty.Attributes("ShowTagText").Value = String.Empty Then
-            intPermittedTags = False
+            blnPermittedTags = False
           Else
             ' Boolean.Parse accepts only true or false here, so 1 throws.
-            intPermittedTags = _
+            blnPermittedTags = _
               Boolean.Parse(objProperty.Attributes("ShowTagText").Value)
           End If
 
           ' PermittedTags is read only when ShowTagText is true.
           strPermittedTags = String.Empty
-          If intPermittedTags Then
+          If blnPermittedTags Then
             If objProperty.Attributes("PermittedTags") IsNot Nothing AndAlso _
                 objProperty.Attributes("PermittedTags").Value <> String.Empty Then
               strPermittedTags = objProperty.Attributes("PermittedTags").Value
@@ -857,7 +857,7 @@ Friend NotInheritable Class ProviderExtensionEngine
           ExtensionPropertiesRef.Add(name, friendlyname, type, blnIsPublic, _
                               regExp, intMinimumValue, intMaximumValue, _
                               strDefaultValue, strValuesList, blnIsRequired, _
-                              intPermittedTags, strPermittedTags)
+                              blnPermittedTags, strPermittedTags)
 
         Next
 
