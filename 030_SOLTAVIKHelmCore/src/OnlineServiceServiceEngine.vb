@@ -130,16 +130,16 @@ Friend NotInheritable Class OnlineServiceServiceEngine
 
                 '** Look through Online Service Service's Extensions for Properties
                 For Each OnlineServiceServiceExtensionElem As ServiceExtension In OnlineServiceServiceElem.Extensions
-                    Dim OnlineServiceServicEProperties As ServicePropertyCollection = OnlineServiceServiceExtensionElem.Properties.GetPublic()
+                    Dim ExtensionProperties As ServicePropertyCollection = OnlineServiceServiceExtensionElem.Properties.GetPublic()
 
-                    If OnlineServiceServicEProperties.Count Then
+                    If ExtensionProperties.Count Then
                         '** Determine which values we should highlight
                         IsHighlightedBln = (OnlineServiceServiceRef.ServerId = OnlineServiceServiceExtensionElem.ServerId)
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "NetBiosName", OnlineServiceServiceExtensionElem.ParentServer.Name, IsHighlightedBln))
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "IPAddress", OnlineServiceServiceExtensionElem.ParentServer.CommunicationIp, IsHighlightedBln))
 
                         '** Run code
-                        For Each ServicePropertyElem As ServiceProperty In OnlineServiceServicEProperties
+                        For Each ServicePropertyElem As ServiceProperty In ExtensionProperties
                             PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, ServicePropertyElem.Name, ServicePropertyElem.Value, IsHighlightedBln))
                         Next
                     End If
@@ -183,15 +183,15 @@ Friend NotInheritable Class OnlineServiceServiceEngine
 
                 '** Look through Online Service Service's Extensions for Properties
                 For Each OnlineServiceServiceExtensionElem As ServiceExtension In OnlineServiceServiceElem.Extensions
-                    Dim OnlineServiceServicEProperties As ServicePropertyCollection = OnlineServiceServiceExtensionElem.Properties.GetPublic()
+                    Dim ExtensionProperties As ServicePropertyCollection = OnlineServiceServiceExtensionElem.Properties.GetPublic()
 
-                    If OnlineServiceServicEProperties.Count Then
+                    If ExtensionProperties.Count Then
                         '** Determine which values we should highlight
                         IsHighlightedBln = (OnlineServiceServiceExtensionElem.ServerId = OnlineServiceServiceBackupRef.ServerId)
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "NetBiosName", OnlineServiceServiceExtensionElem.ParentServer.Name, IsHighlightedBln))
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "IPAddress", OnlineServiceServiceExtensionElem.ParentServer.CommunicationIp, IsHighlightedBln))
 
-                        For Each ServicePropertyElem As ServiceProperty In OnlineServiceServicEProperties
+                        For Each ServicePropertyElem As ServiceProperty In ExtensionProperties
                             '** Don't add the IP address as we do that differently in OnlineServices...
                             If OnlineServiceServiceBackupRef.ServiceId <> OnlineServiceServiceExtensionElem.ServiceId Then
                                 ' Properties of the extension whose ServiceId equals the backup's
@@ -239,15 +239,15 @@ Friend NotInheritable Class OnlineServiceServiceEngine
 
                 '** Look through Online Service Service's Extensions for Properties
                 For Each OnlineServiceServiceExtensionElem As ServiceExtension In OnlineServiceServiceElem.Extensions
-                    Dim OnlineServiceServicEProperties As ServicePropertyCollection = OnlineServiceServiceExtensionElem.Properties.GetPublic()
+                    Dim ExtensionProperties As ServicePropertyCollection = OnlineServiceServiceExtensionElem.Properties.GetPublic()
 
-                    If OnlineServiceServicEProperties.Count Then
+                    If ExtensionProperties.Count Then
                         '** Determine which values we should highlight
                         IsHighlightedBln = (OnlineServiceServiceExtensionElem.ServerId = OnlineServiceServiceExtensionRef.ServerId)
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "NetBiosName", OnlineServiceServiceExtensionElem.ParentServer.Name, IsHighlightedBln))
                         PublicPropertiesRef.Add(New PublicProperty(OnlineServiceServiceExtensionElem.Type.Code, "IPAddress", OnlineServiceServiceExtensionElem.ParentServer.CommunicationIp, IsHighlightedBln))
 
-                        For Each ServicePropertyElem As ServiceProperty In OnlineServiceServicEProperties
+                        For Each ServicePropertyElem As ServiceProperty In ExtensionProperties
                             '** Don't add the IP address as we do that differently in OnlineServices...
                             If OnlineServiceServiceExtensionRef.ServiceId <> OnlineServiceServiceExtensionElem.ServiceId Then
                                 ' The extension being described keeps its NetBiosName and
