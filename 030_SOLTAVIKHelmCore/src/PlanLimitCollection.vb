@@ -94,15 +94,15 @@ Public NotInheritable Class PlanLimitCollection
             Dim oReturnValue As New PlanLimitCollection
 
             'Value <> 0
-            Dim oFilterCriteria1 As SOLTAVIK.Base.HelmCollectionFilterCriteria = Nothing
+            Dim oFilterCriteria As SOLTAVIK.Base.HelmCollectionFilterCriteria = Nothing
 
             ' Criteria values are passed as strings. The Value test is chained with Or to
             ' IsUnlimited, so an unlimited limit whose Value is 0 is still included.
-            oFilterCriteria1 = New SOLTAVIK.Base.HelmCollectionFilterCriteria("Value", SOLTAVIK.Base.FilterOperators.NotEqual, "0")
+            oFilterCriteria = New SOLTAVIK.Base.HelmCollectionFilterCriteria("Value", SOLTAVIK.Base.FilterOperators.NotEqual, "0")
             'Or Unlimited
-            oFilterCriteria1.AddCriteria(New SOLTAVIK.Base.HelmCollectionFilterCriteria("IsUnlimited", SOLTAVIK.Base.FilterOperators.Equal, Boolean.TrueString), SOLTAVIK.Base.FilterAssociationEnum.Or)
+            oFilterCriteria.AddCriteria(New SOLTAVIK.Base.HelmCollectionFilterCriteria("IsUnlimited", SOLTAVIK.Base.FilterOperators.Equal, Boolean.TrueString), SOLTAVIK.Base.FilterAssociationEnum.Or)
             'Add to the collection
-            oFilter.Criteria.Add(oFilterCriteria1)
+            oFilter.Criteria.Add(oFilterCriteria)
 
             ' The matches go into a new collection, so an empty collection comes back rather
             ' than Nothing when nothing matches.
