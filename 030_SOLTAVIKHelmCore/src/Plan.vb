@@ -951,7 +951,7 @@ Public NotInheritable Class Plan
                                 ' Each package limit takes the plan limit's value and
                                 ' unlimited flag. The first failure stops the loop, but the
                                 ' package created above stays and the result reports failure.
-                                lnChildResult = PackageLimitEngine.Create(CType(lnPlanLimit, Limit), PackageRef.PackageId, lnPlanLimit.Value, CLng(0), lnPlanLimit.IsUnlimited, lnPackageLimit)
+                                lnChildResult = PackageLimitEngine.Create(CType(lnPlanLimit, Limit), PackageRef.PackageId, lnPlanLimit.Value, 0, lnPlanLimit.IsUnlimited, lnPackageLimit)
 
                                 If lnChildResult.Status = ResponseStatus.Failure Then
                                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreatePackage", String.Format("Failed to create Limit {0} for Package Id {1}.", lnPlanLimit.Name, PackageRef.PackageId))
@@ -1040,7 +1040,7 @@ Public NotInheritable Class Plan
                         ' Copy Plan Limits
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Copy", String.Format("Attempting to copy Plan Limits for Plan Id {0}.", lnPlan.PlanId))
                         For Each libPlanLimit As PlanLimit In GetLimits.Initialised
-                            lnChildResult = PlanLimitEngine.Create(CType(libPlanLimit, Limit), lnPlan.PlanId, libPlanLimit.Value, CLng(0), libPlanLimit.IsUnlimited, lnPlanLimit)
+                            lnChildResult = PlanLimitEngine.Create(CType(libPlanLimit, Limit), lnPlan.PlanId, libPlanLimit.Value, 0, libPlanLimit.IsUnlimited, lnPlanLimit)
                             If lnChildResult.Status = ResponseStatus.Failure Then
                                 lnResult.AppendChild(lnChildResult)
 
