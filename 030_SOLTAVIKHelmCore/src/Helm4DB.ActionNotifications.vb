@@ -16,30 +16,30 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function AccountRoleUpdate(ByRef [Connection] As SqlClient.SqlConnection, ByVal AccountRoleId_param As Int32, ByVal AccountId_param As Int32, ByVal Name_param As String, ByVal Description_param As String, ByVal IsPublic_param As Boolean, ByVal TemplateName_param As String, ByVal LastModifiedDate_param As Int64, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "AccountRoleUpdate"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@AccountRoleId", SqlDbType.Int).Value = CType(AccountRoleId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountRoleId", SqlDbType.Int).Value = AccountRoleId_param
         cmdToExecute.Parameters("@AccountRoleId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = CType(AccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
         cmdToExecute.Parameters("@AccountId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(Name_param, System.String)
+        cmdToExecute.Parameters.Add("@Name", SqlDbType.NVarChar).Value = Name_param
         cmdToExecute.Parameters("@Name").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Description", SqlDbType.NVarChar).Value = CType(Description_param, System.String)
+        cmdToExecute.Parameters.Add("@Description", SqlDbType.NVarChar).Value = Description_param
         cmdToExecute.Parameters("@Description").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@IsPublic", SqlDbType.Bit).Value = CType(IsPublic_param, System.Boolean)
+        cmdToExecute.Parameters.Add("@IsPublic", SqlDbType.Bit).Value = IsPublic_param
         cmdToExecute.Parameters("@IsPublic").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@TemplateName", SqlDbType.VarChar).Value = CType(TemplateName_param, System.String)
+        cmdToExecute.Parameters.Add("@TemplateName", SqlDbType.VarChar).Value = TemplateName_param
         cmdToExecute.Parameters("@TemplateName").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = CType(LastModifiedDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = LastModifiedDate_param
         cmdToExecute.Parameters("@LastModifiedDate").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -92,15 +92,15 @@ Partial Public NotInheritable Class Helm4DB
         End If
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "AccountsGet"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@ParentAccountId", SqlDbType.Int).Value = CType(ParentAccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ParentAccountId", SqlDbType.Int).Value = ParentAccountId_param
         cmdToExecute.Parameters("@ParentAccountId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@IsSignUp", SqlDbType.Bit).Value = CType(IsSignUp_param, System.Boolean)
+        cmdToExecute.Parameters.Add("@IsSignUp", SqlDbType.Bit).Value = IsSignUp_param
         cmdToExecute.Parameters("@IsSignUp").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -153,21 +153,21 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function AccountTotalBandwidthGet(ByRef [Connection] As SqlClient.SqlConnection, ByVal AccountId_param As Int32, ByVal CalculationMode_param As Byte, ByVal StartDate_param As Int64, ByVal EndDate_param As Int64) As IDbCommand
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "AccountTotalBandwidthGet"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = CType(AccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
         cmdToExecute.Parameters("@AccountId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@CalculationMode", SqlDbType.TinyInt).Value = CType(CalculationMode_param, System.Byte)
+        cmdToExecute.Parameters.Add("@CalculationMode", SqlDbType.TinyInt).Value = CalculationMode_param
         cmdToExecute.Parameters("@CalculationMode").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@StartDate", SqlDbType.BigInt).Value = CType(StartDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@StartDate", SqlDbType.BigInt).Value = StartDate_param
         cmdToExecute.Parameters("@StartDate").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@EndDate", SqlDbType.BigInt).Value = CType(EndDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@EndDate", SqlDbType.BigInt).Value = EndDate_param
         cmdToExecute.Parameters("@EndDate").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -187,62 +187,62 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function AccountUpdate(ByRef [Connection] As SqlClient.SqlConnection, ByVal ParentAccountId_param As Int32, ByVal AccountId_param As Int32, ByVal AccountName_param As String, ByVal AccountStatus_param As Int32, ByVal AccountRoleId_param As Int32, ByVal EmailAddress_param As String, ByVal CompanyName_param As String, ByVal AddressLine1_param As String, ByVal AddressLine2_param As String, ByVal AddressLine3_param As String, ByVal Town_param As String, ByVal CountyCode_param As String, ByVal CountryCode_param As String, ByVal Postcode_param As String, ByVal IsSignUp_param As Boolean, ByVal LastModifiedDate_param As Int64, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "AccountUpdate"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@ParentAccountId", SqlDbType.Int).Value = CType(ParentAccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ParentAccountId", SqlDbType.Int).Value = ParentAccountId_param
         cmdToExecute.Parameters("@ParentAccountId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = CType(AccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
         cmdToExecute.Parameters("@AccountId").Direction = ParameterDirection.Input
 
         ' A parameter whose Value is Nothing is not sent at all, so the procedure falls back
         ' to its default or fails. SQL NULL requires DBNull.Value instead. This applies to
         ' every string argument in this class.
-        cmdToExecute.Parameters.Add("@AccountName", SqlDbType.NVarChar).Value = CType(AccountName_param, System.String)
+        cmdToExecute.Parameters.Add("@AccountName", SqlDbType.NVarChar).Value = AccountName_param
         cmdToExecute.Parameters("@AccountName").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AccountStatus", SqlDbType.Int).Value = CType(AccountStatus_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountStatus", SqlDbType.Int).Value = AccountStatus_param
         cmdToExecute.Parameters("@AccountStatus").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AccountRoleId", SqlDbType.Int).Value = CType(AccountRoleId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountRoleId", SqlDbType.Int).Value = AccountRoleId_param
         cmdToExecute.Parameters("@AccountRoleId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@EmailAddress", SqlDbType.NVarChar).Value = CType(EmailAddress_param, System.String)
+        cmdToExecute.Parameters.Add("@EmailAddress", SqlDbType.NVarChar).Value = EmailAddress_param
         cmdToExecute.Parameters("@EmailAddress").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@CompanyName", SqlDbType.NVarChar).Value = CType(CompanyName_param, System.String)
+        cmdToExecute.Parameters.Add("@CompanyName", SqlDbType.NVarChar).Value = CompanyName_param
         cmdToExecute.Parameters("@CompanyName").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AddressLine1", SqlDbType.NVarChar).Value = CType(AddressLine1_param, System.String)
+        cmdToExecute.Parameters.Add("@AddressLine1", SqlDbType.NVarChar).Value = AddressLine1_param
         cmdToExecute.Parameters("@AddressLine1").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AddressLine2", SqlDbType.NVarChar).Value = CType(AddressLine2_param, System.String)
+        cmdToExecute.Parameters.Add("@AddressLine2", SqlDbType.NVarChar).Value = AddressLine2_param
         cmdToExecute.Parameters("@AddressLine2").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AddressLine3", SqlDbType.NVarChar).Value = CType(AddressLine3_param, System.String)
+        cmdToExecute.Parameters.Add("@AddressLine3", SqlDbType.NVarChar).Value = AddressLine3_param
         cmdToExecute.Parameters("@AddressLine3").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Town", SqlDbType.NVarChar).Value = CType(Town_param, System.String)
+        cmdToExecute.Parameters.Add("@Town", SqlDbType.NVarChar).Value = Town_param
         cmdToExecute.Parameters("@Town").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@CountyCode", SqlDbType.VarChar).Value = CType(CountyCode_param, System.String)
+        cmdToExecute.Parameters.Add("@CountyCode", SqlDbType.VarChar).Value = CountyCode_param
         cmdToExecute.Parameters("@CountyCode").Direction = ParameterDirection.Input
 
         ' Char is fixed-length. With no Size given, the size is taken from the length of the
         ' value passed, so pass the code without padding or trimming assumptions.
-        cmdToExecute.Parameters.Add("@CountryCode", SqlDbType.Char).Value = CType(CountryCode_param, System.String)
+        cmdToExecute.Parameters.Add("@CountryCode", SqlDbType.Char).Value = CountryCode_param
         cmdToExecute.Parameters("@CountryCode").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Postcode", SqlDbType.VarChar).Value = CType(Postcode_param, System.String)
+        cmdToExecute.Parameters.Add("@Postcode", SqlDbType.VarChar).Value = Postcode_param
         cmdToExecute.Parameters("@Postcode").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@IsSignUp", SqlDbType.Bit).Value = CType(IsSignUp_param, System.Boolean)
+        cmdToExecute.Parameters.Add("@IsSignUp", SqlDbType.Bit).Value = IsSignUp_param
         cmdToExecute.Parameters("@IsSignUp").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = CType(LastModifiedDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = LastModifiedDate_param
         cmdToExecute.Parameters("@LastModifiedDate").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -276,27 +276,27 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function ActionNotificationTemplateAdd(ByRef [Connection] As SqlClient.SqlConnection, ByVal TemplateId_param As Int32, ByVal AccountId_param As Int32, ByVal Description_param As String, ByVal Action_param As String, ByVal CreationDate_param As Int64, ByRef ActionNotificationTemplateId_param As Int32, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "ActionNotificationTemplateAdd"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@TemplateId", SqlDbType.Int).Value = CType(TemplateId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@TemplateId", SqlDbType.Int).Value = TemplateId_param
         cmdToExecute.Parameters("@TemplateId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = CType(AccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
         cmdToExecute.Parameters("@AccountId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Description", SqlDbType.NVarChar).Value = CType(Description_param, System.String)
+        cmdToExecute.Parameters.Add("@Description", SqlDbType.NVarChar).Value = Description_param
         cmdToExecute.Parameters("@Description").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Action", SqlDbType.VarChar).Value = CType(Action_param, System.String)
+        cmdToExecute.Parameters.Add("@Action", SqlDbType.VarChar).Value = Action_param
         cmdToExecute.Parameters("@Action").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CType(CreationDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CreationDate_param
         cmdToExecute.Parameters("@CreationDate").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = CType(ActionNotificationTemplateId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = ActionNotificationTemplateId_param
         cmdToExecute.Parameters("@ActionNotificationTemplateId").Direction = ParameterDirection.InputOutput
 
         'Add a parameter to return the value from RETURN
@@ -325,12 +325,12 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function ActionNotificationTemplateDelete(ByRef [Connection] As SqlClient.SqlConnection, ByVal ActionNotificationTemplateId_param As Int32, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "ActionNotificationTemplateDelete"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = CType(ActionNotificationTemplateId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = ActionNotificationTemplateId_param
         cmdToExecute.Parameters("@ActionNotificationTemplateId").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -356,12 +356,12 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function ActionNotificationTemplateGet(ByRef [Connection] As SqlClient.SqlConnection, ByVal ActionNotificationTemplateId_param As Int32, ByRef dr As System.Data.IDataReader) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "ActionNotificationTemplateGet"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = CType(ActionNotificationTemplateId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = ActionNotificationTemplateId_param
         cmdToExecute.Parameters("@ActionNotificationTemplateId").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -387,12 +387,12 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function ActionNotificationTemplatesGet(ByRef [Connection] As SqlClient.SqlConnection, ByVal AccountId_param As Int32, ByRef dr As System.Data.IDataReader) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "ActionNotificationTemplatesGet"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = CType(AccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
         cmdToExecute.Parameters("@AccountId").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -418,27 +418,27 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function ActionNotificationTemplateUpdate(ByRef [Connection] As SqlClient.SqlConnection, ByVal ActionNotificationTemplateId_param As Int32, ByVal TemplateId_param As Int32, ByVal AccountId_param As Int32, ByVal Description_param As String, ByVal Action_param As String, ByVal LastModifiedDate_param As Int64, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "ActionNotificationTemplateUpdate"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = CType(ActionNotificationTemplateId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ActionNotificationTemplateId", SqlDbType.Int).Value = ActionNotificationTemplateId_param
         cmdToExecute.Parameters("@ActionNotificationTemplateId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@TemplateId", SqlDbType.Int).Value = CType(TemplateId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@TemplateId", SqlDbType.Int).Value = TemplateId_param
         cmdToExecute.Parameters("@TemplateId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = CType(AccountId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
         cmdToExecute.Parameters("@AccountId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Description", SqlDbType.NVarChar).Value = CType(Description_param, System.String)
+        cmdToExecute.Parameters.Add("@Description", SqlDbType.NVarChar).Value = Description_param
         cmdToExecute.Parameters("@Description").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Action", SqlDbType.VarChar).Value = CType(Action_param, System.String)
+        cmdToExecute.Parameters.Add("@Action", SqlDbType.VarChar).Value = Action_param
         cmdToExecute.Parameters("@Action").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = CType(LastModifiedDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = LastModifiedDate_param
         cmdToExecute.Parameters("@LastModifiedDate").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -466,30 +466,30 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function BandwidthAdd(ByRef [Connection] As SqlClient.SqlConnection, ByVal RetrievalDate_param As Long, ByVal OnlineServiceId_param As Integer, ByVal ServiceId_param As Int32, ByVal PackageId_param As Int32, ByVal BytesIn_param As Long, ByVal BytesOut_param As Long, ByVal CreationDate_param As Long, ByRef RecordsAffected As Integer) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "BandwidthAdd"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@RetrievalDate", SqlDbType.BigInt).Value = CType(RetrievalDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@RetrievalDate", SqlDbType.BigInt).Value = RetrievalDate_param
         cmdToExecute.Parameters("@RetrievalDate").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = CType(OnlineServiceId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = OnlineServiceId_param
         cmdToExecute.Parameters("@OnlineServiceId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@ServiceId", SqlDbType.Int).Value = CType(ServiceId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ServiceId", SqlDbType.Int).Value = ServiceId_param
         cmdToExecute.Parameters("@ServiceId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@PackageId", SqlDbType.Int).Value = CType(PackageId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@PackageId", SqlDbType.Int).Value = PackageId_param
         cmdToExecute.Parameters("@PackageId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@BytesIn", SqlDbType.BigInt).Value = CType(BytesIn_param, System.Int64)
+        cmdToExecute.Parameters.Add("@BytesIn", SqlDbType.BigInt).Value = BytesIn_param
         cmdToExecute.Parameters("@BytesIn").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@BytesOut", SqlDbType.BigInt).Value = CType(BytesOut_param, System.Int64)
+        cmdToExecute.Parameters.Add("@BytesOut", SqlDbType.BigInt).Value = BytesOut_param
         cmdToExecute.Parameters("@BytesOut").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CType(CreationDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CreationDate_param
         cmdToExecute.Parameters("@CreationDate").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -515,18 +515,18 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function BandwidthDelete(ByRef [Connection] As SqlClient.SqlConnection, ByVal RetrievalDate_param As Long, ByVal OnlineServiceId_param As Integer, ByVal ServiceId_param As Integer, ByRef RecordsAffected As Integer) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "BandwidthDelete"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@RetrievalDate", SqlDbType.BigInt).Value = CType(RetrievalDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@RetrievalDate", SqlDbType.BigInt).Value = RetrievalDate_param
         cmdToExecute.Parameters("@RetrievalDate").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = CType(OnlineServiceId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = OnlineServiceId_param
         cmdToExecute.Parameters("@OnlineServiceId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@ServiceId", SqlDbType.Int).Value = CType(ServiceId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ServiceId", SqlDbType.Int).Value = ServiceId_param
         cmdToExecute.Parameters("@ServiceId").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -552,30 +552,30 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function BandwidthUpdate(ByRef [Connection] As SqlClient.SqlConnection, ByVal RetrievalDate_param As Long, ByVal OnlineServiceId_param As Integer, ByVal ServiceId_param As Int32, ByVal PackageId_param As Int32, ByVal BytesIn_param As Long, ByVal BytesOut_param As Long, ByVal LastModifiedDate_param As Long, ByRef RecordsAffected As Integer) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "BandwidthUpdate"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@RetrievalDate", SqlDbType.BigInt).Value = CType(RetrievalDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@RetrievalDate", SqlDbType.BigInt).Value = RetrievalDate_param
         cmdToExecute.Parameters("@RetrievalDate").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = CType(OnlineServiceId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = OnlineServiceId_param
         cmdToExecute.Parameters("@OnlineServiceId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@ServiceId", SqlDbType.Int).Value = CType(ServiceId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@ServiceId", SqlDbType.Int).Value = ServiceId_param
         cmdToExecute.Parameters("@ServiceId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@PackageId", SqlDbType.Int).Value = CType(PackageId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@PackageId", SqlDbType.Int).Value = PackageId_param
         cmdToExecute.Parameters("@PackageId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@BytesIn", SqlDbType.BigInt).Value = CType(BytesIn_param, System.Int64)
+        cmdToExecute.Parameters.Add("@BytesIn", SqlDbType.BigInt).Value = BytesIn_param
         cmdToExecute.Parameters("@BytesIn").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@BytesOut", SqlDbType.BigInt).Value = CType(BytesOut_param, System.Int64)
+        cmdToExecute.Parameters.Add("@BytesOut", SqlDbType.BigInt).Value = BytesOut_param
         cmdToExecute.Parameters("@BytesOut").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = CType(LastModifiedDate_param, System.Int64)
+        cmdToExecute.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = LastModifiedDate_param
         cmdToExecute.Parameters("@LastModifiedDate").Direction = ParameterDirection.Input
 
         'Add a parameter to return the value from RETURN
@@ -601,18 +601,18 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function CheckCountyIsAssigned(ByRef [Connection] As SqlClient.SqlConnection, ByVal CountyCode_param As String, ByVal CountryCode_param As String, ByRef IsAssigned_param As Boolean, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "CheckCountyIsAssigned"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@CountyCode", SqlDbType.VarChar).Value = CType(CountyCode_param, System.String)
+        cmdToExecute.Parameters.Add("@CountyCode", SqlDbType.VarChar).Value = CountyCode_param
         cmdToExecute.Parameters("@CountyCode").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@CountryCode", SqlDbType.Char).Value = CType(CountryCode_param, System.String)
+        cmdToExecute.Parameters.Add("@CountryCode", SqlDbType.Char).Value = CountryCode_param
         cmdToExecute.Parameters("@CountryCode").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@IsAssigned", SqlDbType.Bit).Value = CType(IsAssigned_param, System.Boolean)
+        cmdToExecute.Parameters.Add("@IsAssigned", SqlDbType.Bit).Value = IsAssigned_param
         ' InputOutput means the caller's current IsAssigned_param value is also sent as input.
         cmdToExecute.Parameters("@IsAssigned").Direction = ParameterDirection.InputOutput
 
@@ -644,18 +644,18 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function CheckDomainAliasExists(ByRef [Connection] As SqlClient.SqlConnection, ByVal OnlineServiceId_param As Int32, ByVal Name_param As String, ByRef IsFound_param As Boolean, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "CheckDomainAliasExists"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = CType(OnlineServiceId_param, System.Int32)
+        cmdToExecute.Parameters.Add("@OnlineServiceId", SqlDbType.Int).Value = OnlineServiceId_param
         cmdToExecute.Parameters("@OnlineServiceId").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(Name_param, System.String)
+        cmdToExecute.Parameters.Add("@Name", SqlDbType.NVarChar).Value = Name_param
         cmdToExecute.Parameters("@Name").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@IsFound", SqlDbType.Bit).Value = CType(IsFound_param, System.Boolean)
+        cmdToExecute.Parameters.Add("@IsFound", SqlDbType.Bit).Value = IsFound_param
         cmdToExecute.Parameters("@IsFound").Direction = ParameterDirection.InputOutput
 
         'Add a parameter to return the value from RETURN
@@ -683,15 +683,15 @@ Partial Public NotInheritable Class Helm4DB
     Public Shared Function CheckDomainAliasExists(ByRef [Connection] As SqlClient.SqlConnection, ByVal Name_param As String, ByRef IsFound_param As Boolean, ByRef RecordsAffected As Int32) As Int32
         Dim cmdToExecute As SqlCommand = New SqlCommand
         cmdToExecute.Connection = [Connection]
-        cmdToExecute.CommandTimeout = CType(COMMAND_TIMEOUT, Int32)
+        cmdToExecute.CommandTimeout = COMMAND_TIMEOUT
 
         cmdToExecute.CommandText = "CheckDomainAliasExists2"
         cmdToExecute.CommandType = CommandType.StoredProcedure
 
-        cmdToExecute.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(Name_param, System.String)
+        cmdToExecute.Parameters.Add("@Name", SqlDbType.NVarChar).Value = Name_param
         cmdToExecute.Parameters("@Name").Direction = ParameterDirection.Input
 
-        cmdToExecute.Parameters.Add("@IsFound", SqlDbType.Bit).Value = CType(IsFound_param, System.Boolean)
+        cmdToExecute.Parameters.Add("@IsFound", SqlDbType.Bit).Value = IsFound_param
         cmdToExecute.Parameters("@IsFound").Direction = ParameterDirection.InputOutput
 
         'Add a parameter to return the value from RETURN

@@ -32,17 +32,17 @@ Partial Public NotInheritable Class Helm4DB
         ' With CommandType.StoredProcedure, SqlClient binds parameters by name, not by position.
         ' Each name here must match the procedure's parameter name exactly, but the order of the
         ' Add calls does not matter.
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = CType(IsAvailable_param, Boolean)
+        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = IsAvailable_param
         command.Parameters("@IsAvailable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsTransferable", SqlDbType.Bit).Value = CType(IsTransferable_param, Boolean)
+        command.Parameters.Add("@IsTransferable", SqlDbType.Bit).Value = IsTransferable_param
         command.Parameters("@IsTransferable").Direction = ParameterDirection.Input
         ' The dates travel as 64-bit numbers, passed unchanged. Nothing here requires the start to
         ' be at or before the end.
-        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = CType(AvailableStartDate_param, Long)
+        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = AvailableStartDate_param
         command.Parameters("@AvailableStartDate").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = CType(AvailableEndDate_param, Long)
+        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = AvailableEndDate_param
         command.Parameters("@AvailableEndDate").Direction = ParameterDirection.Input
 
         ' A ReturnValue parameter receives the procedure's RETURN status no matter what it is
@@ -93,7 +93,7 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtDelete"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -134,7 +134,7 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtGet"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -177,35 +177,35 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtPeriodAdd"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
         ' The parent period id is passed as a plain Integer, with no check that it belongs to the
         ' same extension.
-        command.Parameters.Add("@ParentDomainRegistrationExtPeriodId", SqlDbType.Int).Value = CType(ParentDomainRegistrationExtPeriodId_param, Integer)
+        command.Parameters.Add("@ParentDomainRegistrationExtPeriodId", SqlDbType.Int).Value = ParentDomainRegistrationExtPeriodId_param
         command.Parameters("@ParentDomainRegistrationExtPeriodId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@Years", SqlDbType.Int).Value = CType(Years_param, Integer)
+        command.Parameters.Add("@Years", SqlDbType.Int).Value = Years_param
         command.Parameters("@Years").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = CType(IsAvailable_param, Boolean)
+        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = IsAvailable_param
         command.Parameters("@IsAvailable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsRenewable", SqlDbType.Bit).Value = CType(IsRenewable_param, Boolean)
+        command.Parameters.Add("@IsRenewable", SqlDbType.Bit).Value = IsRenewable_param
         command.Parameters("@IsRenewable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = CType(AvailableStartDate_param, Long)
+        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = AvailableStartDate_param
         command.Parameters("@AvailableStartDate").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = CType(AvailableEndDate_param, Long)
+        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = AvailableEndDate_param
         command.Parameters("@AvailableEndDate").Direction = ParameterDirection.Input
         ' SQL Server money keeps four decimal places and a range of about plus or minus 922
         ' trillion. Extra decimal digits are not kept, and a Decimal outside that range fails when
         ' the command executes.
-        command.Parameters.Add("@RenewalFee", SqlDbType.Money).Value = CType(RenewalFee_param, Decimal)
+        command.Parameters.Add("@RenewalFee", SqlDbType.Money).Value = RenewalFee_param
         command.Parameters("@RenewalFee").Direction = ParameterDirection.Input
-        command.Parameters.Add("@RegistrationFee", SqlDbType.Money).Value = CType(RegistrationFee_param, Decimal)
+        command.Parameters.Add("@RegistrationFee", SqlDbType.Money).Value = RegistrationFee_param
         command.Parameters("@RegistrationFee").Direction = ParameterDirection.Input
-        command.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CType(CreationDate_param, Long)
+        command.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CreationDate_param
         command.Parameters("@CreationDate").Direction = ParameterDirection.Input
         ' InputOutput sends the caller's current value in and then replaces it with whatever the
         ' procedure assigns. For example, the caller passes 0, the procedure sets 57, and the
         ' caller's variable then holds 57.
-        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = CType(DomainRegistrationExtPeriodId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
         command.Parameters("@DomainRegistrationExtPeriodId").Direction = ParameterDirection.InputOutput
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -250,15 +250,15 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtPeriodCheckChildStatus"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = CType(DomainRegistrationExtPeriodId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
         command.Parameters("@DomainRegistrationExtPeriodId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = CType(IsAvailable_param, Boolean)
+        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = IsAvailable_param
         command.Parameters("@IsAvailable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsRenewable", SqlDbType.Bit).Value = CType(IsRenewable_param, Boolean)
+        command.Parameters.Add("@IsRenewable", SqlDbType.Bit).Value = IsRenewable_param
         command.Parameters("@IsRenewable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = CType(AvailableStartDate_param, Long)
+        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = AvailableStartDate_param
         command.Parameters("@AvailableStartDate").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = CType(AvailableEndDate_param, Long)
+        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = AvailableEndDate_param
         command.Parameters("@AvailableEndDate").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -295,7 +295,7 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtPeriodDelete"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = CType(DomainRegistrationExtPeriodId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
         command.Parameters("@DomainRegistrationExtPeriodId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -332,7 +332,7 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtPeriodGet"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = CType(DomainRegistrationExtPeriodId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
         command.Parameters("@DomainRegistrationExtPeriodId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -371,7 +371,7 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtPeriodsGet"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -409,25 +409,25 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtPeriodUpdate"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = CType(DomainRegistrationExtPeriodId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtPeriodId", SqlDbType.Int).Value = DomainRegistrationExtPeriodId_param
         command.Parameters("@DomainRegistrationExtPeriodId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@Years", SqlDbType.Int).Value = CType(Years_param, Integer)
+        command.Parameters.Add("@Years", SqlDbType.Int).Value = Years_param
         command.Parameters("@Years").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = CType(IsAvailable_param, Boolean)
+        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = IsAvailable_param
         command.Parameters("@IsAvailable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsRenewable", SqlDbType.Bit).Value = CType(IsRenewable_param, Boolean)
+        command.Parameters.Add("@IsRenewable", SqlDbType.Bit).Value = IsRenewable_param
         command.Parameters("@IsRenewable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = CType(AvailableStartDate_param, Long)
+        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = AvailableStartDate_param
         command.Parameters("@AvailableStartDate").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = CType(AvailableEndDate_param, Long)
+        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = AvailableEndDate_param
         command.Parameters("@AvailableEndDate").Direction = ParameterDirection.Input
-        command.Parameters.Add("@RenewalFee", SqlDbType.Money).Value = CType(RenewalFee_param, Decimal)
+        command.Parameters.Add("@RenewalFee", SqlDbType.Money).Value = RenewalFee_param
         command.Parameters("@RenewalFee").Direction = ParameterDirection.Input
-        command.Parameters.Add("@RegistrationFee", SqlDbType.Money).Value = CType(RegistrationFee_param, Decimal)
+        command.Parameters.Add("@RegistrationFee", SqlDbType.Money).Value = RegistrationFee_param
         command.Parameters("@RegistrationFee").Direction = ParameterDirection.Input
-        command.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = CType(LastModifiedDate_param, Long)
+        command.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = LastModifiedDate_param
         command.Parameters("@LastModifiedDate").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -470,7 +470,7 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtsGet"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@RegistrarId", SqlDbType.Int).Value = CType(RegistrarId_param, Integer)
+        command.Parameters.Add("@RegistrarId", SqlDbType.Int).Value = RegistrarId_param
         command.Parameters("@RegistrarId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -510,30 +510,30 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationExtUpdate"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@RegistrarId", SqlDbType.Int).Value = CType(RegistrarId_param, Integer)
+        command.Parameters.Add("@RegistrarId", SqlDbType.Int).Value = RegistrarId_param
         command.Parameters("@RegistrarId").Direction = ParameterDirection.Input
         ' Without an explicit size, SqlClient sizes a VarChar parameter from the string's length.
         ' VarChar sends non-Unicode text, so characters outside the server's code page are not
         ' kept. A Nothing string leaves the parameter with no value, so the procedure falls back
         ' to its own default or rejects the call.
-        command.Parameters.Add("@Extension", SqlDbType.VarChar).Value = CType(Extension_param, String)
+        command.Parameters.Add("@Extension", SqlDbType.VarChar).Value = Extension_param
         command.Parameters("@Extension").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = CType(IsAvailable_param, Boolean)
+        command.Parameters.Add("@IsAvailable", SqlDbType.Bit).Value = IsAvailable_param
         command.Parameters("@IsAvailable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsTransferable", SqlDbType.Bit).Value = CType(IsTransferable_param, Boolean)
+        command.Parameters.Add("@IsTransferable", SqlDbType.Bit).Value = IsTransferable_param
         command.Parameters("@IsTransferable").Direction = ParameterDirection.Input
-        command.Parameters.Add("@TransferExtPeriodId", SqlDbType.Int).Value = CType(TransferExtPeriodId_param, Integer)
+        command.Parameters.Add("@TransferExtPeriodId", SqlDbType.Int).Value = TransferExtPeriodId_param
         command.Parameters("@TransferExtPeriodId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = CType(AvailableStartDate_param, Long)
+        command.Parameters.Add("@AvailableStartDate", SqlDbType.BigInt).Value = AvailableStartDate_param
         command.Parameters("@AvailableStartDate").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = CType(AvailableEndDate_param, Long)
+        command.Parameters.Add("@AvailableEndDate", SqlDbType.BigInt).Value = AvailableEndDate_param
         command.Parameters("@AvailableEndDate").Direction = ParameterDirection.Input
         ' Uses the same money limits as the period fees: four decimal places and a bounded range.
-        command.Parameters.Add("@TransferFee", SqlDbType.Money).Value = CType(TransferFee_param, Decimal)
+        command.Parameters.Add("@TransferFee", SqlDbType.Money).Value = TransferFee_param
         command.Parameters("@TransferFee").Direction = ParameterDirection.Input
-        command.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = CType(LastModifiedDate_param, Long)
+        command.Parameters.Add("@LastModifiedDate", SqlDbType.BigInt).Value = LastModifiedDate_param
         command.Parameters("@LastModifiedDate").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -568,9 +568,9 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationGet"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationId", SqlDbType.Int).Value = CType(DomainRegistrationId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationId", SqlDbType.Int).Value = DomainRegistrationId_param
         command.Parameters("@DomainRegistrationId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@AccountId", SqlDbType.Int).Value = CType(AccountId_param, Integer)
+        command.Parameters.Add("@AccountId", SqlDbType.Int).Value = AccountId_param
         command.Parameters("@AccountId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -604,7 +604,7 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationManualPropertiesGet"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -635,34 +635,34 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationManualPropertyAdd"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@PropertyName", SqlDbType.VarChar).Value = CType(PropertyName_param, String)
+        command.Parameters.Add("@PropertyName", SqlDbType.VarChar).Value = PropertyName_param
         command.Parameters("@PropertyName").Direction = ParameterDirection.Input
-        command.Parameters.Add("@FriendlyName", SqlDbType.VarChar).Value = CType(FriendlyName_param, String)
+        command.Parameters.Add("@FriendlyName", SqlDbType.VarChar).Value = FriendlyName_param
         command.Parameters("@FriendlyName").Direction = ParameterDirection.Input
         ' SmallInt holds -32768 to 32767, which is exactly the range of a Short, so no value can
         ' overflow here.
-        command.Parameters.Add("@PropertyType", SqlDbType.SmallInt).Value = CType(PropertyType_param, Short)
+        command.Parameters.Add("@PropertyType", SqlDbType.SmallInt).Value = PropertyType_param
         command.Parameters("@PropertyType").Direction = ParameterDirection.Input
-        command.Parameters.Add("@DataType", SqlDbType.VarChar).Value = CType(DataType_param, String)
+        command.Parameters.Add("@DataType", SqlDbType.VarChar).Value = DataType_param
         command.Parameters("@DataType").Direction = ParameterDirection.Input
         ' The pattern is sent as text only and is not compiled or checked here.
-        command.Parameters.Add("@RegularExpression", SqlDbType.VarChar).Value = CType(RegularExpression_param, String)
+        command.Parameters.Add("@RegularExpression", SqlDbType.VarChar).Value = RegularExpression_param
         command.Parameters("@RegularExpression").Direction = ParameterDirection.Input
         ' Minimum and maximum are sent as given. Nothing here requires the minimum to be at or
         ' below the maximum.
-        command.Parameters.Add("@MinimumValue", SqlDbType.Int).Value = CType(MinimumValue_param, Integer)
+        command.Parameters.Add("@MinimumValue", SqlDbType.Int).Value = MinimumValue_param
         command.Parameters("@MinimumValue").Direction = ParameterDirection.Input
-        command.Parameters.Add("@MaximumValue", SqlDbType.Int).Value = CType(MaximumValue_param, Integer)
+        command.Parameters.Add("@MaximumValue", SqlDbType.Int).Value = MaximumValue_param
         command.Parameters("@MaximumValue").Direction = ParameterDirection.Input
-        command.Parameters.Add("@DefaultValue", SqlDbType.VarChar).Value = CType(DefaultValue_param, String)
+        command.Parameters.Add("@DefaultValue", SqlDbType.VarChar).Value = DefaultValue_param
         command.Parameters("@DefaultValue").Direction = ParameterDirection.Input
-        command.Parameters.Add("@Required", SqlDbType.Bit).Value = CType(Required_param, Boolean)
+        command.Parameters.Add("@Required", SqlDbType.Bit).Value = Required_param
         command.Parameters("@Required").Direction = ParameterDirection.Input
-        command.Parameters.Add("@IsTransferProperty", SqlDbType.Bit).Value = CType(IsTransferProperty_param, Boolean)
+        command.Parameters.Add("@IsTransferProperty", SqlDbType.Bit).Value = IsTransferProperty_param
         command.Parameters("@IsTransferProperty").Direction = ParameterDirection.Input
-        command.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CType(CreationDate_param, Long)
+        command.Parameters.Add("@CreationDate", SqlDbType.BigInt).Value = CreationDate_param
         command.Parameters("@CreationDate").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -693,9 +693,9 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationManualPropertyDelete"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@PropertyName", SqlDbType.VarChar).Value = CType(PropertyName_param, String)
+        command.Parameters.Add("@PropertyName", SqlDbType.VarChar).Value = PropertyName_param
         command.Parameters("@PropertyName").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)
@@ -726,9 +726,9 @@ Partial Public NotInheritable Class Helm4DB
         command.CommandText = "DomainRegistrationManualPropertyGet"
         command.CommandType = CommandType.StoredProcedure
 
-        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = CType(DomainRegistrationExtId_param, Integer)
+        command.Parameters.Add("@DomainRegistrationExtId", SqlDbType.Int).Value = DomainRegistrationExtId_param
         command.Parameters("@DomainRegistrationExtId").Direction = ParameterDirection.Input
-        command.Parameters.Add("@PropertyName", SqlDbType.VarChar).Value = CType(PropertyName_param, String)
+        command.Parameters.Add("@PropertyName", SqlDbType.VarChar).Value = PropertyName_param
         command.Parameters("@PropertyName").Direction = ParameterDirection.Input
 
         command.Parameters.Add("@return", SqlDbType.Int)

@@ -138,7 +138,7 @@ Partial Public NotInheritable Class Helm4DB
         ' For example, an update of 1 row whose trigger inserts 1 audit row reports 2. If the
         ' procedure raises an error, SqlException propagates from here and RecordsAffected keeps
         ' the caller's value.
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -192,7 +192,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -333,7 +333,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -414,7 +414,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -512,7 +512,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -557,7 +557,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -658,7 +658,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -730,7 +730,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         ' Output parameters are filled once ExecuteNonQuery returns. If the procedure leaves
         ' @ServerId NULL, Value is DBNull and CType throws InvalidCastException. RecordsAffected
@@ -773,7 +773,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -823,7 +823,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
@@ -868,7 +868,7 @@ Partial Public NotInheritable Class Helm4DB
         Cmd.Parameters.Add("@return", SqlDbType.Int)
         Cmd.Parameters("@return").Direction = ParameterDirection.ReturnValue
 
-        RecordsAffected = CType(Cmd.ExecuteNonQuery(), Integer)
+        RecordsAffected = Cmd.ExecuteNonQuery()
 
         'extract return values
         Dim result As Integer = CType(Cmd.Parameters("@return").Value, Integer)
