@@ -349,7 +349,7 @@ End Class
                 End Select
             Next
             If intDomainId > 0 Then
-                Dim result As Domain = CType(CustomerAccount.Domains.Entry(intDomainId), Domain)
+                Dim result As Domain = CustomerAccount.Domains.Entry(intDomainId)
                 theResult = result.Delete
             End If
         End If
@@ -379,7 +379,7 @@ End Class
             If intSubDomainId > 0 Then
                 ' Stops at the first domain holding the id, so at most one subdomain is deleted.
                 For Each DomainLoopThru As Domain In CustomerAccount.Domains
-                    Dim subDomain As SubDomain = CType(DomainLoopThru.SubDomains.Entry(intSubDomainId), SubDomain)
+                    Dim subDomain As SubDomain = DomainLoopThru.SubDomains.Entry(intSubDomainId)
                     If Not subDomain Is Nothing Then
                         theResult = subDomain.Delete
                         Exit For

@@ -347,7 +347,7 @@ Friend NotInheritable Class MessageEngine
                                                              CType(MessageRef.Priority, Byte), _
                                                              MessageRef.MessageBody, _
                                                              TVarLong, _
-                                                             CType(MessageRef.CreationDateUTC.Ticks, Long), _
+                                                             MessageRef.CreationDateUTC.Ticks, _
                                                              InsertedId, _
                                                              RowsAffected)
                 ' A non-zero return from MessageAdd without an exception leaves Result with no
@@ -409,7 +409,7 @@ Friend NotInheritable Class MessageEngine
                                                    CType(MessageRef.Priority, Byte), _
                                                    MessageRef.MessageBody, _
                                                    TVarLong, _
-                                                   CType(MessageRef.LastModifiedDateUTC.Ticks, Long), _
+                                                   MessageRef.LastModifiedDateUTC.Ticks, _
                                                    RowsAffected)
                     If (RetVal = 0) Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", "The stored procedure MessageUpdate executed successfully.")
