@@ -293,9 +293,7 @@ Public Class ExtraFeature
     ''' </remarks>
     Public Property StartDateUTC() As Date
         Get
-            Dim dt As New Date(Me._startDateUTC, DateTimeKind.Utc)
-
-            Return dt
+            Return New Date(Me._startDateUTC, DateTimeKind.Utc)
         End Get
         Set(ByVal Value As Date)
             ' Only the tick count is stored and Value.Kind is not converted. A local Date
@@ -333,8 +331,7 @@ Public Class ExtraFeature
 
             ' -777745684 means no end date, which reads back as Nothing.
             If Me._endDateUTC <> Structures.VoidValue.VoidInteger Then
-                Dim dt As New Date(Me._endDateUTC, DateTimeKind.Utc)
-                result = dt
+                result = New Date(Me._endDateUTC, DateTimeKind.Utc)
             End If
 
             Return result

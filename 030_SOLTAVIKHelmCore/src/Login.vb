@@ -173,8 +173,7 @@ Public NotInheritable Class Login
       Dim _lastLogInDate As Nullable(Of Date) = Nothing
 
       If _lastLogInDateUTC <> Structures.VoidValue.VoidInteger64 Then
-        Dim _date As New Date(_lastLogInDateUTC, DateTimeKind.Utc)
-        _lastLogInDate = _date
+        _lastLogInDate = New Date(_lastLogInDateUTC, DateTimeKind.Utc)
       End If
 
       Return _lastLogInDate

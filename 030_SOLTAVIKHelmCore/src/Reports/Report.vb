@@ -395,9 +395,7 @@ Namespace Reports
         End Function
 
         Public Function Run() As Result
-            Dim parameters As New System.Collections.Specialized.NameValueCollection()
-
-            Return Run(parameters)
+            Return Run(New System.Collections.Specialized.NameValueCollection())
         End Function
 #End Region
 

@@ -150,8 +150,7 @@ Friend NotInheritable Class TimedMethodCall
 
 			If Not _lastExecuted = 0 Then
 
-				Dim dateTime As New DateTime(_lastExecuted)
-				result = dateTime
+				result = New DateTime(_lastExecuted)
 
 			End If
 
