@@ -360,8 +360,8 @@ Public Class ExtraFeature
     Public ReadOnly Property StartDateLocal() As DateTime
         Get
             ' ToLocalTime uses the time zone of the machine running this code.
-            Dim localtime As New DateTime(Me._startDateUTC, DateTimeKind.Utc)
-            Return localtime.ToLocalTime()
+            Dim utcTime As New DateTime(Me._startDateUTC, DateTimeKind.Utc)
+            Return utcTime.ToLocalTime()
         End Get
     End Property
 
@@ -376,8 +376,8 @@ Public Class ExtraFeature
             Dim localtime As DateTime? = Nothing
             ' -777745684 means no end date, which gives Nothing instead of a local time.
             If Me._endDateUTC <> Structures.VoidValue.VoidInteger Then
-                Dim unspec As New DateTime(Me._endDateUTC, DateTimeKind.Utc)
-                localtime = unspec.ToLocalTime()
+                Dim utcTime As New DateTime(Me._endDateUTC, DateTimeKind.Utc)
+                localtime = utcTime.ToLocalTime()
             End If
 
             Return localtime

@@ -136,7 +136,7 @@ Public NotInheritable Class ExtraFeatureLimit
 #Region "Engine Methods"
     Public Overloads Overrides Function Save() As SOLTAVIK.Helm.Response.Result
         Dim Response As SOLTAVIK.Helm.Response.Result = Nothing
-        Dim Response2 As SOLTAVIK.Helm.Response.Result = Nothing
+        Dim EngineResponse As SOLTAVIK.Helm.Response.Result = Nothing
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "String", String.Format("Attempting to save the Extra Feature Limit (Name: {0}, Extra Feature Id: {1}).", Me.Name, Me._extraFeatureId))
         ' The base save runs first. If it fails, its response is returned unchanged and no extra
         ' feature limit data is written.
@@ -149,9 +149,9 @@ Public NotInheritable Class ExtraFeatureLimit
                         ' The timestamp is set before the engine save so the stored row carries
                         ' it.
                         Me.LastModifiedDateUTC = DateTime.UtcNow
-                        Response2 = ExtraFeatureLimitEngine.Save(Me)
+                        EngineResponse = ExtraFeatureLimitEngine.Save(Me)
 
-                        If Response2.Status = Helm.Response.ResponseStatus.Success Then
+                        If EngineResponse.Status = Helm.Response.ResponseStatus.Success Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "String", String.Format("Successfully saved Extra Feature Limit (Name: {0}, Extra Feature Id: {1}).", Me.Name, Me._extraFeatureId))
                             Response.SetResponse(Helm.Response.ResponseStatus.Success, 6, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureSuccess", String.Format("extrafeaturelimitname={0}", Me.Name))
                         Else
@@ -159,7 +159,7 @@ Public NotInheritable Class ExtraFeatureLimit
                             Response.SetResponse(Helm.Response.ResponseStatus.Fail, 10, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError", String.Format("extrafeaturelimitname={0}", Me.Name))
                             ' The engine's own result is attached as a child so callers can see
                             ' the underlying failure.
-                            Response.AppendChild(Response2)
+                            Response.AppendChild(EngineResponse)
                         End If
                     Catch ex As Exception
                         Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "String", String.Format("The exception {0} occurred while attempting to save the Extra Feature Limit.", ex.Message))
@@ -186,15 +186,15 @@ Public NotInheritable Class ExtraFeatureLimit
     ''' </summary>
     Public Shadows Function Delete() As SOLTAVIK.Helm.Response.Result
         Dim Response As SOLTAVIK.Helm.Response.Result = Nothing
-        Dim Response2 As SOLTAVIK.Helm.Response.Result = Nothing
+        Dim EngineResponse As SOLTAVIK.Helm.Response.Result = Nothing
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Attempting to delete the Extra Feature Limit (Name: {0}, Extra Feature Id: {1}).", Me.Name, Me._extraFeatureId))
         ' The base delete must succeed before this class removes its own data.
         Response = MyBase.Delete()
         If Response.Status = Helm.Response.ResponseStatus.Success Then
             If PermissionEngine.GetInstance().CheckPermission("DeleteExtraFeature") Then
                 Try
-                    Response2 = ExtraFeatureLimitEngine.Delete(Me)
-                    If Response2.Status = Helm.Response.ResponseStatus.Success Then
+                    EngineResponse = ExtraFeatureLimitEngine.Delete(Me)
+                    If EngineResponse.Status = Helm.Response.ResponseStatus.Success Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Successfully deleted the Extra Feature Limit (Name: {0}, Extra Feature Id: {1}).", Me.Name, Me._extraFeatureId))
                         Response.SetResponse(Helm.Response.ResponseStatus.Success, 7, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureSuccess", String.Format("extrafeaturelimitname={0}", Me.Name))
                         ' Marked deleted only after the engine confirms success. On failure or
@@ -203,7 +203,7 @@ Public NotInheritable Class ExtraFeatureLimit
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("Failed to delete the Extra Feature Limit (Name: {0}, Extra Feature Id: {1}).", Me.Name, Me._extraFeatureId))
                         Response.SetResponse(Helm.Response.ResponseStatus.Fail, 11, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ExtraFeatureError", String.Format("extrafeaturelimitname={0}", Me.Name))
-                        Response.AppendChild(Response2)
+                        Response.AppendChild(EngineResponse)
                     End If
                 Catch ex As Exception
                     Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", String.Format("The exception {0} occurred while attempting to delete the Extra Feature Limit.", ex.Message))

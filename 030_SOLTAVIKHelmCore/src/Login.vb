@@ -881,21 +881,21 @@ Public NotInheritable Class Login
               _property = Me.GetProperty("scheduledtasks")
               If (_property IsNot Nothing) Then
                 Dim taskids As String() = _property.Value.Split("¬".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
-                Dim se As List(Of String) = New List(Of String)
+                Dim remainingTaskIds As List(Of String) = New List(Of String)
 
                 For c As Integer = 0 To taskids.Length - 1
-                  If se.Contains(taskids(c)) = False Then
+                  If remainingTaskIds.Contains(taskids(c)) = False Then
                     If Not CoreEngine.ScheduledTasks.SelectSingleNode(String.Format("scheduled_tasks/scheduled_task[@id='{0}']", taskids(c))) Is Nothing Then
                       _response = CoreEngine.GetInstance().UpdateScheduledTask(Integer.Parse(taskids(c)), False)
                       If _response.Status = ResponseStatus.Failure Then
                         _result.AppendChild(_response)
                       End If
-                      se.Add(taskids(c))
+                      remainingTaskIds.Add(taskids(c))
                     End If
                   End If
                 Next
 
-                _property.Value = String.Join("¬", se.ToArray())
+                _property.Value = String.Join("¬", remainingTaskIds.ToArray())
                 _response = _property.Save()
                 If _response.Status = ResponseStatus.Failure Then
                   _result.AppendChild(_response)

@@ -71,12 +71,12 @@ Public NotInheritable Class LoginCollection
 	Friend ReadOnly Property AutoSignupLogin() As Login
 		Get
 			Dim _autoLogin As Login = Nothing
-			Dim property1 As LoginProperty = Nothing
+			Dim autoSignupProperty As LoginProperty = Nothing
 
 			For Each objLogin As Login In Me
-				property1 = objLogin.GetProperty("IsAutoSignup")
+				autoSignupProperty = objLogin.GetProperty("IsAutoSignup")
 				' The first login whose property equals Boolean.TrueString wins.
-				If Not property1 Is Nothing AndAlso property1.Value = Boolean.TrueString Then
+				If Not autoSignupProperty Is Nothing AndAlso autoSignupProperty.Value = Boolean.TrueString Then
 					_autoLogin = objLogin
 					Exit For
 				End If

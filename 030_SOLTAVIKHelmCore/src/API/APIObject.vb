@@ -29,14 +29,14 @@ Namespace API
         ''' </summary>
         Public Function Run(ByVal SelectXPath As String, ByVal SelectionProperties As String, ByRef XML As String) As Result
             Dim retObj As New Result()
-            Dim tempObjDataList As APIDataObjects
+            Dim resultObjDataList As APIDataObjects
             Dim currProperties() As String
             Dim currObjData As APIDataObject
             Dim doCount As Boolean = True
             Dim baseObject As Object
             Dim pathSplit() As String
             Dim Full As Boolean = False
-            Dim tempNode As XmlElement
+            Dim resultsNode As XmlElement
             Dim arrPathParts As New ArrayList
 
             Dim sb As StringBuilder
@@ -75,22 +75,22 @@ Namespace API
                 End If
             Next
 
-            tempObjDataList = New APIDataObjects()
+            resultObjDataList = New APIDataObjects()
 
-            ' Fills tempObjDataList with the objects where the walk ended.
-            _rootObject.AddChildren(arrPathParts, tempObjDataList)
+            ' Fills resultObjDataList with the objects where the walk ended.
+            _rootObject.AddChildren(arrPathParts, resultObjDataList)
 
 
             xmlDoc = New XmlDocument()
 
             ' A single Results element is always written, so no match gives an empty Results
             ' element.
-            tempNode = xmlDoc.CreateElement("Results")
-            xmlDoc.AppendChild(tempNode)
+            resultsNode = xmlDoc.CreateElement("Results")
+            xmlDoc.AppendChild(resultsNode)
 
             ' One item element per collected object, in the order the walk collected them.
-            For Each currObjData In tempObjDataList
-                GenerateObjectOutput(currObjData, arrSelectionProperties, xmlDoc, tempNode)
+            For Each currObjData In resultObjDataList
+                GenerateObjectOutput(currObjData, arrSelectionProperties, xmlDoc, resultsNode)
 
 
             Next

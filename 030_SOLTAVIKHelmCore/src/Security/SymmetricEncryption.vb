@@ -71,15 +71,15 @@ Namespace Security
             '****Modification Block****
             'The accepted/traditional type of ALGORITHM has been modified to encode/decode in a similar way,
             'yet not as well documented to prevent outside knowledge and work arounds
-            Dim temp1 As Integer
-            Dim temp2 As Integer
+            Dim firstByte As Integer
+            Dim secondByte As Integer
 
             For i As Integer = 0 To KeyArray.Length - 1 Step 2
-                temp1 = KeyArray(i)
-                temp2 = KeyArray(i + 1)
+                firstByte = KeyArray(i)
+                secondByte = KeyArray(i + 1)
 
-                KeyArray(i) = Convert.ToByte(temp2)
-                KeyArray(i + 1) = Convert.ToByte(temp1)
+                KeyArray(i) = Convert.ToByte(secondByte)
+                KeyArray(i + 1) = Convert.ToByte(firstByte)
 
             Next
 
