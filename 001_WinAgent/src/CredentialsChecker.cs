@@ -21,8 +21,8 @@ namespace WinAgent
 				string login = "";
 				string domain = "";
 				GetLoginAndDomainFromUserName(user, ref login, ref domain);
-				if (!Security.LogonUser(login, domain, password, (int)LogonType.LOGON32_LOGON_NETWORK,
-					(int)LogonProvider.LOGON32_PROVIDER_DEFAULT, ref accessToken))
+				if (!Security.LogonUser(login, domain, password, LogonType.LOGON32_LOGON_NETWORK,
+					LogonProvider.LOGON32_PROVIDER_DEFAULT, ref accessToken))
 				{
 					Thread.Sleep(3000);
 					Win32Exception ex = new Win32Exception(Marshal.GetLastWin32Error());
