@@ -36,10 +36,10 @@ namespace WinAgent
 		
 		private void checkAgentDeployed()
 		{
-			IAgent tmpAgent = AppDomain.CurrentDomain.GetData("MigrationAgent") as IAgent;
-			if (tmpAgent != null)
+			IAgent deployedAgent = AppDomain.CurrentDomain.GetData("MigrationAgent") as IAgent;
+			if (deployedAgent != null)
 			{
-				m_agent = tmpAgent;
+				m_agent = deployedAgent;
 				AppDomain.CurrentDomain.SetData("MigrationAgent", null);
 			}
 
