@@ -19,17 +19,17 @@ namespace psa104dumpagent
 		/// </summary>
 		public override IList<string> GetSubscriptionInternalVhosts(string domainName, bool ascName)
 		{
-			List<string> alshorts = new List<string>();
+			List<string> vhosts = new List<string>();
 			string webspaceId = base.Env.db.escape(getDomainData(domainName).id);
 			string query = String.Format("SELECT `name`, `displayName` from `domains` where `webspace_id` = {0}", webspaceId);
 			using (PSASQLRecordSet rs = base.Env.db.query(query))
 			{
 				while (rs.next())
 				{
-					alshorts.Add(ascName ? rs["name"] : rs["displayName"]);
+					vhosts.Add(ascName ? rs["name"] : rs["displayName"]);
 				}
 			}
-			return alshorts;
+			return vhosts;
 		}
 	}
 }

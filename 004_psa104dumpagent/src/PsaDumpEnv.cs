@@ -141,15 +141,15 @@ namespace psa104dumpagent
 				}
 				// Removes duplicates in first-seen order, since one domain can be reached through
 				// reseller, client and explicit list alike.
-				List<string> tmpDomainList = new List<string>();
+				List<string> uniqueDomains = new List<string>();
 				foreach (string domain in domainsToBackup)
 				{
-					if (!tmpDomainList.Contains(domain))
+					if (!uniqueDomains.Contains(domain))
 					{
-						tmpDomainList.Add(domain);
+						uniqueDomains.Add(domain);
 					}
 				}
-				domainsToBackup = tmpDomainList;
+				domainsToBackup = uniqueDomains;
 
 			}
 
