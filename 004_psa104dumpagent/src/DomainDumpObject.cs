@@ -111,7 +111,7 @@ namespace psa104dumpagent
 					{
 						// One bad user is reported and skipped so the rest still dump.
 						User user = new User(rs["login"]);
-						PSADumpObject dumper = (this.DumpAgent as Psa100DumpAgent).createSmbUserDumpObject((this.Domain as Domain).ParentInSchema as IUsersOwner, user);
+						PSADumpObject dumper = this.DumpAgent.createSmbUserDumpObject((this.Domain as Domain).ParentInSchema as IUsersOwner, user);
 						dumper.dump();
 						users.Add(user);
 					}
@@ -152,7 +152,7 @@ namespace psa104dumpagent
 					try
 					{
 						Role role = new Role(rs["id"], rs["name"]);
-						PSADumpObject dumper = (this.DumpAgent as Psa100DumpAgent).createSmbRoleDumpObject((this.Domain as Domain).ParentInSchema as IRolesOwner, role);
+						PSADumpObject dumper = this.DumpAgent.createSmbRoleDumpObject((this.Domain as Domain).ParentInSchema as IRolesOwner, role);
 						dumper.dump();
 						roles.Add(role);
 					}
