@@ -29,9 +29,9 @@ namespace psa100dump
 
 		protected override PsaStructure getPsaStructure()
 		{
-			Psa100Structure lptr = new Psa100Structure(this);
-			lptr.Init();
-			return lptr;
+			Psa100Structure structure = new Psa100Structure(this);
+			structure.Init();
+			return structure;
 		}
 
 		protected override psadumpschema.FileNameStructureCreator getFileStructureCreator()
