@@ -12,9 +12,9 @@ namespace psadump
 		/// </summary>
 		protected override PsaStructure getPsaStructure() 
 		{
-			Psa9Structure ut  = new Psa9Structure(this);
-			ut.Init();
-			return (ut);
+			Psa9Structure structure  = new Psa9Structure(this);
+			structure.Init();
+			return (structure);
 		}
 	}
 }
