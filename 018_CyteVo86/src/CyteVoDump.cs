@@ -145,8 +145,8 @@ namespace CyteVo86
     {
       string curDir = Directory.GetCurrentDirectory();
       // The dump runs with the working directory set to the panel's admin\bin folder. On success
-      // it is restored on line 245, but a throw from the dump or from the missing-archive check
-      // leaves it changed.
+      // it is restored before returning, but a throw from the dump or from the missing-archive
+      // check leaves it changed.
       Directory.SetCurrentDirectory(Path.Combine(PsaUtils.getPSAInstallDir(), @"admin\bin"));
 
       DumpParams dumpParams = new DumpParams();
@@ -156,7 +156,7 @@ namespace CyteVo86
       dumpParams.m_force = true;
 
       dumpParams.m_overwriteFile = true;
-      // Always true, so the DumpServerInfo setting copied on line 178 has no effect; server
+      // Always true, so the DumpServerInfo setting copied above has no effect; server
       // information is always dumped.
       dumpParams.m_dumpServerInfo = true;
       dumpParams.m_dumpDomains = false;
@@ -166,7 +166,7 @@ namespace CyteVo86
       dumpParams.m_dumpAllSb = false;
       dumpParams.m_dumpFile = Path.Combine(backupDir, "psaDump.zip");
       // The archive path comes from the dump parameters rather than from m_dumpFile directly, and
-      // the existence check on line 240 uses this same name.
+      // the existence check below uses this same name.
       string targetArcName = dumpParams.arcName();
       Console.WriteLine(Path.GetFullPath(targetArcName));
 
