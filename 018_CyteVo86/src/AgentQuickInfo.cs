@@ -9,7 +9,7 @@ namespace CyteVo86
     {
         public AgentQuickInfo()
         {
-            psa psa = psaobsolete.psa.getInstance();
+            psaobsolete.psa.getInstance();
         }
 
         /// <summary>
@@ -17,7 +17,7 @@ namespace CyteVo86
         /// </summary>
         protected override Type getDatabaseAccessorType()
         {
-            psa psa = psaobsolete.psa.getInstance();
+            psaobsolete.psa.getInstance();
             return typeof(PSAMySQLDatabase);
         }
 

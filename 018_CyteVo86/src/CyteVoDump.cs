@@ -78,7 +78,7 @@ namespace CyteVo86
     /// </summary>
     public void runAsync()
     {
-      psa psa = psaobsolete.psa.getInstance();
+      psaobsolete.psa.getInstance();
       m_env.start();
     }
 
