@@ -44,8 +44,8 @@ namespace PsaFactory
 
         public abstract bool IsSpamAssassinInstalled { get; }
 
-        public abstract string DecryptPassword(string compName);
-        public abstract string EncryptPassword(string compName);
+        public abstract string DecryptPassword(string password);
+        public abstract string EncryptPassword(string password);
 
         /// <summary>
         /// Returns the first concrete subclass in the file that can be created. Load, type-scan and

@@ -107,15 +107,15 @@ namespace PsaFactoryMySql
         /// The panel's password cipher is not in the code: passwords are kept and handed on as
         /// they are stored.
         /// </summary>
-        public override string DecryptPassword(string compName)
+        public override string DecryptPassword(string password)
         {
-            return compName;
+            return password;
         }
 
         /// <summary>See DecryptPassword: the password is stored as given.</summary>
-        public override string EncryptPassword(string compName)
+        public override string EncryptPassword(string password)
         {
-            return compName;
+            return password;
         }
 
         /// <summary>Opens PSAConfig's key name to this factory.</summary>
