@@ -928,7 +928,7 @@ Friend NotInheritable Class ServiceEngine
         Dim serviceLimitRef As ServiceLimit = Nothing
         Dim dtTimestamp As Date = Date.UtcNow
         Dim ok As Boolean = True
-        Dim imavKeys As New List(Of String)
+        Dim keptLimitKeys As New List(Of String)
 
         Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "UpdateServiceLimits", String.Format("Starting update of Service Limits for Service (Service Id: {0}) based upon remote Provider {1}.", _
                                                                              ServiceBaseRef.ServiceId, ProviderRef.ProviderGuid.ToString))
@@ -971,7 +971,7 @@ Friend NotInheritable Class ServiceEngine
                             'Append the Service Limit to the Limit Collection
                             'and append the key to the internal list.
                             ServiceBaseRef.Limits.Add(serviceLimitRef)
-                            imavKeys.Add(serviceLimitRef.Key)
+                            keptLimitKeys.Add(serviceLimitRef.Key)
 
                         Else
 
@@ -984,7 +984,7 @@ Friend NotInheritable Class ServiceEngine
                         Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "UpdateServiceLimits", String.Format("The Provider Limit {0} exists as a Service Limit.", providerLimit.Name))
 
                         'Append the key to the internal list.
-                        imavKeys.Add(serviceLimitRef.Key)
+                        keptLimitKeys.Add(serviceLimitRef.Key)
 
                         'Check whether the Provider version is at least the Service version.
                         If CompareDottedNumber(ProviderRef.Version, ServiceBaseRef.Version) >= 0 Then
@@ -1026,7 +1026,7 @@ Friend NotInheritable Class ServiceEngine
 
                     'Retrieve the service limit.
                     serviceLimitRef = ServiceBaseRef.Limits(i)
-                    If Not imavKeys.Contains(serviceLimitRef.Key) Then
+                    If Not keptLimitKeys.Contains(serviceLimitRef.Key) Then
 
                         limitResult = serviceLimitRef.Delete
                         If limitResult.Status = ResponseStatus.Success Then
