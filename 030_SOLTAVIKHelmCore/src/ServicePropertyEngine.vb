@@ -68,7 +68,7 @@ Friend NotInheritable Class ServicePropertyEngine
         Dim propertyRegex As Regex = Nothing
 
         Dim spResult As Integer
-        Dim sp4Prop As ServiceProperty = Nothing
+        Dim propertyRef As ServiceProperty = Nothing
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "GetProperties", "Attempting to retrieve Service Properties from the database.")
 
@@ -98,11 +98,11 @@ Friend NotInheritable Class ServicePropertyEngine
                     ' Dates are stored as DateTime ticks, which count 100-nanosecond units,
                     ' and are read back as UTC. One second is 10,000,000 ticks, so values from
                     ' any other unit would land at wrong dates.
-                    sp4Prop = New ServiceProperty(CType(reader.Item("PropertyName"), String), CType(reader.Item("ServiceId"), Integer), CType(reader.Item("FriendlyName"), String), CType(reader.Item("PropertyType"), String), CType(reader.Item("IsPublic"), Boolean), propertyRegex, CType(reader.Item("MinValue"), Integer), CType(reader.Item("MaxValue"), Integer), CType(reader.Item("SortOrder"), Integer), CType(reader.Item("PropertyValue"), String), CType(reader.Item("PossibleValues"), String), CType(reader.Item("IsRequired"), Boolean), CType(reader.Item("AllowTagText"), Boolean), If(String.Compare(CType(reader.Item("PermittedTags"), String), "!$%NULL%$!") = 0, Nothing, CType(reader.Item("PermittedTags"), String)), New DateTime(CLng(reader.Item("CreationDate")), DateTimeKind.Utc), New DateTime(CLng(reader.Item("LastModifiedDate")), DateTimeKind.Utc))
+                    propertyRef = New ServiceProperty(CType(reader.Item("PropertyName"), String), CType(reader.Item("ServiceId"), Integer), CType(reader.Item("FriendlyName"), String), CType(reader.Item("PropertyType"), String), CType(reader.Item("IsPublic"), Boolean), propertyRegex, CType(reader.Item("MinValue"), Integer), CType(reader.Item("MaxValue"), Integer), CType(reader.Item("SortOrder"), Integer), CType(reader.Item("PropertyValue"), String), CType(reader.Item("PossibleValues"), String), CType(reader.Item("IsRequired"), Boolean), CType(reader.Item("AllowTagText"), Boolean), If(String.Compare(CType(reader.Item("PermittedTags"), String), "!$%NULL%$!") = 0, Nothing, CType(reader.Item("PermittedTags"), String)), New DateTime(CLng(reader.Item("CreationDate")), DateTimeKind.Utc), New DateTime(CLng(reader.Item("LastModifiedDate")), DateTimeKind.Utc))
 
                     ' Rows are appended to the caller's collection. The caller must pass a
                     ' non-null collection, and any items already in it are kept.
-                    ServicePropertiesRef.Add(sp4Prop)
+                    ServicePropertiesRef.Add(propertyRef)
                 Loop
 
                 reader.Close()
