@@ -116,7 +116,7 @@ Public NotInheritable Class ServerCollection
         ' collection, never the database.
         Filter.Criteria.Add(New HelmCollectionFilterCriteria("CommunicationIp", FilterOperators.EqualTo, IpAddress))
         'First find by Ip
-        Me.Filter(Filter, DirectCast(ServerIpCollection, HelmObjectList(Of Server)))
+        Me.Filter(Filter, ServerIpCollection)
 
         ' When several servers share the address, only the first match from the filter is
         ' returned.

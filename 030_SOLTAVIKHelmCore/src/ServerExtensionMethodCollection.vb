@@ -88,7 +88,7 @@ Public NotInheritable Class ServerExtensionMethodCollection
 
       ' Results go into a new collection, and the caller receives that collection rather than
       ' this one.
-      Me.Filter(readOnlyFilter, CType(methods, HelmObjectList(Of ServerExtensionMethod)))
+      Me.Filter(readOnlyFilter, methods)
 
       Return methods
    End Function
