@@ -79,13 +79,13 @@ Public Class ServiceExtension
 
       ' Provider properties are merged only when the caller asks and the server reports itself
       ' available. Otherwise only stored properties are returned.
-      If CrossReferenceProviderProperties = True AndAlso CType(Me.ParentServer.IsAvailable, SOLTAVIK.Helm.Response.Response).Status = SOLTAVIK.Helm.Response.ResponseStatus.Success Then
+      If CrossReferenceProviderProperties = True AndAlso Me.ParentServer.IsAvailable.Status = SOLTAVIK.Helm.Response.ResponseStatus.Success Then
         ' One timestamp is shared by every synthesized property as both creation and
         ' modification date.
         dtLastModifiedDateUTC = DateTime.UtcNow
         objResult = SOLTAVIK.Helm.Core.ProviderExtensionEngine.GetProviderExtension(Me.ParentServer, Me.ProviderGuid, Me.Version, providerExtensionCurrent, True)
 
-        If CType(objResult, SOLTAVIK.Helm.Response.Response).Status = SOLTAVIK.Helm.Response.ResponseStatus.Success Then
+        If objResult.Status = SOLTAVIK.Helm.Response.ResponseStatus.Success Then
           For Each providerPropertyCurrent In providerExtensionCurrent.Properties
             ' Stored properties are keyed Name|ServiceId, so provider properties already stored
             ' are not added twice.
@@ -187,7 +187,7 @@ Public Class ServiceExtension
 
         objResultChild = SOLTAVIK.Helm.Core.ProviderExtensionEngine.GetProviderExtension(Me.ParentServer, Me.ProviderGuid, Me.Version, objExtension, True)
 
-        If CType(objResultChild, SOLTAVIK.Helm.Response.Response).Status = SOLTAVIK.Helm.Response.ResponseStatus.Success AndAlso objExtension Is Nothing = False Then
+        If objResultChild.Status = SOLTAVIK.Helm.Response.ResponseStatus.Success AndAlso objExtension Is Nothing = False Then
           ' The provider answered, so the extension is marked installed and saved before any
           ' synchronisation. A failed save stops the refresh.
           Me.SetIsInstalled(True)

@@ -125,10 +125,10 @@ Public NotInheritable Class ServiceLimit
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, MethodName, String.Format("Successfully saved Service Limit {0}.", Key))
                         ' returnValue is the permission result, reused and overwritten with
                         ' the save outcome.
-                        CType(returnValue, Response.Response).SetResponse(ResponseStatus.Success, 9, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceSuccess")
+                        returnValue.SetResponse(ResponseStatus.Success, 9, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceSuccess")
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, MethodName, String.Format("Failed to save Service Limit {0}.", Key))
-                        CType(returnValue, Response.Response).SetResponse(ResponseStatus.Failure, 14, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceError")
+                        returnValue.SetResponse(ResponseStatus.Failure, 14, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceError")
                         ' The inner failure is attached as a child so the caller can see which
                         ' step failed.
                         returnValue.AppendChild(curResponse)
@@ -136,7 +136,7 @@ Public NotInheritable Class ServiceLimit
 
                 Catch ex As Exception
                     Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, MethodName, String.Format("The exception {0} occurred while attempting to save the Service Limit.", ex.Message))
-                    CType(returnValue, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                    returnValue.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
                     ' The stack trace goes to AdvancedErrors, while the main message stays
                     ' generic.
                     returnValue.AdvancedErrors = String.Format("The following exception occurred while attempting to save the Service Limit: {0}.", ex.StackTrace)
@@ -144,7 +144,7 @@ Public NotInheritable Class ServiceLimit
             Else
                 ' Unchanged, saved limits report success without touching storage.
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, MethodName, String.Format("No data has changed for Service Limit {0}. A save is not required.", Key))
-                CType(returnValue, Response.Response).SetResponse(ResponseStatus.Success, 9, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceSuccess")
+                returnValue.SetResponse(ResponseStatus.Success, 9, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceSuccess")
             End If
         End If
 
@@ -173,12 +173,12 @@ Public NotInheritable Class ServiceLimit
 
             If curResponse.Status = ResponseStatus.Success Then
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, MethodName, String.Format("Successfully deleted Service Limit {0}.", Key))
-                CType(returnValue, Response.Response).SetResponse(ResponseStatus.Success, 10, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceSuccess")
+                returnValue.SetResponse(ResponseStatus.Success, 10, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceSuccess")
                 ' IsDeleted is set only when both deletions succeed.
                 IsDeleted = True
             Else
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, MethodName, String.Format("Failed to delete Service Method {0}.", Key))
-                CType(returnValue, Response.Response).SetResponse(ResponseStatus.Failure, 15, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceError")
+                returnValue.SetResponse(ResponseStatus.Failure, 15, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ServiceError")
                 returnValue.AppendChild(curResponse)
             End If
 

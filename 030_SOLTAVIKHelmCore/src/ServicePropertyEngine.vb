@@ -45,7 +45,7 @@ Friend NotInheritable Class ServicePropertyEngine
             ServicePropertyRef.IsNew = True
             opResult = ServicePropertyRef.Save()
 
-            If CType(opResult, Response.Response).Status = ResponseStatus.Success Then
+            If opResult.Status = ResponseStatus.Success Then
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", String.Format("Successfully created Service Property (Name: {0}, @ServiceId: {1}).", ServicePropertyRef.Name, ServicePropertyRef.ServiceId))
             Else
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Create", String.Format("Failed to create Service Property (Name: {0}, @ServiceId: {1}).", PropertyName, ServiceId))
