@@ -249,7 +249,7 @@ Friend NotInheritable Class ServiceMethodParameterEngine
                     RetVal.SetResponse(ResponseStatus.SUCCESS, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceMethodParameterAdd")
                     ' SetString returns the parameter's Key to the caller along with the
                     ' status.
-                    RetVal.SetString(CType(ServiceMethodParameterRef, ProviderMethodParameter).Key)
+                    RetVal.SetString(ServiceMethodParameterRef.Key)
                     ' The flags are cleared only when retCode is 0, so a failed add keeps
                     ' IsNew set and a later Save takes the same insert branch again.
                     ServiceMethodParameterRef.IsNew = False
@@ -285,7 +285,7 @@ Friend NotInheritable Class ServiceMethodParameterEngine
                     'SUCCESS
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", "The stored procedure ServiceMethodParameterUpdate executed successfully.")
                     RetVal.SetResponse(ResponseStatus.SUCCESS, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceMethodParameterUpdate")
-                    RetVal.SetString(CType(ServiceMethodParameterRef, ProviderMethodParameter).Key)
+                    RetVal.SetString(ServiceMethodParameterRef.Key)
                     ServiceMethodParameterRef.IsNew = False
                     ServiceMethodParameterRef.IsDirty = False
                 End If
@@ -322,7 +322,7 @@ Friend NotInheritable Class ServiceMethodParameterEngine
                 'SUCCESS
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", "The stored procedure ServiceMethodParameterDelete executed successfully.")
                 RetVal.SetResponse(ResponseStatus.SUCCESS, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", "storedprocedurename=ServiceMethodParameterDelete")
-                RetVal.SetString(CType(ServiceMethodParameterRef, ProviderMethodParameter).Key)
+                RetVal.SetString(ServiceMethodParameterRef.Key)
             End If
         Catch sqlException As SqlException
             Log.Error("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", "The stored procedure ServiceMethodParameterDelete failed with the following exceptions...")
