@@ -60,7 +60,7 @@ Friend NotInheritable Class TagTextEngine
 		CodeNS.Imports.Add(New System.CodeDom.CodeNamespaceImport("SOLTAVIK.Helm.GatewayBase"))
 
 		CodeClass = New System.CodeDom.CodeTypeDeclaration("TagTextProcessor")
-		CodeClass.TypeAttributes = CType(TypeAttributes.Public Or TypeAttributes.Sealed, TypeAttributes)
+		CodeClass.TypeAttributes = TypeAttributes.Public Or TypeAttributes.Sealed
 		CodeClass.IsClass = True
 		CodeNS.Types.Add(CodeClass)
 
