@@ -292,7 +292,7 @@ Public Class Service
                             '--Build up the Parameters to be sent to the Provider for installing the Service to a Domain.
                             InstallParameters = New ParameterPropertyCollection
                             ' DomainName is sent only for online services of type code 1.
-                            If OnlineServiceRef.OnlineServiceType.Code = 1 Then InstallParameters.Add("DomainName", OnlineServiceRef.Name)
+                            If OnlineServiceRef.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN Then InstallParameters.Add("DomainName", OnlineServiceRef.Name)
                             '--Get a list of Services already assigned to the Domain to supply to the Provider for setting the Properties during install onto the Domain.
                             If ProviderTypeCode = 3 Then
                                 ' UpdateDnsZone becomes True when this Service, or any Service

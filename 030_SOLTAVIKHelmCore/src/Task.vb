@@ -98,7 +98,7 @@ Public NotInheritable Class Task
         ' The type code decides whether the target is rebuilt as a DomainService or kept as
         ' given. SetAdditionalParameters casts an OnlineServiceService task's target to
         ' DomainService on its Domain branch, so that branch depends on the rebuild done here.
-        If (OnlineServiceServiceObj.OnlineServiceType.Code = 1) Then
+        If (OnlineServiceServiceObj.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN) Then
             Me._target = New DomainService(OnlineServiceServiceObj.OnlineServiceId, _
                                             OnlineServiceServiceObj.ServiceId, _
                                             OnlineServiceServiceObj.IpAddressValue, _
@@ -146,7 +146,7 @@ Public NotInheritable Class Task
         ' The type code decides whether the extension is rebuilt as a DomainServiceExtension
         ' or kept as given. The parent's ServiceId and the type code are passed on, so Parent
         ' must be set here, even when the code does not lead to the rebuild.
-        If (OnlineServiceServiceExtensionObj.OnlineServiceType.Code = 1) Then
+        If (OnlineServiceServiceExtensionObj.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN) Then
             Me._target = New DomainServiceExtension(OnlineServiceServiceExtensionObj.OnlineServiceId, _
                                                      OnlineServiceServiceExtensionObj.ServiceId, _
                                                      OnlineServiceServiceExtensionObj.Parent.ServiceId, _
