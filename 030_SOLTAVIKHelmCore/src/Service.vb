@@ -294,14 +294,14 @@ Public Class Service
                             ' DomainName is sent only for online services of type code 1.
                             If OnlineServiceRef.OnlineServiceType.Code = OnlineServiceType.Types.DOMAIN Then InstallParameters.Add("DomainName", OnlineServiceRef.Name)
                             '--Get a list of Services already assigned to the Domain to supply to the Provider for setting the Properties during install onto the Domain.
-                            If ProviderTypeCode = 3 Then
+                            If ProviderTypeCode = ProviderTypeEnum.DNS Then
                                 ' UpdateDnsZone becomes True when this Service, or any Service
                                 ' already on the online service, has provider type code 3.
                                 UpdateDnsZone = True
                             End If
                             For Each ServiceService As OnlineServiceService In OnlineServiceRef.Services
                                 Services.Add(ServiceService)
-                                If ServiceService.ProviderTypeCode = 3 Then
+                                If ServiceService.ProviderTypeCode = ProviderTypeEnum.DNS Then
                                     UpdateDnsZone = True
                                 End If
                             Next
@@ -338,10 +338,10 @@ Public Class Service
                                     ' goes through the parent package's plan template and
                                     ' passes the package limits.
                                     If OnlineServiceRef.PackageId = Structures.VoidValue.VoidInteger Then
-                                        CreateResult = DomainEngine.BuildDnsZone(Type.Code = 3, CType(OnlineServiceRef, Domain), Services, OnlineServiceRef.ParentPlanTemplate.DnsTemplates, Nothing, False)
+                                        CreateResult = DomainEngine.BuildDnsZone(Type.Code = ProviderTypeEnum.DNS, CType(OnlineServiceRef, Domain), Services, OnlineServiceRef.ParentPlanTemplate.DnsTemplates, Nothing, False)
                                         ReturnVal.AppendChild(CreateResult)
                                     Else
-                                        CreateResult = DomainEngine.BuildDnsZone(Type.Code = 3, CType(OnlineServiceRef, Domain), Services, OnlineServiceRef.ParentPackage.ParentPlan.ParentTemplate.DnsTemplates, OnlineServiceRef.ParentPackage.GetLimits, False)
+                                        CreateResult = DomainEngine.BuildDnsZone(Type.Code = ProviderTypeEnum.DNS, CType(OnlineServiceRef, Domain), Services, OnlineServiceRef.ParentPackage.ParentPlan.ParentTemplate.DnsTemplates, OnlineServiceRef.ParentPackage.GetLimits, False)
                                         ReturnVal.AppendChild(CreateResult)
                                     End If
                                 End If
@@ -1032,7 +1032,7 @@ Public Class Service
             If PermissionEngine.GetInstance.CheckPermission("UpdateService") Then
                 Try
                     ' Only type codes 3 and 1003 accept name servers.
-                    If (Type.Code = 3 Or Type.Code = 1003) Then
+                    If (Type.Code = ProviderTypeEnum.DNS Or Type.Code = ProviderTypeEnum.DNS_Backup) Then
                         ' The duplicate key is Name|ServiceId, e.g. ns1.example.com|42.
                         If Me.NameServers.Contains(NameServerName & "|" & ServiceId) Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "AddNameServer", _

@@ -217,7 +217,7 @@ Public MustInherit Class ServiceBase
 			If Me._nameServers Is Nothing Then
 				' Only these two type codes load name servers. For any other type this returns
 				' Nothing, and the type check repeats on every call.
-				If (Me.Type.Code = 3 OrElse Me.Type.Code = 1003) Then
+				If (Me.Type.Code = ProviderTypeEnum.DNS OrElse Me.Type.Code = ProviderTypeEnum.DNS_Backup) Then
 					Me._nameServers = New NameServerCollection
 					NameServerEngine.GetInstance().GetNameServers(Me.ServiceId, Me._nameServers)
 				End If
