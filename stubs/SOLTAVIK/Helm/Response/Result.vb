@@ -128,7 +128,7 @@ Namespace SOLTAVIK.Helm.Response
             End Get
         End Property
 
-        ''' <summary>The value as bytes: a byte array as it is, an XML document or text as UTF-8.</summary>
+        ''' <summary>The unnamed value as an XML document (from a document, bytes or text), or Nothing.</summary>
         Public ReadOnly Property GetXml() As XmlDocument
             Get
                 Return GetXml(String.Empty)
