@@ -507,8 +507,7 @@ Public NotInheritable Class Task
             ' If we are dealing with a tasks local to Helm then we adjust the connection IP address to
             ' be the internal IP address set in the configuration.
             If String.Compare(Value, System.Net.IPAddress.Loopback.ToString) = 0 Then
-                Dim config As SOLTAVIK.Helm.Core.Configuration.ConfigurationSettings = SOLTAVIK.Helm.Core.SystemSetting.Configuration
-                Value = config.InternalIpAddress
+                Value = SOLTAVIK.Helm.Core.SystemSetting.Configuration.InternalIpAddress
             End If
 
             Return Value
