@@ -148,7 +148,7 @@ Partial Public NotInheritable Class Account
 
         'Has the customer been created successfully? If so, set the property LastAccountNumber as the new
         'highest account number.
-        If CBool(retVal.Status = ResponseStatus.Success) Then
+        If retVal.Status = ResponseStatus.Success Then
             Log.Debug(
                 "SOLTAVIK.Helm.Core.dll",
                 ClassName,
@@ -306,7 +306,7 @@ Partial Public NotInheritable Class Account
 
         'Has the customer been created successfully? If so, set the property LastAccountNumber as the new
         'highest account number.
-        If CBool(retVal.Status = ResponseStatus.Success) Then
+        If retVal.Status = ResponseStatus.Success Then
             Log.Debug(
                 "SOLTAVIK.Helm.Core.dll",
                 ClassName,
@@ -455,7 +455,7 @@ Partial Public NotInheritable Class Account
 
         'Has the customer been created successfully? If so, set the property LastAccountNumber as the new
         'highest account number.
-        If CBool(retVal.Status = ResponseStatus.Success) Then
+        If retVal.Status = ResponseStatus.Success Then
             Log.Debug( _
                 "SOLTAVIK.Helm.Core.dll", _
                 ClassName, _
@@ -551,7 +551,7 @@ Partial Public NotInheritable Class Account
 
         ' The demo check comes before the permission check, so a demonstration Login is refused
         ' even when it holds CreateAccount.
-        If CBool(CoreEngine.GetInstance().IsCurrentLoginDemo) Then
+        If CoreEngine.GetInstance().IsCurrentLoginDemo Then
             Log.Debug(
                 "SOLTAVIK.Helm.Core.dll",
                 ClassName,
@@ -569,7 +569,7 @@ Partial Public NotInheritable Class Account
             Return retVal
         End If
 
-        If CBool(PermissionEngine.GetInstance().CheckPermission("CreateAccount")) Then
+        If PermissionEngine.GetInstance().CheckPermission("CreateAccount") Then
 
             ' The create path runs only when the name lookup succeeds and returns no account. Any
             ' other lookup outcome takes the already-exists branch with code 52.
@@ -585,7 +585,7 @@ Partial Public NotInheritable Class Account
                 objResult = AccountEngine.GetInstance().GetAccount(AccountName, customerAccount)
 
                 'The Account does not already exist? Create it, along with it's initial Login.
-                If CBool(objResult.Status = ResponseStatus.Success) AndAlso CBool(customerAccount Is Nothing) Then
+                If objResult.Status = ResponseStatus.Success AndAlso customerAccount Is Nothing Then
                     'Create the child account for this account.    
                     objResult = AccountEngine.GetInstance().Create(Me, _
                                                 AccountName, _
@@ -606,7 +606,7 @@ Partial Public NotInheritable Class Account
 
                     ' Create fills customerAccount through its last argument; it is read only when
                     ' the call succeeded.
-                    If CBool(objResult.Status = ResponseStatus.Success) Then
+                    If objResult.Status = ResponseStatus.Success Then
                         Log.Debug(
                             "SOLTAVIK.Helm.Core.dll",
                             ClassName,
@@ -632,7 +632,7 @@ Partial Public NotInheritable Class Account
                         'Login Language will be set to the specified
                         'otherwise it will be the language of the current Login
                         'if no Language is specified.
-                        If CBool(DefaultCulture.Length = 0) Then
+                        If DefaultCulture.Length = 0 Then
                             ' An empty culture falls back to this account's own culture. The
                             ' resolved value is then used for both the new account and its
                             ' administrator Login.
@@ -648,7 +648,7 @@ Partial Public NotInheritable Class Account
 
                         ' The administrator Login is created only once the account itself has been
                         ' saved.
-                        If CBool(objResult.Status = ResponseStatus.Success) Then
+                        If objResult.Status = ResponseStatus.Success Then
                             objResult = Me.CreateLogin( _
                                             LoginName, _
                                             LoginPassword, _
@@ -663,7 +663,7 @@ Partial Public NotInheritable Class Account
                                             adminLogin _
                             )
 
-                            If CBool(objResult.Status = ResponseStatus.Success) Then
+                            If objResult.Status = ResponseStatus.Success Then
                                 'If customer vetting is enabled, ensure that all logins need validation.
                                 objectProperty = Me.GetProperty("EnableAccountVetting")
 
@@ -671,16 +671,16 @@ Partial Public NotInheritable Class Account
                                 ' leaves vetting off, so the new account is approved at once.
                                 propertyValue = False
 
-                                If CBool(objectProperty IsNot Nothing) Then
+                                If objectProperty IsNot Nothing Then
                                     Boolean.TryParse(objectProperty.Value, propertyValue)
                                 End If
 
-                                If CBool(propertyValue = False) Then
+                                If propertyValue = False Then
                                     ' A failed approval is recorded but does not stop the
                                     ' remaining steps.
                                     objResult = customerAccount.Approve()
 
-                                    If CBool(objResult.Status = ResponseStatus.Failure) Then
+                                    If objResult.Status = ResponseStatus.Failure Then
                                         retVal.AppendChild(objResult)
                                     End If
 
@@ -692,10 +692,10 @@ Partial Public NotInheritable Class Account
                                     fileAsSignUp = False
                                 End If
 
-                                If CBool(Not fileAsSignUp) Then
+                                If Not fileAsSignUp Then
                                     ' Only an in-memory child collection that already exists is
                                     ' kept in step; a Nothing collection is not created here.
-                                    If CBool(Me._childAccounts IsNot Nothing) Then
+                                    If Me._childAccounts IsNot Nothing Then
                                         Me._childAccounts.Add(customerAccount)
                                     End If
                                 Else
@@ -731,7 +731,7 @@ Partial Public NotInheritable Class Account
                         End If
 
                         'Enable all of the default Notification Plugins for the Customer.
-                        If CBool(objResult.Status = ResponseStatus.Success) Then
+                        If objResult.Status = ResponseStatus.Success Then
                             Log.Debug(
                                "SOLTAVIK.Helm.Core.dll",
                                ClassName,
@@ -751,7 +751,7 @@ Partial Public NotInheritable Class Account
                                         objectPlugin.PluginGuid, False, _
                                         objectPlugin.CanReceiveByDefault, False)
 
-                                    If CBool(objResult.Status = ResponseStatus.Success) Then
+                                    If objResult.Status = ResponseStatus.Success Then
                                         Log.Debug(
                                            "SOLTAVIK.Helm.Core.dll",
                                            ClassName,
@@ -772,7 +772,7 @@ Partial Public NotInheritable Class Account
                                                     objectDefaultReceiveProperty.Name, _
                                                     objectDefaultReceiveProperty.Value, _
                                                     MessagePropertyTypeEnum.ReceiveOption)
-                                            If CBool(objResult.Status = ResponseStatus.Failure) Then
+                                            If objResult.Status = ResponseStatus.Failure Then
                                                 Log.Debug(
                                                    "SOLTAVIK.Helm.Core.dll",
                                                    ClassName,
@@ -819,7 +819,7 @@ Partial Public NotInheritable Class Account
                     ' AllStatus takes in every appended child, so a failed approval or plugin step
                     ' reports code 11 here. The account and its login remain in place in that
                     ' case.
-                    If CBool(retVal.AllStatus = ResponseStatus.Success) Then
+                    If retVal.AllStatus = ResponseStatus.Success Then
                         Log.Debug(
                             "SOLTAVIK.Helm.Core.dll",
                             ClassName,
@@ -927,10 +927,10 @@ Partial Public NotInheritable Class Account
             )
         End If
 
-        If CBool(retVal.Status = ResponseStatus.Success) Then
+        If retVal.Status = ResponseStatus.Success Then
             ' The IsSignUp parameter chooses the template here, so the local copy cleared
             ' earlier has no effect on this choice.
-            If CBool(IsSignUp) Then
+            If IsSignUp Then
                 objResult = ActionNotificationTemplate.QueueNotifications("CustomerSignup", customerAccount, Me, Me, alerts, messages)
             Else
                 objResult = ActionNotificationTemplate.QueueNotifications("CreateCustomer", customerAccount, Me, Me, alerts, messages)
@@ -938,11 +938,11 @@ Partial Public NotInheritable Class Account
 
             ' The parent of this account is also notified only when the first queueing step
             ' succeeded and a parent exists.
-            If CBool(objResult.Status = ResponseStatus.Success AndAlso HasParent) Then
+            If objResult.Status = ResponseStatus.Success AndAlso HasParent Then
                 objResult = ActionNotificationTemplate.QueueNotifications("CustomerCreatedByChild", customerAccount, Me, Me.Parent, alerts, messages)
             End If
 
-            If CBool(objResult.Status = ResponseStatus.Success) Then
+            If objResult.Status = ResponseStatus.Success Then
                 ' Alerts are sent and messages saved only after every queueing step succeeded.
                 ' Their outcomes are appended rather than set as the main response.
                 objResult = alerts.Send()
@@ -974,7 +974,7 @@ Partial Public NotInheritable Class Account
 
         objResult = ActionNotificationTemplate.QueueNotifications("CreateCustomer", Me, Me.Parent, Me.Parent, alerts, messages)
 
-        If CBool(objResult.Status = ResponseStatus.Success) Then
+        If objResult.Status = ResponseStatus.Success Then
             objResult.AppendChild(alerts.Send())
 
             objResult.AppendChild(messages.Save())
@@ -1007,7 +1007,7 @@ Partial Public NotInheritable Class Account
 
         ' The demo check comes before the permission check, so a demonstration Login is refused
         ' even when it holds UpdateAccount.
-        If CBool(CoreEngine.GetInstance().IsCurrentLoginDemo) Then
+        If CoreEngine.GetInstance().IsCurrentLoginDemo Then
             Log.Debug( _
                 "SOLTAVIK.Helm.Core.dll", _
                 ClassName, _
@@ -1026,7 +1026,7 @@ Partial Public NotInheritable Class Account
         End If
 
         ' Assigning a role is governed by the general UpdateAccount permission.
-        If CBool(PermissionEngine.GetInstance().CheckPermission("UpdateAccount")) Then
+        If PermissionEngine.GetInstance().CheckPermission("UpdateAccount") Then
 
             Try
                 'Check to see if the Account Role was created by this Account.
@@ -1044,7 +1044,7 @@ Partial Public NotInheritable Class Account
                 ' The role must be one this account created and the target must be one of its
                 ' customers, both matched by Key. Nothing is changed or saved unless both checks
                 ' pass.
-                If CBool(Me.CreatedRoles.Contains(AccountRoleRef.Key)) Then
+                If Me.CreatedRoles.Contains(AccountRoleRef.Key) Then
                     'Check to see if the Account is a Customer of this Account.
                     Log.Debug( _
                         "SOLTAVIK.Helm.Core.dll", _
@@ -1057,7 +1057,7 @@ Partial Public NotInheritable Class Account
                         ) _
                     )
 
-                    If CBool(Me.Customers.Contains(AccountRef.Key)) Then
+                    If Me.Customers.Contains(AccountRef.Key) Then
                         Log.Debug( _
                             "SOLTAVIK.Helm.Core.dll", _
                             ClassName, _
@@ -1076,7 +1076,7 @@ Partial Public NotInheritable Class Account
                         AccountRef.IsDirty = True
                         tempResult = AccountRef.Save()
 
-                        If CBool(tempResult.Status = ResponseStatus.Success) Then
+                        If tempResult.Status = ResponseStatus.Success Then
                             Log.Debug( _
                                 "SOLTAVIK.Helm.Core.dll", _
                                 ClassName, _

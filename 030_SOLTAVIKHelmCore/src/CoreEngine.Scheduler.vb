@@ -340,7 +340,7 @@ Partial Public NotInheritable Class CoreEngine
         TimedMethodRef.IntervalType = CType(CByte(NodeRef.Attributes("interval_type").Value), ScheduledTaskIntervalEnum)
         ' The "success" attribute must exist and hold a byte. A task counts as aborted only
         ' when it equals StatusReturned.Aborted.
-        TimedMethodRef.IsAborted = CBool(CByte(NodeRef.Attributes("success").Value) = StatusReturned.Aborted)
+        TimedMethodRef.IsAborted = (CByte(NodeRef.Attributes("success").Value) = StatusReturned.Aborted)
 
         ' A missing iterations attribute becomes 0, which RunScheduler treats as unlimited.
         If NodeRef.Attributes("iterations") Is Nothing Then
@@ -358,7 +358,7 @@ Partial Public NotInheritable Class CoreEngine
 
         'Load parameters
         For Each lnodeParameter In NodeRef.SelectNodes("entity/method/parameters/parameter")
-            lcolParameters.Add(New ParameterProperty(DirectCast(lnodeParameter.Attributes("name").Value, String), lnodeParameter.InnerText))
+            lcolParameters.Add(New ParameterProperty(lnodeParameter.Attributes("name").Value, lnodeParameter.InnerText))
         Next
 
         TimedMethodRef.SetParameters(lcolParameters)
