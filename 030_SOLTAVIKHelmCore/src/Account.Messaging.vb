@@ -39,7 +39,7 @@ Partial Public NotInheritable Class Account
         ' Ensure that this is not a demonstration account.
         If CoreEngine.GetInstance.IsCurrentLoginDemo Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateActionNotification", "The current Login is for Demonstration only. An Action Notification Template cannot be created.")
-            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+            objResult.SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
             ' The operation was not Successful.
         ElseIf PermissionEngine.GetInstance.CheckPermission("CreateActionNotificationTemplate") Then
 
@@ -51,7 +51,7 @@ Partial Public NotInheritable Class Account
                     ' A template matching this Description and Action name already exists, so
                     ' nothing is created and error 6 is returned.
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateActionNotification", String.Format("Unable to create Action Notification Template for Account Id {0} as the Action Notification Template {1} has the same description already exists.", _accountId, ActionNotificationTemplateRef.TemplateId))
-                    CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 6, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ActionNotificationTemplateError")
+                    objResult.SetResponse(ResponseStatus.Failure, 6, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ActionNotificationTemplateError")
                     ' The operation was not Successful.
 
                 Else
@@ -60,10 +60,10 @@ Partial Public NotInheritable Class Account
                     objActionNotificationTemplateResult = ActionNotificationTemplateEngine.GetInstance.Create(-1, InternalSubject, InternalMessage, SendInternal, Enabled, _accountId, Description, ActionRef.Name, ActionNotificationTemplateRef)
 
                     ' Was the creation of the Action Notification Template successful?
-                    If CType(objActionNotificationTemplateResult, Response.Response).Status = ResponseStatus.Success Then
+                    If objActionNotificationTemplateResult.Status = ResponseStatus.Success Then
                         ' The creation of the Action Notification Template was successful.
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateActionNotification", String.Format("Successfully create Action Notification Template (Action Notification Template Id: {0}, Template Id: {1}, Account Id {2}.", ActionNotificationTemplateRef.ActionNotificationTemplateId, ActionNotificationTemplateRef.TemplateId, ActionNotificationTemplateRef.AccountId))
-                        CType(objResult, Response.Response).SetResponse(ResponseStatus.Success, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ActionNotificationTemplateSuccess", String.Concat("actionname=", ActionRef.Name))
+                        objResult.SetResponse(ResponseStatus.Success, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ActionNotificationTemplateSuccess", String.Concat("actionname=", ActionRef.Name))
                         ' The new template is added to the held collection only when that
                         ' collection is not Nothing.
                         If Not _actionNotificationTemplates Is Nothing Then
@@ -72,7 +72,7 @@ Partial Public NotInheritable Class Account
                     Else
                         ' The creation of the Action Notification Template was not successful.
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateActionNotification", String.Format("Failed to create an Action Notification Template against Action {0} for Account Id {1}.", ActionRef.Name, _accountId))
-                        CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ActionNotificationTemplateError", String.Concat("actionname=", ActionRef.Name))
+                        objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "ActionNotificationTemplateError", String.Concat("actionname=", ActionRef.Name))
                         ' The engine's own result is attached so the caller sees the
                         ' underlying cause, not just the generic error.
                         objResult.AppendChild(objActionNotificationTemplateResult)
@@ -85,8 +85,8 @@ Partial Public NotInheritable Class Account
                 ' Exceptions are reported through the Result with the stack trace in
                 ' AdvancedErrors, and the function does not rethrow them.
                 Log.[Error]("SOLTAVIK.Helm.Core.dll", ClassName, "CreateActionNotification", String.Format("The exception {0} occurred while attempting to create an Action Notification Template.", objException.Message))
-                CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-                CType(objResult, Response.Response).AdvancedErrors = String.Format("The following exception occurred while attempting to create an Action Notification Template: {0}.", objException.StackTrace)
+                objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                objResult.AdvancedErrors = String.Format("The following exception occurred while attempting to create an Action Notification Template: {0}.", objException.StackTrace)
                 ' The operation was not Successful.
 
             End Try
@@ -96,7 +96,7 @@ Partial Public NotInheritable Class Account
             ' The log records the current login's Account Id, which need not be this Account's
             ' _accountId.
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "CreateActionNotification", String.Format("The Account Id: {0} has insufficient permissions to create an Action Notification Template.", SystemSetting.CurrentLogin.AccountId))
-            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
+            objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
             ' The operation was not Successful.
 
         End If
@@ -121,7 +121,7 @@ Partial Public NotInheritable Class Account
         ' Ensure that this is not a demonstration account.
         If CoreEngine.GetInstance.IsCurrentLoginDemo Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetAccountNumberPrefix", "The current Login is for Demonstration only. An Account Number Prefix cannot be set.")
-            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+            objResult.SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
             ' The operation was not Successful.
         ElseIf PermissionEngine.GetInstance.CheckPermission("UpdateAccount") Then
 
@@ -129,7 +129,7 @@ Partial Public NotInheritable Class Account
 
                 ' Set the AccountNumberPrefix property
                 objResponseResult = AccountPropertyEngine.GetInstance.GetAccountProperties(Structures.VoidValue.VoidInteger, objAccountPropertyList)
-                If CType(objResponseResult, Response.Response).Status = ResponseStatus.Success Then
+                If objResponseResult.Status = ResponseStatus.Success Then
 
                     For Each objAccountProperty As AccountProperty In objAccountPropertyList
 
@@ -138,7 +138,7 @@ Partial Public NotInheritable Class Account
                         ' another Account holds "ABC" fails, while re-setting this Account's
                         ' own prefix does not.
                         If objAccountProperty.AccountId <> _accountId AndAlso String.Compare(objAccountProperty.Name, "AccountNumberPrefix", True, Globalization.CultureInfo.InvariantCulture) = 0 AndAlso String.Compare(objAccountProperty.Value, Prefix, True, Globalization.CultureInfo.InvariantCulture) = 0 Then
-                            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 41, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
+                            objResult.SetResponse(ResponseStatus.Failure, 41, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
                             ' The operation was not Successful.
                             blnHasError = True
                             ' One clash is enough, so the scan stops at the first match.
@@ -161,20 +161,20 @@ Partial Public NotInheritable Class Account
                 ' the prefix.
                 If Not blnHasError Then
                     objResponseResult = SetProperty("AccountNumberPrefix", SOLTAVIK.Base.Enumerators.DataTypeEnum.String, Prefix)
-                    If CType(objResponseResult, Response.Response).Status = ResponseStatus.Success Then
+                    If objResponseResult.Status = ResponseStatus.Success Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetAccountNumberPrefix", String.Format("Successfully set the Account Number Prefix for Account Id {0}.", _accountId))
-                        CType(objResult, Response.Response).SetResponse(ResponseStatus.Success, 26, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountSuccess")
+                        objResult.SetResponse(ResponseStatus.Success, 26, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountSuccess")
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetAccountNumberPrefix", String.Format("Failed to set the Account Number Prefix for Account Id {0}.", _accountId))
-                        CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 42, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
+                        objResult.SetResponse(ResponseStatus.Failure, 42, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
                     End If
                 End If
 
             Catch objException As Exception
 
                 Log.[Error]("SOLTAVIK.Helm.Core.dll", ClassName, "SetAccountNumberPrefix", String.Format("The exception {0} occurred while attempting to set the Account Number Prefix.", objException.Message))
-                CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-                CType(objResult, Response.Response).AdvancedErrors = String.Format("The following exception occurred while attempting to set the Account Number Prefix: {0}.", objException.StackTrace)
+                objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                objResult.AdvancedErrors = String.Format("The following exception occurred while attempting to set the Account Number Prefix: {0}.", objException.StackTrace)
                 ' The operation was not Successful.
 
             End Try
@@ -182,7 +182,7 @@ Partial Public NotInheritable Class Account
         Else
 
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetAccountNumberPrefix", String.Format("The Account Id: {0} has insufficient permissions to set an Account Number Prefix.", SystemSetting.CurrentLogin.AccountId))
-            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
+            objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
             ' The operation was not Successful.
 
         End If
@@ -239,7 +239,7 @@ Partial Public NotInheritable Class Account
                 ' Generate an 'Invalid' Response.
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Connect", String.Format("Unable to Login using Mode {0} as this connection mechanism requires Mode {1}.", SystemSetting.LoginMode, LoginModeEnum.AccountOnly))
                 objResult = New Result
-                CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 6, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "LoginError")
+                objResult.SetResponse(ResponseStatus.Failure, 6, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "LoginError")
 
             End If
 
@@ -249,8 +249,8 @@ Partial Public NotInheritable Class Account
             ' in AdvancedErrors rather than rethrown.
             Log.[Error]("SOLTAVIK.Helm.Core.dll", ClassName, "Connect", String.Format("The exception {0} occurred while attempting to login using the Account Only Login mode.", ex.Message))
             objResult = New Result
-            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-            CType(objResult, Response.Response).AdvancedErrors = String.Format("The following exception occurred while attempting to login using the Account Only Login mode: {0}.", ex.StackTrace)
+            objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+            objResult.AdvancedErrors = String.Format("The following exception occurred while attempting to login using the Account Only Login mode: {0}.", ex.StackTrace)
 
         End Try
 
@@ -297,7 +297,7 @@ Partial Public NotInheritable Class Account
         ' Determine if the Login is Demo.
         If CoreEngine.GetInstance.IsCurrentLoginDemo Then
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", "The current Login is for Demonstration only. A Message cannot be sent.")
-            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+            objResult.SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
             ' The operation was not Successful.
         ElseIf PermissionEngine.GetInstance.CheckPermission("CreateMessage") Then
 
@@ -330,7 +330,7 @@ Partial Public NotInheritable Class Account
                                 ' Ids that fail lookup or return no Account are skipped
                                 ' silently rather than failing the send.
                                 objResponseResult = AccountEngine.GetInstance.GetAccount(strRecipient, objAccountRef)
-                                If CType(objResponseResult, Response.Response).Status = ResponseStatus.Success AndAlso Not objAccountRef Is Nothing Then
+                                If objResponseResult.Status = ResponseStatus.Success AndAlso Not objAccountRef Is Nothing Then
                                     ' This is a valid Account.
                                     objDestination.Add(objAccountRef)
                                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", String.Format("Successfully added recipient Account Id {0}.", objAccountRef.AccountId))
@@ -372,7 +372,7 @@ Partial Public NotInheritable Class Account
                 ' Error 55 means neither direct recipients nor children were found.
                 If objDestination.Count = 0 Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", "No destination Accounts have been configured to receive the message.")
-                    CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 55, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
+                    objResult.SetResponse(ResponseStatus.Failure, 55, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
                     ' The operation was not Successful.
                 Else
 
@@ -388,7 +388,7 @@ Partial Public NotInheritable Class Account
                     End If
 
                     ' Create one or more Internal and external Account Messages
-                    If (objContainsTags OrElse Not objResponseResult Is Nothing AndAlso CType(objResponseResult, Response.Response).Status = ResponseStatus.Success) Then
+                    If (objContainsTags OrElse Not objResponseResult Is Nothing AndAlso objResponseResult.Status = ResponseStatus.Success) Then
 
                         For Each objAccountRef In objDestination
 
@@ -397,14 +397,14 @@ Partial Public NotInheritable Class Account
                             ' Replace tags if required.
                             If objContainsTags Then objResponseResult = MessageEngine.GetInstance.Create(_accountId, TagTextEngine.GetInstance.ReplaceTags(Me, Me, objAccountRef, Me, Subject), NotificationType, Priority, TagTextEngine.GetInstance.ReplaceTags(Me, Me, objAccountRef, Me, MessageBody), ExpiryDate, objMessageRef)
                             ' Check if message has been created
-                            If Not objMessageRef Is Nothing AndAlso (Not objContainsTags OrElse (Not objResponseResult Is Nothing AndAlso CType(objResponseResult, Response.Response).Status = ResponseStatus.Success)) Then
+                            If Not objMessageRef Is Nothing AndAlso (Not objContainsTags OrElse (Not objResponseResult Is Nothing AndAlso objResponseResult.Status = ResponseStatus.Success)) Then
 
                                 ' Create the Account Message for the individual Account
                                 objResponseResult = AccountMessageEngine.GetInstance.Create(objMessageRef, objAccountRef.AccountId)
                                 ' A failed Account Message clears objSuccess. That skips the
                                 ' plugins for this recipient and stops the loop below, and
                                 ' recipients already handled keep what was sent to them.
-                                If CType(objResponseResult, Response.Response).Status = ResponseStatus.Failure Then
+                                If objResponseResult.Status = ResponseStatus.Failure Then
 
                                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", String.Format("Failed to send internal message to Account Id {0}.", objAccountRef.AccountId))
                                     ' There was no created Account Message.
@@ -418,7 +418,7 @@ Partial Public NotInheritable Class Account
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", String.Format("Failed to create internal message for Account Id {0}.", objAccountRef.AccountId))
                                 ' There was no created Message.
                                 objSuccess = False
-                                CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
+                                objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
                                 If Not objResponseResult Is Nothing Then objResult.AppendChild(objResponseResult)
 
                             End If
@@ -512,14 +512,14 @@ Partial Public NotInheritable Class Account
                                                 ' plugin and recipient, so the last plugin run
                                                 ' decides it. Earlier plugin failures remain only as
                                                 ' appended children.
-                                                CType(objResult, Response.Response).SetResponse(ResponseStatus.Success, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountSuccess")
+                                                objResult.SetResponse(ResponseStatus.Success, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountSuccess")
                                             Else
                                                 ' An error occurred while running the Plugin.
                                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", "failed to send message to required recipients.")
                                                 ' A plugin failure does not clear objSuccess, so the
                                                 ' remaining plugins and recipients are still
                                                 ' processed.
-                                                CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
+                                                objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
                                                 objResult.AppendChild(objResponseResult)
                                             End If
 
@@ -546,7 +546,7 @@ Partial Public NotInheritable Class Account
                         ' Reached only when the shared untagged Message could not be created,
                         ' so nobody receives anything.
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", String.Format("Failed to send internal message from Account Id {0}.", _accountId))
-                        CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
+                        objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "AccountError")
                         ' The operation was not Successful.
                         objResult.AppendChild(objResponseResult)
 
@@ -559,8 +559,8 @@ Partial Public NotInheritable Class Account
                 ' Exceptions end the whole send as a Generic failure, and messages already
                 ' created for earlier recipients are not undone.
                 Log.[Error]("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", String.Format("The exception {0} occurred while attempting to send a message.", objException.Message))
-                CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-                CType(objResult, Response.Response).AdvancedErrors = String.Format("The following exception occurred while attempting to send a message: {0}", objException.StackTrace)
+                objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                objResult.AdvancedErrors = String.Format("The following exception occurred while attempting to send a message: {0}", objException.StackTrace)
                 ' The operation was not Successful.
 
             End Try
@@ -568,7 +568,7 @@ Partial Public NotInheritable Class Account
         Else
             ' The log records the current login's Account Id rather than this Account's.
             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SendMessage", String.Format("The Account Id: {0} has insufficient permissions to send a Message.", SystemSetting.CurrentLogin.AccountId))
-            CType(objResult, Response.Response).SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
+            objResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
             ' The operation was not Successful.
         End If
 

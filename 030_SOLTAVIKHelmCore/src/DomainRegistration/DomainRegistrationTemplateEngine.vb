@@ -76,7 +76,7 @@ Namespace DomainRegistration
 
                         ' Set the response for the Result
                         ' to complete.
-                        CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.SuccessInformation, _
+                        RetVal.SetResponse(ResponseStatus.SuccessInformation, _
                                                     2, _
                                                     "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                     "storedprocedurename=DomainRegistrationManualPropertyAdd")
@@ -91,7 +91,7 @@ Namespace DomainRegistration
                 Catch er As SqlException
 
                     Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure DomainRegistrationManualPropertyAdd failed with the following exceptions...")
-                    CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, _
+                    RetVal.SetResponse(ResponseStatus.ErrorInformation, _
                                 3, _
                                 "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                 "storedprocedurename=DomainRegistrationManualPropertyAdd")
@@ -99,7 +99,7 @@ Namespace DomainRegistration
                     For Each errorSql As SqlError In er.Errors
                         Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", errorSql.Procedure, errorSql.Number, errorSql.Message))
                     Next
-                    CType(RetVal, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("An exception occurred while attempting to add an DomainRegistrationManualPropertyAdd: {0}", er.StackTrace)
+                    RetVal.AdvancedErrors = String.Format("An exception occurred while attempting to add an DomainRegistrationManualPropertyAdd: {0}", er.StackTrace)
 
                 Finally
 
@@ -136,7 +136,7 @@ Namespace DomainRegistration
 
                             ' Set the response for the Result
                             ' to complete.
-                            CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.SuccessInformation, _
+                            RetVal.SetResponse(ResponseStatus.SuccessInformation, _
                                                         2, _
                                                         "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                         "storedprocedurename=DomainRegistrationManualPropertyUpdate")
@@ -150,14 +150,14 @@ Namespace DomainRegistration
 
                         Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", "The stored procedure DomainRegistrationManualPropertyUpdate failed with the following exceptions...")
 
-                        CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, _
+                        RetVal.SetResponse(ResponseStatus.ErrorInformation, _
                                                         3, _
                                                         "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                         "storedprocedurename=DomainRegistrationManualPropertyUpdate")
                         For Each errorSql As SqlError In er.Errors
                             Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Save", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", errorSql.Procedure, errorSql.Number, errorSql.Message))
                         Next
-                        CType(RetVal, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("An exception occurred while attempting to update an DomainRegistrationManualPropertyUpdate: {0}", er.StackTrace)
+                        RetVal.AdvancedErrors = String.Format("An exception occurred while attempting to update an DomainRegistrationManualPropertyUpdate: {0}", er.StackTrace)
 
                     Finally
 
@@ -206,7 +206,7 @@ Namespace DomainRegistration
                 ' saving.
                 DomainRegistrationTemplatePropertyRef.IsNew = True
                 RetVal = DomainRegistrationTemplatePropertyRef.Save
-                If CType(RetVal, SOLTAVIK.Helm.Response.Response).Status = ResponseStatus.SuccessInformation Then
+                If RetVal.Status = ResponseStatus.SuccessInformation Then
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("Successfully created DomainRegistrationTemplateProperty '{0}'.", PropertyName))
                 Else
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("Failed to create DomainRegistrationTemplateProperty '{0}'.", PropertyName))
@@ -216,10 +216,10 @@ Namespace DomainRegistration
 
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Create", String.Format("The exception {0} occurred while attempting to create a DomainRegistrationTemplateProperty.", ex.Message))
                 RetVal = New Result
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, _
+                RetVal.SetResponse(ResponseStatus.ErrorInformation, _
                             1, _
                             "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "Generic")
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("The following exception occurred while attempting to create a DomainRegistrationTemplateProperty: {0}.", ex.StackTrace)
+                RetVal.AdvancedErrors = String.Format("The following exception occurred while attempting to create a DomainRegistrationTemplateProperty: {0}.", ex.StackTrace)
 
             End Try
 
@@ -258,7 +258,7 @@ Namespace DomainRegistration
 
                     ' Set the response for the Result
                     ' to complete.
-                    CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.SuccessInformation, _
+                    RetVal.SetResponse(ResponseStatus.SuccessInformation, _
                                                 2, _
                                                 "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                 "storedprocedurename=DomainRegistrationManualPropertyDelete")
@@ -269,14 +269,14 @@ Namespace DomainRegistration
 
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", "The stored procedure DomainRegistrationManualPropertyDelete failed with the following exceptions...")
 
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, _
+                RetVal.SetResponse(ResponseStatus.ErrorInformation, _
                                                 3, _
                                                 "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                 "storedprocedurename=DomainRegistrationManualPropertyDelete")
                 For Each errorSql As SqlError In er.Errors
                     Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", errorSql.Procedure, errorSql.Number, errorSql.Message))
                 Next
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("An exception occurred while attempting to delete an DomainRegistrationManualPropertyDelete: {0}", er.StackTrace)
+                RetVal.AdvancedErrors = String.Format("An exception occurred while attempting to delete an DomainRegistrationManualPropertyDelete: {0}", er.StackTrace)
 
             Finally
 
@@ -372,7 +372,7 @@ Namespace DomainRegistration
                 End If
 
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateWhoisData", String.Format("DomainRegistrationTemplateEngine for extension {0} loaded whois data succesfully.", DomainExtension))
-                CType(result, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.SuccessInformation, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", DomainExtension)
+                result.SetResponse(ResponseStatus.SuccessInformation, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", DomainExtension)
 
             Catch ex As Exception
 
@@ -380,10 +380,10 @@ Namespace DomainRegistration
                           CLASS_NAME, _
                           "GetDomainRegistrationTemplateWhoisData", _
                           String.Format("The exception {0} occurred while attempting to load Whois data From template.", ex.Message))
-                CType(result, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, _
+                result.SetResponse(ResponseStatus.ErrorInformation, _
                                                     1, _
                                                     "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "Generic")
-                CType(result, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("The following exception occurred while attempting to load Whois data From template: {0}.", ex.StackTrace)
+                result.AdvancedErrors = String.Format("The following exception occurred while attempting to load Whois data From template: {0}.", ex.StackTrace)
 
             End Try
 
@@ -523,14 +523,14 @@ Namespace DomainRegistration
                 End If
 
                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperties", String.Format("DomainRegistrationTemplateEngine for extension {0} loaded succesfully.", DomainExtension))
-                CType(result, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.SuccessInformation, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", DomainExtension)
+                result.SetResponse(ResponseStatus.SuccessInformation, 2, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", DomainExtension)
 
             Catch ex As Exception
 
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperties", "Failed load Domain Extension template file.")
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperties", String.Format("Extension: {0}, Error Number: {1}.", DomainExtension, ex.Message))
-                CType(result, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, 1, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationRegistrarPropertyError")
-                CType(result, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("An exception occurred while attempting to retrieve Domain Extension (Extension: {0} : {1}", DomainExtension, ex.StackTrace)
+                result.SetResponse(ResponseStatus.ErrorInformation, 1, "A3FBE815-F55C-4203-8CAE-F64B666EDC4E", "DomainRegistrationRegistrarPropertyError")
+                result.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve Domain Extension (Extension: {0} : {1}", DomainExtension, ex.StackTrace)
 
             Finally
 
@@ -592,7 +592,7 @@ Namespace DomainRegistration
 
                     dr.Close()
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperties", "The stored procedure DomainRegistrationManualPropertiesGet executed successfully.")
-                    CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.SuccessInformation, _
+                    RetVal.SetResponse(ResponseStatus.SuccessInformation, _
                                                         2, _
                                                         "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                         "storedprocedurename=DomainRegistrationManualPropertiesGet")
@@ -602,14 +602,14 @@ Namespace DomainRegistration
             Catch er As SqlException
 
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperties", "The stored procedure DomainRegistrationManualPropertiesGet failed with the following exceptions...")
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, _
+                RetVal.SetResponse(ResponseStatus.ErrorInformation, _
                                                     3, _
                                                     "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                     "storedprocedurename=DomainRegistrationManualPropertiesGet")
                 For Each errorSql As SqlError In er.Errors
                     Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperties", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", errorSql.Procedure, errorSql.Number, errorSql.Message))
                 Next
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("An exception occurred while attempting to retrieve DomainRegistrationManualPropertiesGet: {0}", er.StackTrace)
+                RetVal.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve DomainRegistrationManualPropertiesGet: {0}", er.StackTrace)
 
             Finally
                 If Not dr Is Nothing Then dr.Dispose()
@@ -668,7 +668,7 @@ Namespace DomainRegistration
 
                     dr.Close()
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperty", "The stored procedure DomainRegistrationManualPropertyGet executed successfully.")
-                    CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.SuccessInformation, _
+                    RetVal.SetResponse(ResponseStatus.SuccessInformation, _
                                                         2, _
                                                         "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                         "storedprocedurename=DomainRegistrationManualPropertyGet")
@@ -678,14 +678,14 @@ Namespace DomainRegistration
             Catch er As SqlException
 
                 Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperty", "The stored procedure DomainRegistrationManualPropertyGet failed with the following exceptions...")
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).SetResponse(ResponseStatus.ErrorInformation, _
+                RetVal.SetResponse(ResponseStatus.ErrorInformation, _
                                                     3, _
                                                     "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic", _
                                                     "storedprocedurename=DomainRegistrationManualPropertyGet")
                 For Each errorSql As SqlError In er.Errors
                     Log.Error("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetDomainRegistrationTemplateProperty", String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", errorSql.Procedure, errorSql.Number, errorSql.Message))
                 Next
-                CType(RetVal, SOLTAVIK.Helm.Response.Response).AdvancedErrors = String.Format("An exception occurred while attempting to retrieve DomainRegistrationManualPropertyGet: {0}", er.StackTrace)
+                RetVal.AdvancedErrors = String.Format("An exception occurred while attempting to retrieve DomainRegistrationManualPropertyGet: {0}", er.StackTrace)
 
             Finally
                 If Not dr Is Nothing Then dr.Dispose()
@@ -807,7 +807,7 @@ Namespace DomainRegistration
                         ' no error is raised.
                         result = CountryEngine.GetInstance.GetCountries(countries)
 
-                        If CType(result, SOLTAVIK.Helm.Response.Response).Status = ResponseStatus.SuccessInformation Then
+                        If result.Status = ResponseStatus.SuccessInformation Then
                             Dim enumeratorValue As EnumeratorValue
 
                             For Each country As Country In countries
