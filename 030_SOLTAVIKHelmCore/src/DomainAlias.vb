@@ -147,11 +147,11 @@ Public NotInheritable Class DomainAlias
         ' Each gate runs in order: base save, licence, permission, change check, parent
         ' status. Each one runs only if the previous one returned status 0.
         Result = MyBase.Save()
-        If Result.Status = 0 Then
+        If Result.Status = ResponseStatus.Success Then
             ' Result is replaced by the licence response, and later SetResponse calls write
             ' into that same object. A failed check is returned unchanged.
             Result = Domain.CheckLicence(LimitCheckEnum.Exceeded)
-            If Result.Status = 0 Then
+            If Result.Status = ResponseStatus.Success Then
                 If PermissionEngine.GetInstance().CheckPermission("UpdateDomainAlias") Then
                     ' When nothing changed, no save is issued but a success response is still
                     ' returned.
@@ -161,23 +161,23 @@ Public NotInheritable Class DomainAlias
                             ' written. Otherwise its response is returned as the result and
                             ' nothing is saved.
                             Result = Me.Parent.CheckStatus()
-                            If Result.Status = 0 Then
+                            If Result.Status = ResponseStatus.Success Then
                                 ' The timestamp is set before the engine save so the stored
                                 ' record carries it.
                                 Me.LastModifiedDateUTC = DateTime.UtcNow
                                 Dim Response As Helm.Response.Result = DomainAliasEngine.GetInstance().Save(Me)
-                                If Response.Status = 0 Then
+                                If Response.Status = ResponseStatus.Success Then
                                     ' The engine returns the stored identifier, which replaces
                                     ' -1 for a new alias and therefore also changes Key.
                                     Me._aliasId = Response.GetInteger
                                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", _
                                         String.Format("Successfully saved Domain Alias Id {0}.", Me._aliasId))
-                                    Result.SetResponse(0, 36, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", _
+                                    Result.SetResponse(ResponseStatus.Success, 36, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", _
                                         String.Format("domainaliasname={0}", Me._aliasName))
                                 Else
                                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", _
                                         String.Format("Failed to save Domain Alias Id {0}.", Me._aliasId))
-                                    Result.SetResponse(1, 36, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", _
+                                    Result.SetResponse(ResponseStatus.Failure, 36, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", _
                                         String.Format("domainaliasname={0}", Me._aliasName))
                                     ' Attach the engine's own response so its failure details
                                     ' reach the caller.
@@ -189,21 +189,21 @@ Public NotInheritable Class DomainAlias
                                 String.Format("The exception {0} occurred while attempting to save the Domain Alias.", ex.Message))
                             ' Any exception during the save becomes a generic error, with the
                             ' stack trace placed in AdvancedErrors rather than thrown.
-                            Result.SetResponse(1, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                            Result.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
                             Result.AdvancedErrors = _
                                 String.Format("The following exception occurred while attempting to save the Domain Alias: {0}.", ex.StackTrace)
                         End Try
                     Else
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", _
                             String.Format("No data has changed for Domain Alias Id {0}. A save is not required.", Me._aliasId))
-                        Result.SetResponse(0, 36, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", _
+                        Result.SetResponse(ResponseStatus.Success, 36, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", _
                             String.Format("domainaliasname={0}", Me._aliasName))
                     End If
                 Else
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Save", _
                         String.Format("The Account Id: {0} has insufficient permissions to save a Domain Alias.", _
                         SystemSetting.CurrentLogin.AccountId))
-                    Result.SetResponse(1, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
+                    Result.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
                 End If
             End If
         End If
@@ -249,13 +249,13 @@ Public NotInheritable Class DomainAlias
             String.Format("Attempting to delete the Domain Alias Id {0}.", Me._aliasId))
         ' Same gate order as Save: base delete, optional licence check, then permission.
         Result = MyBase.Delete()
-        If Result.Status = 0 Then
+        If Result.Status = ResponseStatus.Success Then
             ' Only callers inside this assembly can skip the licence check. When skipped,
             ' Result remains the response from the base Delete.
             If PerformCheck Then
                 Result = Domain.CheckLicence(LimitCheckEnum.Exceeded)
             End If
-            If Result.Status = 0 Then
+            If Result.Status = ResponseStatus.Success Then
                 If PermissionEngine.GetInstance().CheckPermission("UpdateDomainAlias") Then
                     Try
                         Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
@@ -314,7 +314,7 @@ Public NotInheritable Class DomainAlias
                         ' broker call, so the dependencies between main and backup tasks are
                         ' known before anything runs.
                         BrokerResult = CoreEngine.GetInstance().ExecuteBrokerTasks(Tasks)
-                        If BrokerResult.Status = 0 Then
+                        If BrokerResult.Status = ResponseStatus.Success Then
                             ' Now update the domain service usage
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
                                 "Updating the limit usage for the creation of a Domain Alias.")
@@ -331,16 +331,16 @@ Public NotInheritable Class DomainAlias
                         ' The persisted alias record is removed only when both the broker
                         ' tasks and the usage update succeeded; otherwise the record stays and
                         ' an error response is returned.
-                        If BrokerResult.Status = 0 Then
+                        If BrokerResult.Status = ResponseStatus.Success Then
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
                                 String.Format("Successfully deleted Domain Alias Id {0} via the Broker. " & _
                                 "Attempting to delete ", _
                                 Me._aliasId))
                             Dim Response As Helm.Response.Result = DomainAliasEngine.GetInstance().Delete(Me)
-                            If Response.Status = 0 Then
+                            If Response.Status = ResponseStatus.Success Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
                                 String.Format("Successfully deleted Domain Alias Id {0}.", Me._aliasId))
-                                Result.SetResponse(0, 37, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", _
+                                Result.SetResponse(ResponseStatus.Success, 37, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainSuccess", _
                                     String.Format("domainaliasname={0}", Me._aliasName))
                                 ' Marked deleted only after the persistence layer confirms the
                                 ' delete.
@@ -348,14 +348,14 @@ Public NotInheritable Class DomainAlias
                             Else
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
                                     String.Format("Failed to delete Domain Alias Id {0}.", Me._aliasId))
-                                Result.SetResponse(1, 37, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", _
+                                Result.SetResponse(ResponseStatus.Failure, 37, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", _
                                     String.Format("domainaliasname={0}", Me._aliasName))
                                 Result.AppendChild(Response)
                             End If
                         Else
                             Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
                                 String.Format("Failed to delete the Domain Alias Id {0} via the Broker.", Me._aliasId))
-                            Result.SetResponse(1, 37, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", _
+                            Result.SetResponse(ResponseStatus.Failure, 37, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "DomainError", _
                                 String.Format("domainaliasname={0}", Me._aliasName))
                             Result.AppendChild(BrokerResult)
                         End If
@@ -364,7 +364,7 @@ Public NotInheritable Class DomainAlias
                             String.Format("The exception {0} occurred while attempting to delete a Domain Alias.", ex.Message))
                         ' Any exception while building or running tasks becomes a generic
                         ' error, with the stack trace placed in AdvancedErrors.
-                        Result.SetResponse(1, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+                        Result.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
                         Result.AdvancedErrors = _
                             String.Format("The following exception occurred while attempting to delete a Domain Alias: {0}", ex.StackTrace)
                     End Try
@@ -372,7 +372,7 @@ Public NotInheritable Class DomainAlias
                     Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "Delete", _
                         String.Format("The Account Id: {0} has insufficient permissions to delete a Domain Alias.", _
                         SystemSetting.CurrentLogin.AccountId))
-                    Result.SetResponse(1, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
+                    Result.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "SecurityError")
                 End If
             End If
         End If
@@ -446,7 +446,7 @@ Public NotInheritable Class DomainAliasCollection
                     Response = DomainAliasEngine.GetInstance().GetDomainAlias(DomainAliasId, DomainAlias)
                     ' Only a successful response with an actual object is cached. Otherwise
                     ' Nothing is returned.
-                    If Response.Status = 0 AndAlso Not DomainAlias Is Nothing Then
+                    If Response.Status = ResponseStatus.Success AndAlso Not DomainAlias Is Nothing Then
                         Me.Add(DomainAlias)
                     End If
                 End If
