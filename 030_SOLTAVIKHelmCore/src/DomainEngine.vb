@@ -560,7 +560,7 @@ Public NotInheritable Class DomainEngine
         Try
 
             'Check limits.
-            If Not PackageRef Is Nothing AndAlso PackageRef.CheckLimit("MaxDomains", Guid.Empty, 0, 1, CType(0, SOLTAVIK.Base.Enumerators.LimitActionType)) Then
+            If Not PackageRef Is Nothing AndAlso PackageRef.CheckLimit("MaxDomains", Guid.Empty, 0, 1, SOLTAVIK.Base.Enumerators.LimitActionType.Add) Then
 
                 'Notify.
                 SOLTAVIK.Helm.Diagnostics.Log.Debug("SOLTAVIK.Helm.Core.dll", _
