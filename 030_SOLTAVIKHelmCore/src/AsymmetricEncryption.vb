@@ -130,10 +130,8 @@ Friend NotInheritable Class AsymmetricEncryption
       ' Decrypt the base64 encoded EncryptedData
       bData = cryptoServiceProvider.Decrypt(Convert.FromBase64String(EncryptedData), False)
 
-      Dim SRet As String = UnicodeEncoding.Unicode.GetString(bData)
-
       ' Return the unencrypted data
-      Return SRet
+      Return UnicodeEncoding.Unicode.GetString(bData)
 
    End Function
 

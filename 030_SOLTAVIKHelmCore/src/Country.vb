@@ -61,8 +61,7 @@ Public NotInheritable Class Country
         Get
             ' The name is translated on every read through the shared engine. _countryName itself
             ' stays untranslated, and CreateCounty passes that raw value in its message arguments.
-            Dim _translationEngine As Base.TranslationEngine = Base.TranslationEngine.GetInstance
-            Return _translationEngine.Translation.Translate(_countryName)
+            Return Base.TranslationEngine.GetInstance.Translation.Translate(_countryName)
         End Get
     End Property
 
@@ -76,8 +75,7 @@ Public NotInheritable Class Country
         Get
             ' The lookup gets both the county code and this country's code, so a county is found
             ' only within this country.
-            Dim _county As County = Counties.Entry(CountyCode, _countryCode)
-            Return _county
+            Return Counties.Entry(CountyCode, _countryCode)
         End Get
     End Property
 

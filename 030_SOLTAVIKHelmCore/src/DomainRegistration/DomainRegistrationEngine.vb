@@ -1022,8 +1022,7 @@ Namespace DomainRegistration
                     If Not objProperty Is Nothing Then
                         ' Calling ToString on the returned value gives culture-dependent text for
                         ' dates and numbers, and that text is what the registrar module receives.
-                        Dim objReturnValue = objProperty.GetValue(DomainRegistrationObj, Nothing)
-                        strValue = Convert.ToString(objReturnValue)
+                        strValue = Convert.ToString(objProperty.GetValue(DomainRegistrationObj, Nothing))
                     Else
                         strValue = ParameterName
                     End If
@@ -1035,8 +1034,7 @@ Namespace DomainRegistration
                 If Not RegistrarObj Is Nothing Then
                     objProperty = RegistrarObj.GetType().GetProperty(ParameterName, BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
                     If Not objProperty Is Nothing Then
-                        Dim objReturnValue = objProperty.GetValue(RegistrarObj, Nothing)
-                        strValue = Convert.ToString(objReturnValue)
+                        strValue = Convert.ToString(objProperty.GetValue(RegistrarObj, Nothing))
                     Else
                         strValue = ParameterName
                     End If
@@ -1051,8 +1049,7 @@ Namespace DomainRegistration
                 If Not DomainRegistrationExtPeriodObj Is Nothing Then
                     objProperty = DomainRegistrationExtPeriodObj.GetType().GetProperty(ParameterName, BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
                     If Not objProperty Is Nothing Then
-                        Dim objReturnValue = objProperty.GetValue(DomainRegistrationExtPeriodObj, Nothing)
-                        strValue = Convert.ToString(objReturnValue)
+                        strValue = Convert.ToString(objProperty.GetValue(DomainRegistrationExtPeriodObj, Nothing))
                     Else
                         strValue = ParameterName
                     End If

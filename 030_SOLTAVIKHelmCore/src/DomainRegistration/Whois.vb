@@ -105,8 +105,7 @@ Namespace DomainRegistration
                 Dim eventMsg As Byte() = System.Text.Encoding.ASCII.GetBytes(_DomainName & eol)
                 Dim response As String
 
-                Dim specialStream As Stream = client.GetStream()
-                specialStream.Write(eventMsg, 0, eventMsg.Length)
+                client.GetStream().Write(eventMsg, 0, eventMsg.Length)
                 Dim cRead As New StreamReader(client.GetStream(), System.Text.Encoding.ASCII)
 
                 ' ReadToEnd returns only when the server closes the connection, which WHOIS
