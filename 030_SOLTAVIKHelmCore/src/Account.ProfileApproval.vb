@@ -275,7 +275,6 @@ Partial Public NotInheritable Class Account
     ''' <param name="PlanTemplateRef"></param>
     ''' <returns></returns>
     ''' <remarks>
-    '''     7/10/2008 - EDTWO-95 Implement permissions in Core.
     ''' </remarks>
     Public Function CreatePlanTemplate(ByVal TemplateName As String, ByRef PlanTemplateRef As PlanTemplate) As SOLTAVIK.Helm.Response.Result
 

@@ -512,7 +512,7 @@ Namespace DomainRegistration
                     ' Registrations without an expiry date are skipped. The comparison is strict,
                     ' so an expiry equal to the selection instant is not picked.
                     If (objDomainRegistration.ExpiryDate.HasValue AndAlso (objDomainRegistration.ExpiryDate.Value < SelectionDate)) Then
-                        'If the DomainRegistration Account is a child Account do not set AwaitingRenewalPayment yet...bug 6117 (if parent goes through renewal process don't set children yet).
+                        'If the DomainRegistration Account is a child Account do not set AwaitingRenewalPayment yet (if parent goes through renewal process don't set children yet).
                         If objDomainRegistration.ChildAccountId = -1 AndAlso (objDomainRegistration.Status = DomainRegistrationStatusEnum.Active OrElse objDomainRegistration.Status = DomainRegistrationStatusEnum.AwaitingInformationUpdateProcessing) Then
                             'Only do this if we are processing a parent account..Children handled via Transaction creation
                             objDomainRegistration.Status = DomainRegistrationStatusEnum.AwaitingRenewalPayment
