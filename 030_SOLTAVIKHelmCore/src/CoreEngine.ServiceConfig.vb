@@ -36,11 +36,11 @@ Partial Public NotInheritable Class CoreEngine
   Friend Shared Function AddServiceToConfigFile(ByRef ParentServerRef As Server, ByVal ServiceGuid As Guid, ByVal Version As String, ByVal IsRefreshRequired As Boolean, ByVal IsForcedRefresh As Boolean, ByVal LastSynchronisedDateUTC As Long) As Result
 
     ' Declare variables.
-    Dim utcResult As New Result
-    Dim utcServicesNode As XmlNode = Nothing
-    Dim utcServiceNode As XmlNode = Nothing
-    Dim utcServerNode As XmlNode = Nothing
-    Dim utcAttr As XmlAttribute = Nothing
+    Dim actionResponse As New Result
+    Dim servicesNode As XmlNode = Nothing
+    Dim serviceNode As XmlNode = Nothing
+    Dim serverNode As XmlNode = Nothing
+    Dim serviceAttribute As XmlAttribute = Nothing
 
     Try
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceToConfigFile", String.Format("Attempting to add Service with parameters (Guid: {0}, Version: {1}, Refresh Required: {2}, Forced Refresh: {3}, Last Synchronised Date: {4}).", _
@@ -55,70 +55,70 @@ Partial Public NotInheritable Class CoreEngine
       If Not ControlServerConfigDocument Is Nothing Then
 
         ' The server must already exist in the document under its CommunicationIp. Only the
-        ' services container is created on demand here. An unknown server leaves utcServerNode
+        ' services container is created on demand here. An unknown server leaves serverNode
         ' as Nothing, and the next line throws into the handler, which returns failure code 1.
-        utcServerNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']", ParentServerRef.CommunicationIp))
-        utcServicesNode = utcServerNode.SelectSingleNode("./services")
+        serverNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']", ParentServerRef.CommunicationIp))
+        servicesNode = serverNode.SelectSingleNode("./services")
 
         ' Check if the services node exists
-        If utcServicesNode Is Nothing Then
+        If servicesNode Is Nothing Then
 
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceToConfigFile", "Creating services node.")
 
           ' The services container is created on first use, so the first Service added to a
           ' server needs no prepared structure.
-          utcServicesNode = ControlServerConfigDocument.CreateElement("services")
-          utcServerNode.AppendChild(utcServicesNode)
+          servicesNode = ControlServerConfigDocument.CreateElement("services")
+          serverNode.AppendChild(servicesNode)
 
         End If
 
         ' Find the Service node
-        utcServiceNode = utcServicesNode.SelectSingleNode(String.Format("./service[@Guid='{0}']", ServiceGuid.ToString().ToUpper()))
+        serviceNode = servicesNode.SelectSingleNode(String.Format("./service[@Guid='{0}']", ServiceGuid.ToString().ToUpper()))
 
         ' The match is on Guid alone, not Version, so adding a Service that is already present
         ' with another version rewrites that node in place instead of adding a second service
         ' node for the same Guid.
-        If utcServiceNode Is Nothing Then
+        If serviceNode Is Nothing Then
 
           ' Service is not defined in the configuration document
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceToConfigFile", String.Format("Adding Service (Guid: {0}, Version: {1}) to Service Node (Ip Address: {2}, NetBios Name: {3}).", ServiceGuid.ToString().ToUpper(), Version, ParentServerRef.CommunicationIp, ParentServerRef.Name))
 
-          utcServiceNode = ControlServerConfigDocument.CreateElement("service")
+          serviceNode = ControlServerConfigDocument.CreateElement("service")
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("Guid")
+          serviceAttribute = ControlServerConfigDocument.CreateAttribute("Guid")
           ' Guids are always written upper-cased, and every lookup in this class upper-cases its
           ' Guid too. XPath string comparison is case-sensitive, so a lower-case Guid in the
           ' document would never match.
-          utcAttr.Value = ServiceGuid.ToString().ToUpper()
-          utcServiceNode.Attributes.Append(utcAttr)
+          serviceAttribute.Value = ServiceGuid.ToString().ToUpper()
+          serviceNode.Attributes.Append(serviceAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("Version")
-          utcAttr.Value = Version
-          utcServiceNode.Attributes.Append(utcAttr)
+          serviceAttribute = ControlServerConfigDocument.CreateAttribute("Version")
+          serviceAttribute.Value = Version
+          serviceNode.Attributes.Append(serviceAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("IsRefreshRequired")
+          serviceAttribute = ControlServerConfigDocument.CreateAttribute("IsRefreshRequired")
           ' Boolean.ToString writes "True" or "False", and that is the text kept in the
           ' document.
-          utcAttr.Value = IsRefreshRequired.ToString()
-          utcServiceNode.Attributes.Append(utcAttr)
+          serviceAttribute.Value = IsRefreshRequired.ToString()
+          serviceNode.Attributes.Append(serviceAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("IsForcedRefresh")
-          utcAttr.Value = IsForcedRefresh.ToString()
-          utcServiceNode.Attributes.Append(utcAttr)
+          serviceAttribute = ControlServerConfigDocument.CreateAttribute("IsForcedRefresh")
+          serviceAttribute.Value = IsForcedRefresh.ToString()
+          serviceNode.Attributes.Append(serviceAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("LastSynchronisedDate")
+          serviceAttribute = ControlServerConfigDocument.CreateAttribute("LastSynchronisedDate")
           ' A value of -1 is the sentinel for a Service that has never been synchronised and is
           ' stored as an empty attribute. Any other value, including 0, is stored as its decimal
           ' text, so 5 is written as "5". The update branch below keeps the same rule.
           If LastSynchronisedDateUTC = -1 Then
-            utcAttr.Value = String.Empty
+            serviceAttribute.Value = String.Empty
           Else
-            utcAttr.Value = LastSynchronisedDateUTC.ToString()
+            serviceAttribute.Value = LastSynchronisedDateUTC.ToString()
           End If
 
-          utcServiceNode.Attributes.Append(utcAttr)
+          serviceNode.Attributes.Append(serviceAttribute)
 
-          utcServicesNode.AppendChild(utcServiceNode)
+          servicesNode.AppendChild(serviceNode)
 
         Else
 
@@ -129,14 +129,14 @@ Partial Public NotInheritable Class CoreEngine
           ' IsForcedRefresh and LastSynchronisedDate. A missing attribute makes Attributes()
           ' return Nothing, and the resulting exception returns failure code 1. The Guid
           ' attribute is never changed.
-          utcServiceNode.Attributes("Version").Value = Version
-          utcServiceNode.Attributes("IsRefreshRequired").Value = IsRefreshRequired.ToString()
-          utcServiceNode.Attributes("IsForcedRefresh").Value = IsForcedRefresh.ToString()
+          serviceNode.Attributes("Version").Value = Version
+          serviceNode.Attributes("IsRefreshRequired").Value = IsRefreshRequired.ToString()
+          serviceNode.Attributes("IsForcedRefresh").Value = IsForcedRefresh.ToString()
 
           If LastSynchronisedDateUTC = -1 Then
-            utcServiceNode.Attributes("LastSynchronisedDate").Value = String.Empty
+            serviceNode.Attributes("LastSynchronisedDate").Value = String.Empty
           Else
-            utcServiceNode.Attributes("LastSynchronisedDate").Value = LastSynchronisedDateUTC.ToString()
+            serviceNode.Attributes("LastSynchronisedDate").Value = LastSynchronisedDateUTC.ToString()
           End If
 
 
@@ -149,22 +149,22 @@ Partial Public NotInheritable Class CoreEngine
         ' Success code 23, and code 24 when no document is loaded. Changes go to the in-memory
         ' document only, since nothing in this method writes it to
         ' ControlServerDocumentLocation.
-        utcResult.SetResponse(ResponseStatus.Success, 23, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Success, 23, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
 
       Else
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceToConfigFile", String.Format("The Control Server configuration document {0} does not exist.", ControlServerDocumentLocation))
-        utcResult.SetResponse(ResponseStatus.Failure, 24, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Failure, 24, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
       End If
 
     Catch ex As Exception
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceToConfigFile", String.Format("The exception {0} occurred while attempting to add the Service (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}", ex.Message, ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
       ' Code 1 is the shared exception code across these methods. AdvancedErrors carries the
       ' stack trace, while the log entry carries the message.
-      utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-      utcResult.AdvancedErrors = String.Format("An exception occurred while attempting add the Service (Guid: {0}, Version: {1}) to the Control Server Configuation document at {2}: {3}", ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
+      actionResponse.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+      actionResponse.AdvancedErrors = String.Format("An exception occurred while attempting add the Service (Guid: {0}, Version: {1}) to the Control Server Configuation document at {2}: {3}", ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
     End Try
 
-    Return utcResult
+    Return actionResponse
 
   End Function
 
@@ -177,8 +177,8 @@ Partial Public NotInheritable Class CoreEngine
   Friend Function RemoveServiceFromConfigFile(ByRef ParentServerRef As Server, ByVal ServiceGuid As Guid, ByVal Version As String) As Result
 
     ' Declare variables.
-    Dim utcResult As New Result
-    Dim utcServiceNode As XmlNode = Nothing
+    Dim actionResponse As New Result
+    Dim serviceNode As XmlNode = Nothing
     Dim isRemoved As Boolean = False
 
     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceFromConfigFile", String.Format("Attempting removal of Service (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ServiceGuid.ToString().ToUpper(), Version))
@@ -187,14 +187,14 @@ Partial Public NotInheritable Class CoreEngine
 
       If Not ControlServerConfigDocument Is Nothing Then
 
-        utcServiceNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}' and @Version='{2}']", ParentServerRef.CommunicationIp, ServiceGuid.ToString().ToUpper(), Version))
+        serviceNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}' and @Version='{2}']", ParentServerRef.CommunicationIp, ServiceGuid.ToString().ToUpper(), Version))
 
-        If utcServiceNode Is Nothing Then
+        If serviceNode Is Nothing Then
           isRemoved = True
         Else
           ' Only the service node is removed. An empty services container stays under the
           ' server.
-          utcServiceNode.ParentNode.RemoveChild(utcServiceNode)
+          serviceNode.ParentNode.RemoveChild(serviceNode)
           isRemoved = True
         End If
 
@@ -202,19 +202,19 @@ Partial Public NotInheritable Class CoreEngine
 
       If isRemoved Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceFromConfigFile", String.Format("Successfully removed Service (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ServiceGuid.ToString().ToUpper(), Version))
-        utcResult.SetResponse(ResponseStatus.Success, 25, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Success, 25, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
       Else
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceFromConfigFile", String.Format("Failed to remove Service (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ServiceGuid.ToString().ToUpper(), Version))
-        utcResult.SetResponse(ResponseStatus.Failure, 26, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Failure, 26, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
       End If
 
     Catch ex As Exception
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Service (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}.", ex.Message, ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
-      utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-      utcResult.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}: {4}", ex.Message, ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
+      actionResponse.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+      actionResponse.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}: {4}", ex.Message, ServiceGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
     End Try
 
-    Return utcResult
+    Return actionResponse
 
   End Function
 
@@ -237,11 +237,11 @@ Partial Public NotInheritable Class CoreEngine
   Friend Shared Function AddServiceExtensionToConfigFile(ByRef ParentServiceRef As Service, ByVal ServiceExtensionGuid As Guid, ByVal Version As String, ByVal IsRefreshRequired As Boolean, ByVal IsForcedRefresh As Boolean, ByVal LastSynchronisedDateUTC As Long) As Result
 
     ' Declare variables.
-    Dim utcResult As New Result
-    Dim utcServiceExtensionsNode As XmlNode = Nothing
-    Dim utcServiceExtensionNode As XmlNode = Nothing
-    Dim utcServiceNode As XmlNode = Nothing
-    Dim utcAttr As XmlAttribute = Nothing
+    Dim actionResponse As New Result
+    Dim serviceExtensionsNode As XmlNode = Nothing
+    Dim serviceExtensionNode As XmlNode = Nothing
+    Dim serviceNode As XmlNode = Nothing
+    Dim serviceExtensionAttribute As XmlAttribute = Nothing
 
     Try
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceExtensionToConfigFile", String.Format("Attempting to add Service Extension with parameters (Guid: {0}, Version: {1}, Refresh Required: {2}, Forced Refresh: {3}, Last Synchronised Date: {4}).", _
@@ -254,62 +254,62 @@ Partial Public NotInheritable Class CoreEngine
       If Not ControlServerConfigDocument Is Nothing Then
 
         ' The parent service is found by its Guid alone under the parent server's
-        ' CommunicationIp. If either is absent, utcServiceNode is Nothing and the next line
+        ' CommunicationIp. If either is absent, serviceNode is Nothing and the next line
         ' throws, ending in failure code 1. A Service has to be added before its extensions.
-        utcServiceNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}']", ParentServiceRef.ParentServer.CommunicationIp, ParentServiceRef.ProviderGuid.ToString().ToUpper()))
-        utcServiceExtensionsNode = utcServiceNode.SelectSingleNode("./service_extensions")
+        serviceNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}']", ParentServiceRef.ParentServer.CommunicationIp, ParentServiceRef.ProviderGuid.ToString().ToUpper()))
+        serviceExtensionsNode = serviceNode.SelectSingleNode("./service_extensions")
 
         ' Check if the service_extensions node exists
-        If utcServiceExtensionsNode Is Nothing Then
+        If serviceExtensionsNode Is Nothing Then
 
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceExtensionToConfigFile", "Creating service_extensions node.")
 
           ' The service_extensions container is created under the service node on first use.
-          utcServiceExtensionsNode = ControlServerConfigDocument.CreateElement("service_extensions")
-          utcServiceNode.AppendChild(utcServiceExtensionsNode)
+          serviceExtensionsNode = ControlServerConfigDocument.CreateElement("service_extensions")
+          serviceNode.AppendChild(serviceExtensionsNode)
 
         End If
 
         ' Find the Service Extension node
-        utcServiceExtensionNode = utcServiceExtensionsNode.SelectSingleNode(String.Format("./service_extension[@Guid='{0}']", ServiceExtensionGuid.ToString().ToUpper()))
+        serviceExtensionNode = serviceExtensionsNode.SelectSingleNode(String.Format("./service_extension[@Guid='{0}']", ServiceExtensionGuid.ToString().ToUpper()))
 
         ' As with Services, an extension is matched by Guid only, so a new Version overwrites
         ' the existing extension node.
-        If utcServiceExtensionNode Is Nothing Then
+        If serviceExtensionNode Is Nothing Then
 
           ' Service Extension is not defined in the configuration document
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceExtensionToConfigFile", String.Format("Adding Service Extension (Guid: {0}, Version: {1}) to Service Node (Guid: {2}, Version: {3}).", ServiceExtensionGuid.ToString().ToUpper(), Version, ParentServiceRef.ProviderGuid.ToString().ToUpper(), ParentServiceRef.Version))
 
-          utcServiceExtensionNode = ControlServerConfigDocument.CreateElement("service_extension")
+          serviceExtensionNode = ControlServerConfigDocument.CreateElement("service_extension")
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("Guid")
-          utcAttr.Value = ServiceExtensionGuid.ToString().ToUpper()
-          utcServiceExtensionNode.Attributes.Append(utcAttr)
+          serviceExtensionAttribute = ControlServerConfigDocument.CreateAttribute("Guid")
+          serviceExtensionAttribute.Value = ServiceExtensionGuid.ToString().ToUpper()
+          serviceExtensionNode.Attributes.Append(serviceExtensionAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("Version")
-          utcAttr.Value = Version
-          utcServiceExtensionNode.Attributes.Append(utcAttr)
+          serviceExtensionAttribute = ControlServerConfigDocument.CreateAttribute("Version")
+          serviceExtensionAttribute.Value = Version
+          serviceExtensionNode.Attributes.Append(serviceExtensionAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("IsRefreshRequired")
-          utcAttr.Value = IsRefreshRequired.ToString()
-          utcServiceExtensionNode.Attributes.Append(utcAttr)
+          serviceExtensionAttribute = ControlServerConfigDocument.CreateAttribute("IsRefreshRequired")
+          serviceExtensionAttribute.Value = IsRefreshRequired.ToString()
+          serviceExtensionNode.Attributes.Append(serviceExtensionAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("IsForcedRefresh")
-          utcAttr.Value = IsForcedRefresh.ToString()
-          utcServiceExtensionNode.Attributes.Append(utcAttr)
+          serviceExtensionAttribute = ControlServerConfigDocument.CreateAttribute("IsForcedRefresh")
+          serviceExtensionAttribute.Value = IsForcedRefresh.ToString()
+          serviceExtensionNode.Attributes.Append(serviceExtensionAttribute)
 
-          utcAttr = ControlServerConfigDocument.CreateAttribute("LastSynchronisedDate")
+          serviceExtensionAttribute = ControlServerConfigDocument.CreateAttribute("LastSynchronisedDate")
           ' The -1 sentinel is stored as an empty LastSynchronisedDate, the same as for
           ' Services.
           If LastSynchronisedDateUTC = -1 Then
-            utcAttr.Value = String.Empty
+            serviceExtensionAttribute.Value = String.Empty
           Else
-            utcAttr.Value = LastSynchronisedDateUTC.ToString()
+            serviceExtensionAttribute.Value = LastSynchronisedDateUTC.ToString()
           End If
 
-          utcServiceExtensionNode.Attributes.Append(utcAttr)
+          serviceExtensionNode.Attributes.Append(serviceExtensionAttribute)
 
-          utcServiceExtensionsNode.AppendChild(utcServiceExtensionNode)
+          serviceExtensionsNode.AppendChild(serviceExtensionNode)
 
         Else
 
@@ -318,14 +318,14 @@ Partial Public NotInheritable Class CoreEngine
 
           ' The update path expects all four attributes to be present. A missing one raises an
           ' exception and returns failure code 1.
-          utcServiceExtensionNode.Attributes("Version").Value = Version
-          utcServiceExtensionNode.Attributes("IsRefreshRequired").Value = IsRefreshRequired.ToString()
-          utcServiceExtensionNode.Attributes("IsForcedRefresh").Value = IsForcedRefresh.ToString()
+          serviceExtensionNode.Attributes("Version").Value = Version
+          serviceExtensionNode.Attributes("IsRefreshRequired").Value = IsRefreshRequired.ToString()
+          serviceExtensionNode.Attributes("IsForcedRefresh").Value = IsForcedRefresh.ToString()
 
           If LastSynchronisedDateUTC = -1 Then
-            utcServiceExtensionNode.Attributes("LastSynchronisedDate").Value = String.Empty
+            serviceExtensionNode.Attributes("LastSynchronisedDate").Value = String.Empty
           Else
-            utcServiceExtensionNode.Attributes("LastSynchronisedDate").Value = LastSynchronisedDateUTC.ToString()
+            serviceExtensionNode.Attributes("LastSynchronisedDate").Value = LastSynchronisedDateUTC.ToString()
           End If
 
 
@@ -337,20 +337,20 @@ Partial Public NotInheritable Class CoreEngine
 
         ' Success code 27, and code 28 when no document is loaded. Exceptions return code 1, the
         ' same as in the other methods.
-        utcResult.SetResponse(ResponseStatus.Success, 27, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Success, 27, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
 
       Else
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceExtensionToConfigFile", String.Format("The Control Server configuration document {0} does not exist.", ControlServerDocumentLocation))
-        utcResult.SetResponse(ResponseStatus.Failure, 28, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Failure, 28, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
       End If
 
     Catch ex As Exception
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "AddServiceExtensionToConfigFile", String.Format("The exception {0} occurred while attempting add the Service Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}.", ex.Message, ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
-      utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-      utcResult.AdvancedErrors = String.Format("An exception occurred while attempting add the Service Extension (Guid: {0}, Version: {1}) to the Control Server Configuation document at {2}: {3}", ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
+      actionResponse.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+      actionResponse.AdvancedErrors = String.Format("An exception occurred while attempting add the Service Extension (Guid: {0}, Version: {1}) to the Control Server Configuation document at {2}: {3}", ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
     End Try
 
-    Return utcResult
+    Return actionResponse
 
   End Function
 
@@ -362,8 +362,8 @@ Partial Public NotInheritable Class CoreEngine
   Friend Function RemoveServiceExtensionFromConfigFile(ByRef ParentServiceRef As Service, ByVal ServiceExtensionGuid As Guid, ByVal Version As String) As Result
 
     ' Declare variables.
-    Dim utcResult As New Result
-    Dim utcServiceExtensionNode As XmlNode = Nothing
+    Dim actionResponse As New Result
+    Dim serviceExtensionNode As XmlNode = Nothing
     Dim isRemoved As Boolean = False
 
     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceExtensionFromConfigFile", String.Format("Attempting removal of Service Extension (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ServiceExtensionGuid.ToString().ToUpper(), Version))
@@ -375,14 +375,14 @@ Partial Public NotInheritable Class CoreEngine
         ' Both the parent service's Version and the extension's Version must match exactly. If
         ' the parent's Version in the document differs from ParentServiceRef.Version, nothing is
         ' found and the call still reports success code 29.
-        utcServiceExtensionNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}' and @Version='{2}']/service_extensions/service_extension[@Guid='{3}' and @Version='{4}']", ParentServiceRef.ParentServer.CommunicationIp, ParentServiceRef.ProviderGuid.ToString().ToUpper(), ParentServiceRef.Version, ServiceExtensionGuid.ToString().ToUpper(), Version))
+        serviceExtensionNode = ControlServerConfigDocument.SelectSingleNode(String.Format("//control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}' and @Version='{2}']/service_extensions/service_extension[@Guid='{3}' and @Version='{4}']", ParentServiceRef.ParentServer.CommunicationIp, ParentServiceRef.ProviderGuid.ToString().ToUpper(), ParentServiceRef.Version, ServiceExtensionGuid.ToString().ToUpper(), Version))
 
-        If utcServiceExtensionNode Is Nothing Then
+        If serviceExtensionNode Is Nothing Then
           isRemoved = True
         Else
           ' Only the extension node is removed. An empty service_extensions container stays
           ' under the service.
-          utcServiceExtensionNode.ParentNode.RemoveChild(utcServiceExtensionNode)
+          serviceExtensionNode.ParentNode.RemoveChild(serviceExtensionNode)
           isRemoved = True
         End If
 
@@ -390,19 +390,19 @@ Partial Public NotInheritable Class CoreEngine
 
       If isRemoved Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceExtensionFromConfigFile", String.Format("Successfully removed Service Extension (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ServiceExtensionGuid.ToString().ToUpper(), Version))
-        utcResult.SetResponse(ResponseStatus.Success, 29, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Success, 29, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
       Else
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceExtensionFromConfigFile", String.Format("Failed to remove Service Extension (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ServiceExtensionGuid.ToString().ToUpper(), Version))
-        utcResult.SetResponse(ResponseStatus.Failure, 30, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+        actionResponse.SetResponse(ResponseStatus.Failure, 30, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
       End If
 
     Catch ex As Exception
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "RemoveServiceExtensionFromConfigFile", String.Format("The exception {0} occurred while attempting remove the Service Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}.", ex.Message, ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation))
-      utcResult.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
-      utcResult.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}: {4}", ex.Message, ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
+      actionResponse.SetResponse(ResponseStatus.Failure, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "Generic")
+      actionResponse.AdvancedErrors = String.Format("The exception {0} occurred while attempting remove the Service Extension (Guid: {1}, Version: {2}) from the Control Server Configuation document at {3}: {4}", ex.Message, ServiceExtensionGuid.ToString().ToUpper(), Version, ControlServerDocumentLocation, ex.StackTrace)
     End Try
 
-    Return utcResult
+    Return actionResponse
 
   End Function
 
@@ -420,7 +420,7 @@ Partial Public NotInheritable Class CoreEngine
   Friend Function GetServerFromConfigFile(ByVal IpAddress As String) As XmlNode
 
     ' Declare variables.
-    Dim utcServerNode As XmlNode = Nothing
+    Dim serverNode As XmlNode = Nothing
 
     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerFromConfigFile", String.Format("Retrieving Server with Ip Address {0} from the Control Server Configuration document.", IpAddress))
 
@@ -431,9 +431,9 @@ Partial Public NotInheritable Class CoreEngine
 
         ' The path is relative. Selected from the document node, its first step matches the root
         ' element control_panel_configuration.
-        utcServerNode = ControlServerConfigDocument.SelectSingleNode(String.Format("control_panel_configuration/servers/server[@IpAddress='{0}']", IpAddress))
+        serverNode = ControlServerConfigDocument.SelectSingleNode(String.Format("control_panel_configuration/servers/server[@IpAddress='{0}']", IpAddress))
 
-        If utcServerNode Is Nothing Then
+        If serverNode Is Nothing Then
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerFromConfigFile", "Unable to find a matching Server in the Control Server Configuration document.")
         Else
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerFromConfigFile", "Found a matching Server in the Control Server Configuration document.")
@@ -449,7 +449,7 @@ Partial Public NotInheritable Class CoreEngine
 
     ' Nothing is returned in three cases: no match, a missing file, or an exception. The caller
     ' cannot tell these apart from the return value.
-    Return utcServerNode
+    Return serverNode
 
   End Function
 
@@ -463,7 +463,7 @@ Partial Public NotInheritable Class CoreEngine
   Friend Function GetServerExtensionFromConfigFile(ByRef ServerRef As Server, ByVal ExtensionGuid As Guid, ByVal ExtensionVersion As String) As XmlNode
 
     ' Declare variables.
-    Dim utcExtensionNode As XmlNode = Nothing
+    Dim serverExtensionNode As XmlNode = Nothing
 
     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerExtensionFromConfigFile", String.Format("Retrieving Server Extension (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ExtensionGuid.ToString().ToUpper(), ExtensionVersion))
 
@@ -472,9 +472,9 @@ Partial Public NotInheritable Class CoreEngine
 
         ' Server extensions are matched on both Guid and exact Version, and the Guid must be
         ' upper-cased to match how it is stored.
-        utcExtensionNode = ControlServerConfigDocument.SelectSingleNode(String.Format("control_panel_configuration/servers/server[@IpAddress='{0}']/server_extensions/server_extension[@Guid='{1}' and @Version='{2}']", ServerRef.CommunicationIp, ExtensionGuid.ToString().ToUpper(), ExtensionVersion))
+        serverExtensionNode = ControlServerConfigDocument.SelectSingleNode(String.Format("control_panel_configuration/servers/server[@IpAddress='{0}']/server_extensions/server_extension[@Guid='{1}' and @Version='{2}']", ServerRef.CommunicationIp, ExtensionGuid.ToString().ToUpper(), ExtensionVersion))
 
-        If utcExtensionNode Is Nothing Then
+        If serverExtensionNode Is Nothing Then
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerExtensionFromConfigFile", "Unable to find a matching Server Extension in the Control Server Configuration document.")
         Else
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerExtensionFromConfigFile", "Found a matching Server Extension in the Control Server Configuration document.")
@@ -488,7 +488,7 @@ Partial Public NotInheritable Class CoreEngine
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServerExtensionFromConfigFile", String.Format("The exception {0} occurred while attempting to retrieve a Server Extension from the Control Server Configuration document.", ex.Message))
     End Try
 
-    Return utcExtensionNode
+    Return serverExtensionNode
 
   End Function
 
@@ -502,7 +502,7 @@ Partial Public NotInheritable Class CoreEngine
   Friend Function GetServiceFromConfigFile(ByRef ParentServerRef As Server, ByVal ServiceGuid As Guid, ByVal Version As String) As XmlNode
 
     ' Declare variables.
-    Dim utcServiceNode As XmlNode = Nothing
+    Dim serviceNode As XmlNode = Nothing
 
     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServiceFromConfigFile", String.Format("Retrieving Service (Guid: {0}, Version: {1}) from the Control Server Configuration document.", ServiceGuid.ToString().ToUpper(), Version))
 
@@ -511,9 +511,9 @@ Partial Public NotInheritable Class CoreEngine
 
         ' Both the Service Guid and the Version must match. This differs from
         ' AddServiceToConfigFile, which matches on Guid alone.
-        utcServiceNode = ControlServerConfigDocument.SelectSingleNode(String.Format("control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}' and @Version='{2}']", ParentServerRef.CommunicationIp, ServiceGuid.ToString().ToUpper(), Version))
+        serviceNode = ControlServerConfigDocument.SelectSingleNode(String.Format("control_panel_configuration/servers/server[@IpAddress='{0}']/services/service[@Guid='{1}' and @Version='{2}']", ParentServerRef.CommunicationIp, ServiceGuid.ToString().ToUpper(), Version))
 
-        If utcServiceNode Is Nothing Then
+        If serviceNode Is Nothing Then
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServiceFromConfigFile", "Unable to find a matching Service in the Control Server Configuration document.")
         Else
           Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServiceFromConfigFile", "Found a matching Service in the Control Server Configuration document.")
@@ -527,7 +527,7 @@ Partial Public NotInheritable Class CoreEngine
       Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "GetServiceFromConfigFile", String.Format("The exception {0} occurred while attempting to retrieve a Service from the Control Server Configuration document.", ex.Message))
     End Try
 
-    Return utcServiceNode
+    Return serviceNode
 
   End Function
 
