@@ -665,7 +665,7 @@ Public NotInheritable Class DomainEngine
                             lobPrimaryDnsServiceTask = lobTask
 
                             'Now create the NS records.
-                            For Each ugoNameServer In lopService.NameServers(True, _
+                            For Each lopNameServer In lopService.NameServers(True, _
                                                                              lsNameServerMask)
 
                                 'Add Name Servers.
@@ -673,7 +673,7 @@ Public NotInheritable Class DomainEngine
                                 ' Each name server gets its own collection, so every
                                 ' CreateNSRecord task carries a single RecordData value.
                                 lobNameServerParameters.AddRange(lobPrimaryDnsServiceParameters)
-                                lobNameServerParameters.Add("RecordData", ugoNameServer.Name)
+                                lobNameServerParameters.Add("RecordData", lopNameServer.Name)
                                 lobTask = New Task((lobTasks.Count + 1).ToString, "CreateNSRecord", lopService, lobNameServerParameters, lobPrimaryDnsServiceProperties)
                                 lobTask.SetOnlineService(DomainRef)
                                 lobTasks.Add(lobTask)
@@ -1023,14 +1023,14 @@ Public NotInheritable Class DomainEngine
                     lobTasks.Add(lobTask)
 
                     'Now create the NS records.
-                    For Each ugoNameServer In lopDnsService.NameServers(True, _
+                    For Each lopNameServer In lopDnsService.NameServers(True, _
                                                                         DomainRef.ParentPlanTemplate.ParentAccount.GetNameServerMask())
 
                         'Add Name Servers.
                         lobParameters = New ParameterPropertyCollection()
                         ' Each NS task gets a new collection holding only RecordData.
                         ' DomainName is not added here.
-                        lobParameters.Add("RecordData", ugoNameServer.Name)
+                        lobParameters.Add("RecordData", lopNameServer.Name)
                         lobTaskDependency = New Task((lobTasks.Count + 1).ToString, "CreateNSRecord", lopDnsService, lobParameters, lobProps)
                         lobTaskDependency.SetOnlineService(DomainRef)
                         lobTasks.Add(lobTaskDependency)
@@ -1093,26 +1093,26 @@ Public NotInheritable Class DomainEngine
                     For Each lopService In ServicesRef
 
                         'Create A and CName records.
-                        For Each ugoTemplate As ServiceDnsTemplate In lopService.DnsTemplates
+                        For Each lopTemplate As ServiceDnsTemplate In lopService.DnsTemplates
 
                             'Create params.
                             lobParameters = New ParameterPropertyCollection()
                             ' lsBuilder is shared by both loops. It must be empty when each
                             ' template starts, or record data from the previous template would
                             ' be joined onto this one.
-                            lsBuilder.Append(ugoTemplate.DnsRecordData)
+                            lsBuilder.Append(lopTemplate.DnsRecordData)
                             ' A template with empty record data is skipped, and no record task
                             ' is queued for it.
                             If lsBuilder.Length <> 0 Then
 
-                                lobParameters.Add("RecordName", ugoTemplate.DnsRecordName)
+                                lobParameters.Add("RecordName", lopTemplate.DnsRecordName)
                                 lobParameters.Add("RecordData", lsBuilder.ToString())
                                 ' The Overwrite parameter is only present when it is True. It
                                 ' is never sent as "False".
                                 If Overwrite Then lobParameters.Add("Overwrite", "True")
                                 CreateZoneRecordTask(DnsZoneActionEnum.Create, _
                                                      DomainRef, _
-                                                     DirectCast(ugoTemplate, Template), _
+                                                     DirectCast(lopTemplate, Template), _
                                                      lopDnsService, _
                                                      lobTasks, _
                                                      lobParameters, _
@@ -1382,13 +1382,13 @@ Public NotInheritable Class DomainEngine
                 For Each lopService In ServicesRef
 
                     'root checks
-                    For Each ugoTemplate As ServiceDnsTemplate In lopService.DnsTemplates
+                    For Each lopTemplate As ServiceDnsTemplate In lopService.DnsTemplates
 
                         ' The record name is inserted into the XPath as it stands, inside
                         ' single quotes.
-                        lopNode = Zone.SelectSingleNode(String.Format("Zone/{0}Records/{0}Record[@name='{1}']", ugoTemplate.TemplateType.ToString(), ugoTemplate.DnsRecordName))
+                        lopNode = Zone.SelectSingleNode(String.Format("Zone/{0}Records/{0}Record[@name='{1}']", lopTemplate.TemplateType.ToString(), lopTemplate.DnsRecordName))
                         If lopNode Is Nothing Then
-                            sbMissing.Append(ugoTemplate.DnsRecordName).Append("\n")
+                            sbMissing.Append(lopTemplate.DnsRecordName).Append("\n")
                         End If
 
                     Next
@@ -1726,21 +1726,21 @@ Public NotInheritable Class DomainEngine
                         ' Keys are compared case-sensitively under the invariant culture. Only
                         ' the service whose key matches DomainServiceRef contributes its
                         ' templates.
-                        For Each ugoTemplate As ServiceDnsTemplate In lopService.DnsTemplates
+                        For Each lopTemplate As ServiceDnsTemplate In lopService.DnsTemplates
 
                             'Create params.
                             lobParameters = New ParameterPropertyCollection()
                             ' As in BuildDnsZone, a template with empty record data queues no
                             ' removal.
-                            lsBuilder.Append(ugoTemplate.DnsRecordData)
+                            lsBuilder.Append(lopTemplate.DnsRecordData)
                             If lsBuilder.Length <> 0 Then
-                                lobParameters.Add("RecordName", ugoTemplate.DnsRecordName)
+                                lobParameters.Add("RecordName", lopTemplate.DnsRecordName)
                                 lobParameters.Add("RecordData", lsBuilder.ToString())
                                 ' The public properties come from the service being removed,
                                 ' not from the DNS service that runs the task.
                                 CreateZoneRecordTask(DnsZoneActionEnum.Remove, _
                                                      DomainRef, _
-                                                     DirectCast(ugoTemplate, Template), _
+                                                     DirectCast(lopTemplate, Template), _
                                                      DirectCast(lopDnsService, Service), _
                                                      lobTasks, _
                                                      lobParameters, _
@@ -1980,18 +1980,18 @@ Public NotInheritable Class DomainEngine
                                            "Failed to retrieve the Hosted Domain Count with the following exceptions...")
 
             'Write out errors from SQL Server
-            Dim ugoError As SqlClient.SqlError
+            Dim lopError As SqlClient.SqlError
             ' SqlException can carry several errors. Each is logged with its procedure, number
             ' and message.
-            For Each ugoError In ex.Errors
+            For Each lopError In ex.Errors
 
                 SOLTAVIK.Helm.Diagnostics.Log.Error("SOLTAVIK.Helm.Core.dll", _
                                                CLASS_NAME, _
                                                "GetHostedDomainsCount", _
                                                String.Format("Procedure: {0}, Error Number: {1}, Message: {2}.", _
-                                                             ugoError.Procedure, _
-                                                             ugoError.Number, _
-                                                             ugoError.Message))
+                                                             lopError.Procedure, _
+                                                             lopError.Number, _
+                                                             lopError.Message))
             Next
 
         Finally
