@@ -68,7 +68,7 @@ Partial Public NotInheritable Class Account
         ' then delegates to CreateCustomer. The counter advances only on success.
         Dim retVal As Result = Nothing
         Dim saveResult As Result = Nothing
-        Dim objectHighestAccountTemp As Integer
+        Dim nextAccountNumber As Integer
         Dim objectHighestAccount As AccountProperty = Nothing
 
         Log.Debug(
@@ -108,12 +108,12 @@ Partial Public NotInheritable Class Account
 
         ' With no stored counter, the first generated customer number is 1.
         If objectHighestAccount Is Nothing Then
-            objectHighestAccountTemp = 1
+            nextAccountNumber = 1
         Else
             ' Integer.Parse throws on a stored value that is not a whole number or is outside the
             ' Integer range. This method has no Try block, so the exception reaches the caller
             ' before any customer is created.
-            objectHighestAccountTemp = Integer.Parse(objectHighestAccount.Value) + 1
+            nextAccountNumber = Integer.Parse(objectHighestAccount.Value) + 1
         End If
 
         Log.Debug(
@@ -123,7 +123,7 @@ Partial Public NotInheritable Class Account
             String.Format(
                 "Attempting to create a customer with AccountId '{0}{1}'.",
                 Me.AccountNumberPrefix,
-                objectHighestAccountTemp
+                nextAccountNumber
             )
         )
 
@@ -134,7 +134,7 @@ Partial Public NotInheritable Class Account
                LoginLastName,
                EmailAddress,
                DefaultCulture,
-               String.Concat(Me.AccountNumberPrefix, objectHighestAccountTemp),
+               String.Concat(Me.AccountNumberPrefix, nextAccountNumber),
                CustomerEmailAddress,
                CustomerCompanyName,
                CustomerAddressLine1,
@@ -161,7 +161,7 @@ Partial Public NotInheritable Class Account
             ' prefix "CU" and a stored value of 41, the customer is created as "CU42" and 42 is
             ' then stored. The save result is appended as a child and does not replace the
             ' creation outcome.
-            saveResult = Me.SetProperty("LastAccountNumber", SOLTAVIK.Base.Enumerators.DataTypeEnum.Integer, objectHighestAccountTemp.ToString())
+            saveResult = Me.SetProperty("LastAccountNumber", SOLTAVIK.Base.Enumerators.DataTypeEnum.Integer, nextAccountNumber.ToString())
 
             retVal.AppendChild(saveResult)
         Else
@@ -225,7 +225,7 @@ Partial Public NotInheritable Class Account
         ' and a County object through to CreateCustomer.
         Dim retVal As Result = Nothing
         Dim saveResult As Result = Nothing
-        Dim objectHighestAccountTemp As Integer
+        Dim nextAccountNumber As Integer
         Dim objectHighestAccount As AccountProperty = Nothing
 
         Log.Debug(
@@ -265,12 +265,12 @@ Partial Public NotInheritable Class Account
 
         ' With no stored counter, the first generated customer number is 1.
         If objectHighestAccount Is Nothing Then
-            objectHighestAccountTemp = 1
+            nextAccountNumber = 1
         Else
             ' Integer.Parse throws on a stored value that is not a whole number or is outside the
             ' Integer range. This method has no Try block, so the exception reaches the caller
             ' before any customer is created.
-            objectHighestAccountTemp = Integer.Parse(objectHighestAccount.Value) + 1
+            nextAccountNumber = Integer.Parse(objectHighestAccount.Value) + 1
         End If
 
         Log.Debug(
@@ -280,7 +280,7 @@ Partial Public NotInheritable Class Account
             String.Format(
                 "Attempting to create a customer with AccountId '{0}{1}'.",
                 Me.AccountNumberPrefix,
-                objectHighestAccountTemp
+                nextAccountNumber
             )
         )
 
@@ -292,7 +292,7 @@ Partial Public NotInheritable Class Account
                LoginLastName,
                EmailAddress,
                DefaultCulture,
-               String.Concat(Me.AccountNumberPrefix, objectHighestAccountTemp),
+               String.Concat(Me.AccountNumberPrefix, nextAccountNumber),
                CustomerEmailAddress,
                CustomerCompanyName,
                CustomerAddressLine1,
@@ -319,7 +319,7 @@ Partial Public NotInheritable Class Account
             ' prefix "CU" and a stored value of 41, the customer is created as "CU42" and 42 is
             ' then stored. The save result is appended as a child and does not replace the
             ' creation outcome.
-            saveResult = Me.SetProperty("LastAccountNumber", SOLTAVIK.Base.Enumerators.DataTypeEnum.Integer, objectHighestAccountTemp.ToString())
+            saveResult = Me.SetProperty("LastAccountNumber", SOLTAVIK.Base.Enumerators.DataTypeEnum.Integer, nextAccountNumber.ToString())
 
             retVal.AppendChild(saveResult)
         Else
@@ -377,7 +377,7 @@ Partial Public NotInheritable Class Account
         ' and last names.
         Dim retVal As Result = Nothing
         Dim saveResult As Result = Nothing
-        Dim objectHighestAccountTemp As Integer
+        Dim nextAccountNumber As Integer
         Dim objectHighestAccount As AccountProperty = Nothing
 
         Log.Debug( _
@@ -417,19 +417,19 @@ Partial Public NotInheritable Class Account
 
         ' With no stored counter, the first generated customer number is 1.
         If objectHighestAccount Is Nothing Then
-            objectHighestAccountTemp = 1
+            nextAccountNumber = 1
         Else
             ' Integer.Parse throws on a stored value that is not a whole number or is outside the
             ' Integer range. This method has no Try block, so the exception reaches the caller
             ' before any customer is created.
-            objectHighestAccountTemp = Integer.Parse(objectHighestAccount.Value) + 1
+            nextAccountNumber = Integer.Parse(objectHighestAccount.Value) + 1
         End If
 
         Log.Debug( _
             "SOLTAVIK.Helm.Core.dll", _
             ClassName, _
             "CreateCustomerWithAutoID", _
-            String.Format("Attempting to create a customer with AccountId '{0}{1}'.", Me.AccountNumberPrefix, objectHighestAccountTemp) _
+            String.Format("Attempting to create a customer with AccountId '{0}{1}'.", Me.AccountNumberPrefix, nextAccountNumber) _
         )
 
         ' This overload takes no login names, so fixed marker strings fill the first-name and
@@ -441,7 +441,7 @@ Partial Public NotInheritable Class Account
                "!$%NULL%$!", _
                EmailAddress, _
                DefaultCulture, _
-               String.Concat(Me.AccountNumberPrefix, objectHighestAccountTemp), _
+               String.Concat(Me.AccountNumberPrefix, nextAccountNumber), _
                CustomerEmailAddress, _
                CustomerCompanyName, _
                CustomerAddressLine1, _
@@ -468,7 +468,7 @@ Partial Public NotInheritable Class Account
             ' prefix "CU" and a stored value of 41, the customer is created as "CU42" and 42 is
             ' then stored. The save result is appended as a child and does not replace the
             ' creation outcome.
-            saveResult = Me.SetProperty("LastAccountNumber", SOLTAVIK.Base.Enumerators.DataTypeEnum.Integer, objectHighestAccountTemp.ToString())
+            saveResult = Me.SetProperty("LastAccountNumber", SOLTAVIK.Base.Enumerators.DataTypeEnum.Integer, nextAccountNumber.ToString())
 
             retVal.AppendChild(saveResult)
         Else
