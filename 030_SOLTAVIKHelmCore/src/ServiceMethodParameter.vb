@@ -129,7 +129,8 @@ Public NotInheritable Class ServiceMethodParameter
                         ' "|", or indexing throws IndexOutOfRangeException. Parts 2 and 1 go
                         ' to the translator with the text after "=", so the displayed name is
                         ' translated from the value and the text before "=" is ignored.
-                        objSmallNode.Attributes.Append(objXmlDocument.CreateAttribute("Name")).InnerText = TranslationEngine.GetInstance.Translation.Translate(Me.Type.Split("|")(2), Me.Type.Split("|")(1), objEnumerateString.Split("=")(1))
+                        Dim strTranslated As String = TranslationEngine.GetInstance.Translation.Translate(Me.Type.Split("|")(2), Me.Type.Split("|")(1), objEnumerateString.Split("=")(1))
+                        objSmallNode.Attributes.Append(objXmlDocument.CreateAttribute("Name")).InnerText = strTranslated
                     Else
                         ' For non-enum types the name is the text before "=".
                         ' "Bold=1,Italic=2" gives Name "Bold" Value "1" and Name "Italic"
