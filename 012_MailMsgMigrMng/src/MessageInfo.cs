@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Runtime.Serialization;
 
 namespace MailMsgMigrMng
 {
@@ -76,6 +77,29 @@ namespace MailMsgMigrMng
 			}
 		}
 		private CIMAP4MailMessageFlags m_msgFlags;	
+	}
+
+	#endregion
+
+	#region CMailMessageBinder
+
+	/// <summary>
+	/// Lets a dump's serialized message build only the message shapes above, their flags and the
+	/// stream that holds the body; any other type in the entry is refused.
+	/// </summary>
+	internal sealed class CMailMessageBinder : SerializationBinder
+	{
+		static readonly Type[] messageTypes = { typeof(CRfc822MailMessage), typeof(CIMAP4MailMessage), typeof(CIMAP4MailMessageFlags), typeof(MemoryStream) };
+
+		public override Type BindToType(string assemblyName, string typeName)
+		{
+			foreach (Type type in messageTypes)
+			{
+				if (type.FullName == typeName)
+					return type;
+			}
+			throw new SerializationException("A mail message entry may not hold " + typeName);
+		}
 	}
 
 	#endregion

@@ -1135,6 +1135,7 @@ namespace MailMsgMigrMng
 			            InflaterInputStream iis = new InflaterInputStream(input);
 
                         BinaryFormatter bf = new BinaryFormatter();
+                        bf.Binder = new CMailMessageBinder();
                         CMailMessage oldStyleMessage = (CMailMessage)bf.Deserialize(iis);
                         return convertToMailMessage(oldStyleMessage);
                     } else if (DumpReader.Name == "MessageFile" && !DumpReader.IsEmptyElement) {
@@ -1143,6 +1144,7 @@ namespace MailMsgMigrMng
 			            InflaterInputStream iis = new InflaterInputStream(stream);
                         
                         BinaryFormatter bf = new BinaryFormatter();
+                        bf.Binder = new CMailMessageBinder();
                         CMailMessage oldStyleMessage = (CMailMessage)bf.Deserialize(iis);
                         return convertToMailMessage(oldStyleMessage);
                     } else if (DumpReader.Name == "MessageFile") {
