@@ -473,9 +473,9 @@ Public NotInheritable Class PlanLimit
     ' The base save runs first. The engine write happens only when the object is flagged dirty
     ' or new and the base save succeeded.
     oResult = MyBase.Save()
-    If IsDirty OrElse IsNew Then
+    If oResult.Status = ResponseStatus.Success Then
 
-      If oResult.Status = ResponseStatus.Success Then
+      If IsDirty OrElse IsNew Then
         Try
           ' The timestamp is set before the engine save so that the stored row carries it.
           LastModifiedDateUTC = DateTime.UtcNow

@@ -34,4 +34,13 @@ Public Class PlanTests
         Assert.Equal("Generic:38", plan.Availability)
     End Sub
 
+    <Fact>
+    Public Sub ALimitWhoseProviderRowCannotBeWrittenIsNotReportedAsSaved()
+        ' A limit of a provider is written by the base save first, which fails with no Helm database.
+        Dim limit As PlanLimit = DirectCast(Create("PlanLimit", "MaxDomains", "Domains", DataTypeEnum.Integer, 20, New Guid(Iis7Guid), 1, 0, True, 5L, 0L, False, Date.UtcNow, Date.UtcNow), PlanLimit)
+        limit.IsDirty = True
+
+        Assert.Equal(SOLTAVIK.Helm.Response.ResponseStatus.Failure, limit.Save().Status)
+    End Sub
+
 End Class
