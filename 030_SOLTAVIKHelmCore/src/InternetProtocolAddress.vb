@@ -23,8 +23,8 @@ Public NotInheritable Class InternetProtocolAddress
     ''' </summary>
     Private Const ClassName As String = "InternetProtocolAddress"
 
-    Friend Const IPADDRESS_REGULAREXPRESSION As String = "\b(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b"
-    Friend Const SUBNETMASK_REGULAREXPRESSION As String = "\b(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\b"
+    Friend Const IPADDRESS_REGULAREXPRESSION As String = "^(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)$"
+    Friend Const SUBNETMASK_REGULAREXPRESSION As String = "^(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\.(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)$"
 
     Private _ipAddress As String
     Private _serverId As Integer
@@ -435,6 +435,7 @@ Public NotInheritable Class InternetProtocolAddress
             '    |[01]?[0-9][0-9]?) or 0 - 199
             '(25[0-5]|2[0-4][0-9]|[01]?[0-9][0-9]?)\. : Second block ... etc.
             '\b at end of pattern : number does not end until a nonalphanumeric character appears.
+            'The constant uses ^ and $ in place of the two \b, so the whole value must be the four blocks.
             Dim isMatch As Boolean = Regex.IsMatch(IpAddress, _
                 IPADDRESS_REGULAREXPRESSION)
 

@@ -61,6 +61,12 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub AnAddressOfMoreThanFourBlocksIsNotAValidServerAddress()
+        Assert.True(InternetProtocolAddress.IsValid(ServerIp))
+        Assert.False(InternetProtocolAddress.IsValid(ServerIp & ".5"))
+    End Sub
+
+    <Fact>
     Public Sub AnUnreadableServerClockIsNotWrittenAsTheLastSynchronisation()
         WriteConfigFile(False)
         Dim server As Server = NewServer()
