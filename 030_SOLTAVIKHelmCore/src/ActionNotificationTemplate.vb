@@ -516,6 +516,9 @@ Public NotInheritable Class ActionNotificationTemplate
         Dim Alert As Alert = Nothing
         Dim CreatedAccountMessage As Boolean = False
         Dim AccountMessage As AccountMessage = Nothing
+        Dim SendValues As SendPropertyCollection = Nothing
+        Dim ReceiveValues As ReceivePropertyCollection = Nothing
+        Dim MessageValues As MessagePropertyCollection = Nothing
 
         ' Failure is preset and carries the target's id. Every branch that queues something
         ' overwrites it with Success.
@@ -524,9 +527,12 @@ Public NotInheritable Class ActionNotificationTemplate
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "QueueNotification", String.Format("Attempting to send Action Notification {0}.", Description))
 
         If IsSendInternal = True Then
-            ' Replace each tag in the INTERNAL notification with its true value.
+            ' Replace each tag in the INTERNAL notification with its true value. Tags are
+            ' replaced in copies here and below, so the template and the plugins keep their
+            ' tags for the next target, and each alert keeps its own values.
+            MessageValues = New MessagePropertyCollection
             For Each MessageProperty As MessageProperty In Me.MessageProperties
-                MessageProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value)
+                MessageValues.Add(New MessageProperty(MessageProperty.Name, MessageProperty.PluginGuid, MessageProperty.TemplateId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value), MessageProperty.CreationDateUTC, MessageProperty.LastModifiedDateUTC))
             Next
 
             ' Temporary ids run downward from -1 by queue size. With 0 messages already queued
@@ -560,22 +566,25 @@ Public NotInheritable Class ActionNotificationTemplate
                     If TargetMessagePlugin.CanReceive = True Then
                         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "QueueNotification", String.Format("Attempting to send Alert from Source Account Id {0} to Destination Account Id {1}.", Source.AccountId, Target.AccountId))
 
+                        SendValues = New SendPropertyCollection
                         For Each SendProperty As Core.SendProperty In MyMessagePlugin.SendProperties
-                            ' Tags in the send, receive and message properties are replaced
-                            ' for this Source, Target and Referrer before the Alert is built
-                            ' from them.
-                            SendProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, SendProperty.Value)
+                            ' Tags in copies of the send, receive and message properties are
+                            ' replaced for this Source, Target and Referrer, and the Alert is
+                            ' built from the copies.
+                            SendValues.Add(New Core.SendProperty(SendProperty.Name, SendProperty.PluginGuid, SendProperty.AccountId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, SendProperty.Value), SendProperty.CreationDateUTC, SendProperty.LastModifiedDateUTC))
                         Next
 
+                        ReceiveValues = New ReceivePropertyCollection
                         For Each ReceiveProperty As Core.ReceiveProperty In TargetMessagePlugin.ReceiveProperties
-                            ReceiveProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, ReceiveProperty.Value)
+                            ReceiveValues.Add(New Core.ReceiveProperty(ReceiveProperty.Name, ReceiveProperty.PluginGuid, ReceiveProperty.AccountId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, ReceiveProperty.Value), ReceiveProperty.CreationDateUTC, ReceiveProperty.LastModifiedDateUTC))
                         Next
 
+                        MessageValues = New MessagePropertyCollection
                         For Each MessageProperty As MessageProperty In Me.MessageProperties
-                            MessageProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value)
+                            MessageValues.Add(New MessageProperty(MessageProperty.Name, MessageProperty.PluginGuid, MessageProperty.TemplateId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value), MessageProperty.CreationDateUTC, MessageProperty.LastModifiedDateUTC))
                         Next
 
-                        Alert = New Core.Alert(MyMessagePlugin.PluginGuid, MyMessagePlugin.SendProperties, TargetMessagePlugin.ReceiveProperties, Me.MessageProperties)
+                        Alert = New Core.Alert(MyMessagePlugin.PluginGuid, SendValues, ReceiveValues, MessageValues)
 
                         AlertsRef.Add(Alert)
 
@@ -615,6 +624,9 @@ Public NotInheritable Class ActionNotificationTemplate
         Dim TargetMessagePlugin As Core.MessagePlugin = Nothing
         Dim Alert As Alert = Nothing
         Dim AccountMessage As AccountMessage = Nothing
+        Dim SendValues As SendPropertyCollection = Nothing
+        Dim ReceiveValues As ReceivePropertyCollection = Nothing
+        Dim MessageValues As MessagePropertyCollection = Nothing
 
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Send", String.Format("Attempting to send Action Notifications for Account Id {0}.", Source.AccountId))
 
@@ -627,9 +639,11 @@ Public NotInheritable Class ActionNotificationTemplate
 
             For Each Template As ActionNotificationTemplate In TemplatesRef
                 If Template.IsSendInternal = True Then
-                    ' Replace each tag in the INTERNAL notification with its true value.
+                    ' Replace each tag in the INTERNAL notification with its true value, in
+                    ' copies as in the instance overload, so the next target sees the tags.
+                    MessageValues = New MessagePropertyCollection
                     For Each MessageProperty As MessageProperty In Template.MessageProperties
-                        MessageProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value)
+                        MessageValues.Add(New MessageProperty(MessageProperty.Name, MessageProperty.PluginGuid, MessageProperty.TemplateId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value), MessageProperty.CreationDateUTC, MessageProperty.LastModifiedDateUTC))
                     Next
 
                     ' Same numbering as the instance overload: -1 minus the current count, so
@@ -655,19 +669,22 @@ Public NotInheritable Class ActionNotificationTemplate
                             If TargetMessagePlugin.CanReceive = True Then
                                 Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Send", String.Format("Attempting to send Alert from Source Account Id {0} to Destination Account Id {1}.", Source.AccountId, Target.AccountId))
 
+                                SendValues = New SendPropertyCollection
                                 For Each SendProperty As Core.SendProperty In MyMessagePlugin.SendProperties
-                                    SendProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, SendProperty.Value)
+                                    SendValues.Add(New Core.SendProperty(SendProperty.Name, SendProperty.PluginGuid, SendProperty.AccountId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, SendProperty.Value), SendProperty.CreationDateUTC, SendProperty.LastModifiedDateUTC))
                                 Next
 
+                                ReceiveValues = New ReceivePropertyCollection
                                 For Each ReceiveProperty As Core.ReceiveProperty In TargetMessagePlugin.ReceiveProperties
-                                    ReceiveProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, ReceiveProperty.Value)
+                                    ReceiveValues.Add(New Core.ReceiveProperty(ReceiveProperty.Name, ReceiveProperty.PluginGuid, ReceiveProperty.AccountId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, ReceiveProperty.Value), ReceiveProperty.CreationDateUTC, ReceiveProperty.LastModifiedDateUTC))
                                 Next
 
+                                MessageValues = New MessagePropertyCollection
                                 For Each MessageProperty As MessageProperty In Template.MessageProperties
-                                    MessageProperty.Value = TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value)
+                                    MessageValues.Add(New MessageProperty(MessageProperty.Name, MessageProperty.PluginGuid, MessageProperty.TemplateId, TagTextEngine.GetInstance.ReplaceTags(Item, Source, Target, Referrer, MessageProperty.Value), MessageProperty.CreationDateUTC, MessageProperty.LastModifiedDateUTC))
                                 Next
 
-                                Alert = New Core.Alert(MyMessagePlugin.PluginGuid, MyMessagePlugin.SendProperties, TargetMessagePlugin.ReceiveProperties, Template.MessageProperties)
+                                Alert = New Core.Alert(MyMessagePlugin.PluginGuid, SendValues, ReceiveValues, MessageValues)
 
                                 AlertsRef.Add(Alert)
 
