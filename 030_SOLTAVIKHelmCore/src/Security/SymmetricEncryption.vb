@@ -109,7 +109,8 @@ Namespace Security
 
             Try
 
-                Algorithm = Random.Next(0, 9)
+                ' Only 5-8 (Rijndael) are picked for new data; Decrypt still reads RC2 data under 0-4.
+                Algorithm = Random.Next(5, 9)
 
                 'Select the PRandom Key Value that will be used
                 Dim KeyArray() As Byte = SelectAlgorithm(Algorithm)
