@@ -117,8 +117,8 @@ Public NotInheritable Class SendProperty
   '''</summary>
   Public Overrides Function Save() As Result
 
-    ' Response comes from MyBase.Save. Its status is not tested here, and each branch below
-    ' overwrites it through SetResponse.
+    ' Response comes from MyBase.Save. If that fails, it is returned unchanged, and neither
+    ' the permission check nor the engine save runs.
     Dim Response As Result = Nothing
     Dim EngineResponse As Result = Nothing
 
@@ -129,8 +129,12 @@ Public NotInheritable Class SendProperty
     'Validate fields here.
     Response = MyBase.Save()
 
+    If Response.Status <> ResponseStatus.Success Then
+
+      ' A failed base save is returned as it is.
+
     ' If permission is denied then throw an exception and report it to the user.
-    If PermissionEngine.GetInstance.CheckPermission("UpdateMessage") Then
+    ElseIf PermissionEngine.GetInstance.CheckPermission("UpdateMessage") Then
 
       ' If nothing has been changed then do not attempt a save.
       If IsDirty OrElse IsNew = True Then

@@ -34,4 +34,24 @@ Public Class AccountTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ADemoLoginsSendPropertyIsNotSaved()
+        Dim account As Account = NewAccount(NoParent, 10, False)
+        Dim sendProperty As SendProperty = DirectCast(Create("SendProperty", "Server", Guid.NewGuid(), 10, "mail.example.com", Date.UtcNow, Date.UtcNow), SendProperty)
+        sendProperty.IsDirty = True
+
+        Dim before As IPrincipal = Thread.CurrentPrincipal
+        ' An administrator holds UpdateMessage; a demo login is refused by the base save.
+        Thread.CurrentPrincipal = New UserPrincipal(New UserIdentity(NewLogin(account, True, True)))
+        Try
+            Dim result As Result = sendProperty.Save()
+
+            Assert.Equal(ResponseStatus.Failure, result.Status)
+            Assert.Equal(5, result.StatusCode)
+            Assert.Equal("Generic", result.TranslationCategory)
+        Finally
+            Thread.CurrentPrincipal = before
+        End Try
+    End Sub
+
 End Class
