@@ -880,7 +880,7 @@ Friend NotInheritable Class ServiceEngine
 
                                     serviceLimitRef = New ServiceLimit(configLimitName, configLimitFriendlyName, DataType.ConvertToDataType(configLimitType), serviceExtensionRef.ProviderGuid, serviceExtensionRef.Type.Code, serviceExtensionRef.OnlineServiceType.Code, methodNode.Attributes("Name").Value, _
                                                                        CType([Enum].Parse(GetType(LimitActionType), methodNode.Attributes("Action").Value), LimitActionType), dtTimestamp, dtTimestamp)
-                                    serviceLimitRef.Parent = ServiceRef
+                                    serviceLimitRef.Parent = serviceExtensionRef
                                     serviceExtensionRef.Limits.Add(serviceLimitRef)
 
                                 Next methodNode
