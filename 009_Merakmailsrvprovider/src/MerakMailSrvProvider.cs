@@ -698,7 +698,7 @@ namespace Merakmailsrvprovider
 
 					try
 					{
-						using (FileStream fs = new FileStream(file, FileMode.Open))
+						using (FileStream fs = new FileStream(file, FileMode.Open, FileAccess.Read))
 						{
 							string uid = Path.GetFileNameWithoutExtension(file);
 
@@ -740,8 +740,8 @@ namespace Merakmailsrvprovider
 
 							byte b = 0;
 							// Reads the first line byte by byte, up to but not including '\n'. If
-							// no '\n' is found before the end, b stays non-newline and the stream
-							// is reset only by the later check, not here.
+							// no '\n' is found before the end, b stays non-newline and the whole
+							// file is saved from offset 0.
 							while (fs.Position < fs.Length && (b = (byte)fs.ReadByte()) != '\n')
 							{
 								chars.Add(b);
@@ -753,8 +753,8 @@ namespace Merakmailsrvprovider
 								// removes the character just before it, such as the '\r' of a CRLF
 								// line. After stripping leading zeros, a first line "000123"
 								// becomes "123". It is treated as a header line only when the uid
-								// ends with those digits. Otherwise the whole file is saved from
-								// offset 0.
+								// ends with those digits, and the body is saved from the line
+								// after it. Otherwise the whole file is saved from offset 0.
 								string line = new string(System.Text.Encoding.ASCII.GetChars(bytes, 0, chars.Count - 1));
 								while (line.StartsWith("0"))
 								{
@@ -767,8 +767,14 @@ namespace Merakmailsrvprovider
 									fs.Position = 0;
 								}
 							}
+							else
+							{
+								fs.Position = 0;
+							}
 
-							mailMessage.BodyPath = Dumper.SaveMailMessageBodyFromFile(MailAccount, file);
+							MemoryStream body = new MemoryStream();
+							fs.CopyTo(body);
+							mailMessage.BodyPath = Dumper.SaveMailMessageBodyFromStream(MailAccount, body);
 
 							Dumper.DumpMessage(mailMessage);
 						}

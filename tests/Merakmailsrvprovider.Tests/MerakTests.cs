@@ -109,8 +109,10 @@ namespace Merakmailsrvprovider.Tests
 			message(folderOf("alice", "~sent"), "20240101000B1-00000000.imap", "sent");
 			File.WriteAllLines(Path.Combine(folderOf("alice", "~sent"), "imapindex.dat"), new[] { "20240101000b1,0,20" });
 			message(folderOf("alice", "Work", "Projects"), "2.imap", "plan");
+			// A message file may start with a line of its UID, which is not part of the message.
+			File.WriteAllText(Path.Combine(folderOf("alice", "inbox"), "5.imap"), "0005\r\n" + body("numbered"));
 
-			Assert.Equal(new[] { "Work/Projects||plan", "inbox|\\Answered \\Flagged|urgent", "inbox|\\Seen|hello", "sent|\\Seen \\Answered|sent" },
+			Assert.Equal(new[] { "Work/Projects||plan", "inbox|\\Answered \\Flagged|urgent", "inbox|\\Seen|hello", "inbox||numbered", "sent|\\Seen \\Answered|sent" },
 				dumped(backup(provider(), alice)));
 		}
 
