@@ -46,6 +46,11 @@ Public Class DomainRegistrationTests
 
         Assert.Null(templateProperty.DefaultValue)
         Assert.Equal("Organisation", templateProperty.Xml.DocumentElement.GetAttribute("Id"))
+
+        ' The registrar's own template property, of either data type.
+        For Each dataType As String In {"STRING", "BOOLEAN"}
+            Assert.Null(New RegistrarTemplateProperty(ManualRegistrarGuid, "Organisation", "Organisation", "", dataType, "", 0, 0, Nothing, False).DefaultValue)
+        Next
     End Sub
 
     <Fact>

@@ -163,9 +163,9 @@ Namespace DomainRegistration
 		Public Property DefaultValue() As String
 			Get
 
-				' This test requires DataType to be exactly "BOOLEAN" in upper case. Because And
-				' evaluates both sides, _defaultValue must not be Nothing whatever the data type.
-				If DataType = "BOOLEAN" And _defaultValue.Length > 0 Then
+				' This test requires DataType to be exactly "BOOLEAN" in upper case. A default of
+				' Nothing is returned unchanged, as an empty one is.
+				If DataType = "BOOLEAN" AndAlso Not String.IsNullOrEmpty(_defaultValue) Then
 					' Only the first character counts, in any case: "Yes" and "true" give "true",
 					' while "no" or "1" give "false". An empty value is returned unchanged.
 					Select Case _defaultValue.Substring(0, 1).ToUpper
