@@ -118,7 +118,7 @@ Public NotInheritable Class PackageLimit
     ''' <summary>
     ''' For a shared package, this sums Value, extension included, over every shared package with
     ''' the same account and plan template. Packages without this limit add nothing. For a package
-    ''' that is not shared, it returns the base value only, without the extension.
+    ''' that is not shared, it returns its own Value, extension included.
     ''' </summary>
     Public ReadOnly Property SharedValue As Long
         Get
@@ -137,7 +137,7 @@ Public NotInheritable Class PackageLimit
                     End If
                 Next
             Else
-                value = _limitValue
+                value = Me.Value
             End If
 
             Return (value)
@@ -491,7 +491,9 @@ Public NotInheritable Class PackageLimit
                     End If
             End Select
 
-            If q Is Nothing OrElse q.Status = ResponseStatus.Success Then
+            If q Is Nothing AndAlso r.Status <> ResponseStatus.Success Then
+                ' A refused increment keeps its failure.
+            ElseIf q Is Nothing OrElse q.Status = ResponseStatus.Success Then
                 Log.Debug("SOLTAVIK.Helm.Core.dll", ClassName, "SetUsage", $"Successfully set the usage value for Package Limit {Key}.")
 
                 r.SetResponse(ResponseStatus.Success, 3, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PackageSuccess")

@@ -1,5 +1,7 @@
+Imports SOLTAVIK.Base.Enumerators
 Imports SOLTAVIK.Helm.Core
 Imports SOLTAVIK.Helm.Core.Enumerators
+Imports SOLTAVIK.Helm.Response
 Imports Xunit
 
 ''' <summary>
@@ -23,6 +25,30 @@ Public Class PackageTests
         Dim engine As Object = [Call](Nothing, "PermissionEngine", "GetInstance")
 
         Assert.Equal(Expected, CBool([Call](engine, "PermissionEngine", "CheckAccountPermission", customer, IsAutoSignup, "AddDomain")))
+    End Sub
+
+    ''' <summary>A limit of a package that is not shared: base 0, extended by 5, with the usage given; the marker means unset.</summary>
+    Private Shared Function NewLimit(ByVal Usage As Long) As PackageLimit
+        Dim limit As PackageLimit = DirectCast(Create("PackageLimit", "MaxDomains", "Domains", DataTypeEnum.Integer, 40, Guid.Empty, 0, 0, True, 0L, 5L, Usage, False, 0, -777745684L, Date.UtcNow, Date.UtcNow), PackageLimit)
+        Field("PackageLimit", "_package").SetValue(limit, New Package(40, 10, 20, "Package", False, Date.UtcNow, Date.UtcNow))
+        Return limit
+    End Function
+
+    <Fact>
+    Public Sub APackageThatIsNotSharedCountsItsLimitExtension()
+        Dim limit As PackageLimit = NewLimit(1L)
+
+        Assert.Equal(5L, limit.SharedValue)
+        Assert.Equal(20D, limit.SharedUsagePercent)
+    End Sub
+
+    <Fact>
+    Public Sub AnIncrementOfAnUnsetPackageUsageIsRefused()
+        Dim result As Result = DirectCast([Call](NewLimit(-777745684L), "PackageLimit", "SetUsage", 1L, LimitActionType.Increment, False), Result)
+
+        Assert.Equal(ResponseStatus.Failure, result.Status)
+        Assert.Equal(4, result.StatusCode)
+        Assert.Equal("PackageError", result.TranslationCategory)
     End Sub
 
 End Class
