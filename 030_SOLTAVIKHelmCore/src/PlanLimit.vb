@@ -269,8 +269,10 @@ Public NotInheritable Class PlanLimit
 
 
       ' Only the last assigned result is checked. When a package limit was updated, its result
-      ' replaces the result of this limit's own Save.
-      If oUpdateResult.Status = ResponseStatus.Success Then
+      ' replaces the result of this limit's own Save. When nothing was saved, a refused increment
+      ' keeps its error and a decrement of a zero usage has nothing to change.
+      If oUpdateResult Is Nothing Then
+      ElseIf oUpdateResult.Status = ResponseStatus.Success Then
         Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "SetUsage", String.Format("Successfully set the usage value of limit {0} for Plan Id {1}.", Name, _planId))
         oResult.SetResponse(ResponseStatus.Success, 1, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "PlanSuccess", String.Format("limitname={0}", Name))
       Else

@@ -43,4 +43,21 @@ Public Class PlanTests
         Assert.Equal(SOLTAVIK.Helm.Response.ResponseStatus.Failure, limit.Save().Status)
     End Sub
 
+    ''' <summary>A decrement of a zero usage changes nothing; an increment of an unset usage (the marker) is refused.</summary>
+    <Theory>
+    <InlineData(LimitActionType.Decrement, 0L, SOLTAVIK.Helm.Response.ResponseStatus.Success, 0, "")>
+    <InlineData(LimitActionType.Increment, -777745684L, SOLTAVIK.Helm.Response.ResponseStatus.Error, 3, "PlanError")>
+    Public Sub AUsageChangeThatSavesNothingKeepsItsOwnResult(ByVal Operation As LimitActionType, ByVal Usage As Long, ByVal Status As SOLTAVIK.Helm.Response.ResponseStatus, ByVal Code As Integer, ByVal Category As String)
+        Dim limit As PlanLimit = DirectCast(Create("PlanLimit", "MaxDomains", "Domains", DataTypeEnum.Integer, 20, Guid.Empty, 0, 0, True, 5L, Usage, False, Date.UtcNow, Date.UtcNow), PlanLimit)
+        Dim plan As New Plan(20, 10, 30, "Open", True, -1, Date.UtcNow.AddDays(-1).Ticks, NoEndDate, False, True, Date.UtcNow, Date.UtcNow)
+        Field("Plan", "_planTemplate").SetValue(plan, Create("PlanTemplate", 30, 10, 40, "Template", False, False, False, Date.UtcNow, Date.UtcNow))
+        Field("PlanLimit", "_plan").SetValue(limit, plan)
+
+        Dim result As SOLTAVIK.Helm.Response.Result = DirectCast([Call](limit, "PlanLimit", "SetUsage", 1L, Operation, False), SOLTAVIK.Helm.Response.Result)
+
+        Assert.Equal(Status, result.Status)
+        Assert.Equal(Code, result.StatusCode)
+        Assert.Equal(Category, result.TranslationCategory)
+    End Sub
+
 End Class
