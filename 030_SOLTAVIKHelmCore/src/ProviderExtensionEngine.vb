@@ -986,10 +986,10 @@ Friend NotInheritable Class ProviderExtensionEngine
         strType = assemblyNode.SelectSingleNode( _
                                "./properties/property[@Name='Type']" _
                                ).Attributes("Value").Value
-        ' The service type here comes from the ServiceType property. When that property is absent,
-        ' the value stays 1.
+        ' The service type here comes from the OnlineServiceType property, as in
+        ' GetProviderExtensions. When that property is absent, the value stays 1.
         onlineServiceTypeNode = assemblyNode.SelectSingleNode( _
-                                         "./properties/property[@Name='ServiceType']")
+                                         "./properties/property[@Name='OnlineServiceType']")
         If Not onlineServiceTypeNode Is Nothing Then
           intOnlineServiceType = Integer.Parse( _
                              onlineServiceTypeNode.Attributes("Value").Value)
