@@ -548,6 +548,9 @@ Public NotInheritable Class OnlineServiceLimit
 
                     Log.Debug("SOLTAVIK.Helm.Core.dll", CLASS_NAME, "Delete", String.Format("Failed to delete the Online Service Limit {0}.", Name))
 
+                    Result.SetResponse(ResponseStatus.Failure, 5, "7FE9F38C-CFA9-40DF-BD05-E96A8EDCCF70", "OnlineServiceError", String.Format("limitname={0}", Name))
+                    Result.AppendChild(DeleteResult)
+
                 End If
 
             Catch ex As Exception

@@ -1,5 +1,6 @@
 Imports SOLTAVIK.Base.Enumerators
 Imports SOLTAVIK.Helm.Core
+Imports SOLTAVIK.Helm.Response
 Imports Xunit
 
 ''' <summary>
@@ -20,6 +21,23 @@ Public Class OnlineServiceTests
 
         Assert.Equal("MaxDiskspace", Assert.Single(service.Limits).Name)
         Assert.Equal("MaxDiskspace", Assert.Single(service.Limits).Name)
+    End Sub
+
+    <Fact>
+    Public Sub ALimitWhoseRowCannotBeDeletedIsNotReportedAsDeleted()
+        Dim limit As New OnlineServiceLimit("MaxDiskspace", "Disk space", DataTypeEnum.Integer, 7, Guid.Empty, 0, 0, True, 5, Date.UtcNow, Date.UtcNow)
+        Field("Limit", "_onlineServiceType").SetValue(limit, Create("OnlineServiceType", 0, "System", "", Date.UtcNow, Date.UtcNow))
+        ' A database server that refuses the connection, so the engine's delete fails.
+        Dim connection As Reflection.FieldInfo = Field("Data.HelmData", "_connectionString")
+        connection.SetValue(Nothing, "Data Source=127.0.0.1,1;User ID=helm;Password=secret;Connect Timeout=2")
+        Try
+            Dim result As Result = DirectCast([Call](limit, "OnlineServiceLimit", "Delete"), Result)
+
+            Assert.Equal(ResponseStatus.Failure, result.Status)
+            Assert.False(limit.IsDeleted)
+        Finally
+            connection.SetValue(Nothing, String.Empty)
+        End Try
     End Sub
 
 End Class
