@@ -471,13 +471,15 @@ Public NotInheritable Class PackageLimit
                         End If
                     End If
                 Case Base.Enumerators.LimitActionType.OverwriteEvaluate
-                    ' When usage holds the marker value, the operation passed to the plan stays
-                    ' OverwriteEvaluate.
+                    ' When usage holds the marker value, or already equals Value, the operation
+                    ' passed to the plan stays OverwriteEvaluate, with Value; else the plan gets
+                    ' the difference.
+                    previousValue = _usageValue
                     If _usageValue <> Structures.VoidValue.VoidInteger64 Then
                         If Value > _usageValue Then
-                            Operation = Base.Enumerators.LimitActionType.Decrement
-                        ElseIf Value < _usageValue Then
                             Operation = Base.Enumerators.LimitActionType.Increment
+                        ElseIf Value < _usageValue Then
+                            Operation = Base.Enumerators.LimitActionType.Decrement
                         End If
                     End If
 
@@ -487,7 +489,11 @@ Public NotInheritable Class PackageLimit
                     q = Save()
 
                     If q.Status = ResponseStatus.Success AndAlso UpdateHierarchy Then
-                        q = pl.SetUsage(Value, Operation, UpdateHierarchy)
+                        If Operation = Base.Enumerators.LimitActionType.OverwriteEvaluate Then
+                            q = pl.SetUsage(Value, Operation, UpdateHierarchy)
+                        Else
+                            q = pl.SetUsage(Math.Abs(Value - previousValue), Operation, UpdateHierarchy)
+                        End If
                     End If
             End Select
 

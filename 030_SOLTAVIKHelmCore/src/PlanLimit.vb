@@ -247,14 +247,15 @@ Public NotInheritable Class PlanLimit
 
 
         Case LimitActionType.Reset
-          ' The package call below receives the operation chosen here, together with Value
-          ' rather than a difference. When usage already equals Value, or holds the value tested
-          ' here, Reset is passed on unchanged.
+          ' The package call below receives the operation chosen here, together with the
+          ' difference. When usage already equals Value, or holds the value tested here, Reset
+          ' is passed on unchanged with Value.
+          lOldUsageValue = _usageValue
           If _usageValue <> Structures.VoidValue.VoidInteger Then
             If Value > _usageValue Then
-              Operation = LimitActionType.Decrement
-            ElseIf Value < _usageValue Then
               Operation = LimitActionType.Increment
+            ElseIf Value < _usageValue Then
+              Operation = LimitActionType.Decrement
             End If
           End If
 
@@ -263,7 +264,11 @@ Public NotInheritable Class PlanLimit
           IsDirty = True
           oUpdateResult = Save()
           If oPackageLimit IsNot Nothing Then
-            oUpdateResult = oPackageLimit.SetUsage(Value, Operation, UpdateHierarchy)
+            If Operation = LimitActionType.Reset Then
+              oUpdateResult = oPackageLimit.SetUsage(Value, Operation, UpdateHierarchy)
+            Else
+              oUpdateResult = oPackageLimit.SetUsage(Math.Abs(Value - lOldUsageValue), Operation, UpdateHierarchy)
+            End If
           End If
       End Select
 

@@ -60,4 +60,34 @@ Public Class PlanTests
         Assert.Equal(Category, result.TranslationCategory)
     End Sub
 
+    <Fact>
+    Public Sub AResetPassesTheChangeToThePackageOfTheTemplate()
+        Dim limit As PlanLimit = DirectCast(Create("PlanLimit", "MaxDomains", "Domains", DataTypeEnum.Integer, 20, Guid.Empty, 0, 0, True, 9L, 3L, False, Date.UtcNow, Date.UtcNow), PlanLimit)
+        Dim system As Object = Create("OnlineServiceType", 0, "System", "", Date.UtcNow, Date.UtcNow)
+        Field("Limit", "_onlineServiceType").SetValue(limit, system)
+        Dim plan As New Plan(20, 10, 30, "Open", True, -1, Date.UtcNow.AddDays(-1).Ticks, NoEndDate, False, True, Date.UtcNow, Date.UtcNow)
+        Dim template As Object = Create("PlanTemplate", 30, 10, 40, "Template", False, False, False, Date.UtcNow, Date.UtcNow)
+        Field("Plan", "_planTemplate").SetValue(plan, template)
+        Dim planLimits As New PlanLimitCollection
+        planLimits.Add(limit)
+        Field("Plan", "_limits").SetValue(plan, planLimits)
+        Field("PlanLimit", "_plan").SetValue(limit, plan)
+        ' The template's package holds the same limit, with the usage of all its plans.
+        Dim package As New Package(40, 10, 20, "Package", False, Date.UtcNow, Date.UtcNow)
+        Field("Package", "_plan").SetValue(package, plan)
+        Field("PlanTemplate", "_parentPackage").SetValue(template, package)
+        Dim packageLimit As PackageLimit = DirectCast(Create("PackageLimit", "MaxDomains", "Domains", DataTypeEnum.Integer, 40, Guid.Empty, 0, 0, True, 9L, 0L, 10L, False, 0, -777745684L, Date.UtcNow, Date.UtcNow), PackageLimit)
+        Field("Limit", "_onlineServiceType").SetValue(packageLimit, system)
+        Field("PackageLimit", "_package").SetValue(packageLimit, package)
+        Dim packageLimits As Object = Create("PackageLimitCollection")
+        DirectCast(packageLimits, Collections.IList).Add(packageLimit)
+        Field("Package", "_limits").SetValue(package, packageLimits)
+
+        [Call](limit, "PlanLimit", "SetUsage", 5L, LimitActionType.Reset, True)
+
+        ' The plan's usage went from 3 to 5, so the package's goes from 10 to 12.
+        Assert.Equal(5L, limit.Usage)
+        Assert.Equal(12L, packageLimit.Usage)
+    End Sub
+
 End Class
