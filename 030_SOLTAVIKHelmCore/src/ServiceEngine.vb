@@ -1113,6 +1113,9 @@ Friend NotInheritable Class ServiceEngine
 
                 If serviceProperties.Count Then
 
+                    'Check to see if the remote service entity is identical to the current service entity.
+                    identical = (ServiceRef.ServerId = serviceRemote.ServerId)
+
                     'Remote server name property.
                     publicProperties.Add(New PublicProperty(serviceRemote.Type.Code, "NetBiosName", serviceRemote.ParentServer.Name, identical))
                     publicProperties.Add(New PublicProperty(serviceRemote.Type.Code, "IPAddress", serviceRemote.ParentServer.CommunicationIp, identical))
@@ -1125,8 +1128,6 @@ Friend NotInheritable Class ServiceEngine
                         ' its extensions.
                         If ServiceRef.ServiceId <> serviceRemote.ServiceId Then
 
-                            'Check to see if the remote service entity is identical to the current service entity.
-                            identical = (ServiceRef.ServerId = serviceRemote.ServerId)
                             publicProperties.Add(New PublicProperty(serviceRemote.Type.Code, serviceProperty.Name, serviceProperty.Value, identical))
 
                         End If
@@ -1143,6 +1144,8 @@ Friend NotInheritable Class ServiceEngine
 
                     'Check to make sure that Public Properties exist.
                     If extensionPropertyCollection.Count Then
+
+                        identical = (ServiceRef.ServerId = serviceExtension.ServerId)
 
                         'Remote server name property.
                         publicProperties.Add(New PublicProperty(serviceExtension.Type.Code, "NetBiosName", serviceExtension.ParentServer.Name, identical))

@@ -78,4 +78,23 @@ Public Class ServiceTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TheServerOfAServiceOnTheSameServerIsMarkedLocal()
+        Dim service As Service = DirectCast(Create("Service", 11, 1, "dns", "DNS", New Guid(MsFtpGuid), 1, CInt(OnlineServiceType.Types.DOMAIN), "1.0", True, "Provider", False, Date.UtcNow, Date.UtcNow), Service)
+        Field("ServiceBase", "_serviceType").SetValue(service, New ProviderType(CInt(OnlineServiceType.Types.DOMAIN), 1, False, "DNS", Date.UtcNow, Date.UtcNow))
+        Field("ServiceBase", "_server").SetValue(service, Create("Server", 1, "Server", "SERVER1", "192.0.2.1", "8000", "", 0L, "4", Date.UtcNow, Date.UtcNow))
+        Dim properties As Object = Create("ServicePropertyCollection")
+        DirectCast(properties, Collections.IList).Add(Create("ServiceProperty", "Port", 11, "Port", "Integer", True, Nothing, 0, 0, 1, "53", "", False, False, "", Date.UtcNow, Date.UtcNow))
+        Field("ServiceBase", "_properties").SetValue(service, properties)
+        Field("Service", "_extensions").SetValue(service, New ServiceExtensionCollection)
+        Dim services As New ServiceCollection
+        services.Add(service)
+
+        Dim found As IEnumerable = DirectCast([Call](Nothing, "ServiceEngine", "GetPublicProperties", service, services), IEnumerable)
+
+        Dim server As SOLTAVIK.Base.Provider.PublicProperty = found.Cast(Of SOLTAVIK.Base.Provider.PublicProperty)().Single(Function(p) p.Name = "NetBiosName")
+        Assert.Equal("SERVER1", server.Value)
+        Assert.True(server.IsLocal)
+    End Sub
+
 End Class
